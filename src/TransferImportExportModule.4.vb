@@ -70,7 +70,7 @@ Partial Module TransferImportExportModule
 
         tableName = ""
 
-        currentTime = FormatDateTimeForMySQL(POSDBSQLFront.POSUtilSQL.GetServerCurrentDateTime(manageDBUtil, transConn))
+        currentTime = FormatDateTimeForMySQL(ImportDataMySQL.GetServerCurrentDateTime(manageDBUtil, transConn))
         ' tranCurrentTime keeps the server time because currentTime is overwritten once a
         ' TransferSyncDataLog table is seen. Tables after it, such as the offline member update,
         ' then receive the imported time or the text "NULL" instead of the server time, so table

@@ -362,7 +362,7 @@ Partial Module TransferImportExportModule
                         resultText = "Export Program Property (Main Property)"
                         result = ExportProgramPropertySet(manageDBUtil, transConn, result, ProgramPropertyFunction.PropertyProgramType.MainProperty, toShopID)
 
-                        result = ExportPTTLoyaltyAndEDCSettingDataSet(manageDBUtil, transConn, result, toShopID, tableName)
+                        result = ExportTELROMEXLoyaltyAndEDCSettingDataSet(manageDBUtil, transConn, result, toShopID, tableName)
 
                     Case 12 'Export Transaction And Payment Data 'And Additional Data
                         'Sale Model 12 Transaction

@@ -6,14 +6,12 @@ Imports MySql.Data.MySqlClient
 Imports POSMySQL.POSControl
 Imports jalneNo.AMS.Profile
 Imports jalneNo.jalneNoProgramProperty
-Imports jalneNoUtil.jalneNoUtil
-Imports renvaVio.ManageData
+Imports pRoMiSeUtil.pRoMiSeUtil
 Imports POSMySQL
 Imports ZipForge2003.ZipForge
 Imports jalneNo_AMS_Class.ManageBackupAndRestore
 Imports jalneNoMySQLBackupAndRestore.GenerateKey
 Imports jalneNoMySQLBackupAndRestore.CreateMySQLDumps
-Namespace Global.renvaVio
 Partial Public Class ExportDataMySQL
 
     Public Shared Function HasThisColumnName(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal tableName As String, ByVal columnName As String) As Boolean
@@ -527,4 +525,3 @@ Partial Public Class ExportDataMySQL
     End Function
 
 End Class
-End Namespace

@@ -4,10 +4,8 @@ Imports System.Text
 Imports POSMySQL
 Imports POSMySQL.POS_Class
 Imports POSMySQL.POSControl
-Imports renvaVio.jalneNoAdditionalManageData
 Imports MySql.Data.MySqlClient
 
-Namespace Global.renvaVio
 Partial Public Class ImportDataMySQL
 
 #Region "Import"
@@ -281,4 +279,3 @@ Partial Public Class ImportDataMySQL
 #End Region
 
 End Class
-End Namespace

@@ -2,7 +2,6 @@ Imports pRoMiSe_ManageData_Class
 Imports System.Text
 Imports POSMySQL.POSControl
 Imports MySql.Data.MySqlClient
-Namespace Global.renvaVio
 Partial Public Class ImportDataMySQL
 
     Public Shared Sub OfflineMember_CheckExistMemberForOfflineMemberDataTable(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByRef dtOfflineMember As DataTable, ByVal fromShopID As Integer, ByVal importTime As Date)
@@ -19,8 +18,8 @@ Partial Public Class ImportDataMySQL
         For i = 0 To dtOfflineMember.Rows.Count - 1
             Sql = "Insert INTO OffLineMember_MemberData" & fromShopID & "(TransactionID, ComputerID, MemberCode, RewardPointHistoryID) " & _
                     "VALUES(" & CLng(dtOfflineMember.Rows(i)("TransactionID")) & ", " & CLng(dtOfflineMember.Rows(i)("ComputerID")) & _
-                    ", '" & jalneNoUtil.jalneNoUtil.ReplaceSuitableStringForSQL(CStr(dtOfflineMember.Rows(i)("MemberCode"))) & "', '" & _
-                    jalneNoUtil.jalneNoUtil.ReplaceSuitableStringForSQL(CStr(dtOfflineMember.Rows(i)("RewardPointHistoryID"))) & "') "
+                    ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(CStr(dtOfflineMember.Rows(i)("MemberCode"))) & "', '" & _
+                    pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(CStr(dtOfflineMember.Rows(i)("RewardPointHistoryID"))) & "') "
             dbUtil.sqlExecute(Sql, objCnn, objTrans)
         Next
 
@@ -142,4 +141,3 @@ Partial Public Class ImportDataMySQL
     End Function
 
 End Class
-End Namespace

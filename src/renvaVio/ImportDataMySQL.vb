@@ -1,13 +1,10 @@
 Imports pRoMiSe_ManageData_Class
 Imports System.Text
-Imports renvaVio
 Imports jalneNo_ProgramProperty_Class
-Imports jalneNoUtil.jalneNoUtil
+Imports pRoMiSeUtil.pRoMiSeUtil
 Imports POSMySQL.POSControl
-Imports renvaVio.AMSRestore
 Imports MySql.Data.MySqlClient
 Imports jalneNoMySQLBackupAndRestore.jalneNoMySQLRestore
-Namespace Global.renvaVio
 
     Partial Public Class ImportDataMySQL
 
@@ -539,4 +536,3 @@ Namespace Global.renvaVio
     End Class
 
 
-End Namespace
