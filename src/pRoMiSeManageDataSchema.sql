@@ -2540,6 +2540,7 @@ CREATE TABLE IF NOT EXISTS `ValueDesign_APIResultCodeDescription` (
 CREATE TABLE IF NOT EXISTS `ValueDesign_CardNoDetail` (
   `CardNo` VARCHAR(50) NOT NULL DEFAULT '',
   `LastUseShopID` INT NULL,
+  `MemberID` INT NOT NULL DEFAULT '0',
   `UpdateDate` DATETIME NULL,
   `AlreadyExportToHQ` TINYINT NULL,
   PRIMARY KEY (`CardNo`)
