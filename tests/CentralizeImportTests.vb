@@ -22,7 +22,9 @@ Public Class Job32CentralizeImportTests
         ' As a caller starts it: the process object sets the module-wide values and makes the folders.
         Dim process As New pRoMiSeExportImportDataProcess(TestDatabase.Host, db.Name, 1, 0, dir, dir, 30, ProgramFor.HeadQuarter)
         GlobalVariable.strWriteDataDirectory = dir & "Write" & Path.DirectorySeparatorChar
-        db.Exec("DELETE FROM ProductLevel; DELETE FROM Members; DELETE FROM TransferDataLogForCentralize")
+        db.Exec("DELETE FROM ProductLevel; DELETE FROM Members; DELETE FROM TransferDataLogForCentralize; DELETE FROM MemberGroup")
+        ' Data type 5 (members) ends by marking members of no known group deleted, so group 1 exists.
+        db.Exec("INSERT INTO MemberGroup (MemberGroupID, Deleted) VALUES (1, 0)")
         ' Shop 1 is this head quarters database, shop 2 the branch that sends.
         db.Exec("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, DatabaseName, IPAddress, Deleted) VALUES " &
                 "(1, 'HQ', '" & db.Name & "', '127.0.0.1', 0), (2, 'Branch', 'branchdb', '127.0.0.1', 0)")
@@ -100,7 +102,8 @@ Public Class Job32CentralizeImportTests
 
         RunAndWait(3)
 
-        Assert.Equal("101=M101-new,102=M102,103=M103,", db.Scalar("SELECT GROUP_CONCAT(MemberID, '=', MemberCode, ',' ORDER BY MemberID SEPARATOR '') FROM Members"))
+        Assert.Equal("101=M101-new/0,102=M102/0,103=M103/0,",
+                     db.Scalar("SELECT GROUP_CONCAT(MemberID, '=', MemberCode, '/', Deleted, ',' ORDER BY MemberID SEPARATOR '') FROM Members"))
         Assert.True(File.Exists(dir & "Backup" & Path.DirectorySeparatorChar & older))
         Assert.True(File.Exists(dir & "Backup" & Path.DirectorySeparatorChar & newer))
         Assert.True(File.Exists(dir & "Reject" & Path.DirectorySeparatorChar & hq2b))
