@@ -121,7 +121,7 @@ Public Class Job32CentralizeImportTests
     End Sub
 
     <Fact>
-    Public Sub RejectsFileForOtherDatabaseOrUnknownShop()
+    Public Sub RejectsFileForOtherDatabaseUnknownShopOrBrokenZip()
         ' Log 1 goes to shop 3, whose database is another one; log 2 to shop 4, unknown here once the
         ' exported row is gone. Regions 8 and 9 share one thread.
         AddLog(1, 3) : AddLog(2, 4)
@@ -129,14 +129,19 @@ Public Class Job32CentralizeImportTests
         Dim otherDB As String = WriteFile(8, 1, ProgramFor.Branch, Now.AddMinutes(-3), "201:M201")
         Dim unknownShop As String = WriteFile(9, 2, ProgramFor.Branch, Now.AddMinutes(-2), "202:M202")
         db.Exec("DELETE FROM ProductLevel WHERE ProductLevelID = 4")
+        ' A file cut short in transfer: a proper name, but no zip inside.
+        Dim broken As String = ExportImportFile_Data.GenerateExportFileName(8, 5, 2, 1, Now.AddMinutes(-1), 0, True) & ".zip"
+        File.WriteAllText(sendDir & broken, "not a zip")
 
-        RunAndWait(2)
+        RunAndWait(3)
 
         Assert.Equal(0L, CLng(db.Scalar("SELECT COUNT(*) FROM Members")))
         Assert.True(File.Exists(dir & "Reject" & Path.DirectorySeparatorChar & otherDB))
         Assert.True(File.Exists(dir & "Reject" & Path.DirectorySeparatorChar & unknownShop))
         Assert.Contains("Invalid Destination Database (" & TestDatabase.Host & " : " & db.Name & ").", LogText("Log"))
         Assert.Contains("Invalid Destination Shop.", LogText("Log"))
+        Assert.True(File.Exists(dir & "Reject" & Path.DirectorySeparatorChar & broken))
+        Assert.Contains("Unzip File Failed or DataSet Is Empty.", LogText("Log"))
         Assert.Equal(0L, CLng(db.Scalar("SELECT COUNT(*) FROM TransferDataLogForCentralize WHERE ImportDateTime IS NOT NULL")))
 
         ' A database that cannot be reached: the thread logs it and leaves the file in Send.
@@ -144,7 +149,8 @@ Public Class Job32CentralizeImportTests
         GlobalVariable.DBName = db.Name & "_missing"
         Call New pRoMiSeImportDataFromCentralizeProcess().CentralizeImportDataFromSendFolderByThread()
         Dim limit As Date = Now.AddSeconds(30)
-        Do Until LogText("Log").Contains("Can not Connection to Database") OrElse Now > limit
+        ' The error log is the thread's last write.
+        Do Until LogText("Error").Contains("Can not Connection to Database") OrElse Now > limit
             Thread.Sleep(100)
         Loop
         Assert.Contains("Can not Connection to Database (" & TestDatabase.Host & " : " & db.Name & "_missing).", LogText("Log"))
