@@ -61,7 +61,7 @@ Public Class ExportImportFile_Data
         Dim part() As String = Path.GetFileNameWithoutExtension(fileName).Split("_"c)
         Dim regionID, fromShopID, toShopID As Integer
         Dim exportDateTime As Date
-        If part.Length < 5 OrElse part(0).Length <> 3 OrElse Not Integer.TryParse(part(0), regionID) OrElse
+        If part.Length < 5 OrElse part(0).Length <> 3 OrElse Not Integer.TryParse(part(0), NumberStyles.None, CultureInfo.InvariantCulture, regionID) OrElse
                 Not Integer.TryParse(part(1), dataType) OrElse Not Integer.TryParse(part(2), fromShopID) OrElse
                 Not Integer.TryParse(part(3), toShopID) OrElse
                 Not Date.TryParseExact(part(4), {DATETIME_FORMAT, DATETIME_FORMAT & "fff"}, CultureInfo.InvariantCulture, DateTimeStyles.None, exportDateTime) Then
