@@ -325,7 +325,6 @@ CREATE TABLE IF NOT EXISTS `Document` (
   `UpdateDate` DATETIME NULL,
   `FromInvID` INT NULL,
   `ToInvID` INT NULL,
-  `TotalDocDetailRecord` INT NULL,
   `IsUpdateDocDetail` TINYINT NULL,
   PRIMARY KEY (`ShopID`, `DocumentID`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
