@@ -2157,15 +2157,21 @@ CREATE TABLE IF NOT EXISTS `SummarySaleByDate` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS `SyncDataForExport` (
-  `ExportID` INT NULL,
+  `ExportID` VARCHAR(50) NULL,
   `ProductLevelID` INT NULL,
   `SyncID` VARCHAR(50) NULL,
   `SyncType` INT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS `SyncDataLog` (
+  `KeyID1` INT NULL,
+  `KeyText` VARCHAR(255) NULL,
   `ProductLevelID` INT NULL,
-  `SyncID` VARCHAR(50) NULL
+  `SyncID` VARCHAR(50) NULL,
+  `SyncSuccess` TINYINT NULL,
+  `SyncTime` DATETIME NULL,
+  `UpdateDate` DATETIME NULL,
+  `SyncType` INT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS `SyncDataLogFront` (
