@@ -1,0 +1,153 @@
+''' <summary>
+''' Job 23: the sync-data round trip (queue, export, success log) and the e-voucher sync log (export, apply at HQ, acknowledge).
+''' </summary>
+Public Class Job23Tests
+    Implements IClassFixture(Of TestDatabase)
+
+    Private ReadOnly db As TestDatabase
+    ' The caller's export key: the time as ddMMyyyyHHmmss.
+    Private Const ExportKey As String = "15032024080000"
+
+    Public Sub New(ByVal fixture As TestDatabase)
+        db = fixture
+    End Sub
+
+    Private Shared Function Keys(ByVal dt As DataTable, ParamArray cols() As String) As String
+        Dim list As New List(Of String)
+        For Each r As DataRow In dt.Rows
+            Dim parts As New List(Of String)
+            For Each c As String In cols
+                parts.Add(CStr(r(c)))
+            Next
+            list.Add(String.Join("-", parts))
+        Next
+        Return String.Join(",", list)
+    End Function
+
+    Private Sub FillSyncQueue()
+        db.Exec("DELETE FROM SyncDataLogFront; DELETE FROM SyncDataLog; DELETE FROM SyncDataForExport;" &
+                "INSERT INTO SyncDataLogFront (SyncID, ProductLevelID, SyncSuccess, SyncType, KeyID1) VALUES " &
+                "('1',3,0,1,501), ('2',3,0,3,502), ('3',3,1,1,503), ('4',4,0,1,504), ('5',3,0,1,505);" &
+                "INSERT INTO SyncDataForExport (ExportID, SyncID, ProductLevelID, SyncType) VALUES ('" & ExportKey & "', '3', 3, 2)")
+    End Sub
+
+    <Fact>
+    Public Sub SyncData_ExportSyncData_MarksTheShopsQueuedRowsWithTheKey()
+        FillSyncQueue()
+        Dim syncTypes As New DataTable
+        Dim ds As DataSet = ExportDataMySQL.SyncData_ExportSyncData(db.DBUtil, db.Conn, ExportKey, New DataSet, 3, syncTypes)
+
+        Dim exported As DataTable = ds.Tables("SyncDataLogFront")
+        exported.DefaultView.Sort = "SyncID"
+        Assert.Equal("1-501,2-502,5-505", Keys(exported.DefaultView.ToTable(), "SyncID", "KeyID1"))
+        Dim types As New List(Of Integer)
+        For Each r As DataRow In syncTypes.Rows
+            types.Add(CInt(r("SyncType")))
+        Next
+        types.Sort()
+        Assert.Equal(New Integer() {1, 3}, types.ToArray())
+        ' The key's earlier rows were cleared first.
+        Assert.Equal("1,2,5", Keys(db.List("SELECT SyncID FROM SyncDataForExport WHERE ExportID = '" & ExportKey & "' ORDER BY SyncID"), "SyncID"))
+
+        ' A shop with nothing queued exports an empty table.
+        ds = ExportDataMySQL.SyncData_ExportSyncData(db.DBUtil, db.Conn, "15032024080001", New DataSet, 6, syncTypes)
+        Assert.Equal(0, ds.Tables("SyncDataLogFront").Rows.Count)
+        Assert.Equal(0, syncTypes.Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub SyncData_SetSuccessSyncDataLog_MovesTheRowsToSyncDataLog()
+        FillSyncQueue()
+        db.Exec("INSERT INTO SyncDataLog (SyncID, ProductLevelID) VALUES ('1', 3)")
+        Dim acknowledged As DataTable = db.List("SELECT * FROM SyncDataLogFront WHERE ProductLevelID = 3 AND SyncSuccess = 0")
+
+        Using tran As MySqlTransaction = db.Conn.BeginTransaction()
+            ImportDataMySQL.SyncData_SetSuccessSyncDataLog(db.DBUtil, db.Conn, tran, acknowledged, "'2024-03-10 08:00:00'")
+            ' An empty table changes nothing.
+            Assert.Equal(0, ImportDataMySQL.SyncData_SetSuccessSyncDataLog(db.DBUtil, db.Conn, tran, acknowledged.Clone(), "'2024-03-11 08:00:00'"))
+            tran.Commit()
+        End Using
+
+        Assert.Equal("3,4", Keys(db.List("SELECT SyncID FROM SyncDataLogFront ORDER BY SyncID"), "SyncID"))
+        Assert.Equal("1-501-1-10,2-502-1-10,5-505-1-10",
+                     Keys(db.List("SELECT SyncID, KeyID1, SyncSuccess, DAY(SyncTime) AS D FROM SyncDataLog ORDER BY SyncID"), "SyncID", "KeyID1", "SyncSuccess", "D"))
+    End Sub
+
+    ''' <summary>Branch shop 3 logs five voucher events (L1..L5); L6 is already synced, L7 belongs to shop 4.</summary>
+    Private Sub FillVoucherLog()
+        db.Exec("DELETE FROM Property; DELETE FROM Voucher_SyncLogFront; DELETE FROM Voucher_SyncLog; DELETE FROM Voucher_VoucherNo;" &
+                "INSERT INTO Property (BrandID, BrandName) VALUES (7, 'Brand ''A''');" &
+                "INSERT INTO Voucher_VoucherNo (VoucherSN, VoucherID, VShopID, VoucherStatus, UpdateDate, ShopID) VALUES " &
+                "('SN1',1,1,1,'2024-01-01',0), ('SN2',2,1,1,'2024-01-01',0), ('SN3',3,1,1,'2024-04-01',0);" &
+                "INSERT INTO Voucher_SyncLogFront (LogUDID, ShopID, SyncStatus, InsertDateTime, LogType, VoucherSN, VoucherID, VShopID, TransactionID, ComputerID, " &
+                "NoSync, ProcessStatus, CustomerName, ShopCode, StaffName, MemberID, CardID, ReceiptAmount, UseAmount) VALUES " &
+                "('L1',3,0,'2024-03-05 10:00',1,'SN1',1,1,100,11,0,0,'Ann','S3','Bob',0,0,10,10)," &
+                "('L2',3,0,'2024-03-05 09:00',5,'SN2',0,0,101,11,0,0,NULL,'S3','Bob',0,0,0,0)," &
+                "('L3',3,0,'2024-03-05 11:00',1,'SN3',0,0,102,11,0,0,'Cy','S3','Bob',0,0,10,10)," &
+                "('L4',3,0,'2024-03-05 12:00',0,'SN2',0,0,103,11,0,0,NULL,'S3','Bob',0,0,0,0)," &
+                "('L5',3,0,'2024-03-05 13:00',1,'SN9',0,0,104,11,0,0,'Di','S3','Bob',NULL,0,10,10)," &
+                "('L6',3,1,'2024-03-05 08:00',1,'SN1',0,0,105,11,0,0,'Ed','S3','Bob',0,0,10,10)," &
+                "('L7',4,0,'2024-03-05 08:00',1,'SN1',0,0,106,21,0,0,'Fe','S4','Bob',0,0,10,10);")
+    End Sub
+
+    <Fact>
+    Public Sub ExportEVoucherSyncLogSet_GivesTheShopsUnsyncedLogWithTheBrand()
+        FillVoucherLog()
+        Dim ds As DataSet = ExportDataMySQL.ExportEVoucherSyncLogSet(db.DBUtil, db.Conn, db.List("SHOW TABLE STATUS"), New DataSet, 3)
+        Assert.Equal("L2-7-Brand 'A',L1-7-Brand 'A',L3-7-Brand 'A',L4-7-Brand 'A',L5-7-Brand 'A'",
+                     Keys(ds.Tables("Voucher_SyncLog"), "LogUDID", "BrandID", "BrandName"))
+
+        ' Without a Property row the brand is 0 and ''.
+        db.Exec("DELETE FROM Property")
+        ds = ExportDataMySQL.ExportEVoucherSyncLogSet(db.DBUtil, db.Conn, db.List("SHOW TABLE STATUS"), New DataSet, 3)
+        Assert.Equal("0-", Keys(ds.Tables("Voucher_SyncLog"), "BrandID", "BrandName").Split(","c)(0))
+    End Sub
+
+    <Fact>
+    Public Sub EVoucher_SyncAndSetStatusForEVoucher_SetsVoucherStatusesFromTheLog()
+        FillVoucherLog()
+        Dim received As DataTable = ExportDataMySQL.ExportEVoucherSyncLogSet(db.DBUtil, db.Conn, db.List("SHOW TABLE STATUS"), New DataSet, 3).Tables("Voucher_SyncLog")
+        db.Exec("INSERT INTO Voucher_SyncLog (LogUDID) VALUES ('L1')")
+
+        Using tran As MySqlTransaction = db.Conn.BeginTransaction()
+            ImportDataMySQL.EVoucher_SyncAndSetStatusForEVoucher(db.DBUtil, db.Conn, tran, New Date(2024, 3, 10, 8, 0, 0), received)
+            tran.Commit()
+        End Using
+
+        ' Activate (L1) and reserve (L2) are applied, with shop and transaction moved into the brand's range;
+        ' SN3 is newer than its log row and stays.
+        Assert.Equal("SN1-2-Ann-70000003-70000100-7,SN2-3--0-0-0,SN3-1--0-0-0",
+                     Keys(db.List("SELECT VoucherSN, VoucherStatus, IFNULL(CustomerName, '') AS C, ShopID, IFNULL(TransactionID, 0) AS T, IFNULL(UseBrandID, 0) AS B " &
+                                  "FROM Voucher_VoucherNo ORDER BY VoucherSN"), "VoucherSN", "VoucherStatus", "C", "ShopID", "T", "B"))
+        Assert.Equal("S3", CStr(db.Scalar("SELECT ReserveShopCode FROM Voucher_VoucherNo WHERE VoucherSN = 'SN2'")))
+        ' An unknown log type (L4) and a failing row (L5, no member) stay unsynced; an unknown voucher number is no error.
+        received.DefaultView.Sort = "LogUDID"
+        Assert.Equal("L1-1-1,L2-1-1,L3-1-1,L4-0-1,L5-0-1", Keys(received.DefaultView.ToTable(), "LogUDID", "SyncStatus", "NoSync"))
+        Assert.Equal("L1,L2,L3,L4,L5", Keys(db.List("SELECT LogUDID FROM Voucher_SyncLog ORDER BY LogUDID"), "LogUDID"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateSyncStatusInEVoucherSyncLog_StoresAcknowledgedRowsAndNotesTheOthers()
+        FillVoucherLog()
+        Dim ack As DataTable = ExportDataMySQL.ExportEVoucherSyncLogSet(db.DBUtil, db.Conn, db.List("SHOW TABLE STATUS"), New DataSet, 3).Tables("Voucher_SyncLog")
+        For Each r As DataRow In ack.Rows
+            r("NoSync") = 1
+            r("SyncDateTime") = New Date(2024, 3, 10, 8, 0, 0)
+            r("SyncStatus") = If(CStr(r("LogUDID")) = "L4", 0, 1)
+            r("ShopID") = 70000003
+        Next
+
+        Using tran As MySqlTransaction = db.Conn.BeginTransaction()
+            Assert.Equal("", ImportDataMySQL.UpdateSyncStatusInEVoucherSyncLog(db.DBUtil, db.Conn, tran, ack.Clone(), 3))
+            ImportDataMySQL.UpdateSyncStatusInEVoucherSyncLog(db.DBUtil, db.Conn, tran, ack, 3)
+            tran.Commit()
+        End Using
+
+        ' Acknowledged rows are stored as synced with the branch's own shop; L4 only gets its sync time, count and note.
+        Assert.Equal("L1-1-3-1,L2-1-3-1,L3-1-3-1,L4-0-3-1,L5-1-3-1,L6-1-3-0,L7-0-4-0",
+                     Keys(db.List("SELECT * FROM Voucher_SyncLogFront ORDER BY LogUDID"), "LogUDID", "SyncStatus", "ShopID", "NoSync"))
+        Assert.Equal(1L, CLng(db.Scalar("SELECT COUNT(*) FROM Voucher_SyncLogFront WHERE LogUDID = 'L4' AND SyncDateTime = '2024-03-10 08:00:00' AND SyncNote = ''")))
+        Assert.Equal(0L, CLng(db.Scalar("SELECT COUNT(*) FROM information_schema.TABLES WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = 'DeleteVoucherSyncLog3'")))
+    End Sub
+
+End Class
