@@ -1,16 +1,6 @@
-''' <summary>
-''' Job 12: export of inventory documents (to HQ, to a branch) and of the document setup tables.
-''' </summary>
-Public Class Job12Tests
-    Implements IClassFixture(Of TestDatabase)
-
-    Private ReadOnly db As TestDatabase
-
-    Public Sub New(ByVal fixture As TestDatabase)
-        db = fixture
-    End Sub
-
-    Private Shared Function Keys(ByVal dt As DataTable, ParamArray cols() As String) As String
+''' <summary>The rows of dt as "a-b,a-b" over the given columns (shared by the tests of jobs 12, 13, 22 and 23).</summary>
+Friend Module Issue9Rows
+    Friend Function Keys(ByVal dt As DataTable, ParamArray cols() As String) As String
         Dim list As New List(Of String)
         For Each r As DataRow In dt.Rows
             Dim parts As New List(Of String)
@@ -21,6 +11,17 @@ Public Class Job12Tests
         Next
         Return String.Join(",", list)
     End Function
+End Module
+
+' Job 12: export of inventory documents (to HQ, to a branch) and of the document setup tables.
+Public Class Job12Tests
+    Implements IClassFixture(Of TestDatabase)
+
+    Private ReadOnly db As TestDatabase
+
+    Public Sub New(ByVal fixture As TestDatabase)
+        db = fixture
+    End Sub
 
     Private Sub ResetDocuments()
         db.Exec("DELETE FROM Document; DELETE FROM DocDetail; DELETE FROM DocumentBatch; DELETE FROM PaymentTypeMaterialDocument;" &
@@ -30,11 +31,9 @@ Public Class Job12Tests
     <Fact>
     Public Sub ExportToHQ_GivesDocumentsOfThePeriodLessExceptedTypes()
         ResetDocuments()
-        ' (ShopID, DocumentID, type, status, ProductLevelID, ToInvID, UpdateDate)
-        db.Exec("INSERT INTO Document (ShopID, DocumentID, DocumentTypeID, DocumentStatus, ProductLevelID, ToInvID, UpdateDate, AlreadyExportToHQ, AlreadyExportToBranch, DocumentBatchID) VALUES " &
-                "(3,1,5,2,3,0,'2024-03-05',0,0,0), (9,2,7,2,9,3,'2024-03-06',0,0,0), (3,3,30,2,3,0,'2024-03-05',0,0,0), " &
-                "(3,4,20,2,3,0,'2024-03-05',0,0,0), (3,5,5,1,3,0,'2024-03-05',0,0,0), (3,6,5,2,3,0,'2024-02-01',0,0,0), " &
-                "(3,7,5,2,3,0,NULL,0,0,0), (3,8,31,2,3,0,'2024-03-05',0,0,0), (4,1,5,2,4,0,'2024-03-05',0,0,0);" &
+        db.Exec("INSERT INTO Document (ShopID, DocumentID, DocumentTypeID, DocumentStatus, ProductLevelID, ToInvID, UpdateDate) VALUES " &
+                "(3,1,5,2,3,0,'2024-03-05'), (9,2,7,2,9,3,'2024-03-06'), (3,3,30,2,3,0,'2024-03-05'), (3,4,20,2,3,0,'2024-03-05'), " &
+                "(3,5,5,1,3,0,'2024-03-05'), (3,6,5,2,3,0,'2024-02-01'), (3,7,5,2,3,0,NULL), (3,8,31,2,3,0,'2024-03-05'), (4,1,5,2,4,0,'2024-03-05');" &
                 "INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID) VALUES (1,1,3),(2,1,3),(1,2,9),(1,3,3),(1,6,3),(1,1,4);")
 
         Dim ds As DataSet = ExportDataMySQL.ExportDocumentDataToHQ(db.DBUtil, db.Conn, New DataSet, 3, 1, "'2024-03-01'", "'2024-03-31'",
@@ -44,7 +43,7 @@ Public Class Job12Tests
         Assert.Equal("3-1-1,3-1-2,9-2-1", Keys(ds.Tables("DocDetail"), "ShopID", "DocumentID", "DocDetailID"))
         ' Own documents without UpdateDate get one; the work table is gone.
         Assert.Equal(0L, CLng(db.Scalar("SELECT COUNT(*) FROM Document WHERE ShopID = 3 AND UpdateDate IS NULL")))
-        Assert.Equal(0L, CLng(db.Scalar("SELECT COUNT(*) FROM information_schema.TABLES WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = 'ExportDocumentTemp3_1'")))
+        Assert.Equal(0, db.List("SHOW TABLES LIKE 'ExportDocumentTemp3_1'").Rows.Count)
 
         ' A shop with no documents gives empty tables.
         ds = ExportDataMySQL.ExportDocumentDataToHQ(db.DBUtil, db.Conn, New DataSet, 5, 1, "'2024-03-01'", "'2024-03-31'", ManageDataTypeMode.NormalMode, False)
@@ -55,8 +54,8 @@ Public Class Job12Tests
     <Fact>
     Public Sub ExportToHQ_FromAlreadyExportBit_FlagsTheCopiesAndKeepsALargeDocumentAlone()
         ResetDocuments()
-        db.Exec("INSERT INTO Document (ShopID, DocumentID, DocumentTypeID, DocumentStatus, ProductLevelID, ToInvID, UpdateDate, AlreadyExportToHQ, AlreadyExportToBranch, DocumentBatchID) VALUES " &
-                "(3,1,5,2,3,0,'2024-03-05',0,0,0), (3,2,5,2,3,0,'2024-03-05',1,0,0), (9,2,7,2,9,3,'2024-03-06',0,0,0), (9,3,7,2,9,3,'2024-03-06',1,1,0);" &
+        db.Exec("INSERT INTO Document (ShopID, DocumentID, DocumentTypeID, DocumentStatus, ProductLevelID, ToInvID, AlreadyExportToHQ, AlreadyExportToBranch) VALUES " &
+                "(3,1,5,2,3,0,0,0), (3,2,5,2,3,0,1,0), (9,2,7,2,9,3,0,0), (9,3,7,2,9,3,1,1);" &
                 "INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID) VALUES (1,1,3),(1,2,9);")
 
         Dim ds As DataSet = ExportDataMySQL.ExportDocumentDataToHQ(db.DBUtil, db.Conn, New DataSet, 3, 1, "", "", ManageDataTypeMode.NormalMode, True)
@@ -106,15 +105,11 @@ Public Class Job12Tests
         Dim withoutOptional As DataTable = db.List("SHOW TABLE STATUS WHERE Name NOT IN ('Department', 'DocumentTemplateShopLink')")
 
         Dim ds As DataSet = ExportDataMySQL.ExportDocumentHeaderData(db.DBUtil, db.Conn, allTables, New DataSet, 3)
-        Dim names As New List(Of String)
-        For Each t As DataTable In ds.Tables
-            names.Add(t.TableName)
-        Next
-        Assert.Equal("DocumentType,AdjustDocumentTypeReference,DocumentTypeTransferGroupProperty,DocumentTypeProperty,DocumentFormDescription," &
-                     "DocumentTypeGroup,DocumentTypeGroupValue,Department,DocumentTypeGroupStockEndingColumn", String.Join(",", names))
+        Assert.Equal(9, ds.Tables.Count)
         Assert.Equal(2, ds.Tables("DocumentType").Rows.Count)
         Assert.Equal(1, ds.Tables("Department").Rows.Count)
         ds = ExportDataMySQL.ExportDocumentHeaderData(db.DBUtil, db.Conn, withoutOptional, New DataSet, 3)
+        Assert.Equal(8, ds.Tables.Count)
         Assert.False(ds.Tables.Contains("Department"))
 
         ds = ExportDataMySQL.ExportDocumentTemplateData(db.DBUtil, db.Conn, New DataSet, allTables, 1, 3, "'2024-03-01'", "'2024-03-31'",

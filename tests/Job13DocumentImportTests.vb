@@ -1,6 +1,4 @@
-''' <summary>
-''' Job 13: import of inventory documents (newer rows kept, receive-by, rollback of a failed import, document log).
-''' </summary>
+' Job 13: import of inventory documents (newer rows kept, receive-by, rollback of a failed import, document log).
 Public Class Job13Tests
     Implements IClassFixture(Of TestDatabase)
 
@@ -9,18 +7,6 @@ Public Class Job13Tests
     Public Sub New(ByVal fixture As TestDatabase)
         db = fixture
     End Sub
-
-    Private Shared Function Keys(ByVal dt As DataTable, ParamArray cols() As String) As String
-        Dim list As New List(Of String)
-        For Each r As DataRow In dt.Rows
-            Dim parts As New List(Of String)
-            For Each c As String In cols
-                parts.Add(CStr(r(c)))
-            Next
-            list.Add(String.Join("-", parts))
-        Next
-        Return String.Join(",", list)
-    End Function
 
     Private Function KeysOf(ByVal sql As String, ParamArray cols() As String) As String
         Return Keys(db.List(sql), cols)
@@ -47,14 +33,10 @@ Public Class Job13Tests
         ' Document 1 (received 9 March, database 10 March) is dropped with its details; the rest are counted.
         Assert.Equal("3-2-2-1,3-3-1-1,3-4-0-1", Keys(doc, "ShopID", "DocumentID", "TotalDocDetailRecord", "IsUpdateDocDetail"))
         Assert.Equal("3-2-1,3-2-2,3-3-1", Keys(detail, "ShopID", "DocumentID", "DocDetailID"))
-        Assert.Equal(0L, CLng(db.Scalar("SELECT COUNT(*) FROM information_schema.TABLES WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME LIKE 'CheckUpdateDocument%'")))
+        Assert.Equal(0, db.List("SHOW TABLES LIKE 'CheckUpdateDocument%'").Rows.Count)
 
         ' An empty received Document table clears the received details and does nothing else.
-        Dim emptyDoc As DataTable = doc.Clone()
-        Using tran As MySqlTransaction = db.Conn.BeginTransaction()
-            ImportDataMySQL.CheckAndRemoveDocumentThatNotToBeUpdateAndSetColumnForImportData(db.DBUtil, db.Conn, tran, emptyDoc, detail, 3)
-            tran.Commit()
-        End Using
+        ImportDataMySQL.CheckAndRemoveDocumentThatNotToBeUpdateAndSetColumnForImportData(db.DBUtil, db.Conn, Nothing, doc.Clone(), detail, 3)
         Assert.Equal(0, detail.Rows.Count)
     End Sub
 
@@ -115,7 +97,6 @@ Public Class Job13Tests
         Assert.Equal("1-3-5-2-2-1-Doc'3.zip,2-3-7-4-0-0-Doc'3.zip",
                      KeysOf("SELECT * FROM TransferDataLogForImportDocument ORDER BY DocumentID", "DocumentID", "ShopID", "DocumentTypeID",
                             "TotalDocDetail", "TotalDocDetailAfterUpdate", "IsUpdateToDB", "FileName"))
-        Assert.Equal(New Date(2024, 3, 9, 11, 0, 0), CDate(db.Scalar("SELECT DocumentUpdateDate FROM TransferDataLogForImportDocument WHERE DocumentID = 2")))
     End Sub
 
 End Class

@@ -1,6 +1,4 @@
-''' <summary>
-''' Job 22: transaction history logs, exported per shop and date range and replaced by key at the receiver.
-''' </summary>
+' Job 22: transaction history logs, exported per shop and date range and replaced by key at the receiver.
 Public Class Job22Tests
     Implements IClassFixture(Of TestDatabase)
 
@@ -20,18 +18,6 @@ Public Class Job22Tests
     Public Sub New(ByVal fixture As TestDatabase)
         db = fixture
     End Sub
-
-    Private Shared Function Keys(ByVal dt As DataTable, ParamArray cols() As String) As String
-        Dim list As New List(Of String)
-        For Each r As DataRow In dt.Rows
-            Dim parts As New List(Of String)
-            For Each c As String In cols
-                parts.Add(CStr(r(c)))
-            Next
-            list.Add(String.Join("-", parts))
-        Next
-        Return String.Join(",", list)
-    End Function
 
     ''' <summary>Shop 3 has computers 11 and 12, shop 4 computer 21. Each table gets rows in March 2024, one in February.</summary>
     Private Sub FillHistory()

@@ -1,6 +1,4 @@
-''' <summary>
-''' Job 23: the sync-data round trip (queue, export, success log) and the e-voucher sync log (export, apply at HQ, acknowledge).
-''' </summary>
+' Job 23: the sync-data round trip (queue, export, success log) and the e-voucher sync log (export, apply at HQ, acknowledge).
 Public Class Job23Tests
     Implements IClassFixture(Of TestDatabase)
 
@@ -11,18 +9,6 @@ Public Class Job23Tests
     Public Sub New(ByVal fixture As TestDatabase)
         db = fixture
     End Sub
-
-    Private Shared Function Keys(ByVal dt As DataTable, ParamArray cols() As String) As String
-        Dim list As New List(Of String)
-        For Each r As DataRow In dt.Rows
-            Dim parts As New List(Of String)
-            For Each c As String In cols
-                parts.Add(CStr(r(c)))
-            Next
-            list.Add(String.Join("-", parts))
-        Next
-        Return String.Join(",", list)
-    End Function
 
     Private Sub FillSyncQueue()
         db.Exec("DELETE FROM SyncDataLogFront; DELETE FROM SyncDataLog; DELETE FROM SyncDataForExport;" &
@@ -37,15 +23,10 @@ Public Class Job23Tests
         Dim syncTypes As New DataTable
         Dim ds As DataSet = ExportDataMySQL.SyncData_ExportSyncData(db.DBUtil, db.Conn, ExportKey, New DataSet, 3, syncTypes)
 
-        Dim exported As DataTable = ds.Tables("SyncDataLogFront")
-        exported.DefaultView.Sort = "SyncID"
-        Assert.Equal("1-501,2-502,5-505", Keys(exported.DefaultView.ToTable(), "SyncID", "KeyID1"))
-        Dim types As New List(Of Integer)
-        For Each r As DataRow In syncTypes.Rows
-            types.Add(CInt(r("SyncType")))
-        Next
-        types.Sort()
-        Assert.Equal(New Integer() {1, 3}, types.ToArray())
+        ds.Tables("SyncDataLogFront").DefaultView.Sort = "SyncID"
+        Assert.Equal("1-501,2-502,5-505", Keys(ds.Tables("SyncDataLogFront").DefaultView.ToTable(), "SyncID", "KeyID1"))
+        syncTypes.DefaultView.Sort = "SyncType"
+        Assert.Equal("1,3", Keys(syncTypes.DefaultView.ToTable(), "SyncType"))
         ' The key's earlier rows were cleared first.
         Assert.Equal("1,2,5", Keys(db.List("SELECT SyncID FROM SyncDataForExport WHERE ExportID = '" & ExportKey & "' ORDER BY SyncID"), "SyncID"))
 
@@ -79,34 +60,33 @@ Public Class Job23Tests
                 "INSERT INTO Property (BrandID, BrandName) VALUES (7, 'Brand ''A''');" &
                 "INSERT INTO Voucher_VoucherNo (VoucherSN, VoucherID, VShopID, VoucherStatus, UpdateDate, ShopID) VALUES " &
                 "('SN1',1,1,1,'2024-01-01',0), ('SN2',2,1,1,'2024-01-01',0), ('SN3',3,1,1,'2024-04-01',0);" &
-                "INSERT INTO Voucher_SyncLogFront (LogUDID, ShopID, SyncStatus, InsertDateTime, LogType, VoucherSN, VoucherID, VShopID, TransactionID, ComputerID, " &
-                "NoSync, ProcessStatus, CustomerName, ShopCode, StaffName, MemberID, CardID, ReceiptAmount, UseAmount) VALUES " &
-                "('L1',3,0,'2024-03-05 10:00',1,'SN1',1,1,100,11,0,0,'Ann','S3','Bob',0,0,10,10)," &
-                "('L2',3,0,'2024-03-05 09:00',5,'SN2',0,0,101,11,0,0,NULL,'S3','Bob',0,0,0,0)," &
-                "('L3',3,0,'2024-03-05 11:00',1,'SN3',0,0,102,11,0,0,'Cy','S3','Bob',0,0,10,10)," &
-                "('L4',3,0,'2024-03-05 12:00',0,'SN2',0,0,103,11,0,0,NULL,'S3','Bob',0,0,0,0)," &
-                "('L5',3,0,'2024-03-05 13:00',1,'SN9',0,0,104,11,0,0,'Di','S3','Bob',NULL,0,10,10)," &
-                "('L6',3,1,'2024-03-05 08:00',1,'SN1',0,0,105,11,0,0,'Ed','S3','Bob',0,0,10,10)," &
-                "('L7',4,0,'2024-03-05 08:00',1,'SN1',0,0,106,21,0,0,'Fe','S4','Bob',0,0,10,10);")
+                "INSERT INTO Voucher_SyncLogFront (LogUDID, ShopID, SyncStatus, InsertDateTime, LogType, VoucherSN, TransactionID, CustomerName) VALUES " &
+                "('L1',3,0,'2024-03-05 10:00',1,'SN1',100,'Ann'), ('L2',3,0,'2024-03-05 09:00',5,'SN2',101,NULL), ('L3',3,0,'2024-03-05 11:00',1,'SN3',102,'Cy')," &
+                "('L4',3,0,'2024-03-05 12:00',0,'SN2',103,NULL), ('L5',3,0,'2024-03-05 13:00',1,'SN9',104,'Di'), ('L6',3,1,'2024-03-05 08:00',1,'SN1',105,'Ed')," &
+                "('L7',4,0,'2024-03-05 08:00',1,'SN1',106,'Fe');" &
+                "UPDATE Voucher_SyncLogFront SET VoucherID = 0, VShopID = 0, ComputerID = 11, NoSync = 0, ProcessStatus = 0, ShopCode = 'S3', MemberID = 0, CardID = 0, " &
+                "ReceiptAmount = 10, UseAmount = 10; UPDATE Voucher_SyncLogFront SET VoucherID = 1, VShopID = 1 WHERE LogUDID = 'L1';" &
+                "UPDATE Voucher_SyncLogFront SET MemberID = NULL WHERE LogUDID = 'L5'")
     End Sub
+
+    Private Function ExportLog() As DataTable
+        Return ExportDataMySQL.ExportEVoucherSyncLogSet(db.DBUtil, db.Conn, db.List("SHOW TABLE STATUS"), New DataSet, 3).Tables("Voucher_SyncLog")
+    End Function
 
     <Fact>
     Public Sub ExportEVoucherSyncLogSet_GivesTheShopsUnsyncedLogWithTheBrand()
         FillVoucherLog()
-        Dim ds As DataSet = ExportDataMySQL.ExportEVoucherSyncLogSet(db.DBUtil, db.Conn, db.List("SHOW TABLE STATUS"), New DataSet, 3)
-        Assert.Equal("L2-7-Brand 'A',L1-7-Brand 'A',L3-7-Brand 'A',L4-7-Brand 'A',L5-7-Brand 'A'",
-                     Keys(ds.Tables("Voucher_SyncLog"), "LogUDID", "BrandID", "BrandName"))
+        Assert.Equal("L2-7-Brand 'A',L1-7-Brand 'A',L3-7-Brand 'A',L4-7-Brand 'A',L5-7-Brand 'A'", Keys(ExportLog(), "LogUDID", "BrandID", "BrandName"))
 
         ' Without a Property row the brand is 0 and ''.
         db.Exec("DELETE FROM Property")
-        ds = ExportDataMySQL.ExportEVoucherSyncLogSet(db.DBUtil, db.Conn, db.List("SHOW TABLE STATUS"), New DataSet, 3)
-        Assert.Equal("0-", Keys(ds.Tables("Voucher_SyncLog"), "BrandID", "BrandName").Split(","c)(0))
+        Assert.Equal("0-", Keys(ExportLog(), "BrandID", "BrandName").Split(","c)(0))
     End Sub
 
     <Fact>
     Public Sub EVoucher_SyncAndSetStatusForEVoucher_SetsVoucherStatusesFromTheLog()
         FillVoucherLog()
-        Dim received As DataTable = ExportDataMySQL.ExportEVoucherSyncLogSet(db.DBUtil, db.Conn, db.List("SHOW TABLE STATUS"), New DataSet, 3).Tables("Voucher_SyncLog")
+        Dim received As DataTable = ExportLog()
         db.Exec("INSERT INTO Voucher_SyncLog (LogUDID) VALUES ('L1')")
 
         Using tran As MySqlTransaction = db.Conn.BeginTransaction()
@@ -129,7 +109,7 @@ Public Class Job23Tests
     <Fact>
     Public Sub UpdateSyncStatusInEVoucherSyncLog_StoresAcknowledgedRowsAndNotesTheOthers()
         FillVoucherLog()
-        Dim ack As DataTable = ExportDataMySQL.ExportEVoucherSyncLogSet(db.DBUtil, db.Conn, db.List("SHOW TABLE STATUS"), New DataSet, 3).Tables("Voucher_SyncLog")
+        Dim ack As DataTable = ExportLog()
         For Each r As DataRow In ack.Rows
             r("NoSync") = 1
             r("SyncDateTime") = New Date(2024, 3, 10, 8, 0, 0)
@@ -147,7 +127,7 @@ Public Class Job23Tests
         Assert.Equal("L1-1-3-1,L2-1-3-1,L3-1-3-1,L4-0-3-1,L5-1-3-1,L6-1-3-0,L7-0-4-0",
                      Keys(db.List("SELECT * FROM Voucher_SyncLogFront ORDER BY LogUDID"), "LogUDID", "SyncStatus", "ShopID", "NoSync"))
         Assert.Equal(1L, CLng(db.Scalar("SELECT COUNT(*) FROM Voucher_SyncLogFront WHERE LogUDID = 'L4' AND SyncDateTime = '2024-03-10 08:00:00' AND SyncNote = ''")))
-        Assert.Equal(0L, CLng(db.Scalar("SELECT COUNT(*) FROM information_schema.TABLES WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = 'DeleteVoucherSyncLog3'")))
+        Assert.Equal(0, db.List("SHOW TABLES LIKE 'DeleteVoucherSyncLog3'").Rows.Count)
     End Sub
 
 End Class

@@ -1,6 +1,4 @@
-''' <summary>
-''' Job 24: configuration export to the database of each terminal (feature check, the shop's computers, mysqldump file).
-''' </summary>
+' Job 24: configuration export to the database of each terminal (feature check, the shop's computers, mysqldump file).
 Public Class Job24Tests
     Implements IClassFixture(Of TestDatabase)
 
