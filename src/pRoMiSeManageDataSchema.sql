@@ -325,7 +325,6 @@ CREATE TABLE IF NOT EXISTS `Document` (
   `UpdateDate` DATETIME NULL,
   `FromInvID` INT NULL,
   `ToInvID` INT NULL,
-  `TotalDocDetailRecord` INT NULL,
   `IsUpdateDocDetail` TINYINT NULL,
   PRIMARY KEY (`ShopID`, `DocumentID`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
@@ -2158,15 +2157,21 @@ CREATE TABLE IF NOT EXISTS `SummarySaleByDate` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS `SyncDataForExport` (
-  `ExportID` INT NULL,
+  `ExportID` VARCHAR(50) NULL,
   `ProductLevelID` INT NULL,
   `SyncID` VARCHAR(50) NULL,
   `SyncType` INT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS `SyncDataLog` (
+  `KeyID1` INT NULL,
+  `KeyText` VARCHAR(255) NULL,
   `ProductLevelID` INT NULL,
-  `SyncID` VARCHAR(50) NULL
+  `SyncID` VARCHAR(50) NULL,
+  `SyncSuccess` TINYINT NULL,
+  `SyncTime` DATETIME NULL,
+  `UpdateDate` DATETIME NULL,
+  `SyncType` INT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS `SyncDataLogFront` (
