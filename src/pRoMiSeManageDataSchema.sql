@@ -2589,10 +2589,6 @@ CREATE TABLE IF NOT EXISTS `Voucher_Header` (
   `VoucherHeaderID` INT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
-CREATE TABLE IF NOT EXISTS `Voucher_SyncLog` (
-  `LogUDID` VARCHAR(50) NULL
-) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
-
 CREATE TABLE IF NOT EXISTS `Voucher_SyncLogFront` (
   `InsertDateTime` DATETIME NULL,
   `LogUDID` VARCHAR(50) NULL,
@@ -2627,6 +2623,10 @@ CREATE TABLE IF NOT EXISTS `Voucher_SyncLogFront` (
   `VoucherID` INT NULL,
   `VoucherSN` VARCHAR(255) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
+
+-- Head quarters keeps the branches' e-voucher log rows as they were exported, with the brand.
+CREATE TABLE IF NOT EXISTS `Voucher_SyncLog` LIKE `Voucher_SyncLogFront`;
+ALTER TABLE `Voucher_SyncLog` ADD COLUMN IF NOT EXISTS `BrandName` VARCHAR(255) NULL;
 
 CREATE TABLE IF NOT EXISTS `Voucher_VoucherNo` (
   `ActivateBy` INT NULL,

@@ -103,7 +103,8 @@ Public Class Job23Tests
         ' An unknown log type (L4) and a failing row (L5, no member) stay unsynced; an unknown voucher number is no error.
         received.DefaultView.Sort = "LogUDID"
         Assert.Equal("L1-1-1,L2-1-1,L3-1-1,L4-0-1,L5-0-1", Keys(received.DefaultView.ToTable(), "LogUDID", "SyncStatus", "NoSync"))
-        Assert.Equal("L1,L2,L3,L4,L5", Keys(db.List("SELECT LogUDID FROM Voucher_SyncLog ORDER BY LogUDID"), "LogUDID"))
+        ' Head quarters keeps each log row as it came, with its sync result and the brand.
+        Assert.Equal("L1-1-7,L2-1-7,L3-1-7,L4-0-7,L5-0-7", Keys(db.List("SELECT LogUDID, SyncStatus, BrandID FROM Voucher_SyncLog ORDER BY LogUDID"), "LogUDID", "SyncStatus", "BrandID"))
     End Sub
 
     <Fact>
