@@ -1484,13 +1484,13 @@ CREATE TABLE IF NOT EXISTS `ProductLevel` (
   `IsInv` TINYINT NULL,
   `IsShop` TINYINT NULL,
   `MasterShop` INT NULL,
-  `MasterShopLink` INT NULL,
+  `MasterShopLink` INT NOT NULL DEFAULT '0',
   `ProductLevelCode` VARCHAR(255) NULL,
   `ProductLevelName` VARCHAR(255) NULL,
   `SessionDate` DATE NULL,
   `SynchronizeMemberGroup` INT NULL,
   `SynchronizeStaffRole` INT NULL,
-  `HasCheckerSystem` TINYINT NULL,
+  `HasCheckerSystem` TINYINT NOT NULL DEFAULT '0',
   PRIMARY KEY (`ProductLevelID`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
