@@ -19,7 +19,8 @@ Public Class Job03Tests
                                  "ProductPriceGroupData", "CompanyProfile", "TableNameForManageData"}
             db.Exec("Delete From " & t)
         Next
-        db.Exec("Insert INTO ProductLevel(ProductLevelID, MasterShop, MasterShopLink, HasCheckerSystem) VALUES (1, 5, 0, 0), (2, 0, 5, 3), (3, 0, 0, 0)")
+        db.Exec("Insert INTO ProductLevel(ProductLevelID, MasterShop, MasterShopLink, HasCheckerSystem) VALUES (1, 5, 0, 0), (2, 0, 5, 3)")
+        db.Exec("Insert INTO ProductLevel(ProductLevelID) VALUES (3)")   ' master link and checker system left unset
         db.Exec("Insert INTO CompanyProfile(CompanyID) VALUES (1), (2)")
         db.Exec("Insert INTO ProductGroup(ProductGroupID, ProductLevelID, AddingFromBranch, ProductGroupCode) VALUES " &
                 "(10, 1, 0, 'G10'), (11, 1, 2, 'G11'), (12, 3, 0, 'G12'), (20, 2, 2, 'G20')")
@@ -75,6 +76,27 @@ Public Class Job03Tests
         Assert.True(ds.Tables.Contains("ShopExtData"))
         Assert.False(ds.Tables.Contains("ProductEVoucherSetting"))
         Assert.False(ds.Tables.Contains("PackageSessionComponent"))   ' left out when empty
+    End Sub
+
+    <Fact>
+    Public Sub ProductSetForTheWebServiceHasItsOwnShape()
+        SetUp()
+        db.Exec("Delete From ProductType")
+        db.Exec("Insert INTO ProductType(ProductTypeID, ComponentLevel) VALUES (0, 2), (1, 0)")
+        db.Exec("Update Products Set ProductSet = 1; Update ProductGroup Set IsComment = 0, Deleted = 0")
+        db.Exec("Insert INTO ProductGroup(ProductGroupID, ProductLevelID, AddingFromBranch, IsComment, Deleted) VALUES (13, 1, 0, 1, 0)")
+        db.Exec("Insert INTO ProductDept(ProductDeptID, ProductGroupID, AddingFromBranch) VALUES (130, 13, 0)")
+        db.Exec("Insert INTO Products(ProductID, ProductDeptID, AddingFromBranch, ProductSet, UpdateDate) VALUES (1300, 130, 0, 0, '2024-06-01')")
+        db.Exec("Insert INTO PComponentGroup(ProductID, PGroupID, SaleMode) VALUES (1300, 3, 0)")
+        Dim dtAllTable As DataTable = ExportDataMySQL.ListAllTableName(db.DBUtil, db.Conn)
+        Dim ds As DataSet = ExportDataMySQL.ExportProductSetToBranch(db.DBUtil, db.Conn, New DataSet, 2, "'2024-01-01'", "'2024-12-31'", "", dtAllTable, ManageDataTypeMode.FromWebService)
+        Assert.False(ds.Tables.Contains("AccountData") OrElse ds.Tables.Contains("ShopExtData") OrElse ds.Tables.Contains("MenuGroup"))
+        Assert.True(ds.Tables.Contains("SaleMode") AndAlso ds.Tables.Contains("CommentTransDept"))
+        Assert.Equal("1000,1300", IDs(ds.Tables("Products"), "ProductID"))
+        Assert.True(ds.Tables("Products").Columns.Contains("MenuImageLink"))
+        Assert.Equal("1300", IDs(ds.Tables("PComponentGroup"), "ProductID"))   ' only products whose type has component level 2
+        Assert.Equal("1300", IDs(ds.Tables("MenuComment"), "ProductID"))      ' products of the comment group ...
+        Assert.Equal("2", IDs(ds.Tables("MenuComment"), "ProductLevelID"))     ' ... given to the shop
     End Sub
 
     <Fact>
