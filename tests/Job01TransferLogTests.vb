@@ -51,12 +51,19 @@ Public Class Job01Tests
         db.Exec("Insert INTO TransferDataLogForCentralize(LogID, DataType, FromShopID, DestinationShopID, ExportDateTime, ImportDateTime) VALUES " &
                 "(1, 1, 1, 2, '2024-03-01 08:00:00', '2024-03-01 09:00:00'), (2, 1, 1, 2, '2024-03-05 08:00:00', NULL)")
         Assert.Equal(#3/1/2024 8:00:00 AM#, ExportDataMySQL.GetLastestTransferDataDate(db.DBUtil, db.Conn, 1, 2, 1, ManageDataTypeMode.CentralizeMode))
+
+        ' Sync mode: the data types come from the sync log detail.
+        db.Exec("Delete From TransferSyncDataLog; Delete From TransferSyncDataLogDetail")
+        db.Exec("Insert INTO TransferSyncDataLog(SyncID, FromShopID, DestinationShopID, ExportDateTime, ImportDateTime) VALUES " &
+                "('S1', 1, 2, '2024-04-01 10:00:00', '2024-04-01 11:00:00'), ('S2', 1, 2, '2024-04-09 10:00:00', NULL), ('S3', 1, 2, '2024-04-20 10:00:00', NOW())")
+        db.Exec("Insert INTO TransferSyncDataLogDetail(SyncID, DataType) VALUES ('S1', 1), ('S2', 1), ('S3', 5)")
+        Assert.Equal(#4/1/2024 10:00:00 AM#, ExportDataMySQL.GetLastestTransferDataDate(db.DBUtil, db.Conn, 1, 2, 1, ManageDataTypeMode.TransferSyncDataBetweenDBMode))
     End Sub
 
     <Fact>
     Public Sub TransferLogHeaderIsTaggedByProgramAndComputer()
         db.Exec("Delete From TransferDataLog; Delete From ProductLevel; Delete From TransferDataLogForAutoExportToHQ")
-        db.Exec("Insert INTO ProductLevel(ProductLevelID, DatabaseName, IPAddress, MasterShopLink) VALUES (1, 'hq_db', '10.0.0.1', 0), (2, 'shop2_db', '10.0.0.2', 0)")
+        db.Exec("Insert INTO ProductLevel(ProductLevelID, DatabaseName, IPAddress) VALUES (1, 'hq_db', '10.0.0.1'), (2, 'shop2_db', '10.0.0.2')")
         AddLog(7, 1, 2, 0, 0, Now.Date)
         AddLog(8, 1, 2, 0, 0, Now.Date)
 
