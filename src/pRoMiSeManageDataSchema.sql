@@ -1982,7 +1982,6 @@ CREATE TABLE IF NOT EXISTS `SessionEndDayDetail` (
   `EndDayComputerID` INT NULL,
   `EndDayDateTime` DATETIME NULL,
   `EndDayStaffID` INT NULL,
-  `FromComputerID` INT NULL,
   `IsEndDay` TINYINT NULL,
   `ProductLevelID` INT NULL,
   `SaleDateDay` INT NULL,
@@ -2008,7 +2007,8 @@ CREATE TABLE IF NOT EXISTS `SessionTerminalEndDayDetail` (
   `ProductLevelID` INT NULL,
   `SessionDate` DATE NULL,
   `EndDayComputerID` INT NULL,
-  `EndDayStaffID` INT NULL
+  `EndDayStaffID` INT NULL,
+  `FromComputerID` INT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS `ShopExtData` (
