@@ -358,7 +358,7 @@ Partial Public Class ImportDataMySQL
         For i = 0 To dtAll.Rows.Count - 1
             ' Each matched deposit is removed from all seven deposit tables, so no child rows are
             ' left without their header.
-            RemoveDepositDataInUpdateDepositDataTable(CInt(dtAll.Rows(i).Item("TransactionID")), CInt(dtAll.Rows(i).Item("ComputerID")), "DepositTransaction", dsSaleData)
+            RemoveDepositDataInUpdateDepositDataTable(CInt(dtAll.Rows(i).Item("TransactionID")), CInt(dtAll.Rows(i).Item("ComputerID")), dtDepositTransaction.TableName, dsSaleData)
             RemoveDepositDataInUpdateDepositDataTable(CInt(dtAll.Rows(i).Item("TransactionID")), CInt(dtAll.Rows(i).Item("ComputerID")), "DepositOrderDetail", dsSaleData)
             RemoveDepositDataInUpdateDepositDataTable(CInt(dtAll.Rows(i).Item("TransactionID")), CInt(dtAll.Rows(i).Item("ComputerID")), "DepositOrderProductLinkDetail", dsSaleData)
             RemoveDepositDataInUpdateDepositDataTable(CInt(dtAll.Rows(i).Item("TransactionID")), CInt(dtAll.Rows(i).Item("ComputerID")), "DepositOrderPromotionDiscountDetail", dsSaleData)
