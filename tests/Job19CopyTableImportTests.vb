@@ -1,0 +1,67 @@
+Imports pRoMiSe_ManageData_Class.ExportDataMySQL
+
+''' <summary>
+''' Job 19: sales received into the _ForImport copy tables are queued, then moved into the real
+''' tables up to a cut-off time.
+''' </summary>
+Public Class Job19Tests
+    Implements IClassFixture(Of TestDatabase)
+
+    Private ReadOnly db As TestDatabase
+    Private Const Suffix As String = "_ForImport"
+
+    Public Sub New(ByVal fixture As TestDatabase)
+        db = fixture
+    End Sub
+
+    Private Function Keys(ByVal table As String) As String
+        Return CStr(db.Scalar("SELECT IFNULL(GROUP_CONCAT(TransactionID, '/', ComputerID ORDER BY TransactionID), '') FROM " & table))
+    End Function
+
+    <Fact>
+    Public Sub QueuedTransactionsUpToTheCutOffMoveIntoTheRealTables()
+        Dim dtAll As DataTable = ListAllTableName(db.DBUtil, db.Conn)
+        Dim names() As String = Nothing
+        Dim errText As String = ""
+        Using tr As MySqlTransaction = db.Conn.BeginTransaction()
+            ' The copy tables, as the first import into copy mode makes them.
+            ImportDataMySQL.CheckAndCreateCopyOfSaleTransactionTable(db.DBUtil, db.Conn, tr, "OrderTransaction", Suffix, dtAll)
+            ImportDataMySQL.ImportCopyTransaction_ExportTransactionAndCreateExportTableName(db.DBUtil, db.Conn, tr, "NOW()", Suffix, dtAll, names)
+            For Each n As String In names
+                ImportDataMySQL.CheckAndCreateCopyOfSaleTransactionTable(db.DBUtil, db.Conn, tr, n, Suffix, dtAll)
+            Next
+            tr.Commit()
+        End Using
+        For Each t As String In {"OrderTransaction", "PayDetail", "OrderTransaction" & Suffix, "PayDetail" & Suffix, "TransactionData_ForImport"}
+            db.Exec("DELETE FROM " & t)
+        Next
+        db.Exec("INSERT INTO OrderTransaction" & Suffix & "(TransactionID, ComputerID, ShopID, TotalPrice) VALUES (1,11,1,10),(2,12,1,20),(3,11,1,30)")
+        db.Exec("INSERT INTO PayDetail" & Suffix & "(TransactionID, ComputerID, Amount) VALUES (1,11,10),(2,12,20),(3,11,30)")
+        Dim received As DataTable = db.List("SELECT * FROM OrderTransaction" & Suffix & " ORDER BY TransactionID")
+
+        Using tr As MySqlTransaction = db.Conn.BeginTransaction()
+            Assert.Equal(0, ImportDataMySQL.ImportCopyTransaction_InsertTransactionDataForImport(db.DBUtil, db.Conn, tr, received.Clone(), "'2024-05-01 09:00'"))
+            received.Rows.RemoveAt(2)
+            ImportDataMySQL.ImportCopyTransaction_InsertTransactionDataForImport(db.DBUtil, db.Conn, tr, received, "'2024-05-01 10:00'")
+            ImportDataMySQL.ImportCopyTransaction_InsertTransactionDataForImport(db.DBUtil, db.Conn, tr, db.List("SELECT * FROM OrderTransaction" & Suffix & " WHERE TransactionID = 3"), "'2024-05-01 12:00'")
+            Assert.Equal(2, ImportDataMySQL.ImportCopyTransaction_TotalAllTransactionData(db.DBUtil, db.Conn, tr, "'2024-05-01 11:00'"))
+
+            Dim ds As DataSet = ImportDataMySQL.ImportCopyTransaction_ExportTransactionAndCreateExportTableName(db.DBUtil, db.Conn, tr, "'2024-05-01 11:00'", Suffix, dtAll, names)
+            Assert.Equal("OrderTransaction", names(0))
+            Assert.Equal(2, ds.Tables("OrderTransaction").Rows.Count)
+            ImportDataMySQL.ImportCopyTransaction_ImportTransactionAndOrderFromCopyTable(db.DBUtil, db.Conn, tr, "'2024-05-01 11:00'", names, Suffix, errText)
+            ImportDataMySQL.ImportCopyTransaction_DeleteAlreadyImportTransactionData(db.DBUtil, db.Conn, tr, "'2024-05-01 11:00'")
+            tr.Commit()
+        End Using
+        Assert.Equal("1/11,2/12", Keys("OrderTransaction"))
+        Assert.Equal(30D, CDec(db.Scalar("SELECT SUM(TotalPrice) FROM OrderTransaction")))
+        Assert.Equal("1/11,2/12", Keys("PayDetail"))
+        Assert.Equal("3/11", Keys("TransactionData_ForImport"))
+
+        ' A copy table that is missing stops the move and is named in the error text.
+        Using tr As MySqlTransaction = db.Conn.BeginTransaction()
+            Assert.ThrowsAny(Of Exception)(Sub() ImportDataMySQL.ImportCopyTransaction_ImportTransactionAndOrderFromCopyTable(db.DBUtil, db.Conn, tr, "'2024-05-01 13:00'", {"PayDetail", "NoSuchSale"}, Suffix, errText))
+        End Using
+        Assert.Equal("Import Data From NoSuchSale" & Suffix, errText)
+    End Sub
+End Class
