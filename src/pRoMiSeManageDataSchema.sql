@@ -2139,7 +2139,9 @@ CREATE TABLE IF NOT EXISTS `SubRoom` (
 CREATE TABLE IF NOT EXISTS `SummaryPaymentByDate` (
   `ProductLevelID` INT NULL,
   `SaleDate` DATE NULL,
-  `UpdateDate` DATETIME NULL
+  `UpdateDate` DATETIME NULL,
+  `PayTypeID` INT NULL,
+  `Amount` DECIMAL(18,4) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS `SummarySaleByDate` (
