@@ -1,9 +1,6 @@
 Imports pRoMiSe_ManageData_Class.ExportDataMySQL
 
-''' <summary>
-''' Job 19: sales received into the _ForImport copy tables are queued, then moved into the real
-''' tables up to a cut-off time.
-''' </summary>
+' Job 19: sales received into the _ForImport copy tables are queued, then moved into the real tables up to a cut-off.
 Public Class Job19Tests
     Implements IClassFixture(Of TestDatabase)
 
@@ -14,17 +11,17 @@ Public Class Job19Tests
         db = fixture
     End Sub
 
-    Private Function Keys(ByVal table As String) As String
-        Return CStr(db.Scalar("SELECT IFNULL(GROUP_CONCAT(TransactionID, '/', ComputerID ORDER BY TransactionID), '') FROM " & table))
+    Private Function Keys(ByVal table As String) As Object
+        Return db.Scalar("SELECT GROUP_CONCAT(TransactionID, '/', ComputerID ORDER BY TransactionID) FROM " & table)
     End Function
 
     <Fact>
-    Public Sub QueuedTransactionsUpToTheCutOffMoveIntoTheRealTables()
+    Public Sub QueuedSalesUpToTheCutOffMoveIntoTheRealTables()
         Dim dtAll As DataTable = ListAllTableName(db.DBUtil, db.Conn)
         Dim names() As String = Nothing
         Dim errText As String = ""
         Using tr As MySqlTransaction = db.Conn.BeginTransaction()
-            ' The copy tables, as the first import into copy mode makes them.
+            ' The copy tables, as the first import in copy mode makes them.
             ImportDataMySQL.CheckAndCreateCopyOfSaleTransactionTable(db.DBUtil, db.Conn, tr, "OrderTransaction", Suffix, dtAll)
             ImportDataMySQL.ImportCopyTransaction_ExportTransactionAndCreateExportTableName(db.DBUtil, db.Conn, tr, "NOW()", Suffix, dtAll, names)
             For Each n As String In names
@@ -32,14 +29,14 @@ Public Class Job19Tests
             Next
             tr.Commit()
         End Using
-        For Each t As String In {"OrderTransaction", "PayDetail", "OrderTransaction" & Suffix, "PayDetail" & Suffix, "TransactionData_ForImport"}
+        For Each t As String In {"OrderTransaction", "PayDetail", "TransactionData_ForImport"}
             db.Exec("DELETE FROM " & t)
         Next
-        db.Exec("INSERT INTO OrderTransaction" & Suffix & "(TransactionID, ComputerID, ShopID, TotalPrice) VALUES (1,11,1,10),(2,12,1,20),(3,11,1,30)")
-        db.Exec("INSERT INTO PayDetail" & Suffix & "(TransactionID, ComputerID, Amount) VALUES (1,11,10),(2,12,20),(3,11,30)")
-        Dim received As DataTable = db.List("SELECT * FROM OrderTransaction" & Suffix & " ORDER BY TransactionID")
+        db.Exec("INSERT INTO OrderTransaction" & Suffix & "(TransactionID, ComputerID, TotalPrice) VALUES (1,11,10),(2,12,20),(3,11,30)")
+        db.Exec("INSERT INTO PayDetail" & Suffix & "(TransactionID, ComputerID) VALUES (1,11),(2,12),(3,11)")
 
         Using tr As MySqlTransaction = db.Conn.BeginTransaction()
+            Dim received As DataTable = db.List("SELECT * FROM OrderTransaction" & Suffix & " ORDER BY TransactionID")
             Assert.Equal(0, ImportDataMySQL.ImportCopyTransaction_InsertTransactionDataForImport(db.DBUtil, db.Conn, tr, received.Clone(), "'2024-05-01 09:00'"))
             received.Rows.RemoveAt(2)
             ImportDataMySQL.ImportCopyTransaction_InsertTransactionDataForImport(db.DBUtil, db.Conn, tr, received, "'2024-05-01 10:00'")
@@ -58,7 +55,7 @@ Public Class Job19Tests
         Assert.Equal("1/11,2/12", Keys("PayDetail"))
         Assert.Equal("3/11", Keys("TransactionData_ForImport"))
 
-        ' A copy table that is missing stops the move and is named in the error text.
+        ' A missing copy table stops the move and is named in the error text.
         Using tr As MySqlTransaction = db.Conn.BeginTransaction()
             Assert.ThrowsAny(Of Exception)(Sub() ImportDataMySQL.ImportCopyTransaction_ImportTransactionAndOrderFromCopyTable(db.DBUtil, db.Conn, tr, "'2024-05-01 13:00'", {"PayDetail", "NoSuchSale"}, Suffix, errText))
         End Using
