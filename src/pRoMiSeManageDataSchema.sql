@@ -1981,7 +1981,6 @@ CREATE TABLE IF NOT EXISTS `SessionEndDayDetail` (
   `EndDayComputerID` INT NULL,
   `EndDayDateTime` DATETIME NULL,
   `EndDayStaffID` INT NULL,
-  `FromComputerID` INT NULL,
   `IsEndDay` TINYINT NULL,
   `ProductLevelID` INT NULL,
   `SaleDateDay` INT NULL,
@@ -2007,7 +2006,8 @@ CREATE TABLE IF NOT EXISTS `SessionTerminalEndDayDetail` (
   `ProductLevelID` INT NULL,
   `SessionDate` DATE NULL,
   `EndDayComputerID` INT NULL,
-  `EndDayStaffID` INT NULL
+  `EndDayStaffID` INT NULL,
+  `FromComputerID` INT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS `ShopExtData` (
@@ -2138,7 +2138,9 @@ CREATE TABLE IF NOT EXISTS `SubRoom` (
 CREATE TABLE IF NOT EXISTS `SummaryPaymentByDate` (
   `ProductLevelID` INT NULL,
   `SaleDate` DATE NULL,
-  `UpdateDate` DATETIME NULL
+  `UpdateDate` DATETIME NULL,
+  `PayTypeID` INT NULL,
+  `Amount` DECIMAL(18,4) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS `SummarySaleByDate` (

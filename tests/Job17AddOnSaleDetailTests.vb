@@ -1,0 +1,107 @@
+Imports pRoMiSe_ManageData_Class.ExportDataMySQL
+
+''' <summary>Job 17: add-on sale details out (VSmart, TSC, CAC, e-print, pick) and in at HQ.</summary>
+Public Class Job17Tests
+    Implements IClassFixture(Of TestDatabase)
+
+    Private ReadOnly db As TestDatabase
+    Private ReadOnly F As String = "'" & Now.Date.AddDays(-3).ToString("yyyy-MM-dd") & "'"
+    Private ReadOnly T As String = "'" & Now.Date.ToString("yyyy-MM-dd") & "'"
+    Private ReadOnly Cur As String = "'" & Now.Date.AddDays(-1).ToString("yyyy-MM-dd") & "'"
+    Private ReadOnly Old As String = "'" & Now.Date.AddDays(-20).ToString("yyyy-MM-dd") & "'"
+
+    Public Sub New(ByVal fixture As TestDatabase)
+        db = fixture
+        GlobalVariable.LoginComputerID = 917
+    End Sub
+
+    Private Sub Seed(ByVal table As String, ByVal cols As String, ByVal values As String)
+        db.Exec("DELETE FROM " & table)
+        db.Exec("INSERT INTO " & table & "(" & cols & ") VALUES " & values)
+    End Sub
+
+    ' Sales 1 (computer 11) and 2 (computer 12) of shop 1 are in the range, 3 is not; the export is the data type 12 one.
+    Private Function ExportAddOns(ByVal dtAll As DataTable) As DataSet
+        CreateSaleTransactionTemp(db.DBUtil, db.Conn, F, T, 1, 99, 0, ManageDataTypeMode.NormalMode, False, dtAll)
+        Dim ds As New DataSet
+        ds = ExportPTTLoyaltyAndEDCTransactionDetailDataSet(db.DBUtil, db.Conn, ds, F, T, 1, 99, dtAll, ManageDataTypeMode.NormalMode)
+        ds = ExportTSCSaleDatalSet(db.DBUtil, db.Conn, ds, F, T, 1, 99, ManageDataTypeMode.NormalMode)
+        ds = ExportCAC_TransactionAndCounterSeviceDetail(db.DBUtil, db.Conn, ds, F, T, 1, 99, dtAll, ManageDataTypeMode.NormalMode)
+        DropSaleTransactionTemp(db.DBUtil, db.Conn)
+        ds = ExportPickTransactionDetail(db.DBUtil, db.Conn, ds, F, T, 1, 99, ManageDataTypeMode.NormalMode)
+        Return ExportEPrintReceiptSet(db.DBUtil, db.Conn, ds, F, T, 1, 99, dtAll, ManageDataTypeMode.NormalMode)
+    End Function
+
+    Private Sub SeedExport()
+        Seed("OrderTransaction", "TransactionID, ComputerID, ShopID, CloseComputerID, SaleDate, UpdateDate", "(1,11,1,11," & Cur & "," & Cur & "),(2,12,1,12," & Cur & "," & Cur & "),(3,11,1,11," & Old & "," & Old & ")")
+        Seed("ProgramPropertyValue", "ProgramTypeID, PropertyID, KeyID, PropertyValue", "(1,119,1,1)")
+        Seed("VSmart_OrderMaster", "POS_TransactionID, POS_ComputerID", "(1,11),(2,12),(3,11)")
+        Seed("OrderLoyaltyCard", "TransactionID, ComputerID", "(1,11),(3,11)")
+        Seed("TSC_IssueCouponDetail", "TransactionID, ComputerID, TSC_TransactionNo", "(1,11,'S1'),(3,11,'S3'),(0,11,'R1')")
+        Seed("TSC_PurseReloadFill", "ComputerID, TSC_TransactionNo, TransactionDate", "(11,'R1'," & Cur & ")")
+        Seed("CAC_CounterService_InvoiceDetail", "ProductLevelID, InvoiceID, UpdateDate", "(1,1," & Cur & "),(1,2," & Old & "),(2,1," & Cur & ")")
+        Seed("PickTransactionHistory", "ProductLevelID, BatchID, CreateBatchDateTime", "(1,1," & Cur & "),(1,2," & Old & ")")
+        Seed("PickTransactionDetail", "ProductLevelID, BatchID, TransactionID, ComputerID", "(1,1,1,11),(1,1,2,12),(1,2,3,11)")
+        Seed("EPrintReceiptDetailPrintTime", "TransactionID, ComputerID, PrintReceiptType, PrintNo, ShopID, PrintDateTime",
+             "(1,11,1,1,1," & Cur & "),(2,12,1,1,0," & Cur & "),(3,11,1,1,1," & Old & "),(4,21,1,1,2," & Cur & ")")
+        Seed("EPrintReceiptDetail", "TransactionID, ComputerID, PrintReceiptType, PrintNo", "(1,11,1,1),(1,11,1,1),(3,11,1,1)")
+    End Sub
+
+    Private Shared Function Counts(ByVal ds As DataSet, ParamArray tables() As String) As String
+        Return String.Join(",", From t In tables Select ds.Tables(t).Rows.Count)
+    End Function
+
+    <Fact>
+    Public Sub ExportAddsTheAddOnRowsOfTheExportedSalesAndOfTheRange()
+        SeedExport()
+        Dim ds As DataSet = ExportAddOns(ListAllTableName(db.DBUtil, db.Conn))
+        ' VSmart and TSC rows of the exported sales (plus TSC reloads of the range), CAC and pick batches
+        ' of the range, print times of this shop or of shop 0 with their receipt lines.
+        Assert.Equal("2,0,1,1,1,1,1,2,2,2", Counts(ds, "VSmart_OrderMaster", "VSmart_OrderDiscountData", "OrderLoyaltyCard", "TSC_IssueCouponDetail", "TSC_IssueCouponDetailReload",
+                                                   "CAC_CounterService_InvoiceDetail", "PickTransactionHistory", "PickTransactionDetail", "EPrintReceiptDetailPrintTime", "EPrintReceiptDetail"))
+        Assert.Equal("R1", ds.Tables("TSC_IssueCouponDetailReload").Rows(0)("TSC_TransactionNo"))
+    End Sub
+
+    <Fact>
+    Public Sub FeatureOffAndAbsentTablesLeaveTheirAddOnsOut()
+        SeedExport()
+        db.Exec("DELETE FROM TSC_PurseReloadFill")
+        Dim dtAll As DataTable = ListAllTableName(db.DBUtil, db.Conn)
+        For Each r As DataRow In dtAll.Select("Name IN ('VSmart_OrderDiscountData', 'CAC_GenerateRewardDataInfo', 'EPrintPTTFullTaxInvoiceDetail')")
+            dtAll.Rows.Remove(r)
+        Next
+        Dim ds As DataSet = ExportAddOns(dtAll)
+        Assert.True(ds.Tables.Contains("VSmart_OrderMaster"))
+        For Each t As String In {"VSmart_OrderDiscountData", "CAC_GenerateRewardDataInfo", "EPrintPTTFullTaxInvoiceDetail", "TSC_IssueCouponDetailReload"}
+            Assert.False(ds.Tables.Contains(t), t)
+        Next
+        ' Without the VSmart feature (119) of the shop nothing of VSmart is added.
+        db.Exec("UPDATE ProgramPropertyValue SET PropertyValue = 0 WHERE PropertyID = 119")
+        ds = ExportAddOns(dtAll)
+        Assert.False(ds.Tables.Contains("VSmart_OrderMaster") OrElse ds.Tables.Contains("OrderLoyaltyCard"))
+    End Sub
+
+    <Fact>
+    Public Sub ImportReplacesTheReceivedEPrintRowsAndSetsPickReceiptNumbers()
+        Dim tables() As String = {"EPrintReceiptDetailPrintTime", "EPrintReceiptDetail", "EPrintReceiptDetailFontType"}
+        For Each t As String In tables
+            Seed(t, "TransactionID, ComputerID, PrintReceiptType, PrintNo", "(1,11,1,1),(2,11,1,2),(3,12,2,1),(4,11,1,1),(1,11,1,9)")
+        Next
+        Dim received As DataTable = db.List("SELECT * FROM EPrintReceiptDetailPrintTime WHERE TransactionID < 4 AND PrintNo < 9 ORDER BY ComputerID, PrintReceiptType, PrintNo")
+        Seed("OrderTransaction", "TransactionID, ComputerID, ShopID, SaleDate, DocType, ReceiptYear, ReceiptMonth, ReceiptID",
+             "(1,11,1,'2024-05-01',0,0,0,0),(2,12,1,'2024-05-01',0,0,0,0),(3,11,1,'2024-05-02',0,0,0,0)")
+        Seed("PickTransactionDetail", "TransactionID, ComputerID, DocType, ReceiptYear, ReceiptMonth, ReceiptID", "(1,11,8,2024,5,77),(2,12,8,2024,5,78),(3,11,8,2024,5,79)")
+        Dim sold As DataTable = db.List("SELECT * FROM OrderTransaction WHERE SaleDate = '2024-05-01'")
+
+        Using tr As MySqlTransaction = db.Conn.BeginTransaction()
+            ImportDataMySQL.DeleteEPrintDataInAllTable(db.DBUtil, db.Conn, tr, received, New DataSet)
+            ImportDataMySQL.DeleteEPrintDataInAllTable(db.DBUtil, db.Conn, tr, received.Clone(), New DataSet)   ' nothing received
+            ImportDataMySQL.UpdateReceiptNoForPickTransactionAtHQ(db.DBUtil, db.Conn, tr, sold)
+            tr.Commit()
+        End Using
+        For Each t As String In tables
+            Assert.Equal("1-9,4-1", db.Scalar("SELECT GROUP_CONCAT(TransactionID, '-', PrintNo ORDER BY TransactionID) FROM " & t))
+        Next
+        Assert.Equal("1:8/2024/5/77,2:8/2024/5/78,3:0/0/0/0", db.Scalar("SELECT GROUP_CONCAT(TransactionID, ':', DocType, '/', ReceiptYear, '/', ReceiptMonth, '/', ReceiptID ORDER BY TransactionID) FROM OrderTransaction"))
+    End Sub
+End Class

@@ -1,0 +1,135 @@
+Imports pRoMiSe_ManageData_Class.ExportDataMySQL
+
+''' <summary>Job 18: importing sales: old rows of received sales deleted, end days replaced, older deposits dropped.</summary>
+Public Class Job18Tests
+    Implements IClassFixture(Of TestDatabase)
+
+    Private ReadOnly db As TestDatabase
+
+    Public Sub New(ByVal fixture As TestDatabase)
+        db = fixture
+        GlobalVariable.LoginComputerID = 918
+    End Sub
+
+    Private Function Keys(ByVal table As String, Optional ByVal t As String = "TransactionID", Optional ByVal c As String = "ComputerID") As String
+        Return CStr(db.Scalar("SELECT IFNULL(GROUP_CONCAT(" & t & ", '/', " & c & " ORDER BY " & t & "), '') FROM " & table))
+    End Function
+
+    Private Sub Seed(ByVal table As String, ByVal cols As String, ByVal values As String)
+        db.Exec("DELETE FROM " & table)
+        db.Exec("INSERT INTO " & table & "(" & cols & ") VALUES " & values)
+    End Sub
+
+    ' Sales 1, 2 (computer 11) and 3 (computer 12) are received; 4 (computer 12) is not.
+    Private Function SeedSale(ByVal suffix As String) As DataSet
+        For Each t As String In {"OrderTransaction" & suffix, "PayDetail" & suffix, "OrderDetail" & suffix, "CommissionSaleStaff"}
+            Seed(t, "TransactionID, ComputerID", "(1,11),(2,11),(3,12),(4,12)")
+        Next
+        Seed("VSmart_OrderMaster", "POS_TransactionID, POS_ComputerID", "(1,11),(3,12),(4,12)")
+        Seed("SplitOrderTransaction", "SplitTransactionID, SplitComputerID", "(2,11),(4,12)")
+        Seed("TransactionData_ForImport", "TransactionID, ComputerID", "(1,11),(4,12)")
+        Dim ds As New DataSet
+        For Each t As String In {"OrderTransaction", "PayDetail", "OrderDetail", "CommissionSaleStaff", "VSmart_OrderMaster", "SplitOrderTransaction", "Unknown"}
+            ds.Tables.Add(t).Columns.AddRange({New DataColumn("TransactionID"), New DataColumn("ComputerID")})
+        Next
+        For Each k As Integer() In {New Integer() {1, 11}, New Integer() {2, 11}, New Integer() {3, 12}}
+            ds.Tables("OrderTransaction").Rows.Add(k(0), k(1))
+        Next
+        Return ds
+    End Function
+
+    Private Sub DeleteSale(ByVal ds As DataSet, ByVal suffix As String, ByVal dtAll As DataTable, ByRef errText As String)
+        Using tr As MySqlTransaction = db.Conn.BeginTransaction()
+            ImportDataMySQL.DeleteSaleDataInAllTableAndCheckCopyTable(db.DBUtil, db.Conn, tr, ds.Tables("OrderTransaction"), ds, suffix, "OrderTransaction", dtAll, errText)
+            tr.Commit()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReceivedSalesAreDeletedFromEverySaleTable()
+        Dim errText As String = "x"
+        DeleteSale(SeedSale(""), "", ListAllTableName(db.DBUtil, db.Conn), errText)
+        Assert.Equal("", errText)
+        For Each t As String In {"OrderTransaction", "PayDetail", "OrderDetail", "CommissionSaleStaff"}
+            Assert.Equal("4/12", Keys(t))
+        Next
+        Assert.Equal("4/12", Keys("VSmart_OrderMaster", "POS_TransactionID", "POS_ComputerID"))
+        Assert.Equal("4/12", Keys("SplitOrderTransaction", "SplitTransactionID", "SplitComputerID"))
+        Assert.Equal("1/11,4/12", Keys("TransactionData_ForImport"))   ' only the copy mode clears the queue
+
+        Dim ds As DataSet = SeedSale("")
+        ds.Tables("OrderTransaction").Clear()                         ' nothing received: nothing deleted
+        DeleteSale(ds, "", ListAllTableName(db.DBUtil, db.Conn), errText)
+        Assert.Equal("1/11,2/11,3/12,4/12", Keys("OrderTransaction"))
+    End Sub
+
+    <Fact>
+    Public Sub CopyModeMakesMissingCopyTablesAndDeletesThereOnly()
+        Dim dtAll As DataTable = ListAllTableName(db.DBUtil, db.Conn)
+        Dim errText As String = ""
+        db.Exec("DROP TABLE IF EXISTS OrderTransaction0012, PayDetail0012, OrderDetail0012")
+        DeleteSale(SeedSale(""), "0012", dtAll, errText)
+        Assert.Equal(3L, db.Scalar("SELECT COUNT(*) FROM information_schema.tables WHERE table_schema = DATABASE() AND table_name IN ('OrderTransaction0012', 'PayDetail0012', 'OrderDetail0012')"))
+        Assert.Equal("4/12", Keys("TransactionData_ForImport"))
+
+        Dim ds As DataSet = SeedSale("0012")
+        DeleteSale(ds, "0012", dtAll, errText)
+        Assert.Equal("4/12", Keys("OrderTransaction0012"))
+        Assert.Equal("4/12", Keys("PayDetail0012"))
+        Assert.Equal("1/11,2/11,3/12,4/12", Keys("PayDetail"))
+        Assert.Equal("4/12", Keys("CommissionSaleStaff"))               ' kept without a copy
+        Assert.Equal(0L, db.Scalar("SELECT COUNT(*) FROM TableNameForManageData"))
+
+        ' A table the database lacks stops the import and is named in the error text.
+        ds.Tables.Add("OrderTransactionBillDetail").Columns.AddRange({New DataColumn("TransactionID"), New DataColumn("ComputerID")})
+        Assert.ThrowsAny(Of Exception)(Sub() DeleteSale(ds, "", dtAll, errText))
+        Assert.Equal("Delete Sale Data From OrderTransactionBillDetail", errText)
+    End Sub
+
+    <Fact>
+    Public Sub EndDayRowsOfTheReceivedDatesAreReplaced()
+        Seed("SessionEndDayDetail", "ProductLevelID, SessionDate, IsEndDay, TotalReceipt", "(1,'2024-05-01',0,1),(1,'2024-05-02',0,1),(1,'2024-05-03',1,1),(2,'2024-05-01',0,1)")
+        Dim received As DataTable = db.List("SELECT * FROM SessionEndDayDetail WHERE SessionDate < '2024-05-03' ORDER BY ProductLevelID, SessionDate")
+        For Each r As DataRow In received.Rows
+            r("TotalReceipt") = 9
+        Next
+        Using tr As MySqlTransaction = db.Conn.BeginTransaction()
+            ImportDataMySQL.UpdateSessionEndDayDetailIntoDatabase(db.DBUtil, db.Conn, tr, received, "SessionEndDayDetail", False, "")
+            ImportDataMySQL.UpdateSessionEndDayDetailIntoDatabase(db.DBUtil, db.Conn, tr, received.Clone(), "SessionEndDayDetail", False, "")
+            tr.Commit()
+        End Using
+        Assert.Equal("1 2024-05-01 9,1 2024-05-02 9,1 2024-05-03 1,2 2024-05-01 9",
+                     db.Scalar("SELECT GROUP_CONCAT(ProductLevelID, ' ', SessionDate, ' ', TotalReceipt ORDER BY ProductLevelID, SessionDate) FROM SessionEndDayDetail"))
+
+        ' A terminal's end day clears the shop's day and replaces only that terminal's row.
+        Seed("SessionTerminalEndDayDetail", "ProductLevelID, SessionDate, IsEndDay, FromComputerID", "(1,'2024-05-02',0,12),(1,'2024-05-02',0,13)")
+        Dim terminal As DataTable = db.List("SELECT * FROM SessionTerminalEndDayDetail WHERE FromComputerID = 12")
+        terminal.Rows(0)("IsEndDay") = 1
+        Using tr As MySqlTransaction = db.Conn.BeginTransaction()
+            ImportDataMySQL.UpdateSessionEndDayDetailIntoDatabase(db.DBUtil, db.Conn, tr, terminal, "SessionTerminalEndDayDetail", False, "")
+            tr.Commit()
+        End Using
+        Assert.Equal("12:1,13:0", db.Scalar("SELECT GROUP_CONCAT(FromComputerID, ':', IsEndDay ORDER BY FromComputerID) FROM SessionTerminalEndDayDetail"))
+        Assert.Equal("2024-05-01,2024-05-03", db.Scalar("SELECT GROUP_CONCAT(SessionDate ORDER BY SessionDate) FROM SessionEndDayDetail WHERE ProductLevelID = 1"))
+    End Sub
+
+    <Fact>
+    Public Sub ReceivedDepositsNotNewerThanTheDatabaseAreDropped()
+        Seed("DepositTransaction", "TransactionID, ComputerID, ShopID, UpdateDate", "(1,11,1,'2024-05-01 10:00'),(2,11,1,'2024-05-01 10:00')")
+        Dim ds As New DataSet
+        Dim head As DataTable = ds.Tables.Add("DepositTransaction_New")
+        head.Merge(db.List("SELECT TransactionID, ComputerID, UpdateDate FROM DepositTransaction"))
+        head.Rows(0)("UpdateDate") = #5/1/2024 9:00:00 AM#      ' older than the database
+        head.Rows(1)("UpdateDate") = #5/1/2024 11:00:00 AM#     ' newer
+        head.Rows.Add(3, 11)                                     ' new
+        ds.Tables.Add("DepositOrderDetail").Merge(db.List("SELECT TransactionID, ComputerID FROM DepositTransaction"))
+
+        Using tr As MySqlTransaction = db.Conn.BeginTransaction()
+            ImportDataMySQL.CheckAndRemoveDepositThatNotToBeUpdate(db.DBUtil, db.Conn, tr, ds.Tables("DepositTransaction_New"), ds, 1)
+            ImportDataMySQL.CheckAndRemoveDepositThatNotToBeUpdate(db.DBUtil, db.Conn, tr, head.Clone(), ds, 1)   ' no deposits
+            tr.Commit()
+        End Using
+        Assert.Equal("2,3", String.Join(",", From r As DataRow In head.Rows Select r("TransactionID")))
+        Assert.Equal("2", String.Join(",", From r As DataRow In ds.Tables("DepositOrderDetail").Rows Select r("TransactionID")))
+    End Sub
+End Class
