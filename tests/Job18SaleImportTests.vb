@@ -22,14 +22,14 @@ Public Class Job18Tests
 
     ' Sales 1, 2 (computer 11) and 3 (computer 12) are received; 4 (computer 12) is not.
     Private Function SeedSale(ByVal suffix As String) As DataSet
-        For Each t As String In {"OrderTransaction" & suffix, "PayDetail" & suffix, "OrderDetail" & suffix, "CommissionSaleStaff"}
+        For Each t As String In {"OrderTransaction" & suffix, "PayDetail" & suffix, "OrderDetail" & suffix, "CommissionSaleStaff", "RBSC_PaymentInfo", "BuzzBee_ManualVoidPayDetail"}
             Seed(t, "TransactionID, ComputerID", "(1,11),(2,11),(3,12),(4,12)")
         Next
         Seed("VSmart_OrderMaster", "POS_TransactionID, POS_ComputerID", "(1,11),(3,12),(4,12)")
         Seed("SplitOrderTransaction", "SplitTransactionID, SplitComputerID", "(2,11),(4,12)")
         Seed("TransactionData_ForImport", "TransactionID, ComputerID", "(1,11),(4,12)")
         Dim ds As New DataSet
-        For Each t As String In {"OrderTransaction", "PayDetail", "OrderDetail", "CommissionSaleStaff", "VSmart_OrderMaster", "SplitOrderTransaction", "Unknown"}
+        For Each t As String In {"OrderTransaction", "PayDetail", "OrderDetail", "CommissionSaleStaff", "VSmart_OrderMaster", "SplitOrderTransaction", "RBSC_PaymentInfo", "BuzzBee_ManualVoidPayDetail", "Unknown"}
             ds.Tables.Add(t).Columns.AddRange({New DataColumn("TransactionID"), New DataColumn("ComputerID")})
         Next
         For Each k As Integer() In {New Integer() {1, 11}, New Integer() {2, 11}, New Integer() {3, 12}}
@@ -50,7 +50,7 @@ Public Class Job18Tests
         Dim errText As String = "x"
         DeleteSale(SeedSale(""), "", ListAllTableName(db.DBUtil, db.Conn), errText)
         Assert.Equal("", errText)
-        For Each t As String In {"OrderTransaction", "PayDetail", "OrderDetail", "CommissionSaleStaff"}
+        For Each t As String In {"OrderTransaction", "PayDetail", "OrderDetail", "CommissionSaleStaff", "RBSC_PaymentInfo", "BuzzBee_ManualVoidPayDetail"}
             Assert.Equal("4/12", Keys(t))
         Next
         Assert.Equal("4/12", Keys("VSmart_OrderMaster", "POS_TransactionID", "POS_ComputerID"))

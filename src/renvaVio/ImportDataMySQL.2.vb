@@ -156,7 +156,7 @@ Partial Public Class ImportDataMySQL
                                 strSQL = "Delete From " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName & " Where " & strFilter
                                 dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-                            Case "CANCAN_PAYMENTINFO", "RBSC_VOIDTRANSACTION", "BUZZBEE_MANUALVOIDPAYDETAIL"
+                            Case "CANCAN_PAYMENTINFO", "RBSC_PAYMENTINFO", "BUZZBEE_MANUALVOIDPAYDETAIL"
 
                                 'Check And Create
                                 If strProductLevelCodeAfterTableName <> "" Then
