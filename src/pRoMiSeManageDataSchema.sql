@@ -1488,8 +1488,8 @@ CREATE TABLE IF NOT EXISTS `ProductLevel` (
   `ProductLevelCode` VARCHAR(255) NULL,
   `ProductLevelName` VARCHAR(255) NULL,
   `SessionDate` DATE NULL,
-  `SynchronizeMemberGroup` INT NULL,
-  `SynchronizeStaffRole` INT NULL,
+  `SynchronizeMemberGroup` VARCHAR(255) NULL,
+  `SynchronizeStaffRole` VARCHAR(255) NULL,
   `HasCheckerSystem` TINYINT NULL,
   PRIMARY KEY (`ProductLevelID`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
