@@ -1353,8 +1353,6 @@ CREATE TABLE IF NOT EXISTS `PrepaidCardHistory` (
   `InsertProductLevelID` INT NULL,
   `PayTypeID` INT NULL,
   `ProductLevelID` INT NULL,
-  `ShopCode` VARCHAR(255) NULL,
-  `ShopName` VARCHAR(255) NULL,
   `PrepaidDate` DATETIME NULL,
   PRIMARY KEY (`HistoryComputerID`, `HistoryID`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
@@ -1843,9 +1841,7 @@ CREATE TABLE IF NOT EXISTS `RewardPointHistory` (
   `MemberID` INT NULL,
   `PointDate` DATE NULL,
   `PointType` INT NULL,
-  `ShopCode` VARCHAR(255) NULL,
   `ShopID` INT NULL,
-  `ShopName` VARCHAR(255) NULL,
   `TotalPoint` DECIMAL(18,4) NULL,
   `TransactionID` INT NULL,
   PRIMARY KEY (`HistoryComputerID`, `HistoryID`)
