@@ -76,7 +76,7 @@ Partial Public Class ExportDataMySQL
             lastestTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ExportTableType.MaterialCostData, manageDataType)
             whereDateString = " ((UpdateDate >= " & FormatDateTimeForMySQL(lastestTransferDate) & ") Or (UpdateDate Is NULL)) "
         Else
-            whereDateString = " "
+            whereDateString = ""
             If exportFromDate <> "" Then
                 whereDateString = " (UpdateDate >= " & exportFromDate & ") "
             End If
@@ -176,7 +176,7 @@ Partial Public Class ExportDataMySQL
             lastestTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ExportTableType.MaterialCostData, manageDataType)
             whereDateString = " ((UpdateDate >= " & FormatDateTimeForMySQL(lastestTransferDate) & ") Or (UpdateDate Is NULL)) "
         Else
-            whereDateString = " "
+            whereDateString = ""
             If exportFromDate <> "" Then
                 whereDateString = " (UpdateDate >= " & exportFromDate & ") "
             End If
@@ -234,7 +234,7 @@ Partial Public Class ExportDataMySQL
             lastestTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ExportTableType.ExportExchangeCurrncyRate, manageDataType)
             whereDateString = " ((UpdateDate >= " & FormatDateTimeForMySQL(lastestTransferDate) & ") Or (UpdateDate Is NULL)) "
         Else
-            whereDateString = " "
+            whereDateString = ""
             If exportFromDate <> "" Then
                 whereDateString = " (UpdateDate >= " & exportFromDate & ") "
             End If
