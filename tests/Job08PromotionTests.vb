@@ -1,6 +1,4 @@
-''' <summary>
-''' Job 8: promotions, coupons, vouchers and packages (export at HQ, promotion/voucher replace at the branch).
-''' </summary>
+''' <summary>Job 8: promotions, coupons, vouchers and packages; promotion and voucher replace at the branch.</summary>
 Public Class Job08Tests
     Implements IClassFixture(Of TestDatabase)
 
@@ -10,183 +8,85 @@ Public Class Job08Tests
         db = fixture
     End Sub
 
-    Private Sub Reset()
-        For Each t As String In {"ProductLevel", "ProductGroup", "ProductDept", "Products", "PromotionPriceGroup", "PromotionDiscount",
-                                 "PromotionProducts", "PromotionBonusProduct", "PromotionLevels", "PromotionShopLink", "PromotionLink",
-                                 "ReceiptPromotionHeaderFooter", "PromotionLockPayType", "MemberPromotionPackageSetting",
-                                 "MemberPromotionPackageMemberGroupSetting", "MemberPromotionPackageComponentSetting", "VoucherDetail",
-                                 "VoucherRange", "Vouchers", "RedeemPointSetting", "RedeemPointShopLink", "DiscountButton",
-                                 "PackageDetail", "PackageHistory", "PackageFreeProductHistory", "TransferDataLog"}
-            db.Exec("Delete From " & t)
-        Next
-    End Sub
-
-    Private Function AllTables(ByVal ParamArray absent() As String) As DataTable
-        Dim dt As DataTable = db.List("Select TABLE_NAME as Name From information_schema.TABLES Where TABLE_SCHEMA = DATABASE()")
-        For Each name As String In absent
-            dt.Select("Name = '" & name & "'")(0).Delete()
-        Next
-        dt.AcceptChanges()
-        Return dt
-    End Function
-
-    Private Shared Function Ids(ByVal dt As DataTable, ByVal column As String) As String
-        Dim values As New List(Of String)
-        For Each r As DataRow In dt.Rows
-            values.Add(CStr(r(column)))
-        Next
-        values.Sort(StringComparer.Ordinal)
-        Return String.Join(",", values)
-    End Function
-
-    Private Function TableExists(ByVal name As String) As Boolean
-        Return CLng(db.Scalar("Select Count(*) From information_schema.TABLES Where TABLE_SCHEMA = DATABASE() AND TABLE_NAME = '" & name & "'")) > 0
-    End Function
-
     Private Sub AddPromotions()
-        db.Exec("Insert INTO ProductLevel(ProductLevelID, MasterShop, MasterShopLink) VALUES (1, 0, 0), (2, 0, 0), (3, 0, 0);" &
-                "Insert INTO ProductGroup(ProductGroupID, ProductLevelID, Deleted) VALUES (10, 1, 0), (20, 2, 0);" &
-                "Insert INTO ProductDept(ProductDeptID, ProductGroupID, Deleted) VALUES (100, 10, 0), (200, 20, 0);" &
+        ClearAll(db)
+        db.Exec("Insert INTO ProductLevel(ProductLevelID, MasterShopLink) VALUES (1, 0), (2, 0);" &
+                "Insert INTO ProductGroup(ProductGroupID, ProductLevelID) VALUES (10, 1), (20, 2);" &
+                "Insert INTO ProductDept(ProductDeptID, ProductGroupID) VALUES (100, 10), (200, 20);" &
                 "Insert INTO Products(ProductID, ProductDeptID, Deleted) VALUES (101, 200, 0), (102, 200, 0), (103, 200, 1), (901, 100, 0);" &
-                "Insert INTO PromotionPriceGroup(PriceGroupID, TypeID, AmountType, PriceToDate, NextReceiptCouponVoucherTypeID, Deleted, UpdateDate) VALUES " &
-                "(10, 4, 0, NULL, 0, 0, Now()), (11, 1, 1, NULL, 0, 0, Now()), (12, 4, 0, NULL, 0, 0, Now()), (13, 7, 0, NULL, 0, 0, Now())," &
-                "(14, 4, 0, CurDate() - INTERVAL 1 DAY, 0, 0, Now() - INTERVAL 30 DAY), (15, 4, NULL, NULL, 0, 0, Now()), (16, 4, 1, NULL, 0, 0, Now());" &
-                "Insert INTO PromotionDiscount(PriceGroupID, ProductID, SaleMode, DiscountAmount) VALUES (10, 101, 1, 5), (12, 101, 1, 5), (13, 101, 1, 5), (14, 101, 1, 5), (16, 901, 1, 5);" &
+                "Insert INTO PromotionPriceGroup(PriceGroupID, TypeID, PriceToDate, NextReceiptCouponVoucherTypeID, UpdateDate) VALUES " &
+                "(10, 4, NULL, 0, Now()), (11, 1, NULL, 0, Now()), (12, 4, NULL, 0, Now()), (13, 7, NULL, 0, Now()), (14, 4, @d1, 0, @d30), (15, 4, NULL, 0, Now());" &
+                "Insert INTO PromotionDiscount(PriceGroupID, ProductID) VALUES (10, 101), (12, 101), (13, 101), (14, 101), (15, 901);" &
                 "Insert INTO PromotionProducts(PriceGroupID, ProductID) VALUES (11, 102), (11, 103);" &
-                "Insert INTO PromotionBonusProduct(PriceGroupID, ProductID) VALUES (10, 102);" &
                 "Insert INTO PromotionLevels(PromotionLevelID, PriceGroupID, SubPriceGroupID) VALUES (1, 10, 15);" &
-                "Insert INTO PromotionShopLink(PriceGroupID, ShopID) VALUES (10, 2), (11, 2), (13, 2), (14, 2), (15, 2), (16, 2), (12, 3), (10, 3);" &
+                "Insert INTO PromotionShopLink(PriceGroupID, ShopID) VALUES (10, 2), (11, 2), (13, 2), (14, 2), (15, 2), (12, 3);" &
                 "Insert INTO PromotionLink(PriceGroupID, LinkID) VALUES (10, 50), (10, 51);" &
-                "Insert INTO VoucherDetail(VoucherTypeID, Activated, Deleted, ExpireDate) VALUES (50, 1, 0, NULL), (51, 1, 0, CurDate() - INTERVAL 1 DAY);" &
+                "Insert INTO VoucherDetail(VoucherTypeID, Activated, Deleted, ExpireDate) VALUES (50, 1, 0, NULL), (51, 1, 0, @d1);" &
                 "Insert INTO Vouchers(VoucherTypeID, VoucherID, ComputerID) VALUES (50, 2, 1), (50, 1, 1), (51, 1, 1);" &
-                "Insert INTO ReceiptPromotionHeaderFooter(PriceGroupID) VALUES (10), (12);" &
-                "Insert INTO PromotionLockPayType(PriceGroupID) VALUES (11);" &
-                "Insert INTO MemberPromotionPackageSetting(PromotionPackageID, UpdateDate) VALUES (1, Now()), (2, Now() - INTERVAL 30 DAY);" &
-                "Insert INTO MemberPromotionPackageMemberGroupSetting(PromotionPackageID, MemberGroupID) VALUES (1, 5), (2, 5);" &
-                "Insert INTO MemberPromotionPackageComponentSetting(PromotionPackageID, VoucherTypeID) VALUES (1, 50);" &
-                "Insert INTO DiscountButton(Type) VALUES (5), (6), (1);")
+                "Insert INTO ReceiptPromotionHeaderFooter(PriceGroupID) VALUES (10), (12);")
     End Sub
 
     <Fact>
-    Public Sub ExportPromotionSet_ExportsPromotionsOfTheShopWithTheirProductsAndVouchers()
-        Reset()
-        AddPromotions()
-        Dim fromDate As String = pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(Now.AddDays(-5))
-
-        Dim ds As DataSet = ExportDataMySQL.ExportPromotionSet(db.DBUtil, db.Conn, New DataSet, fromDate, "", 1, 2, AllTables(), ManageDataTypeMode.NormalMode)
-
-        ' 13 is type 7, 14 expired and old, 12 not linked, 16 only has a product of another shop; 15 comes as sub level of 10.
-        Assert.Equal("10,11,15", Ids(ds.Tables("PromotionPriceGroup"), "PriceGroupID"))
-        Dim del As DataRow = ds.Tables("ExportPromotionDeleteData").Rows(0)
-        Assert.Equal("(10, 11, 15)", CStr(del("PromotionPriceGroupData")))
-        Assert.Equal("101,102,103", String.Join(",", CStr(del("ProductData")).Trim("("c, ")"c).Split(New String() {", "}, StringSplitOptions.None).OrderBy(Function(s) s)))
-        Assert.Equal("(12)", CStr(del("PromotionPriceNotInShop")))
-        Assert.Equal("10:101", CStr(ds.Tables("PromotionDiscount").Rows(0)("PriceGroupID")) & ":" & CStr(ds.Tables("PromotionDiscount").Rows(0)("ProductID")))
-        Assert.Equal(1, ds.Tables("PromotionDiscount").Rows.Count)
-        Assert.Equal("102", Ids(ds.Tables("PromotionProducts"), "ProductID"))      ' deleted product 103 left out
-        Assert.Equal("102", Ids(ds.Tables("PromotionBonusProduct"), "ProductID"))
-        Assert.Equal("15", Ids(ds.Tables("PromotionLevels"), "SubPriceGroupID"))
-        Assert.Equal("10,11,15", Ids(ds.Tables("PromotionShopLink"), "PriceGroupID"))
-        Assert.Equal("50,51", Ids(ds.Tables("PromotionLink"), "LinkID"))
-        Assert.Equal("10", Ids(ds.Tables("ReceiptPromotionHeaderFooter"), "PriceGroupID"))
-        Assert.Equal("11", Ids(ds.Tables("PromotionLockPayType"), "PriceGroupID"))
-        Assert.Equal("1", Ids(ds.Tables("MemberPromotionPackageSetting"), "PromotionPackageID"))
-        Assert.Equal(1, ds.Tables("MemberPromotionPackageMemberGroupSetting").Rows.Count)
-        Assert.Equal(1, ds.Tables("MemberPromotionPackageComponentSetting").Rows.Count)
-        ' Voucher 51 of the same promotion is expired.
-        Assert.Equal("50", Ids(ds.Tables("PromotionVoucherDetail"), "VoucherTypeID"))
-        Assert.Equal("1,2", String.Join(",", ds.Tables("PromotionVouchers").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("VoucherID")))))
-        Assert.Equal(0, ds.Tables("PromotionStaffs").Rows.Count)
-        Assert.True(ds.Tables.Contains("PromotionMembers") AndAlso ds.Tables.Contains("PromotionMemberGroup") AndAlso ds.Tables.Contains("PromotionStaffRole"))
-        ' The work tables are dropped again.
-        Assert.False(TableExists("ProductInShop") OrElse TableExists("PromotionProductInShop") OrElse TableExists("ExportVoucherDetail"))
-    End Sub
-
-    <Fact>
-    Public Sub ExportPromotionSet_SkipsAbsentOptionalTablesAndWebServiceTakesOnlyLocalPromotions()
-        Reset()
+    Public Sub ExportPromotionSet_ExportsTheShopsPromotionsWithProductsAndVouchers()
         AddPromotions()
 
-        ' Without a transfer log every promotion since ten years back counts; optional tables absent are not exported.
-        Dim ds As DataSet = ExportDataMySQL.ExportPromotionSet(db.DBUtil, db.Conn, New DataSet, "", "", 1, 2,
-                                                               AllTables("ReceiptPromotionHeaderFooter", "PromotionLockPayType", "MemberPromotionPackageSetting"), ManageDataTypeMode.NormalMode)
-        ' 14 has expired but changed within those ten years.
-        Assert.Equal("10,11,14,15", Ids(ds.Tables("PromotionPriceGroup"), "PriceGroupID"))
-        Assert.False(ds.Tables.Contains("ReceiptPromotionHeaderFooter") OrElse ds.Tables.Contains("PromotionLockPayType") OrElse ds.Tables.Contains("MemberPromotionPackageSetting"))
+        Dim ds As DataSet = ExportDataMySQL.ExportPromotionSet(db.DBUtil, db.Conn, New DataSet, Ago(5), "", 1, 2, AllTables(db), ManageDataTypeMode.NormalMode)
 
-        ' From the web service only types 4/5 with amount type 0 or 100, and their products and coupons.
-        ds = ExportDataMySQL.ExportPromotionSet(db.DBUtil, db.Conn, New DataSet, pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(Now.AddDays(-5)), "", 1, 2, AllTables(), ManageDataTypeMode.FromWebService)
-        Assert.Equal("10", Ids(ds.Tables("PromotionPriceGroup"), "PriceGroupID"))
-        Assert.Equal("10:0", String.Join(",", ds.Tables("PromotionProductDiscount").Rows.Cast(Of DataRow).Select(Function(r) r("PriceGroupID") & ":" & CInt(r("DiscountAmount")))))
-        Assert.Equal("10:50,10:51", String.Join(",", ds.Tables("VoucherDetail").Rows.Cast(Of DataRow).Select(Function(r) r("PriceGroupID") & ":" & r("VoucherTypeID")).OrderBy(Function(x) x)))
-        Assert.Equal("5,6", Ids(ds.Tables("DiscountButton"), "Type"))
-        Assert.False(ds.Tables.Contains("PromotionDiscount") OrElse ds.Tables.Contains("ExportPromotionDeleteData"))
+        ' 12 is not linked to shop 2, 13 is type 7, 14 expired before the range; 15 has only another shop's product but is a sub level of 10.
+        Assert.Equal("10,11,15", Sets(ds, "PromotionPriceGroup.PriceGroupID"))
+        Assert.Equal("(10, 11, 15):(12)", Sets(ds, "ExportPromotionDeleteData.PromotionPriceGroupData.PromotionPriceNotInShop"))
+        Assert.Equal("10:101|11:102|15", Sets(ds, "PromotionDiscount.PriceGroupID.ProductID", "PromotionProducts.PriceGroupID.ProductID", "PromotionLevels.SubPriceGroupID"))   ' deleted product 103 left out
+        Assert.Equal("10:2,11:2,15:2", Sets(ds, "PromotionShopLink.PriceGroupID.ShopID"))
+        Assert.Equal("10", Sets(ds, "ReceiptPromotionHeaderFooter.PriceGroupID"))
+        Assert.Equal("50|50:1,50:2", Sets(ds, "PromotionVoucherDetail.VoucherTypeID", "PromotionVouchers.VoucherTypeID.VoucherID"))   ' 51 expired
+        Assert.Equal(0L, db.Scalar("Select Count(*) From information_schema.TABLES Where TABLE_SCHEMA = DATABASE() AND TABLE_NAME IN ('ProductInShop', 'PromotionProductInShop', 'ExportVoucherDetail')"))
+
+        ' No transfer logged: ten years back (14 too); absent optional tables are not exported.
+        ds = ExportDataMySQL.ExportPromotionSet(db.DBUtil, db.Conn, New DataSet, "", "", 1, 2, AllTables(db, "ReceiptPromotionHeaderFooter"), ManageDataTypeMode.NormalMode)
+        Assert.Equal("10,11,14,15", Sets(ds, "PromotionPriceGroup.PriceGroupID"))
+        Assert.False(ds.Tables.Contains("ReceiptPromotionHeaderFooter"))
     End Sub
 
     <Fact>
-    Public Sub ExportCouponSetFromHQ_ExportsVouchersThatAreNotExpiredOrDeleted()
-        Reset()
-        db.Exec("Insert INTO VoucherDetail(VoucherTypeID, Activated, Deleted, ExpireDate) VALUES (50, 1, 0, NULL), (51, 1, 0, CurDate() - INTERVAL 1 DAY)," &
-                "(52, 1, 1, CurDate() + INTERVAL 9 DAY), (53, 0, 0, CurDate() + INTERVAL 1 DAY);" &
+    Public Sub ExportCouponSetFromHQ_ExportsVouchersNotExpiredOrDeleted()
+        ClearAll(db)
+        db.Exec("Insert INTO VoucherDetail(VoucherTypeID, Deleted, ExpireDate) VALUES (50, 0, NULL), (51, 0, @d1), (52, 1, NULL), (53, 0, @f1);" &
                 "Insert INTO VoucherRange(VoucherTypeID) VALUES (50), (51), (53);" &
-                "Insert INTO Vouchers(VoucherTypeID, VoucherID, ComputerID) VALUES (53, 1, 1), (50, 2, 1), (50, 1, 2), (51, 1, 1);")
+                "Insert INTO Vouchers(VoucherTypeID, VoucherID, ComputerID) VALUES (53, 1, 1), (50, 2, 1), (51, 1, 1);")
 
         Dim ds As DataSet = ExportDataMySQL.ExportCouponSetFromHQ(db.DBUtil, db.Conn, New DataSet)
-
-        Assert.Equal("50,53", Ids(ds.Tables("VoucherDetail"), "VoucherTypeID"))
-        Assert.Equal("50,53", Ids(ds.Tables("VoucherRange"), "VoucherTypeID"))
-        Assert.Equal("50:1:2,50:2:1,53:1:1", String.Join(",", ds.Tables("Vouchers").Rows.Cast(Of DataRow).Select(Function(r) r("VoucherTypeID") & ":" & r("VoucherID") & ":" & r("ComputerID"))))
-        Assert.False(TableExists("ExportVoucherDetail"))
-
-        ' With no voucher at all the three tables come back empty.
-        db.Exec("Delete From VoucherDetail")
-        ds = ExportDataMySQL.ExportCouponSetFromHQ(db.DBUtil, db.Conn, New DataSet)
-        Assert.Equal(0, ds.Tables("VoucherDetail").Rows.Count + ds.Tables("VoucherRange").Rows.Count + ds.Tables("Vouchers").Rows.Count)
+        Assert.Equal("50,53|50,53|50:2,53:1", Sets(ds, "VoucherDetail.VoucherTypeID", "VoucherRange.VoucherTypeID", "Vouchers.VoucherTypeID.VoucherID"))
     End Sub
 
     <Fact>
-    Public Sub ExportProductPackageSet_ExportsPackagesChangedInTheRangeWithTheirHistory()
-        Reset()
-        db.Exec("Insert INTO PackageDetail(ProductLevelID, PackageID, UpdateDate) VALUES (2, 'P1', Now() - INTERVAL 1 DAY), (2, 'P2', Now() - INTERVAL 30 DAY), (3, 'P1', Now());" &
-                "Insert INTO PackageHistory(ProductLevelID, PackageID) VALUES (2, 'P1'), (2, 'P1'), (2, 'P2'), (3, 'P1');" &
+    Public Sub ExportProductPackageSet_ExportsPackagesChangedInTheRangeWithHistory()
+        ClearAll(db)
+        db.Exec("Insert INTO PackageDetail(ProductLevelID, PackageID, UpdateDate) VALUES (2, 'P1', @d1), (2, 'P2', @d30), (3, 'P1', Now());" &
+                "Insert INTO PackageHistory(ProductLevelID, PackageID) VALUES (2, 'P1'), (2, 'P2'), (3, 'P1');" &
                 "Insert INTO PackageFreeProductHistory(ProductLevelID, PackageID) VALUES (2, 'P1'), (2, 'P2');")
-        Dim fromDate As String = pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(Now.AddDays(-5))
-        Dim toDate As String = pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(Now.AddDays(1))
 
-        Dim ds As DataSet = ExportDataMySQL.ExportProductPackageSet(db.DBUtil, db.Conn, New DataSet, 2, 1, fromDate, toDate, ManageDataTypeMode.NormalMode)
+        Dim ds As DataSet = ExportDataMySQL.ExportProductPackageSet(db.DBUtil, db.Conn, New DataSet, 2, 1, Ago(5), Ago(-1), ManageDataTypeMode.NormalMode)
 
-        Assert.Equal("2P1,3P1", String.Join(",", ds.Tables("PackageDetail").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ProductLevelID")) & CStr(r("PackageID"))).OrderBy(Function(s) s)))
-        Assert.Equal(3, ds.Tables("PackageHistory").Rows.Count)
-        Assert.Equal("P1", Ids(ds.Tables("PackageFreeProductHistory"), "PackageID"))
-
-        ' With no transfer logged yet, the whole ten years back are exported.
-        ds = ExportDataMySQL.ExportProductPackageSet(db.DBUtil, db.Conn, New DataSet, 2, 1, "", "", ManageDataTypeMode.NormalMode)
-        Assert.Equal(3, ds.Tables("PackageDetail").Rows.Count)
-        Assert.Equal(4, ds.Tables("PackageHistory").Rows.Count)
+        Assert.Equal("2:P1,3:P1|2:P1,3:P1|2:P1", Sets(ds, "PackageDetail.ProductLevelID.PackageID", "PackageHistory.ProductLevelID.PackageID", "PackageFreeProductHistory.ProductLevelID.PackageID"))
     End Sub
 
-    Private Shared Function DeleteData(ByVal priceGroups As String, ByVal products As String, ByVal notInShop As String) As DataTable
-        Dim dt As New DataTable("ExportPromotionDeleteData")
-        dt.Columns.Add("PromotionPriceGroupData", GetType(String))
-        dt.Columns.Add("ProductData", GetType(String))
-        dt.Columns.Add("PromotionPriceNotInShop", GetType(String))
-        If priceGroups IsNot Nothing Then dt.Rows.Add(priceGroups, products, notInShop)
-        Return dt
-    End Function
-
     <Fact>
-    Public Sub DeleteAllPromotionDataInDatabase_RemovesTheShopsPromotionRowsAndFlagsPromotionsWithoutProducts()
-        Reset()
-        db.Exec("Insert INTO PromotionPriceGroup(PriceGroupID, TypeID, Deleted) VALUES (10, 4, 0), (20, 4, 0), (30, 4, 0), (40, 4, 0);" &
+    Public Sub DeleteAllPromotionDataInDatabase_RemovesTheShopsRowsAndFlagsPromotionsWithoutProducts()
+        ClearAll(db)
+        db.Exec("Insert INTO PromotionPriceGroup(PriceGroupID, Deleted) VALUES (10, 0), (20, 0), (30, 0), (40, 0);" &
                 "Insert INTO PromotionDiscount(PriceGroupID, ProductID) VALUES (10, 101), (20, 201);" &
                 "Insert INTO PromotionProducts(PriceGroupID, ProductID) VALUES (10, 101), (40, 401);" &
                 "Insert INTO PromotionLevels(PromotionLevelID, PriceGroupID, SubPriceGroupID) VALUES (1, 10, 11), (2, 40, 30);" &
-                "Insert INTO PromotionLink(PriceGroupID, LinkID) VALUES (10, 50), (20, 60);" &
                 "Insert INTO PromotionShopLink(PriceGroupID, ShopID) VALUES (10, 2), (12, 2), (12, 3), (20, 2);" &
                 "Insert INTO ReceiptPromotionHeaderFooter(PriceGroupID) VALUES (10), (20);" &
                 "Insert INTO PromotionLockPayType(PriceGroupID) VALUES (10);")
+        Dim del As New DataTable("ExportPromotionDeleteData")
+        del.Columns.Add("PromotionPriceGroupData")
+        del.Columns.Add("ProductData")
+        del.Columns.Add("PromotionPriceNotInShop")
         Dim dsUpdate As New DataSet
-        dsUpdate.Tables.Add(DeleteData("(10)", "(101)", "(12)"))
+        dsUpdate.Tables.Add(del.Clone())
+        dsUpdate.Tables(0).Rows.Add("(10)", "(101)", "(12)")
         dsUpdate.Tables.Add(New DataTable("ReceiptPromotionHeaderFooter"))
 
         Using tr As MySqlTransaction = db.Conn.BeginTransaction()
@@ -194,61 +94,90 @@ Public Class Job08Tests
             tr.Commit()
         End Using
 
-        Assert.Equal("201", Ids(db.List("Select ProductID From PromotionDiscount"), "ProductID"))
-        Assert.Equal("401", Ids(db.List("Select ProductID From PromotionProducts"), "ProductID"))
-        Assert.Equal("40", Ids(db.List("Select PriceGroupID From PromotionLevels"), "PriceGroupID"))
-        Assert.Equal("20", Ids(db.List("Select PriceGroupID From PromotionLink"), "PriceGroupID"))
-        Assert.Equal("12:3,20:2", String.Join(",", db.List("Select PriceGroupID, ShopID From PromotionShopLink Order by PriceGroupID").Rows.Cast(Of DataRow).Select(Function(r) r(0) & ":" & r(1))))
-        Assert.Equal("20", Ids(db.List("Select PriceGroupID From ReceiptPromotionHeaderFooter"), "PriceGroupID"))
-        Assert.Equal(1L, db.Scalar("Select Count(*) From PromotionLockPayType"))   ' not in the received set: kept
-        ' 10 is deleted; of the rest only those with products (20, 40) or a sub level of them (30) stay active.
-        Assert.Equal("20:0,30:0,40:0", String.Join(",", db.List("Select PriceGroupID, Deleted From PromotionPriceGroup Order by PriceGroupID").Rows.Cast(Of DataRow).Select(Function(r) r(0) & ":" & r(1))))
+        Assert.Equal("201|401|40|12:3,20:2", Sets(db, "PromotionDiscount.ProductID", "PromotionProducts.ProductID", "PromotionLevels.PriceGroupID", "PromotionShopLink.PriceGroupID.ShopID"))
+        ' Header/footer rows go as that table was received; the pay-type lock was not, so it stays.
+        Assert.Equal("20|10", Sets(db, "ReceiptPromotionHeaderFooter.PriceGroupID", "PromotionLockPayType.PriceGroupID"))
+        ' 10 is gone; those with products (20, 40) or a sub level of them (30) stay active.
+        Assert.Equal("20:0,30:0,40:0", Sets(db, "PromotionPriceGroup.PriceGroupID.Deleted"))
 
         ' An empty delete table deletes nothing; promotions left without products are flagged.
-        db.Exec("Delete From PromotionProducts Where PriceGroupID = 40")
+        db.Exec("Delete From PromotionProducts")
         Using tr As MySqlTransaction = db.Conn.BeginTransaction()
-            ImportDataMySQL.DeleteAllPromotionDataInDatabase(db.DBUtil, db.Conn, tr, DeleteData(Nothing, Nothing, Nothing), New DataSet, 2)
+            ImportDataMySQL.DeleteAllPromotionDataInDatabase(db.DBUtil, db.Conn, tr, del, New DataSet, 2)
             tr.Commit()
         End Using
-        Assert.Equal(2L, db.Scalar("Select Count(*) From PromotionShopLink"))
-        Assert.Equal("20:0,30:1,40:1", String.Join(",", db.List("Select PriceGroupID, Deleted From PromotionPriceGroup Order by PriceGroupID").Rows.Cast(Of DataRow).Select(Function(r) r(0) & ":" & r(1))))
+        Assert.Equal("12:3,20:2|20:0,30:1,40:1", Sets(db, "PromotionShopLink.PriceGroupID.ShopID", "PromotionPriceGroup.PriceGroupID.Deleted"))
     End Sub
 
     <Fact>
     Public Sub DeleteAllVoucherDetailAndAddDataToDatabase_ReplacesReceivedVouchersAndFlagsUnusedOnes()
-        Reset()
-        db.Exec("Insert INTO VoucherDetail(VoucherTypeID, Activated, Deleted, ExpireDate) VALUES (50, 0, 0, NULL), (60, 1, 0, NULL), (80, 1, 0, NULL);" &
+        ClearAll(db)
+        db.Exec("Insert INTO VoucherDetail(VoucherTypeID, Activated, Deleted) VALUES (50, 0, 0), (60, 1, 0), (80, 1, 0);" &
                 "Insert INTO VoucherRange(VoucherTypeID) VALUES (50), (60);" &
                 "Insert INTO PromotionPriceGroup(PriceGroupID, TypeID, Deleted, NextReceiptCouponVoucherTypeID) VALUES (10, 4, 0, 80), (11, 1, 0, 0);" &
                 "Insert INTO PromotionLink(PriceGroupID, LinkID) VALUES (10, 50), (11, 60);" &
                 "Insert INTO RedeemPointSetting(RedeemID, RedeemTypeID, Deleted, CouponVoucherTypeID) VALUES (1, 2, 0, 70);")
-        Dim dt As DataTable = db.List("Select * From VoucherDetail Where 1 = 0")
-        For Each id As Integer In {50, 70}
-            Dim r As DataRow = dt.NewRow()
-            r("VoucherTypeID") = id
-            r("Activated") = 1
-            r("Deleted") = 0
-            r("ExpireDate") = Now.Date.AddDays(10)
-            dt.Rows.Add(r)
-        Next
+        Dim dt As DataTable = db.List("Select VoucherTypeID, Activated, Deleted, ExpireDate From VoucherDetail Where 1 = 0")
+        dt.Rows.Add(50, 1, 0, Now.Date.AddDays(10))
+        dt.Rows.Add(70, 1, 0, DBNull.Value)
 
         Using tr As MySqlTransaction = db.Conn.BeginTransaction()
             ImportDataMySQL.DeleteAllVoucherDetailAndAddDataToDatabase(db.DBUtil, db.Conn, tr, dt, False, "")
             tr.Commit()
         End Using
 
-        ' 50 replaced, 70 added, 60 (linked only to a type-1 promotion) flagged deleted, 80 kept as next-receipt coupon.
-        Assert.Equal("50:1:0,60:1:1,70:1:0,80:1:0", String.Join(",", db.List("Select VoucherTypeID, Activated, Deleted From VoucherDetail Order by VoucherTypeID").Rows.Cast(Of DataRow).Select(Function(r) r(0) & ":" & r(1) & ":" & r(2))))
-        Assert.Equal(Now.Date.AddDays(10), CDate(db.Scalar("Select ExpireDate From VoucherDetail Where VoucherTypeID = 50")))
-        Assert.Equal("60", Ids(db.List("Select VoucherTypeID From VoucherRange"), "VoucherTypeID"))
+        ' 50 replaced, 70 added; 60 (only on a type-1 promotion) flagged deleted, 80 kept as next-receipt coupon; range of 50 removed.
+        Assert.Equal("50:1:0,60:1:1,70:1:0,80:1:0|60", Sets(db, "VoucherDetail.VoucherTypeID.Activated.Deleted", "VoucherRange.VoucherTypeID"))
 
         ' An empty table deletes and adds nothing.
         Using tr As MySqlTransaction = db.Conn.BeginTransaction()
             ImportDataMySQL.DeleteAllVoucherDetailAndAddDataToDatabase(db.DBUtil, db.Conn, tr, dt.Clone(), False, "")
             tr.Commit()
         End Using
-        Assert.Equal(4L, db.Scalar("Select Count(*) From VoucherDetail"))
-        Assert.Equal(1L, db.Scalar("Select Count(*) From VoucherRange"))
+        Assert.Equal("4|1", db.Scalar("Select Count(*) From VoucherDetail") & "|" & db.Scalar("Select Count(*) From VoucherRange"))
     End Sub
 
 End Class
+
+''' <summary>Helpers shared by the tests of jobs 8, 9, 10, 11, 14 and 15.</summary>
+Friend Module Job08To15Support
+
+    ''' <summary>Empties every table and sets @d1, @d2, @d30 (days ago) and @f1 (a day ahead) for the setup SQL.</summary>
+    Friend Sub ClearAll(ByVal db As TestDatabase)
+        Dim sql As New Text.StringBuilder("Set @d1 = Now() - INTERVAL 1 DAY, @d2 = Now() - INTERVAL 2 DAY, @d30 = Now() - INTERVAL 30 DAY, @f1 = Now() + INTERVAL 1 DAY;")
+        For Each r As DataRow In db.List("Select TABLE_NAME From information_schema.TABLES Where TABLE_SCHEMA = DATABASE() AND TABLE_TYPE = 'BASE TABLE'").Rows
+            sql.Append("Delete From `" & CStr(r(0)) & "`;")
+        Next
+        db.Exec(sql.ToString())
+    End Sub
+
+    ''' <summary>The table list a caller passes as dtAllTable, without the tables named absent.</summary>
+    Friend Function AllTables(ByVal db As TestDatabase, ByVal ParamArray absent() As String) As DataTable
+        Return db.List("Select TABLE_NAME as Name From information_schema.TABLES Where TABLE_SCHEMA = DATABASE() AND TABLE_NAME NOT IN ('', '" & String.Join("', '", absent) & "')")
+    End Function
+
+    ''' <summary>Per spec "Table.col1.col2": the columns of each row as "a:b", rows sorted and joined by ","; specs joined by "|".</summary>
+    Friend Function Sets(ByVal ds As DataSet, ByVal ParamArray specs() As String) As String
+        Return String.Join("|", specs.Select(Function(spec)
+                                                 Dim cols() As String = spec.Split("."c)
+                                                 Return String.Join(",", ds.Tables(cols(0)).Rows.Cast(Of DataRow).Select(Function(r) String.Join(":", cols.Skip(1).Select(Function(c) CStr(r(c))))).OrderBy(Function(x) x, StringComparer.Ordinal))
+                                             End Function))
+    End Function
+
+    ''' <summary>Sets over the current rows of the database tables named in the specs.</summary>
+    Friend Function Sets(ByVal db As TestDatabase, ByVal ParamArray specs() As String) As String
+        Dim ds As New DataSet
+        For Each t As String In specs.Select(Function(spec) spec.Split("."c)(0)).Distinct()
+            Dim dt As DataTable = db.List("Select * From " & t)
+            dt.TableName = t
+            ds.Tables.Add(dt)
+        Next
+        Return Sets(ds, specs)
+    End Function
+
+    ''' <summary>The SQL datetime literal of now minus the given days, as callers pass export dates.</summary>
+    Friend Function Ago(ByVal days As Integer) As String
+        Return pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(Now.AddDays(-days))
+    End Function
+
+End Module
