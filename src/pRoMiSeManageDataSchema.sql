@@ -1352,8 +1352,6 @@ CREATE TABLE IF NOT EXISTS `PrepaidCardHistory` (
   `InsertProductLevelID` INT NULL,
   `PayTypeID` INT NULL,
   `ProductLevelID` INT NULL,
-  `ShopCode` VARCHAR(255) NULL,
-  `ShopName` VARCHAR(255) NULL,
   `PrepaidDate` DATETIME NULL,
   PRIMARY KEY (`HistoryComputerID`, `HistoryID`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
@@ -1487,8 +1485,8 @@ CREATE TABLE IF NOT EXISTS `ProductLevel` (
   `ProductLevelCode` VARCHAR(255) NULL,
   `ProductLevelName` VARCHAR(255) NULL,
   `SessionDate` DATE NULL,
-  `SynchronizeMemberGroup` INT NULL,
-  `SynchronizeStaffRole` INT NULL,
+  `SynchronizeMemberGroup` VARCHAR(255) NULL,
+  `SynchronizeStaffRole` VARCHAR(255) NULL,
   `HasCheckerSystem` TINYINT NOT NULL DEFAULT '0',
   PRIMARY KEY (`ProductLevelID`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
@@ -1842,9 +1840,7 @@ CREATE TABLE IF NOT EXISTS `RewardPointHistory` (
   `MemberID` INT NULL,
   `PointDate` DATE NULL,
   `PointType` INT NULL,
-  `ShopCode` VARCHAR(255) NULL,
   `ShopID` INT NULL,
-  `ShopName` VARCHAR(255) NULL,
   `TotalPoint` DECIMAL(18,4) NULL,
   `TransactionID` INT NULL,
   PRIMARY KEY (`HistoryComputerID`, `HistoryID`)
