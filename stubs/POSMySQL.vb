@@ -49,7 +49,7 @@ Namespace POSMySQL.POSControl
             Return conn
         End Function
 
-        Private Shared Function EnvironmentValue(ByVal name As String, ByVal defaultValue As String) As String
+        Friend Shared Function EnvironmentValue(ByVal name As String, ByVal defaultValue As String) As String
             Dim value As String = Environment.GetEnvironmentVariable(name)
             If String.IsNullOrEmpty(value) Then
                 Return defaultValue

@@ -21,8 +21,8 @@ Namespace pRoMiSeMySQLBackupAndRestore
                                         ByVal includeData As Boolean)
             Dim args As New StringBuilder
             args.Append("--host=" & Quote(ipAddress))
-            args.Append(" --port=" & EnvironmentValue("POS_DB_PORT", "3306"))
-            args.Append(" --user=" & Quote(EnvironmentValue("POS_DB_USER", "pos")))
+            args.Append(" --port=" & POSMySQL.POSControl.CDBUtil.EnvironmentValue("POS_DB_PORT", "3306"))
+            args.Append(" --user=" & Quote(POSMySQL.POSControl.CDBUtil.EnvironmentValue("POS_DB_USER", "pos")))
             args.Append(" --default-character-set=utf8mb4")
             If Not addDropTable Then
                 args.Append(" --skip-add-drop-table")
@@ -50,7 +50,7 @@ Namespace pRoMiSeMySQLBackupAndRestore
             info.CreateNoWindow = True
             info.RedirectStandardError = True
             ' The password goes through the environment, not the command line.
-            info.EnvironmentVariables("MYSQL_PWD") = EnvironmentValue("POS_DB_PASSWORD", "pos")
+            info.EnvironmentVariables("MYSQL_PWD") = POSMySQL.POSControl.CDBUtil.EnvironmentValue("POS_DB_PASSWORD", "pos")
             If Not String.IsNullOrEmpty(workingFolder) AndAlso Directory.Exists(workingFolder) Then
                 info.WorkingDirectory = workingFolder
             End If
@@ -82,14 +82,6 @@ Namespace pRoMiSeMySQLBackupAndRestore
 
         Private Shared Function Quote(ByVal text As String) As String
             Return """" & text.Replace("""", "\""") & """"
-        End Function
-
-        Private Shared Function EnvironmentValue(ByVal name As String, ByVal defaultValue As String) As String
-            Dim value As String = Environment.GetEnvironmentVariable(name)
-            If String.IsNullOrEmpty(value) Then
-                Return defaultValue
-            End If
-            Return value
         End Function
 
     End Class
