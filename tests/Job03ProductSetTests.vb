@@ -38,10 +38,6 @@ Public Class Job03Tests
                 "Insert INTO KDS_ProductSetting(ProductLevelID, ProductID) VALUES (1, 1000)")
     End Sub
 
-    Private Shared Function IDs(ByVal dt As DataTable, ByVal column As String) As String
-        Return String.Join(",", From r As DataRow In dt.Rows Select CStr(r(column)))
-    End Function
-
     Private Function Export(ByVal shopID As Integer, ByVal fromDate As String, ByVal toDate As String, ByVal selected As String) As DataSet
         Return ExportDataMySQL.ExportProductSetToBranch(db.DBUtil, db.Conn, New DataSet, shopID, fromDate, toDate, selected, ExportDataMySQL.ListAllTableName(db.DBUtil, db.Conn), ManageDataTypeMode.NormalMode)
     End Function
@@ -57,7 +53,7 @@ Public Class Job03Tests
                                      "ProductPriceOverWrite.ProductLevelID=2", "PComponentGroup.ProductID=1000", "ProductComponent.MaterialID=7", "MenuGroup.ProductLevelID=2",
                                      "MenuDept.MenuDeptID=100", "MenuItem.MenuItemID=1", "MenuComment.ProductLevelID=2", "KDS_ProductSetting.ProductLevelID=2"}
             Dim part As String() = check.Split("."c, "="c)
-            Assert.Equal(check, part(0) & "." & part(1) & "=" & IDs(ds.Tables(part(0)), part(1)))
+            Assert.Equal(check, part(0) & "." & part(1) & "=" & Keys(ds.Tables(part(0)), part(1)))
         Next
         Assert.True(ds.Tables.Contains("ShopExtData"))
         Assert.False(ds.Tables.Contains("ProductEVoucherSetting"))
@@ -70,12 +66,12 @@ Public Class Job03Tests
         db.Exec("Insert INTO TransferDataLog(LogID, GroupType, DataType, FromShopID, DestinationShopID, ResultCode, IsFromLastUpdate, LogDateTime) " &
                 "VALUES (1, 1, 1, 1, 3, 2, 1, DATE_SUB(NOW(), INTERVAL 10 DAY))")
         Dim ds As DataSet = Export(3, "", "", "")
-        Assert.Equal("1200", IDs(ds.Tables("Products"), "ProductID"))
-        Assert.Equal("4", IDs(ds.Tables("ProductPrice"), "ProductPriceID"))
+        Assert.Equal("1200", Keys(ds.Tables("Products"), "ProductID"))
+        Assert.Equal("4", Keys(ds.Tables("ProductPrice"), "ProductPriceID"))
         Assert.False(ds.Tables.Contains("KDS_ProductSetting"))   ' no checker system
 
         ' Selected products: exported whatever their date, and stamped as updated now.
-        Assert.Equal("1201", IDs(Export(3, "", "", "1201").Tables("Products"), "ProductID"))
+        Assert.Equal("1201", Keys(Export(3, "", "", "1201").Tables("Products"), "ProductID"))
         Assert.True(CDate(db.Scalar("Select UpdateDate From Products Where ProductID = 1201")) > Now.AddMinutes(-5))
 
         ' Prices from price groups when program property 14 says so.
@@ -85,7 +81,7 @@ Public Class Job03Tests
                 "Insert INTO ProductPriceGroupDate(PriceGroupDateID, PriceGroupID, Deleted, FromDate) VALUES (1, 1, 0, '2024-01-01'), (2, 2, 0, '2024-01-01'); " &
                 "Insert INTO ProductPriceGroupData(PriceGroupDateID, PriceGroupID, ProductID) VALUES (1, 1, 1200), (2, 2, 1200)")
         ds = Export(3, "'2024-01-01'", "", "")
-        Assert.Equal("1:1200", IDs(ds.Tables("ProductPrice"), "PriceGroupID") & ":" & IDs(ds.Tables("ProductPrice"), "ProductID"))
+        Assert.Equal("1:1200", Keys(ds.Tables("ProductPrice"), "PriceGroupID") & ":" & Keys(ds.Tables("ProductPrice"), "ProductID"))
         Assert.Equal(#1/1/2024#, CDate(ds.Tables("ProductPrice").Rows(0)("FromDate")))
         Assert.False(ds.Tables.Contains("ProductPriceOverWrite"))
     End Sub
@@ -97,7 +93,7 @@ Public Class Job03Tests
         Dim ds As DataSet = ExportDataMySQL.ExportProductSetToHQ(db.DBUtil, db.Conn, New DataSet, 2, "'2024-01-01'", "'2024-12-31'", ManageDataTypeMode.NormalMode)
         Dim got As New List(Of String)
         For Each t As String In names
-            got.Add(IDs(ds.Tables(t), ds.Tables(t).Columns(0).ColumnName))
+            got.Add(Keys(ds.Tables(t), ds.Tables(t).Columns(0).ColumnName))
         Next
         Assert.Equal("20|200|2000|3|2000|2000", String.Join("|", got))
 

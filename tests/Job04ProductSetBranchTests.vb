@@ -19,14 +19,6 @@ Public Class Job04Tests
         Return dt
     End Function
 
-    Private Shared Function Ids(ByVal dt As DataTable, ByVal column As String) As String
-        Dim parts As New List(Of String)
-        For Each r As DataRow In dt.Rows
-            parts.Add(CStr(r(column)))
-        Next
-        Return String.Join(",", parts)
-    End Function
-
     <Fact>
     Public Sub RemoveNotUpdateProduct_DropsOverWriteRowsOfProductsNotImported()
         Dim ds As New DataSet
@@ -40,9 +32,9 @@ Public Class Job04Tests
             tr.Commit()
         End Using
 
-        Assert.Equal("1,3", Ids(ds.Tables("ProductShopOverWrite"), "ProductID"))
+        Assert.Equal("1,3", Keys(ds.Tables("ProductShopOverWrite"), "ProductID"))
         Assert.Equal(0, ds.Tables("productpriceoverwrite").Rows.Count)
-        Assert.Equal("2,4", Ids(ds.Tables("ProductComponent"), "ProductID"))   ' not an over-write table
+        Assert.Equal("2,4", Keys(ds.Tables("ProductComponent"), "ProductID"))   ' not an over-write table
     End Sub
 
     <Fact>
@@ -59,7 +51,7 @@ Public Class Job04Tests
             Assert.Equal("0", ImportDataMySQL.SetIsOutOfStockForProductOverWrite(db.DBUtil, db.Conn, tr, overWrite.Clone(), False, ""))
             tr.Commit()
         End Using
-        Assert.Equal("1,0,1", Ids(overWrite, "IsOutOfStock"))   ' product 9 is not at the branch and keeps its value
+        Assert.Equal("1,0,1", Keys(overWrite, "IsOutOfStock"))   ' product 9 is not at the branch and keeps its value
     End Sub
 
     <Fact>

@@ -20,18 +20,13 @@ Public Class Job05Tests
                 "Insert INTO TSC_Terminal(ComputerID) VALUES (21), (22), (31); Insert INTO ReceiptHeaderFooter(ProductLevelID) VALUES (2), (3)")
     End Sub
 
-    Private Function IDs(ByVal sqlOrTable As Object, ByVal column As String) As String
-        Dim dt As DataTable = If(TypeOf sqlOrTable Is DataTable, CType(sqlOrTable, DataTable), db.List(CStr(sqlOrTable)))
-        Return String.Join(",", From r As DataRow In dt.Rows Select CStr(r(column)))
-    End Function
-
     <Fact>
     Public Sub ComputerSetAndPropertiesOfTheShop()
         SetUpComputers()
         Dim ds As DataSet = ExportDataMySQL.ExportComputerSet(db.DBUtil, db.Conn, New DataSet, 2, True)
-        Assert.Equal("21,22|21,22|21|21,22|2", IDs(ds.Tables("ComputerAccess"), "ComputerID") & "|" & IDs(ds.Tables("ComputerName"), "ComputerID") & "|" &
-                     IDs(ds.Tables("CheckerAccessPrinter"), "ComputerID") & "|" & IDs(ds.Tables("TSC_Terminal"), "ComputerID") & "|" &
-                     IDs(ds.Tables("ReceiptHeaderFooter"), "ProductLevelID"))
+        Assert.Equal("21,22|21,22|21|21,22|2", Keys(ds.Tables("ComputerAccess"), "ComputerID") & "|" & Keys(ds.Tables("ComputerName"), "ComputerID") & "|" &
+                     Keys(ds.Tables("CheckerAccessPrinter"), "ComputerID") & "|" & Keys(ds.Tables("TSC_Terminal"), "ComputerID") & "|" &
+                     Keys(ds.Tables("ReceiptHeaderFooter"), "ProductLevelID"))
         Assert.False(ExportDataMySQL.ExportComputerSet(db.DBUtil, db.Conn, New DataSet, 2, False).Tables.Contains("TSC_Terminal"))
         ds = ExportDataMySQL.ExportComputerSet(db.DBUtil, db.Conn, New DataSet, 9, True)   ' a shop without computers
         For Each t As DataTable In ds.Tables
@@ -48,7 +43,7 @@ Public Class Job05Tests
         Next
         Dim got As New List(Of String)
         For Each level As String In {"PropertyLevel", "ShopLevel", "ComputerLevel"}
-            got.Add(IDs(ds.Tables("ProgramProperty" & level), "PropertyID") & ":" & IDs(ds.Tables("ProgramPropertyValue" & level), "KeyID"))
+            got.Add(Keys(ds.Tables("ProgramProperty" & level), "PropertyID") & ":" & Keys(ds.Tables("ProgramPropertyValue" & level), "KeyID"))
         Next
         Assert.Equal("100:0|200:2|300:21", String.Join("|", got))
     End Sub
@@ -69,14 +64,14 @@ Public Class Job05Tests
                   End Sub
 
         run(2, dtIn)   ' no TSC_Terminal table in the set: the terminals stay
-        Assert.Equal("31|31|31|3|21,22,31", IDs("Select ComputerID From ComputerAccess", "ComputerID") & "|" & IDs("Select ComputerID From ComputerName", "ComputerID") & "|" &
-                     IDs("Select ComputerID From CheckerAccessPrinter", "ComputerID") & "|" & IDs("Select ProductLevelID From ReceiptHeaderFooter", "ProductLevelID") & "|" &
-                     IDs("Select ComputerID From TSC_Terminal Order by ComputerID", "ComputerID"))
+        Assert.Equal("31|31|31|3|21,22,31", db.KeysOf("Select ComputerID From ComputerAccess", "ComputerID") & "|" & db.KeysOf("Select ComputerID From ComputerName", "ComputerID") & "|" &
+                     db.KeysOf("Select ComputerID From CheckerAccessPrinter", "ComputerID") & "|" & db.KeysOf("Select ProductLevelID From ReceiptHeaderFooter", "ProductLevelID") & "|" &
+                     db.KeysOf("Select ComputerID From TSC_Terminal Order by ComputerID", "ComputerID"))
         ds.Tables.Add(New DataTable("TSC_Terminal"))
         run(2, dtIn)
-        Assert.Equal("31", IDs("Select ComputerID From TSC_Terminal", "ComputerID"))
+        Assert.Equal("31", db.KeysOf("Select ComputerID From TSC_Terminal", "ComputerID"))
         run(9, dtIn.Clone())   ' a shop with no computers here or in the set: nothing else is touched
-        Assert.Equal("21,22,23,31", IDs("Select ComputerID From ComputerName Order by ComputerID", "ComputerID"))
+        Assert.Equal("21,22,23,31", db.KeysOf("Select ComputerID From ComputerName Order by ComputerID", "ComputerID"))
         Assert.Equal(3, CInt(db.Scalar("Select Count(*) From ComputerAccess")))
     End Sub
 
@@ -91,10 +86,10 @@ Public Class Job05Tests
         ImportDataMySQL.AddOrUpdatePrintersInDatabase(db.DBUtil, db.Conn, tr, dtIn, False, "")
         tr.Commit()
         Dim dt As DataTable = db.List("Select * From Printers Order by PrinterID")
-        Assert.Equal("1,3", IDs(dt, "PrinterID"))
-        Assert.Equal("LocalDev,HQDev3", IDs(dt, "PrinterDeviceName"))
-        Assert.Equal("Local98,HQ98", IDs(dt, "PrinterDeviceNameFor98"))
-        Assert.Equal("1,1", IDs(dt, "PrinterStatus"))
+        Assert.Equal("1,3", Keys(dt, "PrinterID"))
+        Assert.Equal("LocalDev,HQDev3", Keys(dt, "PrinterDeviceName"))
+        Assert.Equal("Local98,HQ98", Keys(dt, "PrinterDeviceNameFor98"))
+        Assert.Equal("1,1", Keys(dt, "PrinterStatus"))
     End Sub
 
     <Fact>
@@ -111,8 +106,8 @@ Public Class Job05Tests
         ImportDataMySQL.SetProgramPropertyValueThatCanChangeAtBranch(db.DBUtil, db.Conn, tr, dtIn)
         tr.Commit()
         ' 11 cannot change at the branch, key 3 has no local value; a NULL local text gives "", a NULL local date 1/1/0001.
-        Assert.Equal("5,9,9,7", IDs(dtIn, "PropertyValue"))
-        Assert.Equal("local,hq,hq,", IDs(dtIn, "PropertyTextValue"))
+        Assert.Equal("5,9,9,7", Keys(dtIn, "PropertyValue"))
+        Assert.Equal("local,hq,hq,", Keys(dtIn, "PropertyTextValue"))
         Assert.Equal(New Date() {Date.MinValue, #6/6/2024#, #6/6/2024#, #5/5/2024#}, New Date() {CDate(dtIn.Rows(0)(5)), CDate(dtIn.Rows(1)(5)), CDate(dtIn.Rows(2)(5)), CDate(dtIn.Rows(3)(5))})
     End Sub
 End Class

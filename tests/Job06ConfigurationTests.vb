@@ -13,10 +13,6 @@ Public Class Job06Tests
         db = fixture
     End Sub
 
-    Private Shared Function IDs(ByVal dt As DataTable, ByVal column As String) As String
-        Return String.Join(",", From r As DataRow In dt.Rows Select CStr(r(column)))
-    End Function
-
     ' Every DataTable is named exactly (letter case too) like a table of the database, apart from the given exceptions.
     Private Shared Sub AssertOwnNames(ByVal ds As DataSet, ByVal dtAllTable As DataTable, ByVal count As Integer, ParamArray exceptions As String())
         Assert.Equal(count, ds.Tables.Count)
@@ -41,11 +37,11 @@ Public Class Job06Tests
         Dim ds As DataSet = ExportDataMySQL.ExportConfigData(db.DBUtil, db.Conn, dtAllTable, New DataSet, 2)
         AssertOwnNames(ds, dtAllTable, 40)
         Assert.False(ds.Tables.Contains("EDC_TypeName") OrElse ds.Tables.Contains("EDC_MappingBankDetail"))
-        Assert.Equal("1,2", IDs(ds.Tables("Printers"), "PrinterID"))
-        Assert.Equal("2|2|2|", IDs(ds.Tables("DepositShopBank"), "ShopID") & "|" & IDs(ds.Tables("IDRange"), "ProductLevelID") & "|" &
-                     IDs(ds.Tables("QRSurvey_ShopLink"), "ProductLevelID") & "|" & IDs(ds.Tables("QueueTransactionConfigSetting"), "ProductLevelID"))
+        Assert.Equal("1,2", Keys(ds.Tables("Printers"), "PrinterID"))
+        Assert.Equal("2|2|2|", Keys(ds.Tables("DepositShopBank"), "ShopID") & "|" & Keys(ds.Tables("IDRange"), "ProductLevelID") & "|" &
+                     Keys(ds.Tables("QRSurvey_ShopLink"), "ProductLevelID") & "|" & Keys(ds.Tables("QueueTransactionConfigSetting"), "ProductLevelID"))
         ' The master shop's print products, given to the shop.
-        Assert.Equal("2,2", IDs(ds.Tables("DeliveryTransactionConfigSetting_PrintProduct"), "ProductLevelID"))
+        Assert.Equal("2,2", Keys(ds.Tables("DeliveryTransactionConfigSetting_PrintProduct"), "ProductLevelID"))
     End Sub
 
     <Fact>
@@ -65,12 +61,12 @@ Public Class Job06Tests
         ds = ExportDataMySQL.ExportUserDefineStructureData(db.DBUtil, db.Conn, ds, 2)
         ds = ExportDataMySQL.ExportTransferDataTypeSetting(db.DBUtil, db.Conn, ds)
         AssertOwnNames(ds, dtAllTable, 6 + 18 + 1 + 6 + 5, "PayTypeInComputer")
-        Assert.Equal("1,2", IDs(ds.Tables("PayType"), "PayTypeID"))
-        Assert.Equal("21,22", IDs(ds.Tables("PayTypeInComputer"), "ComputerID"))   ' ComputerName rows of the shop's computers
-        Assert.Equal("2|21|22", IDs(ds.Tables("BuzzeBee_ShopSetting"), "ProductLevelID") & "|" & IDs(ds.Tables("BuzzeBee_ComputerSetting"), "ComputerID") & "|" &
-                     IDs(ds.Tables("ValueDesign_ComputerSetting"), "ComputerID"))
+        Assert.Equal("1,2", Keys(ds.Tables("PayType"), "PayTypeID"))
+        Assert.Equal("21,22", Keys(ds.Tables("PayTypeInComputer"), "ComputerID"))   ' ComputerName rows of the shop's computers
+        Assert.Equal("2|21|22", Keys(ds.Tables("BuzzeBee_ShopSetting"), "ProductLevelID") & "|" & Keys(ds.Tables("BuzzeBee_ComputerSetting"), "ComputerID") & "|" &
+                     Keys(ds.Tables("ValueDesign_ComputerSetting"), "ComputerID"))
         Assert.Equal(1, ds.Tables("DiscountButton").Rows.Count)
-        Assert.Equal("1,2,11", IDs(ds.Tables("TransferDataType"), "DataTypeID"))
+        Assert.Equal("1,2,11", Keys(ds.Tables("TransferDataType"), "DataTypeID"))
 
         ds = ExportDataMySQL.ExportPayTypeData(db.DBUtil, db.Conn, New DataSet, 9, dtAllTable)   ' a shop without computers
         Assert.Equal(0, ds.Tables("PayTypeInComputer").Rows.Count + ds.Tables("BuzzeBee_ComputerSetting").Rows.Count)

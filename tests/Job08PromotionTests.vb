@@ -9,7 +9,7 @@ Public Class Job08Tests
     End Sub
 
     Private Sub AddPromotions()
-        ClearAll(db)
+        db.ClearAll()
         db.Exec("Insert INTO ProductLevel(ProductLevelID, MasterShopLink) VALUES (1, 0), (2, 0);" &
                 "Insert INTO ProductGroup(ProductGroupID, ProductLevelID) VALUES (10, 1), (20, 2);" &
                 "Insert INTO ProductDept(ProductDeptID, ProductGroupID) VALUES (100, 10), (200, 20);" &
@@ -30,7 +30,7 @@ Public Class Job08Tests
     Public Sub ExportPromotionSet_ExportsTheShopsPromotionsWithProductsAndVouchers()
         AddPromotions()
 
-        Dim ds As DataSet = ExportDataMySQL.ExportPromotionSet(db.DBUtil, db.Conn, New DataSet, Ago(5), "", 1, 2, AllTables(db), ManageDataTypeMode.NormalMode)
+        Dim ds As DataSet = ExportDataMySQL.ExportPromotionSet(db.DBUtil, db.Conn, New DataSet, Ago(5), "", 1, 2, db.AllTables(), ManageDataTypeMode.NormalMode)
 
         ' 12 is not linked to shop 2, 13 is type 7, 14 expired before the range; 15 has only another shop's product but is a sub level of 10.
         Assert.Equal("10,11,15", Sets(ds, "PromotionPriceGroup.PriceGroupID"))
@@ -42,14 +42,14 @@ Public Class Job08Tests
         Assert.Equal(0L, db.Scalar("Select Count(*) From information_schema.TABLES Where TABLE_SCHEMA = DATABASE() AND TABLE_NAME IN ('ProductInShop', 'PromotionProductInShop', 'ExportVoucherDetail')"))
 
         ' No transfer logged: ten years back (14 too); absent optional tables are not exported.
-        ds = ExportDataMySQL.ExportPromotionSet(db.DBUtil, db.Conn, New DataSet, "", "", 1, 2, AllTables(db, "ReceiptPromotionHeaderFooter"), ManageDataTypeMode.NormalMode)
+        ds = ExportDataMySQL.ExportPromotionSet(db.DBUtil, db.Conn, New DataSet, "", "", 1, 2, db.AllTables("ReceiptPromotionHeaderFooter"), ManageDataTypeMode.NormalMode)
         Assert.Equal("10,11,14,15", Sets(ds, "PromotionPriceGroup.PriceGroupID"))
         Assert.False(ds.Tables.Contains("ReceiptPromotionHeaderFooter"))
     End Sub
 
     <Fact>
     Public Sub ExportCouponSetFromHQ_ExportsVouchersNotExpiredOrDeleted()
-        ClearAll(db)
+        db.ClearAll()
         db.Exec("Insert INTO VoucherDetail(VoucherTypeID, Deleted, ExpireDate) VALUES (50, 0, NULL), (51, 0, @d1), (52, 1, NULL), (53, 0, @f1);" &
                 "Insert INTO VoucherRange(VoucherTypeID) VALUES (50), (51), (53);" &
                 "Insert INTO Vouchers(VoucherTypeID, VoucherID, ComputerID) VALUES (53, 1, 1), (50, 2, 1), (51, 1, 1);")
@@ -60,7 +60,7 @@ Public Class Job08Tests
 
     <Fact>
     Public Sub ExportProductPackageSet_ExportsPackagesChangedInTheRangeWithHistory()
-        ClearAll(db)
+        db.ClearAll()
         db.Exec("Insert INTO PackageDetail(ProductLevelID, PackageID, UpdateDate) VALUES (2, 'P1', @d1), (2, 'P2', @d30), (3, 'P1', Now());" &
                 "Insert INTO PackageHistory(ProductLevelID, PackageID) VALUES (2, 'P1'), (2, 'P2'), (3, 'P1');" &
                 "Insert INTO PackageFreeProductHistory(ProductLevelID, PackageID) VALUES (2, 'P1'), (2, 'P2');")
@@ -72,7 +72,7 @@ Public Class Job08Tests
 
     <Fact>
     Public Sub DeleteAllPromotionDataInDatabase_RemovesTheShopsRowsAndFlagsPromotionsWithoutProducts()
-        ClearAll(db)
+        db.ClearAll()
         db.Exec("Insert INTO PromotionPriceGroup(PriceGroupID, Deleted) VALUES (10, 0), (20, 0), (30, 0), (40, 0);" &
                 "Insert INTO PromotionDiscount(PriceGroupID, ProductID) VALUES (10, 101), (20, 201);" &
                 "Insert INTO PromotionProducts(PriceGroupID, ProductID) VALUES (10, 101), (40, 401);" &
@@ -94,11 +94,11 @@ Public Class Job08Tests
             tr.Commit()
         End Using
 
-        Assert.Equal("201|401|40|12:3,20:2", Sets(db, "PromotionDiscount.ProductID", "PromotionProducts.ProductID", "PromotionLevels.PriceGroupID", "PromotionShopLink.PriceGroupID.ShopID"))
+        Assert.Equal("201|401|40|12:3,20:2", db.Sets("PromotionDiscount.ProductID", "PromotionProducts.ProductID", "PromotionLevels.PriceGroupID", "PromotionShopLink.PriceGroupID.ShopID"))
         ' Header/footer rows go as that table was received; the pay-type lock was not, so it stays.
-        Assert.Equal("20|10", Sets(db, "ReceiptPromotionHeaderFooter.PriceGroupID", "PromotionLockPayType.PriceGroupID"))
+        Assert.Equal("20|10", db.Sets("ReceiptPromotionHeaderFooter.PriceGroupID", "PromotionLockPayType.PriceGroupID"))
         ' 10 is gone; those with products (20, 40) or a sub level of them (30) stay active.
-        Assert.Equal("20:0,30:0,40:0", Sets(db, "PromotionPriceGroup.PriceGroupID.Deleted"))
+        Assert.Equal("20:0,30:0,40:0", db.Sets("PromotionPriceGroup.PriceGroupID.Deleted"))
 
         ' An empty delete table deletes nothing; promotions left without products are flagged.
         db.Exec("Delete From PromotionProducts")
@@ -106,12 +106,12 @@ Public Class Job08Tests
             ImportDataMySQL.DeleteAllPromotionDataInDatabase(db.DBUtil, db.Conn, tr, del, New DataSet, 2)
             tr.Commit()
         End Using
-        Assert.Equal("12:3,20:2|20:0,30:1,40:1", Sets(db, "PromotionShopLink.PriceGroupID.ShopID", "PromotionPriceGroup.PriceGroupID.Deleted"))
+        Assert.Equal("12:3,20:2|20:0,30:1,40:1", db.Sets("PromotionShopLink.PriceGroupID.ShopID", "PromotionPriceGroup.PriceGroupID.Deleted"))
     End Sub
 
     <Fact>
     Public Sub DeleteAllVoucherDetailAndAddDataToDatabase_ReplacesReceivedVouchersAndFlagsUnusedOnes()
-        ClearAll(db)
+        db.ClearAll()
         db.Exec("Insert INTO VoucherDetail(VoucherTypeID, Activated, Deleted) VALUES (50, 0, 0), (60, 1, 0), (80, 1, 0);" &
                 "Insert INTO VoucherRange(VoucherTypeID) VALUES (50), (60);" &
                 "Insert INTO PromotionPriceGroup(PriceGroupID, TypeID, Deleted, NextReceiptCouponVoucherTypeID) VALUES (10, 4, 0, 80), (11, 1, 0, 0);" &
@@ -127,7 +127,7 @@ Public Class Job08Tests
         End Using
 
         ' 50 replaced, 70 added; 60 (only on a type-1 promotion) flagged deleted, 80 kept as next-receipt coupon; range of 50 removed.
-        Assert.Equal("50:1:0,60:1:1,70:1:0,80:1:0|60", Sets(db, "VoucherDetail.VoucherTypeID.Activated.Deleted", "VoucherRange.VoucherTypeID"))
+        Assert.Equal("50:1:0,60:1:1,70:1:0,80:1:0|60", db.Sets("VoucherDetail.VoucherTypeID.Activated.Deleted", "VoucherRange.VoucherTypeID"))
 
         ' An empty table deletes and adds nothing.
         Using tr As MySqlTransaction = db.Conn.BeginTransaction()
@@ -138,46 +138,3 @@ Public Class Job08Tests
     End Sub
 
 End Class
-
-''' <summary>Helpers shared by the tests of jobs 8, 9, 10, 11, 14 and 15.</summary>
-Friend Module Job08To15Support
-
-    ''' <summary>Empties every table and sets @d1, @d2, @d30 (days ago) and @f1 (a day ahead) for the setup SQL.</summary>
-    Friend Sub ClearAll(ByVal db As TestDatabase)
-        Dim sql As New Text.StringBuilder("Set @d1 = Now() - INTERVAL 1 DAY, @d2 = Now() - INTERVAL 2 DAY, @d30 = Now() - INTERVAL 30 DAY, @f1 = Now() + INTERVAL 1 DAY;")
-        For Each r As DataRow In db.List("Select TABLE_NAME From information_schema.TABLES Where TABLE_SCHEMA = DATABASE() AND TABLE_TYPE = 'BASE TABLE'").Rows
-            sql.Append("Delete From `" & CStr(r(0)) & "`;")
-        Next
-        db.Exec(sql.ToString())
-    End Sub
-
-    ''' <summary>The table list a caller passes as dtAllTable, without the tables named absent.</summary>
-    Friend Function AllTables(ByVal db As TestDatabase, ByVal ParamArray absent() As String) As DataTable
-        Return db.List("Select TABLE_NAME as Name From information_schema.TABLES Where TABLE_SCHEMA = DATABASE() AND TABLE_NAME NOT IN ('', '" & String.Join("', '", absent) & "')")
-    End Function
-
-    ''' <summary>Per spec "Table.col1.col2": the columns of each row as "a:b", rows sorted and joined by ","; specs joined by "|".</summary>
-    Friend Function Sets(ByVal ds As DataSet, ByVal ParamArray specs() As String) As String
-        Return String.Join("|", specs.Select(Function(spec)
-                                                 Dim cols() As String = spec.Split("."c)
-                                                 Return String.Join(",", ds.Tables(cols(0)).Rows.Cast(Of DataRow).Select(Function(r) String.Join(":", cols.Skip(1).Select(Function(c) CStr(r(c))))).OrderBy(Function(x) x, StringComparer.Ordinal))
-                                             End Function))
-    End Function
-
-    ''' <summary>Sets over the current rows of the database tables named in the specs.</summary>
-    Friend Function Sets(ByVal db As TestDatabase, ByVal ParamArray specs() As String) As String
-        Dim ds As New DataSet
-        For Each t As String In specs.Select(Function(spec) spec.Split("."c)(0)).Distinct()
-            Dim dt As DataTable = db.List("Select * From " & t)
-            dt.TableName = t
-            ds.Tables.Add(dt)
-        Next
-        Return Sets(ds, specs)
-    End Function
-
-    ''' <summary>The SQL datetime literal of now minus the given days, as callers pass export dates.</summary>
-    Friend Function Ago(ByVal days As Integer) As String
-        Return pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(Now.AddDays(-days))
-    End Function
-
-End Module

@@ -9,7 +9,7 @@ Public Class Job09Tests
     End Sub
 
     Private Sub AddMembers()
-        ClearAll(db)
+        db.ClearAll()
         db.Exec("Insert INTO ProductLevel(ProductLevelID, SynchronizeMemberGroup, SynchronizeStaffRole) VALUES (1, NULL, NULL), (2, '1,2', '1,2');" &
                 "Insert INTO MemberGroup(MemberGroupID, InsertAtProductLevelID) VALUES (1, 1), (2, 1), (3, 2);" &
                 "Insert INTO MemberGroupAccess(MemberGroupID, ProductLevelID) VALUES (1, 2), (2, 2), (1, 3);" &
@@ -24,7 +24,7 @@ Public Class Job09Tests
     Public Sub ExportMemberSet_AndSaleHistory_ExportSynchronizedGroupsToTheBranchAndBranchGroupsToHQ()
         AddMembers()
 
-        Dim ds As DataSet = ExportDataMySQL.ExportMemberSet(db.DBUtil, db.Conn, New DataSet, AllTables(db), 1, 2, Ago(5), Ago(-1), True, ManageDataTypeMode.NormalMode, "", False)
+        Dim ds As DataSet = ExportDataMySQL.ExportMemberSet(db.DBUtil, db.Conn, New DataSet, db.AllTables(), 1, 2, Ago(5), Ago(-1), True, ManageDataTypeMode.NormalMode, "", False)
 
         ' Shop 2 synchronizes groups 1 and 2; members 4 and 5 changed before the range or never.
         Assert.Equal("1:2,2:2|1,2|1,2", Sets(ds, "MemberGroupAccess.MemberGroupID.ProductLevelID", "MemberGroup.MemberGroupID", "Members.MemberID"))
@@ -33,12 +33,12 @@ Public Class Job09Tests
         Assert.Equal(0L, db.Scalar("Select Count(*) From information_schema.TABLES Where TABLE_SCHEMA = DATABASE() AND TABLE_NAME = 'ExportMemberID'"))
 
         ' Branch 2 to HQ: the groups made at the branch, every changed member, no access or summary rows.
-        ds = ExportDataMySQL.ExportMemberSet(db.DBUtil, db.Conn, New DataSet, AllTables(db), 2, 1, Ago(5), Ago(-1), False, ManageDataTypeMode.NormalMode, "", False)
+        ds = ExportDataMySQL.ExportMemberSet(db.DBUtil, db.Conn, New DataSet, db.AllTables(), 2, 1, Ago(5), Ago(-1), False, ManageDataTypeMode.NormalMode, "", False)
         Assert.Equal("3|1,2,3|1|1", Sets(ds, "MemberGroup.MemberGroupID", "Members.MemberID", "iNetLoga_MemberLink.MemberID", "HistoryOfChangeMemberCode.HistoryID"))
         Assert.False(ds.Tables.Contains("MemberGroupAccess") OrElse ds.Tables.Contains("RewardPointSummary"))
 
         ' Shop 9 has no ProductLevel row: every group; no transfer logged: ten years back, members without UpdateDate too.
-        ds = ExportDataMySQL.ExportMemberSet(db.DBUtil, db.Conn, New DataSet, AllTables(db), 1, 9, "", "", True, ManageDataTypeMode.NormalMode, "", False)
+        ds = ExportDataMySQL.ExportMemberSet(db.DBUtil, db.Conn, New DataSet, db.AllTables(), 1, 9, "", "", True, ManageDataTypeMode.NormalMode, "", False)
         Assert.Equal("1,2,3|1,2,3,4,5", Sets(ds, "MemberGroup.MemberGroupID", "Members.MemberID"))
 
         ' Sale history goes for the synchronized groups to the branch, for all members to HQ.
@@ -72,7 +72,7 @@ Public Class Job09Tests
 
     <Fact>
     Public Sub ImportAtBranch_ReplacesGroupsAndRolesExceptBranchOnesAndClearsOrphans()
-        ClearAll(db)
+        db.ClearAll()
         db.Exec("Insert INTO ProductLevel(ProductLevelID) VALUES (1), (2);" &
                 "Insert INTO MemberGroup(MemberGroupID, InsertAtProductLevelID) VALUES (1, 1), (2, 1), (9, 2);" &
                 "Insert INTO Members(MemberID, MemberGroupID, Deleted) VALUES (1, 1, 0), (2, 2, 0), (3, 9, 0), (4, 3, 0);" &
@@ -95,8 +95,8 @@ Public Class Job09Tests
             tr.Commit()
         End Using
 
-        Assert.Equal("1,3,9|1,8", Sets(db, "MemberGroup.MemberGroupID", "StaffRole.StaffRoleID"))
-        Assert.Equal("1:0,2:1,3:0,4:0|1:0,2:1,3:0", Sets(db, "Members.MemberID.Deleted", "Staffs.StaffID.Deleted"))
+        Assert.Equal("1,3,9|1,8", db.Sets("MemberGroup.MemberGroupID", "StaffRole.StaffRoleID"))
+        Assert.Equal("1:0,2:1,3:0,4:0|1:0,2:1,3:0", db.Sets("Members.MemberID.Deleted", "Staffs.StaffID.Deleted"))
 
         ' With no orphans left nothing more is flagged.
         db.Exec("Update Members Set Deleted = 0; Update Staffs Set Deleted = 0; Delete From Members Where MemberID = 2; Delete From Staffs Where StaffID = 2")
@@ -104,7 +104,7 @@ Public Class Job09Tests
             Assert.Equal(0, ImportDataMySQL.ClearMemberNotInAnyMemberGroup(db.DBUtil, db.Conn, tr) + ImportDataMySQL.ClearStaffNotInAnyStaffRole(db.DBUtil, db.Conn, tr))
             tr.Commit()
         End Using
-        Assert.Equal("1:0,3:0,4:0|1:0,3:0", Sets(db, "Members.MemberID.Deleted", "Staffs.StaffID.Deleted"))
+        Assert.Equal("1:0,3:0,4:0|1:0,3:0", db.Sets("Members.MemberID.Deleted", "Staffs.StaffID.Deleted"))
     End Sub
 
 End Class

@@ -1,18 +1,3 @@
-''' <summary>The rows of dt as "a-b,a-b" over the given columns (shared by the tests of jobs 12, 13, 22 and 23).</summary>
-Friend Module Issue9Rows
-    Friend Function Keys(ByVal dt As DataTable, ParamArray cols() As String) As String
-        Dim list As New List(Of String)
-        For Each r As DataRow In dt.Rows
-            Dim parts As New List(Of String)
-            For Each c As String In cols
-                parts.Add(CStr(r(c)))
-            Next
-            list.Add(String.Join("-", parts))
-        Next
-        Return String.Join(",", list)
-    End Function
-End Module
-
 ' Job 12: export of inventory documents (to HQ, to a branch) and of the document setup tables.
 Public Class Job12Tests
     Implements IClassFixture(Of TestDatabase)

@@ -8,10 +8,6 @@ Public Class Job13Tests
         db = fixture
     End Sub
 
-    Private Function KeysOf(ByVal sql As String, ParamArray cols() As String) As String
-        Return Keys(db.List(sql), cols)
-    End Function
-
     <Fact>
     Public Sub CheckAndRemove_DropsReceivedDocumentsNotNewerThanTheDatabaseCopy()
         db.Exec("DELETE FROM Document; DELETE FROM DocDetail; DELETE FROM PaymentTypeMaterialDocument;" &
@@ -55,7 +51,7 @@ Public Class Job13Tests
         End Using
 
         ' Only the transfer (form 3/6) whose receive document is approved (status 2) gets ReceiveBy.
-        Assert.Equal("10-42-0,11-0-1,12-0-1", KeysOf("SELECT DocumentID, ReceiveBy, NewSend FROM Document WHERE ShopID = 3 ORDER BY DocumentID", "DocumentID", "ReceiveBy", "NewSend"))
+        Assert.Equal("10-42-0,11-0-1,12-0-1", db.KeysOf("SELECT DocumentID, ReceiveBy, NewSend FROM Document WHERE ShopID = 3 ORDER BY DocumentID", "DocumentID", "ReceiveBy", "NewSend"))
         Assert.True(CDate(db.Scalar("SELECT UpdateDate FROM Document WHERE ShopID = 3 AND DocumentID = 10")) > New Date(2024, 1, 1))
     End Sub
 
@@ -82,8 +78,8 @@ Public Class Job13Tests
         doc.TableName = "Document"
         ds.Tables.Add(doc)
         ImportDataMySQL.DeleteDocumentWhenUnSuccessImport(db.DBUtil, db.Conn, ds, "f.zip")
-        Assert.Equal("3-3", KeysOf("SELECT * FROM Document", "ShopID", "DocumentID"))
-        Assert.Equal("3-3", KeysOf("SELECT * FROM DocDetail", "ShopID", "DocumentID"))
+        Assert.Equal("3-3", db.KeysOf("SELECT * FROM Document", "ShopID", "DocumentID"))
+        Assert.Equal("3-3", db.KeysOf("SELECT * FROM DocDetail", "ShopID", "DocumentID"))
     End Sub
 
     <Fact>
@@ -95,8 +91,8 @@ Public Class Job13Tests
         ImportDataMySQL.InsertDataToImportTransferUpdateDocumentLog(db.DBUtil, db.Conn, rows)
 
         Assert.Equal("1-3-5-2-2-1-Doc'3.zip,2-3-7-4-0-0-Doc'3.zip",
-                     KeysOf("SELECT * FROM TransferDataLogForImportDocument ORDER BY DocumentID", "DocumentID", "ShopID", "DocumentTypeID",
-                            "TotalDocDetail", "TotalDocDetailAfterUpdate", "IsUpdateToDB", "FileName"))
+                     db.KeysOf("SELECT * FROM TransferDataLogForImportDocument ORDER BY DocumentID", "DocumentID", "ShopID", "DocumentTypeID",
+                               "TotalDocDetail", "TotalDocDetailAfterUpdate", "IsUpdateToDB", "FileName"))
     End Sub
 
 End Class

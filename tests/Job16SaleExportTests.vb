@@ -11,28 +11,19 @@ Public Class Job16Tests
         GlobalVariable.LoginComputerID = 916
     End Sub
 
-    Private Shared Function D(ByVal days As Integer) As String
-        Return "'" & Now.Date.AddDays(days).ToString("yyyy-MM-dd") & "'"
-    End Function
-
-    Private Sub Seed(ByVal table As String, ByVal cols As String, ByVal values As String)
-        db.Exec("DELETE FROM " & table)
-        If values <> "" Then db.Exec("INSERT INTO " & table & "(" & cols & ") VALUES " & values)
-    End Sub
-
     ' Shop 1 (computers 11, 12) sold 2 and 1 days ago and 20 days ago; shop 2 sold once.
     Private Sub SeedShops()
-        Seed("ComputerAccess", "ComputerID, ProductLevelID", "(11,1),(12,1),(21,2)")
-        Seed("OrderTransaction", "TransactionID, ComputerID, ShopID, CloseComputerID, SaleDate, UpdateDate, AlreadyExportToHQ",
-             "(1,11,1,11," & D(-2) & "," & D(-2) & ",1),(2,12,1,12," & D(-1) & "," & D(-1) & ",0),(3,11,1,11," & D(-20) & "," & D(-20) & ",0),(4,21,2,21," & D(-1) & "," & D(-1) & ",0)")
-        Seed("PayDetail", "TransactionID, ComputerID", "(1,11),(2,12),(3,11),(4,21)")
-        Seed("OrderDetail", "TransactionID, ComputerID, OrderDetailID", "(1,11,1),(1,11,2),(2,12,1),(3,11,1),(4,21,1)")
-        Seed("QuestionDefineDetail", "TransactionID, ComputerID", "(1,11),(3,11)")
-        Seed("Session", "ComputerID, SessionID, SessionUpdateDate", "(11,1," & D(-1) & "),(12,1," & D(-30) & "),(21,1," & D(-1) & ")")
-        Seed("SessionEndDayDetail", "ProductLevelID, SessionDate, IsEndDay", "(1," & D(-2) & ",1),(1," & D(-20) & ",1),(2," & D(-1) & ",1)")
-        Seed("OrderTransactionFront", "TransactionID, ComputerID, ShopID", "(7,11,1),(8,12,1),(9,21,2)")
-        Seed("DepositTransaction", "TransactionID, ComputerID, ShopID, CloseComputerID, DepositDate, UpdateDate", "(5,12,1,12," & D(-1) & "," & D(-1) & ")")
-        Seed("TransferDataLogForAutoExportToHQ", "", "")
+        db.Seed("ComputerAccess", "ComputerID, ProductLevelID", "(11,1),(12,1),(21,2)")
+        db.Seed("OrderTransaction", "TransactionID, ComputerID, ShopID, CloseComputerID, SaleDate, UpdateDate, AlreadyExportToHQ",
+                "(1,11,1,11," & D(-2) & "," & D(-2) & ",1),(2,12,1,12," & D(-1) & "," & D(-1) & ",0),(3,11,1,11," & D(-20) & "," & D(-20) & ",0),(4,21,2,21," & D(-1) & "," & D(-1) & ",0)")
+        db.Seed("PayDetail", "TransactionID, ComputerID", "(1,11),(2,12),(3,11),(4,21)")
+        db.Seed("OrderDetail", "TransactionID, ComputerID, OrderDetailID", "(1,11,1),(1,11,2),(2,12,1),(3,11,1),(4,21,1)")
+        db.Seed("QuestionDefineDetail", "TransactionID, ComputerID", "(1,11),(3,11)")
+        db.Seed("Session", "ComputerID, SessionID, SessionUpdateDate", "(11,1," & D(-1) & "),(12,1," & D(-30) & "),(21,1," & D(-1) & ")")
+        db.Seed("SessionEndDayDetail", "ProductLevelID, SessionDate, IsEndDay", "(1," & D(-2) & ",1),(1," & D(-20) & ",1),(2," & D(-1) & ",1)")
+        db.Seed("OrderTransactionFront", "TransactionID, ComputerID, ShopID", "(7,11,1),(8,12,1),(9,21,2)")
+        db.Seed("DepositTransaction", "TransactionID, ComputerID, ShopID, CloseComputerID, DepositDate, UpdateDate", "(5,12,1,12," & D(-1) & "," & D(-1) & ")")
+        db.Seed("TransferDataLogForAutoExportToHQ", "", "")
     End Sub
 
     Private Shared Function Ids(ByVal ds As DataSet, ByVal table As String, Optional ByVal col As String = "TransactionID") As String
@@ -91,7 +82,7 @@ Public Class Job16Tests
     Public Sub AutoExportTakesUnsentSalesAndResendsEveryDayClosedWithAnUnsentSale()
         SeedShops()
         ' The last auto export was acknowledged today, so only closed days with an unsent sale are sent again.
-        Seed("TransferDataLogForAutoExportToHQ", "FromShopID, DestinationShopID, DataType, ExportDateTime, ImportDateTime", "(1,99,-99," & D(0) & "," & D(0) & ")")
+        db.Seed("TransferDataLogForAutoExportToHQ", "FromShopID, DestinationShopID, DataType, ExportDateTime, ImportDateTime", "(1,99,-99," & D(0) & "," & D(0) & ")")
         db.Exec("INSERT INTO OrderTransaction(TransactionID, ComputerID, ShopID, CloseComputerID, SaleDate, AlreadyExportToHQ) VALUES (6,12,1,12," & D(-2) & ",0)")
         db.Exec("UPDATE OrderTransaction SET AlreadyExportToHQ = 1 WHERE TransactionID = 3")
         ' Closed day -2 has unsent 6, so sent 1 goes again; closed day -20 is all sent; 2 is unsent on an open day.

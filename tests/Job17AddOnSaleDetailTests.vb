@@ -5,19 +5,14 @@ Public Class Job17Tests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase
-    Private ReadOnly F As String = "'" & Now.Date.AddDays(-3).ToString("yyyy-MM-dd") & "'"
-    Private ReadOnly T As String = "'" & Now.Date.ToString("yyyy-MM-dd") & "'"
-    Private ReadOnly Cur As String = "'" & Now.Date.AddDays(-1).ToString("yyyy-MM-dd") & "'"
-    Private ReadOnly Old As String = "'" & Now.Date.AddDays(-20).ToString("yyyy-MM-dd") & "'"
+    Private ReadOnly F As String = D(-3)
+    Private ReadOnly T As String = D(0)
+    Private ReadOnly Cur As String = D(-1)
+    Private ReadOnly Old As String = D(-20)
 
     Public Sub New(ByVal fixture As TestDatabase)
         db = fixture
         GlobalVariable.LoginComputerID = 917
-    End Sub
-
-    Private Sub Seed(ByVal table As String, ByVal cols As String, ByVal values As String)
-        db.Exec("DELETE FROM " & table)
-        db.Exec("INSERT INTO " & table & "(" & cols & ") VALUES " & values)
     End Sub
 
     ' Sales 1 (computer 11) and 2 (computer 12) of shop 1 are in the range, 3 is not; the export is the data type 12 one.
@@ -33,18 +28,18 @@ Public Class Job17Tests
     End Function
 
     Private Sub SeedExport()
-        Seed("OrderTransaction", "TransactionID, ComputerID, ShopID, CloseComputerID, SaleDate, UpdateDate", "(1,11,1,11," & Cur & "," & Cur & "),(2,12,1,12," & Cur & "," & Cur & "),(3,11,1,11," & Old & "," & Old & ")")
-        Seed("ProgramPropertyValue", "ProgramTypeID, PropertyID, KeyID, PropertyValue", "(1,119,1,1)")
-        Seed("VSmart_OrderMaster", "POS_TransactionID, POS_ComputerID", "(1,11),(2,12),(3,11)")
-        Seed("OrderLoyaltyCard", "TransactionID, ComputerID", "(1,11),(3,11)")
-        Seed("TSC_IssueCouponDetail", "TransactionID, ComputerID, TSC_TransactionNo", "(1,11,'S1'),(3,11,'S3'),(0,11,'R1')")
-        Seed("TSC_PurseReloadFill", "ComputerID, TSC_TransactionNo, TransactionDate", "(11,'R1'," & Cur & ")")
-        Seed("CAC_CounterService_InvoiceDetail", "ProductLevelID, InvoiceID, UpdateDate", "(1,1," & Cur & "),(1,2," & Old & "),(2,1," & Cur & ")")
-        Seed("PickTransactionHistory", "ProductLevelID, BatchID, CreateBatchDateTime", "(1,1," & Cur & "),(1,2," & Old & ")")
-        Seed("PickTransactionDetail", "ProductLevelID, BatchID, TransactionID, ComputerID", "(1,1,1,11),(1,1,2,12),(1,2,3,11)")
-        Seed("EPrintReceiptDetailPrintTime", "TransactionID, ComputerID, PrintReceiptType, PrintNo, ShopID, PrintDateTime",
-             "(1,11,1,1,1," & Cur & "),(2,12,1,1,0," & Cur & "),(3,11,1,1,1," & Old & "),(4,21,1,1,2," & Cur & ")")
-        Seed("EPrintReceiptDetail", "TransactionID, ComputerID, PrintReceiptType, PrintNo", "(1,11,1,1),(1,11,1,1),(3,11,1,1)")
+        db.Seed("OrderTransaction", "TransactionID, ComputerID, ShopID, CloseComputerID, SaleDate, UpdateDate", "(1,11,1,11," & Cur & "," & Cur & "),(2,12,1,12," & Cur & "," & Cur & "),(3,11,1,11," & Old & "," & Old & ")")
+        db.Seed("ProgramPropertyValue", "ProgramTypeID, PropertyID, KeyID, PropertyValue", "(1,119,1,1)")
+        db.Seed("VSmart_OrderMaster", "POS_TransactionID, POS_ComputerID", "(1,11),(2,12),(3,11)")
+        db.Seed("OrderLoyaltyCard", "TransactionID, ComputerID", "(1,11),(3,11)")
+        db.Seed("TSC_IssueCouponDetail", "TransactionID, ComputerID, TSC_TransactionNo", "(1,11,'S1'),(3,11,'S3'),(0,11,'R1')")
+        db.Seed("TSC_PurseReloadFill", "ComputerID, TSC_TransactionNo, TransactionDate", "(11,'R1'," & Cur & ")")
+        db.Seed("CAC_CounterService_InvoiceDetail", "ProductLevelID, InvoiceID, UpdateDate", "(1,1," & Cur & "),(1,2," & Old & "),(2,1," & Cur & ")")
+        db.Seed("PickTransactionHistory", "ProductLevelID, BatchID, CreateBatchDateTime", "(1,1," & Cur & "),(1,2," & Old & ")")
+        db.Seed("PickTransactionDetail", "ProductLevelID, BatchID, TransactionID, ComputerID", "(1,1,1,11),(1,1,2,12),(1,2,3,11)")
+        db.Seed("EPrintReceiptDetailPrintTime", "TransactionID, ComputerID, PrintReceiptType, PrintNo, ShopID, PrintDateTime",
+                "(1,11,1,1,1," & Cur & "),(2,12,1,1,0," & Cur & "),(3,11,1,1,1," & Old & "),(4,21,1,1,2," & Cur & ")")
+        db.Seed("EPrintReceiptDetail", "TransactionID, ComputerID, PrintReceiptType, PrintNo", "(1,11,1,1),(1,11,1,1),(3,11,1,1)")
     End Sub
 
     Private Shared Function Counts(ByVal ds As DataSet, ParamArray tables() As String) As String
@@ -85,12 +80,12 @@ Public Class Job17Tests
     Public Sub ImportReplacesTheReceivedEPrintRowsAndSetsPickReceiptNumbers()
         Dim tables() As String = {"EPrintReceiptDetailPrintTime", "EPrintReceiptDetail", "EPrintReceiptDetailFontType"}
         For Each t As String In tables
-            Seed(t, "TransactionID, ComputerID, PrintReceiptType, PrintNo", "(1,11,1,1),(2,11,1,2),(3,12,2,1),(4,11,1,1),(1,11,1,9)")
+            db.Seed(t, "TransactionID, ComputerID, PrintReceiptType, PrintNo", "(1,11,1,1),(2,11,1,2),(3,12,2,1),(4,11,1,1),(1,11,1,9)")
         Next
         Dim received As DataTable = db.List("SELECT * FROM EPrintReceiptDetailPrintTime WHERE TransactionID < 4 AND PrintNo < 9 ORDER BY ComputerID, PrintReceiptType, PrintNo")
-        Seed("OrderTransaction", "TransactionID, ComputerID, ShopID, SaleDate, DocType, ReceiptYear, ReceiptMonth, ReceiptID",
-             "(1,11,1,'2024-05-01',0,0,0,0),(2,12,1,'2024-05-01',0,0,0,0),(3,11,1,'2024-05-02',0,0,0,0)")
-        Seed("PickTransactionDetail", "TransactionID, ComputerID, DocType, ReceiptYear, ReceiptMonth, ReceiptID", "(1,11,8,2024,5,77),(2,12,8,2024,5,78),(3,11,8,2024,5,79)")
+        db.Seed("OrderTransaction", "TransactionID, ComputerID, ShopID, SaleDate, DocType, ReceiptYear, ReceiptMonth, ReceiptID",
+                "(1,11,1,'2024-05-01',0,0,0,0),(2,12,1,'2024-05-01',0,0,0,0),(3,11,1,'2024-05-02',0,0,0,0)")
+        db.Seed("PickTransactionDetail", "TransactionID, ComputerID, DocType, ReceiptYear, ReceiptMonth, ReceiptID", "(1,11,8,2024,5,77),(2,12,8,2024,5,78),(3,11,8,2024,5,79)")
         Dim sold As DataTable = db.List("SELECT * FROM OrderTransaction WHERE SaleDate = '2024-05-01'")
 
         Using tr As MySqlTransaction = db.Conn.BeginTransaction()

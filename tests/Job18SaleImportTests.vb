@@ -11,23 +11,14 @@ Public Class Job18Tests
         GlobalVariable.LoginComputerID = 918
     End Sub
 
-    Private Function Keys(ByVal table As String, Optional ByVal t As String = "TransactionID", Optional ByVal c As String = "ComputerID") As String
-        Return CStr(db.Scalar("SELECT IFNULL(GROUP_CONCAT(" & t & ", '/', " & c & " ORDER BY " & t & "), '') FROM " & table))
-    End Function
-
-    Private Sub Seed(ByVal table As String, ByVal cols As String, ByVal values As String)
-        db.Exec("DELETE FROM " & table)
-        db.Exec("INSERT INTO " & table & "(" & cols & ") VALUES " & values)
-    End Sub
-
     ' Sales 1, 2 (computer 11) and 3 (computer 12) are received; 4 (computer 12) is not.
     Private Function SeedSale(ByVal suffix As String) As DataSet
         For Each t As String In {"OrderTransaction" & suffix, "PayDetail" & suffix, "OrderDetail" & suffix, "CommissionSaleStaff", "RBSC_PaymentInfo", "BuzzBee_ManualVoidPayDetail"}
-            Seed(t, "TransactionID, ComputerID", "(1,11),(2,11),(3,12),(4,12)")
+            db.Seed(t, "TransactionID, ComputerID", "(1,11),(2,11),(3,12),(4,12)")
         Next
-        Seed("VSmart_OrderMaster", "POS_TransactionID, POS_ComputerID", "(1,11),(3,12),(4,12)")
-        Seed("SplitOrderTransaction", "SplitTransactionID, SplitComputerID", "(2,11),(4,12)")
-        Seed("TransactionData_ForImport", "TransactionID, ComputerID", "(1,11),(4,12)")
+        db.Seed("VSmart_OrderMaster", "POS_TransactionID, POS_ComputerID", "(1,11),(3,12),(4,12)")
+        db.Seed("SplitOrderTransaction", "SplitTransactionID, SplitComputerID", "(2,11),(4,12)")
+        db.Seed("TransactionData_ForImport", "TransactionID, ComputerID", "(1,11),(4,12)")
         Dim ds As New DataSet
         For Each t As String In {"OrderTransaction", "PayDetail", "OrderDetail", "CommissionSaleStaff", "VSmart_OrderMaster", "SplitOrderTransaction", "RBSC_PaymentInfo", "BuzzBee_ManualVoidPayDetail", "Unknown"}
             ds.Tables.Add(t).Columns.AddRange({New DataColumn("TransactionID"), New DataColumn("ComputerID")})
@@ -51,16 +42,16 @@ Public Class Job18Tests
         DeleteSale(SeedSale(""), "", ListAllTableName(db.DBUtil, db.Conn), errText)
         Assert.Equal("", errText)
         For Each t As String In {"OrderTransaction", "PayDetail", "OrderDetail", "CommissionSaleStaff", "RBSC_PaymentInfo", "BuzzBee_ManualVoidPayDetail"}
-            Assert.Equal("4/12", Keys(t))
+            Assert.Equal("4/12", db.SaleKeys(t))
         Next
-        Assert.Equal("4/12", Keys("VSmart_OrderMaster", "POS_TransactionID", "POS_ComputerID"))
-        Assert.Equal("4/12", Keys("SplitOrderTransaction", "SplitTransactionID", "SplitComputerID"))
-        Assert.Equal("1/11,4/12", Keys("TransactionData_ForImport"))   ' only the copy mode clears the queue
+        Assert.Equal("4/12", db.SaleKeys("VSmart_OrderMaster", "POS_TransactionID", "POS_ComputerID"))
+        Assert.Equal("4/12", db.SaleKeys("SplitOrderTransaction", "SplitTransactionID", "SplitComputerID"))
+        Assert.Equal("1/11,4/12", db.SaleKeys("TransactionData_ForImport"))   ' only the copy mode clears the queue
 
         Dim ds As DataSet = SeedSale("")
         ds.Tables("OrderTransaction").Clear()                         ' nothing received: nothing deleted
         DeleteSale(ds, "", ListAllTableName(db.DBUtil, db.Conn), errText)
-        Assert.Equal("1/11,2/11,3/12,4/12", Keys("OrderTransaction"))
+        Assert.Equal("1/11,2/11,3/12,4/12", db.SaleKeys("OrderTransaction"))
     End Sub
 
     <Fact>
@@ -70,14 +61,14 @@ Public Class Job18Tests
         db.Exec("DROP TABLE IF EXISTS OrderTransaction0012, PayDetail0012, OrderDetail0012")
         DeleteSale(SeedSale(""), "0012", dtAll, errText)
         Assert.Equal(3L, db.Scalar("SELECT COUNT(*) FROM information_schema.tables WHERE table_schema = DATABASE() AND table_name IN ('OrderTransaction0012', 'PayDetail0012', 'OrderDetail0012')"))
-        Assert.Equal("4/12", Keys("TransactionData_ForImport"))
+        Assert.Equal("4/12", db.SaleKeys("TransactionData_ForImport"))
 
         Dim ds As DataSet = SeedSale("0012")
         DeleteSale(ds, "0012", dtAll, errText)
-        Assert.Equal("4/12", Keys("OrderTransaction0012"))
-        Assert.Equal("4/12", Keys("PayDetail0012"))
-        Assert.Equal("1/11,2/11,3/12,4/12", Keys("PayDetail"))
-        Assert.Equal("4/12", Keys("CommissionSaleStaff"))               ' kept without a copy
+        Assert.Equal("4/12", db.SaleKeys("OrderTransaction0012"))
+        Assert.Equal("4/12", db.SaleKeys("PayDetail0012"))
+        Assert.Equal("1/11,2/11,3/12,4/12", db.SaleKeys("PayDetail"))
+        Assert.Equal("4/12", db.SaleKeys("CommissionSaleStaff"))               ' kept without a copy
         Assert.Equal(0L, db.Scalar("SELECT COUNT(*) FROM TableNameForManageData"))
 
         ' A table the database lacks stops the import and is named in the error text.
@@ -88,7 +79,7 @@ Public Class Job18Tests
 
     <Fact>
     Public Sub EndDayRowsOfTheReceivedDatesAreReplaced()
-        Seed("SessionEndDayDetail", "ProductLevelID, SessionDate, IsEndDay, TotalReceipt", "(1,'2024-05-01',0,1),(1,'2024-05-02',0,1),(1,'2024-05-03',1,1),(2,'2024-05-01',0,1)")
+        db.Seed("SessionEndDayDetail", "ProductLevelID, SessionDate, IsEndDay, TotalReceipt", "(1,'2024-05-01',0,1),(1,'2024-05-02',0,1),(1,'2024-05-03',1,1),(2,'2024-05-01',0,1)")
         Dim received As DataTable = db.List("SELECT * FROM SessionEndDayDetail WHERE SessionDate < '2024-05-03' ORDER BY ProductLevelID, SessionDate")
         For Each r As DataRow In received.Rows
             r("TotalReceipt") = 9
@@ -102,7 +93,7 @@ Public Class Job18Tests
                      db.Scalar("SELECT GROUP_CONCAT(ProductLevelID, ' ', SessionDate, ' ', TotalReceipt ORDER BY ProductLevelID, SessionDate) FROM SessionEndDayDetail"))
 
         ' A terminal's end day clears the shop's day and replaces only that terminal's row.
-        Seed("SessionTerminalEndDayDetail", "ProductLevelID, SessionDate, IsEndDay, FromComputerID", "(1,'2024-05-02',0,12),(1,'2024-05-02',0,13)")
+        db.Seed("SessionTerminalEndDayDetail", "ProductLevelID, SessionDate, IsEndDay, FromComputerID", "(1,'2024-05-02',0,12),(1,'2024-05-02',0,13)")
         Dim terminal As DataTable = db.List("SELECT * FROM SessionTerminalEndDayDetail WHERE FromComputerID = 12")
         terminal.Rows(0)("IsEndDay") = 1
         Using tr As MySqlTransaction = db.Conn.BeginTransaction()
@@ -115,7 +106,7 @@ Public Class Job18Tests
 
     <Fact>
     Public Sub ReceivedDepositsNotNewerThanTheDatabaseAreDropped()
-        Seed("DepositTransaction", "TransactionID, ComputerID, ShopID, UpdateDate", "(1,11,1,'2024-05-01 10:00'),(2,11,1,'2024-05-01 10:00')")
+        db.Seed("DepositTransaction", "TransactionID, ComputerID, ShopID, UpdateDate", "(1,11,1,'2024-05-01 10:00'),(2,11,1,'2024-05-01 10:00')")
         Dim ds As New DataSet
         Dim head As DataTable = ds.Tables.Add("DepositTransaction_New")
         head.Merge(db.List("SELECT TransactionID, ComputerID, UpdateDate FROM DepositTransaction"))

@@ -11,10 +11,6 @@ Public Class Job19Tests
         db = fixture
     End Sub
 
-    Private Function Keys(ByVal table As String) As Object
-        Return db.Scalar("SELECT GROUP_CONCAT(TransactionID, '/', ComputerID ORDER BY TransactionID) FROM " & table)
-    End Function
-
     <Fact>
     Public Sub QueuedSalesUpToTheCutOffMoveIntoTheRealTables()
         Dim dtAll As DataTable = ListAllTableName(db.DBUtil, db.Conn)
@@ -50,10 +46,10 @@ Public Class Job19Tests
             ImportDataMySQL.ImportCopyTransaction_DeleteAlreadyImportTransactionData(db.DBUtil, db.Conn, tr, "'2024-05-01 11:00'")
             tr.Commit()
         End Using
-        Assert.Equal("1/11,2/12", Keys("OrderTransaction"))
+        Assert.Equal("1/11,2/12", db.SaleKeys("OrderTransaction"))
         Assert.Equal(30D, CDec(db.Scalar("SELECT SUM(TotalPrice) FROM OrderTransaction")))
-        Assert.Equal("1/11,2/12", Keys("PayDetail"))
-        Assert.Equal("3/11", Keys("TransactionData_ForImport"))
+        Assert.Equal("1/11,2/12", db.SaleKeys("PayDetail"))
+        Assert.Equal("3/11", db.SaleKeys("TransactionData_ForImport"))
 
         ' A missing copy table stops the move and is named in the error text.
         Using tr As MySqlTransaction = db.Conn.BeginTransaction()

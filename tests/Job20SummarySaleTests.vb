@@ -14,15 +14,6 @@ Public Class Job20Tests
         GlobalVariable.LoginComputerID = 920
     End Sub
 
-    Private Shared Function D(ByVal days As Integer) As String
-        Return "'" & Now.Date.AddDays(days).ToString("yyyy-MM-dd") & "'"
-    End Function
-
-    Private Sub Seed(ByVal table As String, ByVal cols As String, ByVal values As String)
-        db.Exec("DELETE FROM " & table)
-        db.Exec("INSERT INTO " & table & "(" & cols & ") VALUES " & values)
-    End Sub
-
     Private Function Rows(ByVal expr As String, ByVal from As String) As String
         Return CStr(db.Scalar("SELECT IFNULL(GROUP_CONCAT(" & expr & " ORDER BY " & expr & " SEPARATOR ' | '), '') FROM " & from))
     End Function
@@ -40,10 +31,10 @@ Public Class Job20Tests
 
     <Fact>
     Public Sub ExportSumsEveryCompletedSaleOfTheExportedDaysAndMarksThoseDays()
-        Seed("OrderTransaction", Cols, "(1,11,11,1," & D(-2) & ",2,107,10,5,0.35,0,0,0,7,100),(5,12,12,1," & D(-2) & ",2,50,0,0,0,0,0,0,0,0)," &
-             "(6,12,12,1," & D(-2) & ",9,1000,0,0,0,0,0,0,0,0),(2,11,11,1," & D(-1) & ",2,20,0,0,0,0,0,0,0,0)," &
-             "(3,11,11,1," & D(-20) & ",2,40,0,0,0,0,0,0,0,0),(4,21,21,2," & D(-1) & ",2,80,0,0,0,0,0,0,0,0)")
-        Seed("PayDetail", "TransactionID, ComputerID, PayTypeID, Amount", "(1,11,1,100),(1,11,2,17),(5,12,1,50),(6,12,1,1000),(2,11,1,20)")
+        db.Seed("OrderTransaction", Cols, "(1,11,11,1," & D(-2) & ",2,107,10,5,0.35,0,0,0,7,100),(5,12,12,1," & D(-2) & ",2,50,0,0,0,0,0,0,0,0)," &
+                "(6,12,12,1," & D(-2) & ",9,1000,0,0,0,0,0,0,0,0),(2,11,11,1," & D(-1) & ",2,20,0,0,0,0,0,0,0,0)," &
+                "(3,11,11,1," & D(-20) & ",2,40,0,0,0,0,0,0,0,0),(4,21,21,2," & D(-1) & ",2,80,0,0,0,0,0,0,0,0)")
+        db.Seed("PayDetail", "TransactionID, ComputerID, PayTypeID, Amount", "(1,11,1,100),(1,11,2,17),(5,12,1,50),(6,12,1,1000),(2,11,1,20)")
         Dim dtAll As DataTable = ListAllTableName(db.DBUtil, db.Conn)
         Dim ds As DataSet = Summaries(ManageDataTypeMode.NormalMode, dtAll)
 
@@ -65,9 +56,9 @@ Public Class Job20Tests
 
     <Fact>
     Public Sub AlreadyAtHqListsTheBranchDaysAndSalesSinceTheLastAcknowledgedAutoExport()
-        Seed("SessionEndDayDetail", "ProductLevelID, SessionDate", "(1,'2024-05-01'),(1,'2024-05-02'),(1,'2024-05-03'),(2,'2024-05-03')")
-        Seed("OrderTransaction", "TransactionID, ComputerID, ShopID, SaleDate", "(1,11,1,'2024-05-01'),(2,11,1,'2024-05-02'),(3,12,1,'2024-05-03'),(4,21,2,'2024-05-03')")
-        Seed("TransferDataLogForAutoExportToHQ", "FromShopID, DestinationShopID, DataType, ExportDateTime, ImportDateTime", "(1,99,-99,'2024-05-09 15:00',NULL)")
+        db.Seed("SessionEndDayDetail", "ProductLevelID, SessionDate", "(1,'2024-05-01'),(1,'2024-05-02'),(1,'2024-05-03'),(2,'2024-05-03')")
+        db.Seed("OrderTransaction", "TransactionID, ComputerID, ShopID, SaleDate", "(1,11,1,'2024-05-01'),(2,11,1,'2024-05-02'),(3,12,1,'2024-05-03'),(4,21,2,'2024-05-03')")
+        db.Seed("TransferDataLogForAutoExportToHQ", "FromShopID, DestinationShopID, DataType, ExportDateTime, ImportDateTime", "(1,99,-99,'2024-05-09 15:00',NULL)")
         Dim dtAll As DataTable = ListAllTableName(db.DBUtil, db.Conn)
         Dim ds As DataSet = ExportTransactionAlreadyInHQDBForAutoExportDataIncludeSale(db.DBUtil, db.Conn, New DataSet, 99, 1, "NOW()", dtAll)
         Assert.Equal(3, ds.Tables("TransactionAlreadyAtHQ_SaleDate").Rows.Count)       ' none acknowledged: all of branch 1
@@ -81,8 +72,8 @@ Public Class Job20Tests
 
     <Fact>
     Public Sub ImportReplacesReceivedSummaryDaysUnlessTheStoredDayIsNewer()
-        Seed("SummarySaleByDate", "ProductLevelID, SaleDate, SalePrice, UpdateDate", "(1,'2024-05-01',1,'2024-05-05 10:00'),(1,'2024-05-02',1,'2024-05-05 10:00'),(1,'2024-05-03',1,'2024-05-05 10:00')")
-        Seed("SummaryPaymentByDate", "ProductLevelID, SaleDate, PayTypeID, Amount", "(1,'2024-05-01',1,1),(1,'2024-05-01',2,1),(1,'2024-05-03',1,1)")
+        db.Seed("SummarySaleByDate", "ProductLevelID, SaleDate, SalePrice, UpdateDate", "(1,'2024-05-01',1,'2024-05-05 10:00'),(1,'2024-05-02',1,'2024-05-05 10:00'),(1,'2024-05-03',1,'2024-05-05 10:00')")
+        db.Seed("SummaryPaymentByDate", "ProductLevelID, SaleDate, PayTypeID, Amount", "(1,'2024-05-01',1,1),(1,'2024-05-01',2,1),(1,'2024-05-03',1,1)")
         Dim sale As DataTable = db.List("SELECT * FROM SummarySaleByDate WHERE SaleDate < '2024-05-03' ORDER BY SaleDate")
         sale.Rows(0)("UpdateDate") = #5/5/2024 9:00:00 AM#      ' older than the stored day: left out
         sale.Rows(1)("UpdateDate") = #5/5/2024 11:00:00 AM#
@@ -108,8 +99,8 @@ Public Class Job20Tests
 
     <Fact>
     Public Sub RecalculationRebuildsTheReceivedDaysFromTheCompletedSales()
-        Seed("OrderTransaction", Cols, "(1,11,11,1,'2024-05-01',2,120,5,10,0.7,0,0,0,8,100),(2,11,11,1,'2024-05-01',3,999,0,0,0,0,0,0,0,0)")
-        Seed("SummarySaleByDate", "ProductLevelID, SaleDate, SalePrice", "(1,'2024-05-01',999),(1,'2024-05-03',3),(1,'2024-05-05',5)")
+        db.Seed("OrderTransaction", Cols, "(1,11,11,1,'2024-05-01',2,120,5,10,0.7,0,0,0,8,100),(2,11,11,1,'2024-05-01',3,999,0,0,0,0,0,0,0,0)")
+        db.Seed("SummarySaleByDate", "ProductLevelID, SaleDate, SalePrice", "(1,'2024-05-01',999),(1,'2024-05-03',3),(1,'2024-05-05',5)")
         Dim ds As New DataSet
         ds.Tables.Add("SummarySaleByDate").Merge(db.List("SELECT * FROM SummarySaleByDate WHERE SaleDate <> '2024-05-03' ORDER BY SaleDate"))
         ds.Tables(0).Rows(0)("UpdateDate") = #5/2/2024 8:00:00 AM#

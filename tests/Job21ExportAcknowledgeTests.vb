@@ -9,8 +9,7 @@ Public Class Job21Tests
     End Sub
 
     Private Function Seed(ByVal table As String, ByVal cols As String, ByVal values As String, ByVal marked As String) As String
-        db.Exec("DELETE FROM " & table)
-        db.Exec("INSERT INTO " & table & "(" & cols & ") VALUES " & values)
+        db.Seed(table, cols, values)
         Return "SELECT IFNULL(GROUP_CONCAT(CONCAT_WS('-', " & cols & ") ORDER BY " & cols & "), '') FROM " & table & " WHERE " & marked
     End Function
 

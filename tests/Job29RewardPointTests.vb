@@ -15,19 +15,6 @@ Public Class Job29Tests
                 "Delete From Members; Delete From OrderTransaction; Delete From ProgramProperty; Delete From ProgramPropertyValue")
     End Sub
 
-    ''' <summary>A table shaped like the database table, with the rows given as name/value pairs.</summary>
-    Private Function Shape(ByVal tableName As String, ByVal ParamArray rows()() As Object) As DataTable
-        Dim dt As DataTable = db.List("Select * From " & tableName & " Where 1 = 0")
-        For Each values As Object() In rows
-            Dim dr As DataRow = dt.NewRow()
-            For k As Integer = 0 To values.Length - 1 Step 2
-                dr(CStr(values(k))) = values(k + 1)
-            Next
-            dt.Rows.Add(dr)
-        Next
-        Return dt
-    End Function
-
     Private Sub AddHistory()
         db.Exec("Insert INTO RewardPointHistory(HistoryComputerID, HistoryID, MemberID, TotalPoint, PointType, PointDate, HistoryDateTime, InsertAtHQDateTime) VALUES " &
                 "(1, 'A1', 1, 10, 1, '2024-01-05', '2024-01-05 10:00:00', '2024-01-06 08:00:00'), " &
@@ -44,7 +31,7 @@ Public Class Job29Tests
     Public Sub CalculateCurrentTotalRedeemPoint_RebuildsSummaryOfReceivedMembersFromHistory()
         AddHistory()
         db.Exec("Insert INTO RewardPointSummary(MemberID, TotalPoint) VALUES (1, 999), (3, 1), (4, 50)")
-        Dim received As DataTable = Shape("RewardPointHistory", {"MemberID", 1}, {"MemberID", 2}, {"MemberID", 1}, {"MemberID", 4})
+        Dim received As DataTable = db.Shape("RewardPointHistory", {"MemberID", 1}, {"MemberID", 2}, {"MemberID", 1}, {"MemberID", 4})
 
         Dim result As Integer = ImportDataMySQL.CalculateCurrentTotalRedeemPoint(db.DBUtil, db.Conn, Nothing, received, 5, "'2024-03-01 00:00:00'")
 
@@ -67,7 +54,7 @@ Public Class Job29Tests
         AddHistory()
         db.Exec("Insert INTO RewardPointSummary(MemberID, TotalPoint) VALUES (2, 40)")
 
-        Assert.Equal(0, ImportDataMySQL.CalculateCurrentTotalRedeemPoint(db.DBUtil, db.Conn, Nothing, Shape("RewardPointHistory"), 5, "NULL"))
+        Assert.Equal(0, ImportDataMySQL.CalculateCurrentTotalRedeemPoint(db.DBUtil, db.Conn, Nothing, db.Shape("RewardPointHistory"), 5, "NULL"))
         Assert.Equal(40D, CDec(Summary(2, "TotalPoint")))
 
         db.Exec("Insert INTO RewardPointHistoryBackupLog(TransferPointDate) VALUES ('2023-12-01 00:00:00'), ('2024-01-31 00:00:00')")
@@ -82,8 +69,8 @@ Public Class Job29Tests
     Public Sub QueueFunctions_QueuedMembersAreCalculatedOnceAndRemoved()
         AddHistory()
         Dim tran As MySqlTransaction = db.Conn.BeginTransaction()
-        ImportDataMySQL.RewardPoint_InsertRewardPointCalculateMember(db.DBUtil, db.Conn, tran, Shape("RewardPointHistory", {"MemberID", 1}, {"MemberID", 2}, {"MemberID", 1}))
-        Assert.Equal(0, ImportDataMySQL.RewardPoint_InsertRewardPointCalculateMember(db.DBUtil, db.Conn, tran, Shape("RewardPointHistory")))
+        ImportDataMySQL.RewardPoint_InsertRewardPointCalculateMember(db.DBUtil, db.Conn, tran, db.Shape("RewardPointHistory", {"MemberID", 1}, {"MemberID", 2}, {"MemberID", 1}))
+        Assert.Equal(0, ImportDataMySQL.RewardPoint_InsertRewardPointCalculateMember(db.DBUtil, db.Conn, tran, db.Shape("RewardPointHistory")))
         Dim queue As DataTable = ImportDataMySQL.RewardPoint_GetRewardPointCalculateMember(db.DBUtil, db.Conn, tran)
         Assert.Equal(3, queue.Rows.Count)
         Assert.All(queue.Rows.Cast(Of DataRow)(), Sub(r) Assert.Equal(0, CInt(r("AlreadyCalculate"))))
@@ -94,7 +81,7 @@ Public Class Job29Tests
         Dim memberIDs As String = String.Join(", ", queue.Rows.Cast(Of DataRow)().Select(Function(r) r("MemberID").ToString()))
         Assert.Equal(3, ImportDataMySQL.RewardPoint_SetCalculateForRewardPointCalculateMember(db.DBUtil, db.Conn, tran, memberIDs))
         ' A member queued by another import meanwhile is not part of this run.
-        ImportDataMySQL.RewardPoint_InsertRewardPointCalculateMember(db.DBUtil, db.Conn, tran, Shape("RewardPointHistory", {"MemberID", 3}))
+        ImportDataMySQL.RewardPoint_InsertRewardPointCalculateMember(db.DBUtil, db.Conn, tran, db.Shape("RewardPointHistory", {"MemberID", 3}))
         ImportDataMySQL.CalculateCurrentTotalRedeemPoint(db.DBUtil, db.Conn, tran, memberIDs, "'2024-03-01 10:00:00'")
         Assert.Equal(3, ImportDataMySQL.RewardPoint_DeleteAlreadyCalculateMember(db.DBUtil, db.Conn, tran, memberIDs))
         ImportDataMySQL.RewardPoint_UpdateRewardPointCurrentAccess(db.DBUtil, db.Conn, tran, 0, "'2024-03-01 10:05:00'")
@@ -115,11 +102,11 @@ Public Class Job29Tests
     <Fact>
     Public Sub UpdateCurrentTotalRedeemPoint_AddsPointsOrInsertsMember_EmptyTableDoesNothing()
         db.Exec("Insert INTO RewardPointSummary(MemberID, TotalPoint, UpdateDate) VALUES (1, 10, '2024-01-01 00:00:00')")
-        Assert.Equal(0, ImportDataMySQL.UpdateCurrentTotalRedeemPoint(db.DBUtil, db.Conn, Nothing, Shape("RewardPointHistory"), "'2024-04-01 00:00:00'"))
+        Assert.Equal(0, ImportDataMySQL.UpdateCurrentTotalRedeemPoint(db.DBUtil, db.Conn, Nothing, db.Shape("RewardPointHistory"), "'2024-04-01 00:00:00'"))
         Assert.Equal(10D, CDec(Summary(1, "TotalPoint")))
 
         ImportDataMySQL.UpdateCurrentTotalRedeemPoint(db.DBUtil, db.Conn, Nothing,
-            Shape("RewardPointHistory", {"MemberID", 1, "TotalPoint", 5.5D}, {"MemberID", 6, "TotalPoint", 2.25D}), "'2024-04-01 00:00:00'")
+            db.Shape("RewardPointHistory", {"MemberID", 1, "TotalPoint", 5.5D}, {"MemberID", 6, "TotalPoint", 2.25D}), "'2024-04-01 00:00:00'")
 
         Assert.Equal(15.5D, CDec(Summary(1, "TotalPoint")))
         Assert.Equal(New Date(2024, 4, 1), CDate(Summary(1, "UpdateDate")))
@@ -130,7 +117,7 @@ Public Class Job29Tests
     Public Sub CheckAndRemoveRewardPointHistory_DropsRowsNotNewerThanDatabase()
         db.Exec("Insert INTO RewardPointHistory(HistoryComputerID, HistoryID, MemberID, TotalPoint, HistoryDateTime) VALUES " &
                 "(1, 'H1', 1, 1, '2024-01-10 10:00:00'), (1, 'H2', 1, 1, '2024-01-10 10:00:00'), (2, 'H1', 1, 1, '2024-01-10 10:00:00'), (1, 'O''1', 1, 1, '2024-01-10 10:00:00')")
-        Dim received As DataTable = Shape("RewardPointHistory",
+        Dim received As DataTable = db.Shape("RewardPointHistory",
             {"HistoryComputerID", 1, "HistoryID", "H1", "HistoryDateTime", New Date(2024, 1, 9)},
             {"HistoryComputerID", 1, "HistoryID", "H2", "HistoryDateTime", New Date(2024, 1, 11)},
             {"HistoryComputerID", 2, "HistoryID", "H1", "HistoryDateTime", DBNull.Value},
@@ -143,7 +130,7 @@ Public Class Job29Tests
         Assert.Equal("1/H2 3/H1", kept)
         Assert.Equal(0L, CLng(db.Scalar("Select Count(*) From information_schema.tables Where table_schema = Database() AND table_name Like 'UpdateRewardHistory%'")))
 
-        Dim empty As DataTable = Shape("RewardPointHistory")
+        Dim empty As DataTable = db.Shape("RewardPointHistory")
         ImportDataMySQL.CheckAndRemoveRewardPointHistoryDataThatNotToBeUpdate(db.DBUtil, db.Conn, Nothing, empty, 5)
         Assert.Equal(0, empty.Rows.Count)
     End Sub
@@ -154,7 +141,7 @@ Public Class Job29Tests
         db.Exec("Insert INTO OrderTransaction(TransactionID, ComputerID, MemberDiscountID) VALUES (100, 1, 0), (100, 2, 0), (102, 1, 0)")
         db.Exec("Insert INTO RewardPointHistory(HistoryComputerID, HistoryID, TransactionID, ComputerID, MemberID, PointType, AlreadyExportToHQ) VALUES " &
                 "(1, 'P1', 100, 1, 0, 1, 1), (1, 'P2', 100, 1, 0, 3, 1), (1, 'P3', 102, 1, 0, 2, 1)")
-        Dim offline As DataTable = Shape("RewardPointTransactionOfflineMember",
+        Dim offline As DataTable = db.Shape("RewardPointTransactionOfflineMember",
             {"TransactionID", 100, "ComputerID", 1, "MemberCode", "M001", "RewardPointHistoryID", "P1"},
             {"TransactionID", 101, "ComputerID", 1, "MemberCode", "MX", "RewardPointHistoryID", "P9"},
             {"TransactionID", 103, "ComputerID", 2, "MemberCode", "M002", "RewardPointHistoryID", "P8"},

@@ -14,19 +14,6 @@ Public Class Job30Tests
                 "Delete From PrepaidCardCalculateCardCurrentAccess; Delete From ValueDesign_CardNoDetail")
     End Sub
 
-    ''' <summary>A table shaped like the database table, with the rows given as name/value pairs.</summary>
-    Private Function Shape(ByVal tableName As String, ByVal ParamArray rows()() As Object) As DataTable
-        Dim dt As DataTable = db.List("Select * From " & tableName & " Where 1 = 0")
-        For Each values As Object() In rows
-            Dim dr As DataRow = dt.NewRow()
-            For k As Integer = 0 To values.Length - 1 Step 2
-                dr(CStr(values(k))) = values(k + 1)
-            Next
-            dt.Rows.Add(dr)
-        Next
-        Return dt
-    End Function
-
     ''' <summary>"card/level:amount" of every PrepaidCardInfo row.</summary>
     Private Function Cards() As String
         Dim dt As DataTable = db.List("Select CardID, ProductLevelID, CurrentAmountMoney From PrepaidCardInfo Order By ProductLevelID, CardID")
@@ -49,8 +36,8 @@ Public Class Job30Tests
         AddHistory()
         db.Exec("Insert INTO PrepaidCardInfo(ProductLevelID, CardID, CurrentAmountMoney, UpdateAmountDateTime) VALUES " &
                 "(1, 1, 0, NULL), (1, 2, 5, NULL), (1, 4, 10, '2024-01-01 00:00:00')")
-        Dim info As DataTable = Shape("PrepaidCardInfo", {"CardID", 1, "ProductLevelID", 1}, {"CardID", 2, "ProductLevelID", 1}, {"CardID", 4, "ProductLevelID", 1})
-        Dim history As DataTable = Shape("PrepaidCardHistory", {"CardID", 1, "ProductLevelID", 1}, {"CardID", 3, "ProductLevelID", 1})
+        Dim info As DataTable = db.Shape("PrepaidCardInfo", {"CardID", 1, "ProductLevelID", 1}, {"CardID", 2, "ProductLevelID", 1}, {"CardID", 4, "ProductLevelID", 1})
+        Dim history As DataTable = db.Shape("PrepaidCardHistory", {"CardID", 1, "ProductLevelID", 1}, {"CardID", 3, "ProductLevelID", 1})
 
         Dim result As Integer = ImportDataMySQL.CalculateAndUpdateCurrentTotalPrepaidAmount(db.DBUtil, db.Conn, Nothing, info, history, 5, "'2024-05-01 00:00:00'")
 
@@ -67,7 +54,7 @@ Public Class Job30Tests
 
         ' Nothing received: nothing is calculated.
         db.Exec("Update PrepaidCardInfo Set CurrentAmountMoney = 0")
-        Assert.Equal(0, ImportDataMySQL.CalculateAndUpdateCurrentTotalPrepaidAmount(db.DBUtil, db.Conn, Nothing, Shape("PrepaidCardInfo"), Shape("PrepaidCardHistory"), 5, "NULL"))
+        Assert.Equal(0, ImportDataMySQL.CalculateAndUpdateCurrentTotalPrepaidAmount(db.DBUtil, db.Conn, Nothing, db.Shape("PrepaidCardInfo"), db.Shape("PrepaidCardHistory"), 5, "NULL"))
         Assert.Equal("1/1:0 2/1:0 3/1:0 4/1:0", Cards())
     End Sub
 
@@ -77,9 +64,9 @@ Public Class Job30Tests
         db.Exec("Insert INTO PrepaidCardInfo(ProductLevelID, CardID, CurrentAmountMoney) VALUES (1, 1, 0), (1, 2, 0)")
         Dim tran As MySqlTransaction = db.Conn.BeginTransaction()
         ' No history received: nothing is queued, even with info rows.
-        Assert.Equal(0, ImportDataMySQL.Prepaid_InsertPrepaidCardCalculateCard(db.DBUtil, db.Conn, tran, Shape("PrepaidCardInfo", {"CardID", 2, "ProductLevelID", 1}), Shape("PrepaidCardHistory")))
+        Assert.Equal(0, ImportDataMySQL.Prepaid_InsertPrepaidCardCalculateCard(db.DBUtil, db.Conn, tran, db.Shape("PrepaidCardInfo", {"CardID", 2, "ProductLevelID", 1}), db.Shape("PrepaidCardHistory")))
         ImportDataMySQL.Prepaid_InsertPrepaidCardCalculateCard(db.DBUtil, db.Conn, tran,
-            Shape("PrepaidCardInfo", {"CardID", 2, "ProductLevelID", 1}), Shape("PrepaidCardHistory", {"CardID", 1, "ProductLevelID", 1}, {"CardID", 3, "ProductLevelID", 1}))
+            db.Shape("PrepaidCardInfo", {"CardID", 2, "ProductLevelID", 1}), db.Shape("PrepaidCardHistory", {"CardID", 1, "ProductLevelID", 1}, {"CardID", 3, "ProductLevelID", 1}))
         Dim queue As DataTable = ImportDataMySQL.Prepaid_GetPrepaidCardCalculateCard(db.DBUtil, db.Conn, tran)
         Assert.Equal(3, queue.Rows.Count)
 
@@ -88,7 +75,7 @@ Public Class Job30Tests
         ImportDataMySQL.Prepaid_InsertPrepaidCardCurrentAccess(db.DBUtil, db.Conn, tran, 1, "'2024-03-01 10:00:00'")
         Dim ids As String = String.Join(", ", queue.Rows.Cast(Of DataRow)().Select(Function(r) r("ID").ToString()))
         Assert.Equal(3, ImportDataMySQL.Prepaid_SetCalculateForPrepaidCardCalculateCard(db.DBUtil, db.Conn, tran, ids))
-        ImportDataMySQL.Prepaid_InsertPrepaidCardCalculateCard(db.DBUtil, db.Conn, tran, Shape("PrepaidCardInfo"), Shape("PrepaidCardHistory", {"CardID", 4, "ProductLevelID", 1}))
+        ImportDataMySQL.Prepaid_InsertPrepaidCardCalculateCard(db.DBUtil, db.Conn, tran, db.Shape("PrepaidCardInfo"), db.Shape("PrepaidCardHistory", {"CardID", 4, "ProductLevelID", 1}))
         ImportDataMySQL.CalculateAndUpdateCurrentTotalPrepaidAmount(db.DBUtil, db.Conn, tran, New DataTable, queue, 5, "'2024-03-01 10:00:00'")
         Assert.Equal(3, ImportDataMySQL.Prepaid_DeleteAlreadyCalculateCard(db.DBUtil, db.Conn, tran, ids))
         ImportDataMySQL.Prepaid_UpdatePrepaidCardCurrentAccess(db.DBUtil, db.Conn, tran, 0, "'2024-03-01 10:05:00'")
@@ -121,7 +108,7 @@ Public Class Job30Tests
     Public Sub CheckAndRemovePrepaidCardHistory_DropsRowsNotNewerThanDatabase()
         db.Exec("Insert INTO PrepaidCardHistory(HistoryComputerID, HistoryID, CardID, HistoryDateTime) VALUES " &
                 "(1, 'H1', 1, '2024-01-10 10:00:00'), (1, 'H2', 1, '2024-01-10 10:00:00'), (2, 'H1', 1, '2024-01-10 10:00:00')")
-        Dim received As DataTable = Shape("PrepaidCardHistory",
+        Dim received As DataTable = db.Shape("PrepaidCardHistory",
             {"HistoryComputerID", 1, "HistoryID", "H1", "HistoryDateTime", New Date(2024, 1, 10, 10, 0, 0)},
             {"HistoryComputerID", 1, "HistoryID", "H2", "HistoryDateTime", New Date(2024, 1, 11)},
             {"HistoryComputerID", 2, "HistoryID", "H1", "HistoryDateTime", DBNull.Value},
@@ -137,7 +124,7 @@ Public Class Job30Tests
     Public Sub CheckAndUpdateValueDesignCardNoDetail_KeepsOnlyNewerCardsAndTakesLocalMember()
         db.Exec("Insert INTO ValueDesign_CardNoDetail(CardNo, MemberID, UpdateDate) VALUES " &
                 "('C1', 5, '2024-01-10 00:00:00'), ('C2', 7, '2024-01-01 00:00:00'), ('C3', 0, NULL), ('C5', 0, '2024-01-01 00:00:00')")
-        Dim received As DataTable = Shape("ValueDesign_CardNoDetail",
+        Dim received As DataTable = db.Shape("ValueDesign_CardNoDetail",
             {"CardNo", "C1", "MemberID", 0, "UpdateDate", New Date(2024, 1, 5)},
             {"CardNo", "C2", "MemberID", 0, "UpdateDate", New Date(2024, 2, 1)},
             {"CardNo", "C3", "MemberID", 0, "UpdateDate", DBNull.Value},
@@ -147,7 +134,7 @@ Public Class Job30Tests
         ImportDataMySQL.CheckAndUpdateValueDesignCardNoDetail(db.DBUtil, db.Conn, Nothing, received, 5)
 
         Assert.Equal("C2:7 C4:8 C5:9", String.Join(" ", received.Rows.Cast(Of DataRow)().Select(Function(r) r("CardNo") & ":" & r("MemberID"))))
-        Dim empty As DataTable = Shape("ValueDesign_CardNoDetail")
+        Dim empty As DataTable = db.Shape("ValueDesign_CardNoDetail")
         ImportDataMySQL.CheckAndUpdateValueDesignCardNoDetail(db.DBUtil, db.Conn, Nothing, empty, 5)
         Assert.Equal(0, empty.Rows.Count)
     End Sub
