@@ -8,6 +8,8 @@ Imports System.IO
 Public Class pRoMiSeExportImportDataProcess
 
     Private _ExportImportThreadNo As Integer
+    ' The import threads take turns for the database work of one file.
+    Private Shared ReadOnly importLock As New Object
 
     Public Sub New(ByVal ipAddress As String, ByVal dbName As String, ByVal loginRegionID As Integer, ByVal loginComputerID As Integer,
                    ByVal manageDataDirectory As String, ByVal currentDirectory As String, ByVal maxNoDayForBackupFile As Integer,
@@ -87,11 +89,13 @@ Public Class pRoMiSeExportImportDataProcess
                     End If
                     Dim isRestartProgram As Boolean
                     Dim resultText As String = ""
-                    If UpdateDataSetInToDatabase(conn, importFile.FileName, dsImport, programType, LoginStaffID, threadNo,
-                                                 WriteSQLLogWhenImportData, isRestartProgram, resultText) Then
-                        UpdateSuccessImportTransferLogForCentralize(conn, dsLog)
-                        moveStatus = MoveFileStatus.MoveToBackup
-                    End If
+                    SyncLock importLock
+                        If UpdateDataSetInToDatabase(conn, importFile.FileName, dsImport, programType, LoginStaffID, threadNo,
+                                                     WriteSQLLogWhenImportData, isRestartProgram, resultText) Then
+                            UpdateSuccessImportTransferLogForCentralize(conn, dsLog)
+                            moveStatus = MoveFileStatus.MoveToBackup
+                        End If
+                    End SyncLock
                 End If
                 MoveImportFileToDestinationFolder(importFile.FileFullName, importFile.FileName, moveStatus, threadNo, False)
             Next

@@ -56,6 +56,11 @@ Public Class Job32CentralizeImportTests
                                ByVal exportTime As Date, ByVal ParamArray members As String()) As String
         Dim ds As New DataSet
         ExportDataMySQL.ExportTransferLogDetail(db.DBUtil, db.Conn, ds, logID, 5, 2, 0, exportAs, ManageDataTypeMode.CentralizeMode)
+        ' A new member group in each file, as a branch's member set carries its groups.
+        Dim groups As DataTable = db.List("SELECT * FROM MemberGroup WHERE 1 = 0")
+        groups.TableName = "MemberGroup"
+        groups.Rows.Add(100 + logID, 0, 2)
+        ds.Tables.Add(groups)
         Dim dt As DataTable = db.List("SELECT * FROM Members WHERE 1 = 0")
         dt.TableName = "Members"
         For Each m As String In members
@@ -118,6 +123,24 @@ Public Class Job32CentralizeImportTests
         Assert.Equal(1, CInt(logs.Rows(2)("LogResultCode")))
         Assert.True(IsDBNull(logs.Rows(2)("ImportDateTime")))
         Assert.Equal(ManageDataTypeMode.CentralizeMode, GlobalVariable.POSManageDataType)
+    End Sub
+
+    <Fact>
+    Public Sub TwoThreadsImportIntoTheSameTableWithoutLosingAFile()
+        ' Five regions start two threads; every file adds new members.
+        Dim names As New List(Of String)
+        For n As Integer = 1 To 10
+            AddLog(n, 1)
+            names.Add(WriteFile((n - 1) Mod 5 + 1, n, ProgramFor.Branch, Now.AddMinutes(-n), (300 + n) & ":M" & n, (400 + n) & ":N" & n))
+        Next
+
+        RunAndWait(10)
+
+        Assert.Equal(20L, CLng(db.Scalar("SELECT COUNT(*) FROM Members")))
+        Assert.Equal(11L, CLng(db.Scalar("SELECT COUNT(*) FROM MemberGroup")))
+        For Each name As String In names
+            Assert.True(File.Exists(dir & "Backup" & Path.DirectorySeparatorChar & name))
+        Next
     End Sub
 
     <Fact>
