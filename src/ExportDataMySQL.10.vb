@@ -59,7 +59,7 @@ Partial Public Class ExportDataMySQL
             ' Rows with a NULL UpdateDate are always included, so rows that were never updated
             ' are still sent. The trailing space matters, because later code appends "Order
             ' by" with no leading space.
-            strExportTransactionWhereCondition = "(UpdateDate Is NULL) OR (UpdateDate >= " & FormatDateTimeForMySQL(dateLastestTransferData) & ") "
+            strExportTransactionWhereCondition = "((UpdateDate Is NULL) OR (UpdateDate >= " & FormatDateTimeForMySQL(dateLastestTransferData) & ")) "
             strExportBuzzBeeInfoWhereCondition = " InsertDateTime >= " & FormatDateTimeForMySQL(dateLastestTransferData)
         Else
             strExportDailyReportWhereCondition = ""

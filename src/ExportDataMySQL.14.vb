@@ -350,6 +350,7 @@ Partial Public Class ExportDataMySQL
             strSQL = "Select * From TELROMEXFeatureConfigSetting Where ProductLevelID = " & toShopID
             dtc = dbUtil.List(strSQL, objCnn)
             dtc.TableName = "TELROMEXFeatureConfigSetting"
+            dsSetting.Tables.Add(dtc)
         End If
 
         If IsTableExist(dtAllTable, "VSmart_MerchantTerminalSetting") Then

@@ -32,7 +32,7 @@ Partial Public Class ExportDataMySQL
                 lastestDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 9, manageDataType)
                 filterBy = " ((d.UpdateDate >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(lastestDate) & ") Or (d.UpdateDate Is NULL)) "
             Else
-                filterBy = " "
+                filterBy = ""
                 If exportFromDate <> "" Then
                     filterBy = " (d.UpdateDate >= " & exportFromDate & ") "
                 End If
@@ -181,7 +181,7 @@ Partial Public Class ExportDataMySQL
                 lastestDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 9, manageDataType)
                 filterBy = " ((d.UpdateDate >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(lastestDate) & ") Or (d.UpdateDate Is NULL)) "
             Else
-                filterBy = " "
+                filterBy = ""
                 If exportFromDate <> "" Then
                     filterBy = " (d.UpdateDate >= " & exportFromDate & ") "
                 End If

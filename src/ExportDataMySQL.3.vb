@@ -47,7 +47,7 @@ Partial Public Class ExportDataMySQL
                 exportUpdateDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 9, manageDataType)
                 exportConstraint = " ((UpdateDate >= " & FormatDateForMySQL(exportUpdateDate) & ") Or (UpdateDate Is NULL)) "
             Else
-                exportConstraint = " "
+                exportConstraint = ""
                 If exportFromDate <> "" Then
                     exportConstraint = " (UpdateDate >= " & exportFromDate & ") "
                 End If
@@ -229,7 +229,7 @@ Partial Public Class ExportDataMySQL
             exportUpdateDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toStockShopID, 29, manageDataType)
             exportConstraint = " ((d.UpdateDate >= " & FormatDateForMySQL(exportUpdateDate) & ") Or (d.UpdateDate Is NULL)) "
         Else
-            exportConstraint = " "
+            exportConstraint = ""
             If exportFromDate <> "" Then
                 exportConstraint = " (d.UpdateDate >= " & exportFromDate & ") "
             End If

@@ -25,8 +25,8 @@ Partial Public Class ExportDataMySQL
                 'get latest transfer the Members        at a client shop         from pRoMiSe Configuration
                 lastTransferDataDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, _
                                                                   ManageDataEnum.MemberInfo, manageDataType, ConfigLastTransferDataDateType.RangeFrom)
-                strWHRangeMember = "Where (m.UpdateDate >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDataDate) & ") OR (m.UpdateDate Is NULL) "
-                strWHRangeFingerPrintDetailMember = " AND (fpm.UpdateDate >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDataDate) & ") OR (fpm.UpdateDate Is NULL) "
+                strWHRangeMember = "Where ((m.UpdateDate >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDataDate) & ") OR (m.UpdateDate Is NULL)) "
+                strWHRangeFingerPrintDetailMember = " AND ((fpm.UpdateDate >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDataDate) & ") OR (fpm.UpdateDate Is NULL)) "
                 strWHRangeHistory = "Where HistoryDateTime >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDataDate) & " "
             Else
                 strWHRangeMember = ""

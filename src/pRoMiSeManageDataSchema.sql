@@ -1224,10 +1224,6 @@ CREATE TABLE IF NOT EXISTS `PayType_PayTypeInRedeemPayment` (
   `PayType_PayTypeInRedeemPaymentID` INT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
-CREATE TABLE IF NOT EXISTS `PayType_PTTWalletConfig` (
-  `PayType_PTTWalletConfigID` INT NULL
-) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
-
 CREATE TABLE IF NOT EXISTS `PayType_PTTWalletPaymentConfig` (
   `PayType_PTTWalletPaymentConfigID` INT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
@@ -1677,10 +1673,6 @@ CREATE TABLE IF NOT EXISTS `PropertyOption` (
 
 CREATE TABLE IF NOT EXISTS `PropertyTextDesp` (
   `PropertyTextDespID` INT NULL
-) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
-
-CREATE TABLE IF NOT EXISTS `PTTFeatureConfigSetting` (
-  `ProductLevelID` INT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS `QRSurvey_ConfigSetting` (

@@ -45,6 +45,22 @@ Public Class Job06Tests
     End Sub
 
     <Fact>
+    Public Sub TELROMEXSettingsGoToAFeature119ShopAndReplaceItsRowsThere()
+        db.Exec("Delete From ProductLevel; Delete From TransferDataLog; Delete From ProgramPropertyValue; Delete From TELROMEXFeatureConfigSetting; Delete From PayType_TELROMEXWalletConfig; Delete From TransferDataType; " &
+                "Insert INTO ProductLevel(ProductLevelID) VALUES (2); Insert INTO TransferDataLog(LogID, GroupType, DataType, FromShopID, DestinationShopID, StaffID, LogDateTime, IsFromLastUpdate, ResultCode, FileName) VALUES (1, 1, 11, 1, 2, 0, NOW(), 1, 1, ''); " &
+                "Insert INTO ProgramPropertyValue(ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1, 119, 2, 1); " &
+                "Insert INTO TELROMEXFeatureConfigSetting(ProductLevelID) VALUES (2), (3); Insert INTO PayType_TELROMEXWalletConfig VALUES (1)")
+        Dim ds As DataSet = ExportDataMySQL.ExportTransferLogDetail(db.DBUtil, db.Conn, New DataSet, 1, 11, 1, 0, ProgramFor.HeadQuarter, ManageDataTypeMode.NormalMode)
+        ds = ExportDataMySQL.ExportTELROMEXLoyaltyAndEDCSettingDataSet(db.DBUtil, db.Conn, ds, 2, ExportDataMySQL.ListAllTableName(db.DBUtil, db.Conn))
+        Assert.Equal("2", Keys(ds.Tables("TELROMEXFeatureConfigSetting"), "ProductLevelID"))
+
+        ' The branch import replaces the shop's feature rows and the whole wallet config, adding no copies.
+        ManageTransferLogMySQL.CreateTransferLogTempForCurrentImport(db.DBUtil, db.Conn)
+        Assert.True(UpdateDataSetInToDatabase(db.Conn, "", ds, ProgramFor.Branch, 0, 0, False, False, ""))
+        Assert.Equal("2,3|1", db.Sets("TELROMEXFeatureConfigSetting.ProductLevelID", "PayType_TELROMEXWalletConfig.PayType_TELROMEXWalletConfigID"))
+    End Sub
+
+    <Fact>
     Public Sub PermissionPayTypeButtonUserDefineAndTransferTypeTables()
         db.Exec("Delete From ComputerAccess; Delete From ComputerName; Delete From BuzzeBee_ShopSetting; Delete From BuzzeBee_ComputerSetting; " &
                 "Delete From ValueDesign_ComputerSetting; Delete From PayType; Delete From DiscountButton; Delete From TransferDataType; " &

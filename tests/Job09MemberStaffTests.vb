@@ -40,6 +40,10 @@ Public Class Job09Tests
         ' Shop 9 has no ProductLevel row: every group; no transfer logged: ten years back, members without UpdateDate too.
         ds = ExportDataMySQL.ExportMemberSet(db.DBUtil, db.Conn, New DataSet, db.AllTables(), 1, 9, "", "", True, ManageDataTypeMode.NormalMode, "", False)
         Assert.Equal("1,2,3|1,2,3,4,5", Sets(ds, "MemberGroup.MemberGroupID", "Members.MemberID"))
+        ' Since the last transfer to shop 2: the group filter holds for dated members and fingerprints too.
+        db.Exec("Insert INTO FingerPrintDetailMember(MemberID, FingerID, UpdateDate) VALUES (1, 1, @d1), (3, 1, @d1)")
+        ds = ExportDataMySQL.ExportMemberSet(db.DBUtil, db.Conn, New DataSet, db.AllTables(), 1, 2, "", "", True, ManageDataTypeMode.NormalMode, "", False)
+        Assert.Equal("1,2,4,5|1", Sets(ds, "Members.MemberID", "FingerPrintDetailMember.MemberID"))
 
         ' Sale history goes for the synchronized groups to the branch, for all members to HQ.
         Assert.Equal("1,2", Sets(ExportDataMySQL.ExportMemberSaleHistorySet(db.DBUtil, db.Conn, New DataSet, 1, 2, "", "", True, ManageDataTypeMode.NormalMode), "MemberSaleHistory.MemberID"))

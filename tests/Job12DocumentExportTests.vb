@@ -80,6 +80,20 @@ Public Class Job12Tests
     End Sub
 
     <Fact>
+    Public Sub AnEndDateAloneBoundsEachDocumentExport()
+        ResetDocuments()
+        db.Exec("INSERT INTO Document (ShopID, DocumentID, DocumentTypeID, DocumentStatus, ProductLevelID, ToInvID, UpdateDate, NewSend, DocumentBatchID) VALUES " &
+                "(3,1,5,2,3,0,'2024-03-05',0,0), (3,2,5,2,3,0,'2024-04-05',0,0), (1,3,7,2,1,3,'2024-03-05',0,0), (1,4,7,2,1,3,'2024-04-05',0,0);" &
+                "DELETE FROM DocumentTemplate; INSERT INTO DocumentTemplate VALUES (1,1,'2024-03-05'), (1,2,'2024-04-05')")
+        Dim toDate As String = "'2024-03-31'"
+        Dim mode As ManageDataTypeMode = ManageDataTypeMode.NormalMode
+        Assert.Equal("1-3,3-1", Keys(ExportDataMySQL.ExportDocumentDataToHQ(db.DBUtil, db.Conn, New DataSet, 3, 1, "", toDate, mode, False).Tables("Document"), "ShopID", "DocumentID"))
+        Assert.Equal("1-3,3-1", Keys(ExportDataMySQL.ExportDocumentDataToBranch(db.DBUtil, db.Conn, New DataSet, 1, 3, "", toDate, 9, mode, False).Tables("Document"), "ShopID", "DocumentID"))
+        Assert.Equal("1-3,3-1", Keys(ExportDataMySQL.ExportDocumentDataToBranchNew(db.DBUtil, db.Conn, New DataSet, 1, 3, "", toDate, 9, mode, "NOW()").Tables("Document"), "ShopID", "DocumentID"))
+        Assert.Equal("1-1", Keys(ExportDataMySQL.ExportDocumentTemplateData(db.DBUtil, db.Conn, New DataSet, db.List("SHOW TABLE STATUS"), 1, 3, "", toDate, mode, 29).Tables("DocumentTemplate"), "TemplateShopID", "TemplateID"))
+    End Sub
+
+    <Fact>
     Public Sub DocumentHeaderAndTemplate_GiveTheSetupTablesAndSkipAbsentOptionalOnes()
         db.Exec("DELETE FROM DocumentType; DELETE FROM Department; DELETE FROM DocumentTemplate; DELETE FROM DocumentTemplateDetail; DELETE FROM DocumentTemplateShopLink;" &
                 "INSERT INTO DocumentType VALUES (1),(2); INSERT INTO Department VALUES (5);" &

@@ -79,6 +79,15 @@ Public Class Job16Tests
     End Sub
 
     <Fact>
+    Public Sub SinceTheLastTransferTakesOnlyTheShopsDepositsAndRedeems()
+        SeedShops()
+        db.Exec("INSERT INTO DepositTransaction(TransactionID, ComputerID, ShopID, UpdateDate) VALUES (6,21,2," & D(-1) & ")")
+        db.Seed("RedeemPointOrderTransaction", "TransactionID, ComputerID, ShopID, UpdateDate", "(1,11,1," & D(-1) & "),(2,21,2," & D(-1) & ")")
+        Dim ds As DataSet = Export("", "", 1, 0, ManageDataTypeMode.NormalMode, ListAllTableName(db.DBUtil, db.Conn))
+        Assert.Equal("5|1", Ids(ds, "DepositTransaction_New") & "|" & Ids(ds, "RedeemPointOrderTransaction"))
+    End Sub
+
+    <Fact>
     Public Sub AutoExportTakesUnsentSalesAndResendsEveryDayClosedWithAnUnsentSale()
         SeedShops()
         ' The last auto export was acknowledged today, so only closed days with an unsent sale are sent again.
