@@ -126,7 +126,7 @@ NextStep:
             End If
 
             sql = "Update PrepaidCardInfo Set CurrentAmountMoney = " & dtClear.Rows(i)("Amount") & ", UpdateAmountDateTime = " & convertUpdateDate & _
-            "Where CardID = " & dtClear.Rows(i)("CardID") & " AND ProductLevelID = " & dtClear.Rows(i)("ProductLevelID")
+            " Where CardID = " & dtClear.Rows(i)("CardID") & " AND ProductLevelID = " & dtClear.Rows(i)("ProductLevelID")
             ' The returned row count decides the next step: 0 is taken to mean the card has no
             ' PrepaidCardInfo row, so one is inserted with the summed amount.
             totalAddInStatement = dbUtil.sqlExecute(sql, objCnn, objTrans)

@@ -329,7 +329,6 @@ Partial Public Class ImportDataMySQL
             If IsDBNull(dtDocData.Rows(i).Item("IsUpdateDocDetail")) Then
                 dtDocData.Rows(i).Item("IsUpdateDocDetail") = 1
             End If
-            dtDocData.Rows(i).Item("IsUpdateDocDetail") = 1
         Next
 
         sql = "Select nd.DocumentID, nd.ShopID From CheckUpdateDocument" & fromShopID & " nd LEFT OUTER JOIN CheckUpdateDocumentInDB" & fromShopID & " d  ON d.DocumentID = nd.DocumentID AND d.ShopID = nd.ShopID " & _

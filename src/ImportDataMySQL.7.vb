@@ -162,9 +162,8 @@ Partial Public Class ImportDataMySQL
                 cmd.Parameters.AddWithValue("@ShopID", dtTransferBatchData.Rows(i)("ShopID"))
                 cmd.ExecuteNonQuery()
 
-                AddBlockOfDataInToDatabase(dbUtil, objCnn, objTrans, dtTransferBatchData, "TransferDataLogBatchDetail", isWriteSQLLog, xmlFileName)
-
             Next
+            AddBlockOfDataInToDatabase(dbUtil, objCnn, objTrans, dtTransferBatchData, "TransferDataLogBatchDetail", isWriteSQLLog, xmlFileName)
         Catch ex As Exception
             Throw ex
         End Try

@@ -116,6 +116,17 @@ Partial Public Class ImportDataMySQL
             exportTableName(UBound(exportTableName)) = dtData.TableName
         End If
 
+        'Cancan_PaymentInfo, RBSC_PaymentInfo, BuzzBee_ManualVoidPayDetail
+        For Each paymentTableName As String In {"Cancan_PaymentInfo", "RBSC_PaymentInfo", "BuzzBee_ManualVoidPayDetail"}
+            If ExportDataMySQL.IsTableExist(dtAllTable, paymentTableName) = True Then
+                dtData = New DataTable
+                dtData.TableName = paymentTableName
+                dsData.Tables.Add(dtData)
+                ReDim Preserve exportTableName(UBound(exportTableName) + 1)
+                exportTableName(UBound(exportTableName)) = dtData.TableName
+            End If
+        Next
+
         'RecordOrderTransaction
         If ExportDataMySQL.IsTableExist(dtAllTable, "RecordOrderTransaction") = True Then
             dtData = New DataTable

@@ -1568,6 +1568,12 @@ CREATE TABLE IF NOT EXISTS `ProductShopOverWrite` (
   `ProductLevelID` INT NOT NULL DEFAULT '0',
   `ProductID` INT NOT NULL DEFAULT '0',
   `AddingFromBranch` INT NULL,
+  `Deleted` TINYINT NULL,
+  `IsOutOfStock` TINYINT NULL,
+  `ProductCode` VARCHAR(255) NULL,
+  `ProductDeptID` INT NULL,
+  `ProductOrdering` INT NULL,
+  `ProductSet` INT NULL,
   `UpdateDate` DATETIME NULL,
   PRIMARY KEY (`ProductLevelID`, `ProductID`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;

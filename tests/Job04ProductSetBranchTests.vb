@@ -55,6 +55,28 @@ Public Class Job04Tests
     End Sub
 
     <Fact>
+    Public Sub ProductSetImportedAtTheBranchTakesTheShopsProductRowAndKeepsItsOutOfStockFlag()
+        For Each t As String In {"ProductLevel", "ProductGroup", "ProductDept", "Products", "ProductShopOverWrite", "TransferDataLog", "TransferDataType"}
+            db.Exec("Delete From " & t)
+        Next
+        db.Exec("Insert INTO ProductLevel(ProductLevelID, MasterShop, MasterShopLink) VALUES (1, 5, 0), (2, 0, 5); " &
+                "Insert INTO ProductGroup(ProductGroupID, ProductLevelID, AddingFromBranch) VALUES (10, 1, 0); " &
+                "Insert INTO ProductDept(ProductDeptID, ProductGroupID, AddingFromBranch) VALUES (100, 10, 0); " &
+                "Insert INTO Products(ProductID, ProductCode, ProductDeptID, AddingFromBranch, IsOutOfStock, UpdateDate) VALUES (1000, 'A1000', 100, 0, 0, NOW()); " &
+                "Insert INTO ProductShopOverWrite(ProductLevelID, ProductID, ProductCode, ProductDeptID, AddingFromBranch, IsOutOfStock, UpdateDate) VALUES (2, 1000, 'B1000', 100, 0, 0, NOW()); " &
+                "Insert INTO TransferDataLog(LogID, GroupType, DataType, FromShopID, DestinationShopID, StaffID, LogDateTime, IsFromLastUpdate, ResultCode, FileName) VALUES (1, 1, 1, 1, 2, 0, NOW(), 1, 1, '')")
+        Dim ds As DataSet = ExportDataMySQL.ExportTransferLogDetail(db.DBUtil, db.Conn, New DataSet, 1, 1, 1, 0, ProgramFor.HeadQuarter, ManageDataTypeMode.NormalMode)
+        ds = ExportDataMySQL.ExportProductSetToBranch(db.DBUtil, db.Conn, ds, 2, "", "", "", ExportDataMySQL.ListAllTableName(db.DBUtil, db.Conn), ManageDataTypeMode.NormalMode)
+
+        ' The branch marked the product out of stock; the import keeps that and takes the shop's own code.
+        db.Exec("Update Products Set IsOutOfStock = 1")
+        ManageTransferLogMySQL.CreateTransferLogTempForCurrentImport(db.DBUtil, db.Conn)
+        Dim r As String = ""
+        Assert.True(UpdateDataSetInToDatabase(db.Conn, "", ds, ProgramFor.Branch, 0, 0, False, False, r), r)
+        Assert.Equal("1000:B1000:100:1", db.Sets("Products.ProductID.ProductCode.ProductDeptID.IsOutOfStock"))
+    End Sub
+
+    <Fact>
     Public Sub UpdateDataForComputerByProductGroup_ReplacesGroupsOfShopAndReceivedComputers()
         db.Exec("Delete From ComputerAccess; Delete From ProductGroupByComputer;" &
                 "Insert INTO ComputerAccess(ComputerID, ProductLevelID) VALUES (10, 5), (11, 5), (20, 6);" &

@@ -13,11 +13,12 @@ Public Class Job13Tests
         db.Exec("DELETE FROM Document; DELETE FROM DocDetail; DELETE FROM PaymentTypeMaterialDocument;" &
                 "INSERT INTO PaymentTypeMaterialDocument VALUES (30, 31);" &
                 "INSERT INTO Document (ShopID, DocumentID, DocumentTypeID, DocumentStatus, ProductLevelID, UpdateDate) VALUES " &
-                "(3,1,5,2,3,'2024-03-09'), (3,2,5,2,3,'2024-03-11'), (3,3,5,2,3,'2024-03-11'), (3,4,30,2,3,NULL);" &
-                "INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID) VALUES (1,1,3),(1,2,3),(2,2,3),(1,3,3);")
+                "(3,1,5,2,3,'2024-03-09'), (3,2,5,2,3,'2024-03-11'), (3,3,5,2,3,'2024-03-11'), (3,4,30,2,3,NULL), (3,5,5,2,3,'2024-03-11');" &
+                "INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID) VALUES (1,1,3),(1,2,3),(2,2,3),(1,3,3),(1,5,3);")
         ' The received tables, as the sender's export gives them; this database then holds older copies of 1 and 2 only.
         Dim doc As DataTable = db.List("SELECT * FROM Document ORDER BY ShopID, DocumentID")
         Dim detail As DataTable = db.List("SELECT * FROM DocDetail ORDER BY ShopID, DocumentID, DocDetailID")
+        doc.Rows(4)("IsUpdateDocDetail") = 0   ' document 5 is sent without its details to update
         db.Exec("DELETE FROM Document WHERE DocumentID IN (3, 4); DELETE FROM DocDetail WHERE DocumentID = 3;" &
                 "UPDATE Document SET UpdateDate = '2024-03-10'")
 
@@ -26,8 +27,9 @@ Public Class Job13Tests
             tran.Commit()
         End Using
 
-        ' Document 1 (received 9 March, database 10 March) is dropped with its details; the rest are counted.
-        Assert.Equal("3-2-2-1,3-3-1-1,3-4-0-1", Keys(doc, "ShopID", "DocumentID", "TotalDocDetailRecord", "IsUpdateDocDetail"))
+        ' Document 1 (received 9 March, database 10 March) is dropped with its details; the rest are counted;
+        ' document 5 keeps its flag 0 and loses its received details.
+        Assert.Equal("3-2-2-1,3-3-1-1,3-4-0-1,3-5-1-0", Keys(doc, "ShopID", "DocumentID", "TotalDocDetailRecord", "IsUpdateDocDetail"))
         Assert.Equal("3-2-1,3-2-2,3-3-1", Keys(detail, "ShopID", "DocumentID", "DocDetailID"))
         Assert.Equal(0, db.List("SHOW TABLES LIKE 'CheckUpdateDocument%'").Rows.Count)
 

@@ -78,6 +78,20 @@ Public Class Job18Tests
     End Sub
 
     <Fact>
+    Public Sub CopyModeImportWritesVSmartRowsIntoThePlainTables()
+        db.Exec("DELETE FROM Property; INSERT INTO Property(ImportDataToCopyTable) VALUES (1); DELETE FROM ProductLevel; INSERT INTO ProductLevel(ProductLevelID) VALUES (1); " &
+                "DELETE FROM VSmart_OrderMaster; DELETE FROM TransferDataLog; DELETE FROM TransferDataType; INSERT INTO TransferDataLog(LogID, GroupType, DataType, " &
+                "FromShopID, DestinationShopID, StaffID, LogDateTime, IsFromLastUpdate, ResultCode, FileName) VALUES (1, 1, 12, 7, 1, 0, NOW(), 1, 1, '')")
+        Dim ds As DataSet = ExportTransferLogDetail(db.DBUtil, db.Conn, New DataSet, 1, 12, 7, 0, ProgramFor.Branch, ManageDataTypeMode.NormalMode)
+        ds.Tables.Add("OrderTransaction").Merge(db.Shape("OrderTransaction", New Object() {"TransactionID", 1, "ComputerID", 71, "ShopID", 7}))
+        ds.Tables.Add("VSmart_OrderMaster").Merge(db.Shape("VSmart_OrderMaster", New Object() {"POS_TransactionID", 1, "POS_ComputerID", 71}))
+        ManageTransferLogMySQL.CreateTransferLogTempForCurrentImport(db.DBUtil, db.Conn)
+        Dim r As String = ""
+        Assert.True(UpdateDataSetInToDatabase(db.Conn, "", ds, ProgramFor.HeadQuarter, 0, 0, False, False, r), r)
+        Assert.Equal("1/71", db.SaleKeys("VSmart_OrderMaster", "POS_TransactionID", "POS_ComputerID"))
+    End Sub
+
+    <Fact>
     Public Sub EndDayRowsOfTheReceivedDatesAreReplaced()
         db.Seed("SessionEndDayDetail", "ProductLevelID, SessionDate, IsEndDay, TotalReceipt", "(1,'2024-05-01',0,1),(1,'2024-05-02',0,1),(1,'2024-05-03',1,1),(2,'2024-05-01',0,1)")
         Dim received As DataTable = db.List("SELECT * FROM SessionEndDayDetail WHERE SessionDate < '2024-05-03' ORDER BY ProductLevelID, SessionDate")

@@ -19,17 +19,19 @@ Public Class Job19Tests
         Using tr As MySqlTransaction = db.Conn.BeginTransaction()
             ' The copy tables, as the first import in copy mode makes them.
             ImportDataMySQL.CheckAndCreateCopyOfSaleTransactionTable(db.DBUtil, db.Conn, tr, "OrderTransaction", Suffix, dtAll)
+            ImportDataMySQL.CheckAndCreateCopyOfSaleTransactionTable(db.DBUtil, db.Conn, tr, "RBSC_PaymentInfo", Suffix, dtAll)
             ImportDataMySQL.ImportCopyTransaction_ExportTransactionAndCreateExportTableName(db.DBUtil, db.Conn, tr, "NOW()", Suffix, dtAll, names)
             For Each n As String In names
                 ImportDataMySQL.CheckAndCreateCopyOfSaleTransactionTable(db.DBUtil, db.Conn, tr, n, Suffix, dtAll)
             Next
             tr.Commit()
         End Using
-        For Each t As String In {"OrderTransaction", "PayDetail", "TransactionData_ForImport"}
+        For Each t As String In {"OrderTransaction", "PayDetail", "RBSC_PaymentInfo", "TransactionData_ForImport"}
             db.Exec("DELETE FROM " & t)
         Next
         db.Exec("INSERT INTO OrderTransaction" & Suffix & "(TransactionID, ComputerID, TotalPrice) VALUES (1,11,10),(2,12,20),(3,11,30)")
         db.Exec("INSERT INTO PayDetail" & Suffix & "(TransactionID, ComputerID) VALUES (1,11),(2,12),(3,11)")
+        db.Exec("INSERT INTO RBSC_PaymentInfo" & Suffix & "(TransactionID, ComputerID) VALUES (1,11),(3,11)")
 
         Using tr As MySqlTransaction = db.Conn.BeginTransaction()
             Dim received As DataTable = db.List("SELECT * FROM OrderTransaction" & Suffix & " ORDER BY TransactionID")
@@ -49,6 +51,7 @@ Public Class Job19Tests
         Assert.Equal("1/11,2/12", db.SaleKeys("OrderTransaction"))
         Assert.Equal(30D, CDec(db.Scalar("SELECT SUM(TotalPrice) FROM OrderTransaction")))
         Assert.Equal("1/11,2/12", db.SaleKeys("PayDetail"))
+        Assert.Equal("1/11", db.SaleKeys("RBSC_PaymentInfo"))
         Assert.Equal("3/11", db.SaleKeys("TransactionData_ForImport"))
 
         ' A missing copy table stops the move and is named in the error text.

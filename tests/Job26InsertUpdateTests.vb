@@ -101,7 +101,7 @@ Public Class Job26Tests
         ' Two keys: each group of the first key gets its own delete before the rows are inserted again.
         db.Exec("Insert INTO ProductShopOverWrite(ProductLevelID, ProductID, AddingFromBranch, UpdateDate) VALUES " &
                 "(5, 1, 0, Now() - Interval 9 Day), (5, 2, 0, Now() - Interval 9 Day), (6, 1, 0, Now() - Interval 9 Day), (6, 2, 0, Now() - Interval 9 Day)")
-        Dim overWrite As DataTable = db.List("Select * From ProductShopOverWrite Where 1 = 0")
+        Dim overWrite As DataTable = db.List("Select ProductLevelID, ProductID, AddingFromBranch, UpdateDate From ProductShopOverWrite Where 1 = 0")
         overWrite.Rows.Add(5, 1, 1, Now)
         overWrite.Rows.Add(5, 2, 1, Now)
         overWrite.Rows.Add(6, 1, 1, Now)

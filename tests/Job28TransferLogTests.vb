@@ -67,6 +67,19 @@ Public Class Job28Tests
     End Sub
 
     <Fact>
+    Public Sub BatchDetailRowsAreReplacedPerBatch()
+        db.Exec("Delete From TransferDataLogBatchDetail; Delete From TransferDataLogBatchFileDetail; Insert INTO TransferDataLogBatchDetail(BatchID, ShopID) " &
+                "VALUES (3, 2), (3, 2), (5, 2); Insert INTO TransferDataLogBatchFileDetail(BatchID, BatchShopID) VALUES (3, 2), (5, 2)")
+        Dim ds As New DataSet
+        ds.Tables.Add("TransferDataLogBatchDetail").Merge(db.Shape("TransferDataLogBatchDetail", New Object() {"BatchID", 3, "ShopID", 2}, New Object() {"BatchID", 4, "ShopID", 2}))
+        ds.Tables.Add("TransferDataLogBatchFileDetail").Merge(db.Shape("TransferDataLogBatchFileDetail", New Object() {"BatchID", 3, "BatchShopID", 2}))
+        Assert.True(UpdateTransferBatchDetailDataSet(db.Conn, "", ds, 0, False, ""))
+        ' Batch 3 is replaced by its received row, 4 is added, 5 is not touched.
+        Assert.Equal("3-2,4-2,5-2", db.KeysOf("Select BatchID, ShopID From TransferDataLogBatchDetail Order by BatchID", "BatchID", "ShopID"))
+        Assert.Equal("3-2,5-2", db.KeysOf("Select BatchID, BatchShopID From TransferDataLogBatchFileDetail Order by BatchID", "BatchID", "BatchShopID"))
+    End Sub
+
+    <Fact>
     Public Sub UpdateImportLogStatus_SetsResultAndTimeOfEachLoggedExport()
         db.Exec("Delete From TransferDataLog; Insert INTO TransferDataLog(LogID, GroupType, DataType, FromShopID, ResultCode) " &
                 "VALUES (1, 1, 3, 2, 1), (2, 1, 3, 2, 1), (2, 1, 3, 8, 1)")

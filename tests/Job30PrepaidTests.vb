@@ -56,6 +56,11 @@ Public Class Job30Tests
         db.Exec("Update PrepaidCardInfo Set CurrentAmountMoney = 0")
         Assert.Equal(0, ImportDataMySQL.CalculateAndUpdateCurrentTotalPrepaidAmount(db.DBUtil, db.Conn, Nothing, db.Shape("PrepaidCardInfo"), db.Shape("PrepaidCardHistory"), 5, "NULL"))
         Assert.Equal("1/1:0 2/1:0 3/1:0 4/1:0", Cards())
+
+        ' The fallback date may be NULL: card 2's history has no HQ insert time.
+        ImportDataMySQL.CalculateAndUpdateCurrentTotalPrepaidAmount(db.DBUtil, db.Conn, Nothing, db.Shape("PrepaidCardInfo", {"CardID", 2, "ProductLevelID", 1}), db.Shape("PrepaidCardHistory"), 5, "NULL")
+        Assert.Equal("1/1:0 2/1:20 3/1:0 4/1:0", Cards())
+        Assert.True(IsDBNull(db.Scalar("Select UpdateAmountDateTime From PrepaidCardInfo Where CardID = 2")))
     End Sub
 
     <Fact>
