@@ -289,6 +289,7 @@ Partial Public Class ExportDataMySQL
             sVoucherID = ""
             sMemberGroupIDList = ""
             sStaffRoleIDList = ""
+            Dim sCouponVoucherTypeID As String = ""
             For iStart = 0 To dtPriceGroup.Rows.Count - 1
                 'Modified on 13 Apr 2012
                 '----------------------
@@ -305,7 +306,7 @@ Partial Public Class ExportDataMySQL
                 End Select
                 '----------------------
                 If dtPriceGroup.Rows(iStart)("NextReceiptCouponVoucherTypeID") <> 0 Then
-                    sVoucherID &= dtPriceGroup.Rows(iStart)("NextReceiptCouponVoucherTypeID") & ", "
+                    sCouponVoucherTypeID &= dtPriceGroup.Rows(iStart)("NextReceiptCouponVoucherTypeID") & ", "
                 End If
             Next
 
@@ -327,6 +328,11 @@ Partial Public Class ExportDataMySQL
             sSQL &= " UNION  Select Distinct VoucherTypeID From VoucherDetail vd, PromotionLink pl Where " _
              & "((vd.ExpireDate >= " & FormatDateForMySQL(Now) & ") OR (vd.ExpireDate IS NULL)) AND " _
              & " vd.Deleted = 0 AND  vd.Activated = 1 AND vd.VoucherTypeID = pl.LinkID AND pl.PriceGroupID IN " & sVoucherID
+
+            'The next-receipt coupons are voucher types themselves
+            sSQL &= " UNION  Select Distinct VoucherTypeID From VoucherDetail vd Where " _
+             & "((vd.ExpireDate >= " & FormatDateForMySQL(Now) & ") OR (vd.ExpireDate IS NULL)) AND " _
+             & " vd.Deleted = 0 AND  vd.Activated = 1 AND vd.VoucherTypeID IN (" & sCouponVoucherTypeID & "-1)"
 
             dbUtil.sqlExecute(sSQL, objCnn)
             sSQL = "Select vd.* From VoucherDetail vd, ExportVoucherDetail exd Where vd.VoucherTypeID = exd.VoucherTypeID "

@@ -45,6 +45,12 @@ Public Class Job08Tests
         ds = ExportDataMySQL.ExportPromotionSet(db.DBUtil, db.Conn, New DataSet, "", "", 1, 2, db.AllTables("ReceiptPromotionHeaderFooter"), ManageDataTypeMode.NormalMode)
         Assert.Equal("10,11,14,15", Sets(ds, "PromotionPriceGroup.PriceGroupID"))
         Assert.False(ds.Tables.Contains("ReceiptPromotionHeaderFooter"))
+
+        ' A next-receipt coupon goes as the voucher type it names, not as a promotion whose links are read.
+        db.Exec("Update PromotionPriceGroup Set NextReceiptCouponVoucherTypeID = 11 Where PriceGroupID = 10;" &
+                "Insert INTO VoucherDetail(VoucherTypeID, Activated, Deleted) VALUES (11, 1, 0), (60, 1, 0); Insert INTO PromotionLink(PriceGroupID, LinkID) VALUES (11, 60)")
+        ds = ExportDataMySQL.ExportPromotionSet(db.DBUtil, db.Conn, New DataSet, Ago(5), "", 1, 2, db.AllTables(), ManageDataTypeMode.NormalMode)
+        Assert.Equal("11,50", Sets(ds, "PromotionVoucherDetail.VoucherTypeID"))
     End Sub
 
     <Fact>
