@@ -377,6 +377,8 @@ Partial Public Class ExportDataMySQL
                 Next
                 If Not strOtherCondition = "" Then
                     strOtherCondition = " AND ppv.KeyID IN (" & Mid(strOtherCondition, 1, Len(strOtherCondition) - 2) & ") "
+                Else
+                    strOtherCondition = " AND ppv.KeyID = -1 "
                 End If
 
             Case Else

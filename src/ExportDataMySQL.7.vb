@@ -450,6 +450,7 @@ Partial Public Class ExportDataMySQL
             dbUtil.sqlExecute(sSQL, objCnn)
             '-------------------------------------------------------------
         Else
+            DropTempTableForAllProductInMasterShop(dbUtil, objCnn)
             '****Modified on 30 Nov 2012           
             sSQL = "Select * From PromotionPriceGroup Where PriceGroupID IN " & sPromoWherePriceGroupID & " "
             dtTemp = dbUtil.List(sSQL, objCnn)

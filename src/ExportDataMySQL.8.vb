@@ -107,7 +107,7 @@ Partial Public Class ExportDataMySQL
 
         strSQL = "Drop Table If Exists ExportMemberID; "
         dbUtil.sqlExecute(strSQL, objCnn)
-        strSQL = "Create Table If Not Exists ExportMemberID (MemberID int NOT NULL); "
+        strSQL = "Create Temporary Table If Not Exists ExportMemberID (MemberID int NOT NULL); "
         dbUtil.sqlExecute(strSQL, objCnn)
 
         If isForSyncData = False Then
