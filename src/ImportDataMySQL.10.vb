@@ -476,12 +476,12 @@ Partial Public Class ImportDataMySQL
             Dim strMark As String = fromShopID & "_" & objCnn.ServerThread
 
             ' This drops any scratch table that an earlier run on the same thread left behind.
-            strQuery = "Drop Table If Exists UpdateSummarySale" & strMark & ";"
+            strQuery = "Drop Temporary Table If Exists UpdateSummarySale" & strMark & ";"
             dbUtil.sqlExecute(strQuery, objCnn, objTrans)
 
-            ' In MySQL, CREATE TABLE and DROP TABLE on a normal table commit the open transaction
-            ' implicitly. Any work done earlier on objTrans is committed at this point.
-            strQuery = "Create Table If NOT Exists UpdateSummarySale" & strMark & "  (ProductLevelID int NOT NULL, SaleDate date, UpdateDate datetime NULL) "
+            ' The scratch table is TEMPORARY, so its CREATE and DROP do not commit the work done
+            ' earlier on objTrans.
+            strQuery = "Create Temporary Table If NOT Exists UpdateSummarySale" & strMark & "  (ProductLevelID int NOT NULL, SaleDate date, UpdateDate datetime NULL) "
             dbUtil.sqlExecute(strQuery, objCnn, objTrans)
 
 
@@ -555,7 +555,7 @@ Partial Public Class ImportDataMySQL
                 Next j
             Next i
 
-            strQuery = "Drop Table If Exists UpdateSummarySale" & strMark & ";"
+            strQuery = "Drop Temporary Table If Exists UpdateSummarySale" & strMark & ";"
             dbUtil.sqlExecute(strQuery, objCnn, objTrans)
         End If
 

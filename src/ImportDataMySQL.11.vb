@@ -39,10 +39,10 @@ Partial Public Class ImportDataMySQL
         ' so concurrent imports do not share it. For example, shop 12 on thread 345 uses
         ' ReCalculateSummarySale12_345.
         Dim execID As String = fromShopID & "_" & objCnn.ServerThread
-        sqlCommand = "Drop Table If Exists ReCalculateSummarySale" & execID & ";"
+        sqlCommand = "Drop Temporary Table If Exists ReCalculateSummarySale" & execID & ";"
         dbUtil.sqlExecute(sqlCommand, objCnn, objTrans)
 
-        sqlCommand = "Create Table If NOT Exists ReCalculateSummarySale" & execID & "  (ProductLevelID int NOT NULL, " _
+        sqlCommand = "Create Temporary Table If NOT Exists ReCalculateSummarySale" & execID & "  (ProductLevelID int NOT NULL, " _
                         & "SaleDate date, UpdateDate datetime NULL) "
         dbUtil.sqlExecute(sqlCommand, objCnn, objTrans)
 
@@ -161,7 +161,7 @@ Partial Public Class ImportDataMySQL
 
         ' The scratch table is dropped at the end as well as at the start, so a leftover from an
         ' interrupted run on the same name is cleared next time.
-        sqlCommand = "Drop Table If Exists ReCalculateSummarySale" & execID & ";"
+        sqlCommand = "Drop Temporary Table If Exists ReCalculateSummarySale" & execID & ";"
         Return dbUtil.sqlExecute(sqlCommand, objCnn, objTrans)
     End Function
 
@@ -215,18 +215,14 @@ Partial Public Class ImportDataMySQL
         ' The edit check needs head office's UpdateDate. Without that column, every listed
         ' transaction is confirmed as sent.
         If dtTransactionCode.Columns.Contains("UpdateDate") = True Then
-            ' This scratch table is named only by toShopID, so two runs for the same shop share
-            ' it.
-            sqlCommand = "Drop Table If Exists CheckTransactionAlreadyExportToHQ" & toShopID & ";"
+            ' This scratch table is named only by toShopID. It is TEMPORARY, so it belongs to this
+            ' connection, and gets its index in the CREATE, since DDL on an ordinary table, and
+            ' any ALTER TABLE, would commit objTrans.
+            sqlCommand = "Drop Temporary Table If Exists CheckTransactionAlreadyExportToHQ" & toShopID & ";"
             dbUtil.sqlExecute(sqlCommand, objCnn, objTrans)
 
-            sqlCommand = "Create Table If NOT Exists CheckTransactionAlreadyExportToHQ" & toShopID & "  (TransactionID int NOT NULL, " _
-                            & "ComputerID int NOT NULL, UpdateDate datetime NULL) "
-            dbUtil.sqlExecute(sqlCommand, objCnn, objTrans)
-
-            'Add index1
-            sqlCommand = " ALTER TABLE CheckTransactionAlreadyExportToHQ" & toShopID & " ADD INDEX DocumentIndex" _
-                            & " (TransactionID, ComputerID);"
+            sqlCommand = "Create Temporary Table If NOT Exists CheckTransactionAlreadyExportToHQ" & toShopID & "  (TransactionID int NOT NULL, " _
+                            & "ComputerID int NOT NULL, UpdateDate datetime NULL, INDEX DocumentIndex (TransactionID, ComputerID)) "
             dbUtil.sqlExecute(sqlCommand, objCnn, objTrans)
 
             rowCount = 0
@@ -456,7 +452,7 @@ Partial Public Class ImportDataMySQL
                 End If
 
                 groupOfInfo.Append("(" & dtRedeemHistory.Rows(i).Item("MemberID") & ", " _
-                                        & dtRedeemHistory.Rows(i).Item("TotalPoint") & ", " & sqlCommand & "), ")
+                                        & CDec(dtRedeemHistory.Rows(i).Item("TotalPoint")).ToString(CultureInfo.InvariantCulture) & ", " & sqlCommand & "), ")
             Next
         End If
 

@@ -41,12 +41,12 @@ Partial Public Class ImportDataMySQL
         End If
 
         'Create Table Prepare For Calculate
-        sql = "Drop Table If Exists CalculatePrepaidAmount" & tableName & ";"
+        sql = "Drop Temporary Table If Exists CalculatePrepaidAmount" & tableName & ";"
         ' Dropping first clears any table left behind when an earlier run on the same thread ID
         ' failed before the drop at the end.
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
-        sql = "Create Table If NOT Exists CalculatePrepaidAmount" & tableName & "  (CardID int NOT NULL, ProductLevelID int NOT NULL) "
+        sql = "Create Temporary Table If NOT Exists CalculatePrepaidAmount" & tableName & "  (CardID int NOT NULL, ProductLevelID int NOT NULL) "
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
         sqlStatement = New StringBuilder
@@ -125,14 +125,14 @@ NextStep:
                 convertUpdateDate = pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(dtClear.Rows(i)("UpdateDate"))
             End If
 
-            sql = "Update PrepaidCardInfo Set CurrentAmountMoney = " & dtClear.Rows(i)("Amount") & ", UpdateAmountDateTime = " & convertUpdateDate & _
+            sql = "Update PrepaidCardInfo Set CurrentAmountMoney = " & Convert.ToString(dtClear.Rows(i)("Amount"), System.Globalization.CultureInfo.InvariantCulture) & ", UpdateAmountDateTime = " & convertUpdateDate & _
             " Where CardID = " & dtClear.Rows(i)("CardID") & " AND ProductLevelID = " & dtClear.Rows(i)("ProductLevelID")
             ' The returned row count decides the next step: 0 is taken to mean the card has no
             ' PrepaidCardInfo row, so one is inserted with the summed amount.
             totalAddInStatement = dbUtil.sqlExecute(sql, objCnn, objTrans)
             If totalAddInStatement = 0 Then
                 sql = "Insert INTO PrepaidCardInfo(CardID, ProductLevelID, CurrentAmountMoney, UpdateAmountDateTime, UpdateDate, OldCardNo) VALUES(" & _
-                dtClear.Rows(i)("CardID") & ", " & dtClear.Rows(i)("ProductLevelID") & ", " & dtClear.Rows(i)("Amount") & ", " & convertUpdateDate & ", "
+                dtClear.Rows(i)("CardID") & ", " & dtClear.Rows(i)("ProductLevelID") & ", " & Convert.ToString(dtClear.Rows(i)("Amount"), System.Globalization.CultureInfo.InvariantCulture) & ", " & convertUpdateDate & ", "
                 ' Rows created here get UpdateDate 2000-01-01 and a fixed OldCardNo text that
                 ' marks where they came from.
                 insertDateTime = New Date(2000, 1, 1)
@@ -142,7 +142,7 @@ NextStep:
         Next i
 
         'Drop Table
-        sql = "Drop Table If Exists CalculatePrepaidAmount" & tableName & ";"
+        sql = "Drop Temporary Table If Exists CalculatePrepaidAmount" & tableName & ";"
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
         Return 0
@@ -529,11 +529,10 @@ NextStep:
                 End If
             End If
             Try
-                ' An empty table returns at once, so an empty or missing Document table means
-                ' SaleDocument is never looked at.
+                ' An empty table leaves the Try at once, so the next table is still looked at.
                 If dt.Rows.Count = 0 Then
                     'nothing delete
-                    Return 0
+                    Exit Try
                 Else
                     shopID_delete = dt.Rows(0)("ShopID")
                 End If

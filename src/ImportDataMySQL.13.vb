@@ -300,10 +300,10 @@ Partial Public Class ImportDataMySQL
 
         Dim dtUpdateDate As Date
 
-        sSQL = "Drop Table If Exists CheckUpdateVSmartBatch" & fromShopID & ";"
+        sSQL = "Drop Temporary Table If Exists CheckUpdateVSmartBatch" & fromShopID & ";"
         dbUtil.sqlExecute(sSQL, objCnn, objTrans)
 
-        sSQL = "Create Table If NOT Exists CheckUpdateVSmartBatch" & fromShopID & "  " & _
+        sSQL = "Create Temporary Table If NOT Exists CheckUpdateVSmartBatch" & fromShopID & "  " & _
                 "(MID varchar(15) NULL, " & _
                 "TID varchar(8) NULL, " & _
                 "BatchID int NOT NULL) "
@@ -363,7 +363,7 @@ Partial Public Class ImportDataMySQL
 
         Next
 
-        sSQL = "Drop Table If Exists CheckUpdateVSmartBatch" & fromShopID & ";"
+        sSQL = "Drop Temporary Table If Exists CheckUpdateVSmartBatch" & fromShopID & ";"
         dbUtil.sqlExecute(sSQL, objCnn, objTrans)
 
     End Sub

@@ -101,7 +101,7 @@ Partial Public Class ImportDataMySQL
                         saleDate = FormatDateForMySQL(dtVoucherSyncLog.Rows(i)("SaleDate"))
                     End If
                     If IsDBNull(dtVoucherSyncLog.Rows(i)("InsertDateTime")) Then
-                        insertDate = "NULL"
+                        insertDate = FormatDateTimeForMySQL(syncDateTime)
                     Else
                         insertDate = FormatDateTimeForMySQL(dtVoucherSyncLog.Rows(i)("InsertDateTime"))
                     End If
@@ -124,9 +124,9 @@ Partial Public Class ImportDataMySQL
                                     "ShopCode = '" & ReplaceSuitableStringForSQL(dtVoucherSyncLog.Rows(i)("ShopCode")) & "', " & _
                                     "ShopName = '" & ReplaceSuitableStringForSQL(dtVoucherSyncLog.Rows(i)("ShopName")) & "', " & _
                                     "ReceiptNo = '" & ReplaceSuitableStringForSQL(dtVoucherSyncLog.Rows(i)("ReceiptNo")) & "', " & _
-                                    "ReceiptAmount = " & dtVoucherSyncLog.Rows(i)("ReceiptAmount") & ", " & _
+                                    "ReceiptAmount = " & Convert.ToString(dtVoucherSyncLog.Rows(i)("ReceiptAmount"), Globalization.CultureInfo.InvariantCulture) & ", " & _
                                     "VoucherNote = '', " & _
-                                    "UseAmount = " & dtVoucherSyncLog.Rows(i)("UseAmount") & ", " & _
+                                    "UseAmount = " & Convert.ToString(dtVoucherSyncLog.Rows(i)("UseAmount"), Globalization.CultureInfo.InvariantCulture) & ", " & _
                                     "UseBy = 0, " & _
                                     "UseStaffName = '" & ReplaceSuitableStringForSQL(staffName) & "', " & _
                                     "UseDate = " & insertDate & ", " & _
@@ -237,10 +237,10 @@ Partial Public Class ImportDataMySQL
                                     "SaleShopCode = '" & ReplaceSuitableStringForSQL(dtVoucherSyncLog.Rows(i)("ShopCode")) & "', " & _
                                     "SaleShopName = '" & ReplaceSuitableStringForSQL(dtVoucherSyncLog.Rows(i)("ShopName")) & "', " & _
                                     "SaleReceiptNo = '" & ReplaceSuitableStringForSQL(dtVoucherSyncLog.Rows(i)("ReceiptNo")) & "', " & _
-                                    "SaleReceiptAmount = " & dtVoucherSyncLog.Rows(i)("ReceiptAmount") & ", " & _
+                                    "SaleReceiptAmount = " & Convert.ToString(dtVoucherSyncLog.Rows(i)("ReceiptAmount"), Globalization.CultureInfo.InvariantCulture) & ", " & _
                                     "SaleVATType = " & dtVoucherSyncLog.Rows(i)("SaleVoucherVATType") & ", " & _
-                                    "SaleDiscount = " & dtVoucherSyncLog.Rows(i)("SaleVoucherDiscount") & ", " & _
-                                    "SalePrice = " & dtVoucherSyncLog.Rows(i)("SaleVoucherPrice") & ", " & _
+                                    "SaleDiscount = " & Convert.ToString(dtVoucherSyncLog.Rows(i)("SaleVoucherDiscount"), Globalization.CultureInfo.InvariantCulture) & ", " & _
+                                    "SalePrice = " & Convert.ToString(dtVoucherSyncLog.Rows(i)("SaleVoucherPrice"), Globalization.CultureInfo.InvariantCulture) & ", " & _
                                     "ActivateBy = 0, " & _
                                     "ActivateStaffName = '" & ReplaceSuitableStringForSQL(staffName) & "', " & _
                                     "ActivateDate = " & insertDate & ", " & _

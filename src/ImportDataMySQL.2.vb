@@ -129,6 +129,8 @@ Partial Public Class ImportDataMySQL
                                                 Case "Staffs"
                                                     sql &= " AND MemberOrStaff = 0 "
                                             End Select
+                                        Case "MenuComment"
+                                            sql = "Delete From MenuComment Where MenuCommentID IN (" & Mid(memberData(0), 1, Len(memberData(0)) - 2) & ") "
                                         Case Else
                                             sql = "Delete From " & delTableName(v) & tempStr
                                     End Select

@@ -501,20 +501,17 @@ Partial Public Class ImportDataMySQL
 
 
             Dim lp2 As Integer = 0
-            ' Rows are paired by position, not looked up. A value is copied only when the rows
-            ' at the same index in both tables share a TableID, so UpdateData should list the
-            ' soft-deleted TableIDs in the same ascending order. Example: deleted 1, 2, 3 and
-            ' incoming 1, 2, 3 copy all three, while incoming 1, 3 copies only table 1.
+            ' Each incoming row is looked up by its TableID among the soft-deleted rows, so the
+            ' order of UpdateData does not matter. Example: deleted 1, 2, 3 and incoming 3, 1
+            ' copy the state of tables 3 and 1.
             For lp As Integer = 0 To UpdateData.Rows.Count - 1
-                If lp2 >= TableDt.Rows.Count Then Exit For
-
-                If TableDt.Rows(lp2)("TableID") = UpdateData.Rows(lp)("TableID") Then
-                    UpdateData.Rows(lp)("Status") = TableDt.Rows(lp2)("Status")
-                    UpdateData.Rows(lp)("CurrentTransName") = TableDt.Rows(lp2)("CurrentTransName")
-                    UpdateData.Rows(lp)("CurrentAccessComputer") = TableDt.Rows(lp2)("CurrentAccessComputer")
-                End If
-
-                lp2 = lp2 + 1
+                For lp2 = 0 To TableDt.Rows.Count - 1
+                    If TableDt.Rows(lp2)("TableID") = UpdateData.Rows(lp)("TableID") Then
+                        UpdateData.Rows(lp)("Status") = TableDt.Rows(lp2)("Status")
+                        UpdateData.Rows(lp)("CurrentTransName") = TableDt.Rows(lp2)("CurrentTransName")
+                        UpdateData.Rows(lp)("CurrentAccessComputer") = TableDt.Rows(lp2)("CurrentAccessComputer")
+                    End If
+                Next
 
             Next
 

@@ -33,6 +33,7 @@ Partial Public Class ImportDataMySQL
                     Catch ex1 As Exception
                         Dim errString As String
                         errString = ex1.ToString
+                        Throw ex1
                     End Try
                 End If
             Next i

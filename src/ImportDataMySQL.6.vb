@@ -160,10 +160,10 @@ Partial Public Class ImportDataMySQL
 
         Dim sql As String
 
-        sql = "Drop Table If Exists CurrentMaterial" & productLevelID & ";"
+        sql = "Drop Temporary Table If Exists CurrentMaterial" & productLevelID & ";"
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
-        sql = "Create Table If Not Exists CurrentMaterial" & productLevelID & " (MaterialID int NOT NULL); "
+        sql = "Create Temporary Table If Not Exists CurrentMaterial" & productLevelID & " (MaterialID int NOT NULL); "
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
         sql = "Insert INTO CurrentMaterial" & productLevelID & "(MaterialID) Select MaterialID From Materials"
@@ -202,7 +202,7 @@ Partial Public Class ImportDataMySQL
             End Try
         Next
 
-        sql = "Drop Table If Exists CurrentMaterial" & productLevelID & ";"
+        sql = "Drop Temporary Table If Exists CurrentMaterial" & productLevelID & ";"
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
     End Function
@@ -211,10 +211,10 @@ Partial Public Class ImportDataMySQL
 
         Dim sql As String
 
-        sql = "Drop Table If Exists NotUpdateDocument" & fromShopID & ";"
+        sql = "Drop Temporary Table If Exists NotUpdateDocument" & fromShopID & ";"
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
-        sql = "Drop Table If Exists CheckUpdateDocument" & fromShopID & ";"
+        sql = "Drop Temporary Table If Exists CheckUpdateDocument" & fromShopID & ";"
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
     End Function
@@ -227,23 +227,18 @@ Partial Public Class ImportDataMySQL
         End If
 
         Dim sql As String
-        sql = "Drop Table If Exists CheckUpdateDocument" & fromShopID & ";"
+        ' The work tables are TEMPORARY and get their index in the CREATE, since DDL on an
+        ' ordinary table, and ALTER TABLE even on a temporary one, commits objTrans.
+        sql = "Drop Temporary Table If Exists CheckUpdateDocument" & fromShopID & ";"
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
-        sql = "Create Table If NOT Exists CheckUpdateDocument" & fromShopID & "  (DocumentID int NOT NULL, ShopID int NOT NULL, DocumentType int NOT NULL, UpdateDate datetime NULL) "
+        sql = "Create Temporary Table If NOT Exists CheckUpdateDocument" & fromShopID & "  (DocumentID int NOT NULL, ShopID int NOT NULL, DocumentType int NOT NULL, UpdateDate datetime NULL, INDEX DocumentIndex (DocumentID, ShopID)) "
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
-
-        sql = " ALTER TABLE CheckUpdateDocument" & fromShopID & " ADD INDEX DocumentIndex (DocumentID, ShopID);"
+        sql = "Drop Temporary Table If Exists CheckUpdateDocumentInDB" & fromShopID & ";"
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
-        sql = "Drop Table If Exists CheckUpdateDocumentInDB" & fromShopID & ";"
-        dbUtil.sqlExecute(sql, objCnn, objTrans)
-
-        sql = "Create Table If NOT Exists CheckUpdateDocumentInDB" & fromShopID & "  (DocumentID int NOT NULL, ShopID int NOT NULL, DocumentType int NOT NULL, UpdateDate datetime NULL) "
-        dbUtil.sqlExecute(sql, objCnn, objTrans)
-
-        sql = " ALTER TABLE CheckUpdateDocumentInDB" & fromShopID & " ADD INDEX DocumentIndex (DocumentID, ShopID);"
+        sql = "Create Temporary Table If NOT Exists CheckUpdateDocumentInDB" & fromShopID & "  (DocumentID int NOT NULL, ShopID int NOT NULL, DocumentType int NOT NULL, UpdateDate datetime NULL, INDEX DocumentIndex (DocumentID, ShopID)) "
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
         Dim sqlInsertData As New System.Text.StringBuilder
@@ -369,10 +364,10 @@ Partial Public Class ImportDataMySQL
         Next
 
 StepDropTable:
-        sql = "Drop Table If Exists CheckUpdateDocumentInDB" & fromShopID & ";"
+        sql = "Drop Temporary Table If Exists CheckUpdateDocumentInDB" & fromShopID & ";"
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
-        sql = "Drop Table If Exists CheckUpdateDocument" & fromShopID & ";"
+        sql = "Drop Temporary Table If Exists CheckUpdateDocument" & fromShopID & ";"
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
 

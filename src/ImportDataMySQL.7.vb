@@ -27,25 +27,21 @@ Partial Public Class ImportDataMySQL
         Dim updateHistoryTable As DataTable
         Dim i, x As Integer
 
-        ' These are ordinary tables, not TEMPORARY ones, and MySQL commits open work implicitly on
-        ' CREATE, ALTER and DROP TABLE, so objTrans does not cover work done before this point.
-        ' The name is per shop only.
-        strSQL = "Drop Table If Exists CheckUpdateSessionEndDay" & fromShopID & ";"
+        ' These are TEMPORARY tables with their index made in the CREATE, since MySQL commits open
+        ' work implicitly on CREATE and DROP of an ordinary table and on any ALTER TABLE. The name
+        ' is per shop only.
+        strSQL = "Drop Temporary Table If Exists CheckUpdateSessionEndDay" & fromShopID & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Table If NOT Exists CheckUpdateSessionEndDay" & fromShopID & "  " & _
-        "(SessionDate Date, ProductLevelID int NOT NULL, IsEndDay tinyint NOT NULL, EndDayDateTime datetime NULL) "
-        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
-        strSQL = " ALTER TABLE CheckUpdateSessionEndDay" & fromShopID & " ADD INDEX EndDayIndex (SessionDate, ProductLevelID);"
+        strSQL = "Create Temporary Table If NOT Exists CheckUpdateSessionEndDay" & fromShopID & "  " & _
+        "(SessionDate Date, ProductLevelID int NOT NULL, IsEndDay tinyint NOT NULL, EndDayDateTime datetime NULL, INDEX EndDayIndex (SessionDate, ProductLevelID)) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Drop Table If Exists CheckUpdateSessionEndDayInDB" & fromShopID & ";"
+        strSQL = "Drop Temporary Table If Exists CheckUpdateSessionEndDayInDB" & fromShopID & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Table If NOT Exists CheckUpdateSessionEndDayInDB" & fromShopID & "  " & _
-        "(SessionDate Date, ProductLevelID int NOT NULL, IsEndDay tinyint NOT NULL, EndDayDateTime datetime NULL) "
-        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
-        strSQL = " ALTER TABLE CheckUpdateSessionEndDayInDB" & fromShopID & " ADD INDEX EndDayIndex (SessionDate, ProductLevelID);"
+        strSQL = "Create Temporary Table If NOT Exists CheckUpdateSessionEndDayInDB" & fromShopID & "  " & _
+        "(SessionDate Date, ProductLevelID int NOT NULL, IsEndDay tinyint NOT NULL, EndDayDateTime datetime NULL, INDEX EndDayIndex (SessionDate, ProductLevelID)) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         Dim sql As New System.Text.StringBuilder
@@ -127,10 +123,10 @@ Partial Public Class ImportDataMySQL
             dtEndDayDetail.AcceptChanges()
         Next
 
-        strSQL = "Drop Table If Exists CheckUpdateSessionEndDayInDB" & fromShopID & ";"
+        strSQL = "Drop Temporary Table If Exists CheckUpdateSessionEndDayInDB" & fromShopID & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Drop Table If Exists CheckUpdateSessionEndDay" & fromShopID & ";"
+        strSQL = "Drop Temporary Table If Exists CheckUpdateSessionEndDay" & fromShopID & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
     End Sub
@@ -182,10 +178,10 @@ Partial Public Class ImportDataMySQL
         Dim haveNotUpdateDoc As Boolean
         Dim i As Integer
 
-        strSQL = "Drop Table If Exists CheckUpdateDocument" & fromShopID & ";"
+        strSQL = "Drop Temporary Table If Exists CheckUpdateDocument" & fromShopID & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Table If NOT Exists CheckUpdateDocument" & fromShopID & "  " & _
+        strSQL = "Create Temporary Table If NOT Exists CheckUpdateDocument" & fromShopID & "  " & _
         "(DocumentID int NOT NULL, ShopID int NOT NULL, DocumentType int NOT NULL, UpdateDate datetime NULL) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
@@ -216,10 +212,10 @@ Partial Public Class ImportDataMySQL
             Exit Sub
         End If
 
-        strSQL = "Drop Table If Exists NotUpdateDocument" & fromShopID & ";"
+        strSQL = "Drop Temporary Table If Exists NotUpdateDocument" & fromShopID & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Table If NOT Exists NotUpdateDocument" & fromShopID & "  " & _
+        strSQL = "Create Temporary Table If NOT Exists NotUpdateDocument" & fromShopID & "  " & _
         "(DocumentID int NOT NULL, ShopID int NOT NULL) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
@@ -232,7 +228,7 @@ Partial Public Class ImportDataMySQL
 
         ' NotUpdateDocument is kept, because DeleteDocumentDataThatNotToBeUpdateInDataTable reads
         ' it by the same shop-suffixed name.
-        strSQL = "Drop Table If Exists CheckUpdateDocument" & fromShopID & ";"
+        strSQL = "Drop Temporary Table If Exists CheckUpdateDocument" & fromShopID & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
     End Sub
@@ -289,10 +285,10 @@ Partial Public Class ImportDataMySQL
             Exit Sub
         End If
 
-        strSQL = "Drop Table If Exists UpdatePrepaidHistory" & currentServerThreadID & ";"
+        strSQL = "Drop Temporary Table If Exists UpdatePrepaidHistory" & currentServerThreadID & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Table If NOT Exists UpdatePrepaidHistory" & currentServerThreadID & "  " & _
+        strSQL = "Create Temporary Table If NOT Exists UpdatePrepaidHistory" & currentServerThreadID & "  " & _
         "(HistoryID varchar(50) NOT NULL, HistoryComputerID int NOT NULL, HistoryDateTime datetime NULL) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
@@ -364,7 +360,7 @@ Partial Public Class ImportDataMySQL
             dtPrepaidHistory.AcceptChanges()
         Next
 
-        strSQL = "Drop Table If Exists UpdatePrepaidHistory" & currentServerThreadID & ";"
+        strSQL = "Drop Temporary Table If Exists UpdatePrepaidHistory" & currentServerThreadID & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
     End Sub
@@ -389,10 +385,10 @@ Partial Public Class ImportDataMySQL
             Exit Sub
         End If
 
-        strSQL = "Drop Table If Exists UpdateRewardHistory" & currentServerThreadID & ";"
+        strSQL = "Drop Temporary Table If Exists UpdateRewardHistory" & currentServerThreadID & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Table If NOT Exists UpdateRewardHistory" & currentServerThreadID & "  " & _
+        strSQL = "Create Temporary Table If NOT Exists UpdateRewardHistory" & currentServerThreadID & "  " & _
         "(HistoryID varchar(50) NOT NULL, HistoryComputerID int NOT NULL, HistoryDateTime datetime NULL) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
@@ -460,7 +456,7 @@ Partial Public Class ImportDataMySQL
             dtRewardHistory.AcceptChanges()
         Next
 
-        strSQL = "Drop Table If Exists UpdateRewardHistory" & currentServerThreadID & ";"
+        strSQL = "Drop Temporary Table If Exists UpdateRewardHistory" & currentServerThreadID & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
     End Sub

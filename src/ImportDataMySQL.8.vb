@@ -19,10 +19,10 @@ Partial Public Class ImportDataMySQL
 
         If dtPromotionPackage.Rows.Count = 0 Then Exit Sub
 
-        Dim strSQL As String = "Drop Table If Exists UpdateMemberPromotionPackage" & tempTableName & ";"
+        Dim strSQL As String = "Drop Temporary Table If Exists UpdateMemberPromotionPackage" & tempTableName & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Table If NOT Exists UpdateMemberPromotionPackage" & tempTableName & "  (PackageID varchar(50) NOT NULL" _
+        strSQL = "Create Temporary Table If NOT Exists UpdateMemberPromotionPackage" & tempTableName & "  (PackageID varchar(50) NOT NULL" _
                         & ", DetailID int NOT NULL" _
                         & ", UpdateDate datetime NULL) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
@@ -122,7 +122,7 @@ Partial Public Class ImportDataMySQL
             End If
         Next
 
-        strSQL = "Drop Table If Exists UpdateMemberPromotionPackage" & tempTableName & ";"
+        strSQL = "Drop Temporary Table If Exists UpdateMemberPromotionPackage" & tempTableName & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
     End Sub
 
@@ -135,10 +135,10 @@ Partial Public Class ImportDataMySQL
 
         Dim tempTableName As String = fromShopID & "_" & objCnn.ServerThread
 
-        Dim strSQL As String = "Drop Table If Exists CheckExistCode" & tempTableName & ";"
+        Dim strSQL As String = "Drop Temporary Table If Exists CheckExistCode" & tempTableName & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Table If NOT Exists CheckExistCode" & tempTableName & "  (UpdateMemberID int NOT NULL" _
+        strSQL = "Create Temporary Table If NOT Exists CheckExistCode" & tempTableName & "  (UpdateMemberID int NOT NULL" _
                         & ", MemberCode varchar(50)" _
                         & ", UpdateDate datetime NULL) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
@@ -158,9 +158,12 @@ Partial Public Class ImportDataMySQL
 
             If needExecute = True Then
                 strSQL = sb.ToString
-                strSQL = Mid(strSQL, 1, Len(strSQL) - 2)
-                strSQL = "Insert INTO CheckExistCode" & tempTableName & "(UpdateMemberID, MemberCode, UpdateDate) VALUES " & strSQL
-                dbUtil.sqlExecute(strSQL, objCnn, objTrans)
+                ' Rows without a MemberCode add nothing, so the buffer can be empty here.
+                If strSQL <> "" Then
+                    strSQL = Mid(strSQL, 1, Len(strSQL) - 2)
+                    strSQL = "Insert INTO CheckExistCode" & tempTableName & "(UpdateMemberID, MemberCode, UpdateDate) VALUES " & strSQL
+                    dbUtil.sqlExecute(strSQL, objCnn, objTrans)
+                End If
                 sb = New StringBuilder
                 maxExecuteRow = 0
             End If
@@ -194,7 +197,7 @@ Partial Public Class ImportDataMySQL
 
         ' The temp table can be dropped before renaming because the conflicts are already loaded
         ' into dt.
-        strSQL = "Drop Table If Exists CheckExistCode" & tempTableName & ";"
+        strSQL = "Drop Temporary Table If Exists CheckExistCode" & tempTableName & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         For i = 0 To dt.Rows.Count - 1
@@ -217,10 +220,10 @@ Partial Public Class ImportDataMySQL
 
         Dim tempTableName As String = fromShopID & "_" & objCnn.ServerThread
 
-        Dim strSQL As String = "Drop Table If Exists CheckVDCardNo" & tempTableName & ";"
+        Dim strSQL As String = "Drop Temporary Table If Exists CheckVDCardNo" & tempTableName & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Table If NOT Exists CheckVDCardNo" & tempTableName & "  (CardNo varchar(30) NOT NULL" _
+        strSQL = "Create Temporary Table If NOT Exists CheckVDCardNo" & tempTableName & "  (CardNo varchar(30) NOT NULL" _
                                                                                 & ", MemberID int NOT NULL" _
                                                                                 & ", UpdateDate datetime NULL) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
@@ -273,7 +276,7 @@ Partial Public Class ImportDataMySQL
         strSQL = "Select vcd.* From ValueDesign_CardNoDetail vcd, CheckVDCardNo" & tempTableName & " c Where vcd.CardNo = c.CardNo "
         Dim dt As DataTable = dbUtil.List(strSQL, objCnn, objTrans)
 
-        strSQL = "Drop Table If Exists CheckVDCardNo" & tempTableName & ";"
+        strSQL = "Drop Temporary Table If Exists CheckVDCardNo" & tempTableName & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         For i = 0 To dtData.Rows.Count - 1

@@ -296,19 +296,16 @@ Partial Public Class ImportDataMySQL
         Dim count As Integer = 0
 
         ' The table is dropped first so that a table left behind by a failed earlier run cannot
-        ' keep old rows. The CREATE and ADD INDEX below then always act on a fresh table, so the
-        ' index cannot already exist.
-        strSql = "Drop Table If Exists CheckUpdateDeposit" & fromShopID & ";"
+        ' keep old rows. It is TEMPORARY and gets its index in the CREATE below, since DDL on an
+        ' ordinary table, and any ALTER TABLE, would commit objTrans.
+        strSql = "Drop Temporary Table If Exists CheckUpdateDeposit" & fromShopID & ";"
         dbUtil.sqlExecute(strSql, objCnn, objTrans)
 
 
         ' The table name carries fromShopID, so each shop gets its own work table.
-        strSql = "Create Table If NOT Exists " & _
+        strSql = "Create Temporary Table If NOT Exists " & _
         "CheckUpdateDeposit" & fromShopID & _
-        "  (TransactionID int NOT NULL, ComputerID int NOT NULL, UpdateDate datetime NULL) "
-        dbUtil.sqlExecute(strSql, objCnn, objTrans)
-
-        strSql = " ALTER TABLE CheckUpdateDeposit" & fromShopID & " ADD INDEX TransactionIndex (TransactionID, ComputerID);"
+        "  (TransactionID int NOT NULL, ComputerID int NOT NULL, UpdateDate datetime NULL, INDEX TransactionIndex (TransactionID, ComputerID)) "
         dbUtil.sqlExecute(strSql, objCnn, objTrans)
 
         Dim strDBTime As String
@@ -380,7 +377,7 @@ Partial Public Class ImportDataMySQL
 
         ' This drop runs only on success. If a failure happens earlier, the table is left in place
         ' until the drop at the start of the next run.
-        strSql = "Drop Table If Exists CheckUpdateDeposit" & fromShopID & ";"
+        strSql = "Drop Temporary Table If Exists CheckUpdateDeposit" & fromShopID & ";"
         dbUtil.sqlExecute(strSql, objCnn, objTrans)
     End Sub
 

@@ -88,7 +88,7 @@ Partial Public Class ImportDataMySQL
                             sValueString = "{ d '" & DateTmp.ToString("yyyy-MM-dd ", ciField) & "' }"
                         End If
                     Else
-                        strTmp = UpdateData.Rows(RowIndex).Item(TableStructure.Rows(columnIndex).Item("Field"))
+                        strTmp = Convert.ToString(UpdateData.Rows(RowIndex).Item(TableStructure.Rows(columnIndex).Item("Field")), ciField)
                         strTmp = strTmp.Replace(Chr(160), "") ' Remove character that cannot be added to database
                         strTmp = strTmp.Replace(vbTab, "") ' Remove tab that cannot be added to database
                         sValueString = "'" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(strTmp) & "'"
@@ -168,7 +168,7 @@ Partial Public Class ImportDataMySQL
             Dim iIndex As Integer
             For iIndex = 0 To dt.Rows.Count - 1
                 sSQL = " Update PrepaidCardInfo " & _
-                " Set CurrentAmountMoney = " & dt.Rows(iIndex).Item("CurrentAmount") & _
+                " Set CurrentAmountMoney = " & Convert.ToString(dt.Rows(iIndex).Item("CurrentAmount"), System.Globalization.CultureInfo.InvariantCulture) & _
                 " Where CardID = " & dt.Rows(iIndex).Item("CardID") & _
                 " AND PayTypeID = " & dt.Rows(iIndex).Item("PayTypeID") & " AND " & _
                 "  ProductLevelID = " & dt.Rows(iIndex).Item("ProductLevelID")

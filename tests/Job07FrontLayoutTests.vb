@@ -98,4 +98,20 @@ Public Class Job07Tests
         Assert.Equal("3|31|31", IDs("Select ZoneID From TableZone", "ZoneID") & "|" & IDs("Select RoomID From SubRoom", "RoomID") & "|" &
                      IDs("Select TableID From TableBarCodeForOrderMapping", "TableID"))
     End Sub
+
+    <Fact>
+    Public Sub TableStateFollowsItsTableIDWhateverTheIncomingOrder()
+        SetUpTables()
+        Dim dtIn As DataTable = db.List("Select * From TableNo Where TableID = -1")
+        dtIn.TableName = "TableNo"
+        dtIn.Rows.Add(0, Nothing, 0, 0, 13, 2)
+        dtIn.Rows.Add(0, Nothing, 0, 0, 11, 1)
+        Using tr As MySqlTransaction = db.Conn.BeginTransaction()
+            ImportDataMySQL.DeleteZoneTableAndRoomDataFromDatabase(db.DBUtil, db.Conn, tr, 2, New DataSet)
+            ImportDataMySQL.UpdateTableNoIntoDatabase(db.DBUtil, db.Conn, tr, dtIn, False, "")
+            tr.Commit()
+        End Using
+        Dim dt As DataTable = db.List("Select * From TableNo Order by TableID")
+        Assert.Equal("11,13,31|2,1,1|Smith,Lee,Kim", IDs(dt, "TableID") & "|" & IDs(dt, "Status") & "|" & IDs(dt, "CurrentTransName"))
+    End Sub
 End Class

@@ -137,4 +137,11 @@ Public Class Job08Tests
         Assert.Equal("4|1", db.Scalar("Select Count(*) From VoucherDetail") & "|" & db.Scalar("Select Count(*) From VoucherRange"))
     End Sub
 
+
+    <Fact>
+    Public Sub MemberPromotionPackageCheckKeepsTheCallersTransaction()
+        Dim package As DataTable = db.Shape("MemberPromotionPackage", {"PackageID", "P1", "UpdateDate", Now})
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.CheckAndRemoveMemberPromotionPackageDataThatNotToBeUpdate(db.DBUtil, db.Conn, tr, package, db.Shape("MemberPromotionPackageComponent"), 2, False)))
+        Assert.Equal(1, package.Rows.Count)
+    End Sub
 End Class

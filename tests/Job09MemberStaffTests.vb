@@ -111,4 +111,16 @@ Public Class Job09Tests
         Assert.Equal("1:0,3:0,4:0|1:0,3:0", db.Sets("Members.MemberID.Deleted", "Staffs.StaffID.Deleted"))
     End Sub
 
+
+    <Fact>
+    Public Sub SameCodeCheckKeepsTheCallersTransactionAndTakesMembersWithoutCode()
+        db.Exec("Delete From Members; Insert INTO Members(MemberID, MemberCode, Deleted) VALUES (1, 'M1', 0)")
+        Dim received As DataTable = db.Shape("Members", {"MemberID", 2, "MemberCode", "M1"}, {"MemberID", 3})
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.CheckAndUpdateMemberDataForSameCodeDifferenceID(db.DBUtil, db.Conn, tr, received, 2)))
+        Assert.Equal("M1_DUP", CStr(received.Rows(0)("MemberCode")))
+        ' No received member has a code: nothing clashes.
+        Dim noCode As DataTable = db.Shape("Members", {"MemberID", 4})
+        ImportDataMySQL.CheckAndUpdateMemberDataForSameCodeDifferenceID(db.DBUtil, db.Conn, Nothing, noCode, 2)
+        Assert.True(IsDBNull(noCode.Rows(0)("MemberCode")))
+    End Sub
 End Class

@@ -21,6 +21,9 @@ Public Class Job13Tests
         doc.Rows(4)("IsUpdateDocDetail") = 0   ' document 5 is sent without its details to update
         db.Exec("DELETE FROM Document WHERE DocumentID IN (3, 4); DELETE FROM DocDetail WHERE DocumentID = 3;" &
                 "UPDATE Document SET UpdateDate = '2024-03-10'")
+        ' The work tables leave the caller's transaction open, and so does their drop after the import.
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.CheckAndRemoveDocumentThatNotToBeUpdateAndSetColumnForImportData(db.DBUtil, db.Conn, tr, doc.Copy(), detail.Copy(), 3)))
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.DropNotUpdatedocTempTable(db.DBUtil, db.Conn, tr, 3)))
 
         Using tran As MySqlTransaction = db.Conn.BeginTransaction()
             ImportDataMySQL.CheckAndRemoveDocumentThatNotToBeUpdateAndSetColumnForImportData(db.DBUtil, db.Conn, tran, doc, detail, 3)
@@ -63,21 +66,23 @@ Public Class Job13Tests
                 "INSERT INTO Document (ShopID, DocumentID, DocumentTypeID) VALUES (3,1,5),(3,2,5),(3,3,5),(4,1,5);" &
                 "INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID) VALUES (1,1,3),(1,2,3),(1,3,3),(1,1,4),(2,1,4);")
 
-        ' A failed import with an empty or no Document table deletes nothing.
+        Dim doc As DataTable = db.List("SELECT * FROM Document WHERE NOT (ShopID = 3 AND DocumentID = 3) ORDER BY ShopID, DocumentID")
+        doc.TableName = "Document"
+
+        ' A failed import with an empty or no Document table still deletes its SaleDocument documents.
         Dim ds As New DataSet
-        Dim sale As DataTable = db.List("SELECT * FROM Document WHERE ShopID = 3")
+        Dim sale As DataTable = db.List("SELECT * FROM Document WHERE ShopID = 3 AND DocumentID = 1")
         sale.TableName = "SaleDocument"
         ds.Tables.Add(sale)
         Assert.Equal(0, ImportDataMySQL.DeleteDocumentWhenUnSuccessImport(db.DBUtil, db.Conn, ds, "f.zip"))
         Dim emptyDoc As DataTable = db.List("SELECT * FROM Document WHERE ShopID = 99")
         emptyDoc.TableName = "Document"
         ds.Tables.Add(emptyDoc)
+        sale.Rows(0)("DocumentID") = 2
         ImportDataMySQL.DeleteDocumentWhenUnSuccessImport(db.DBUtil, db.Conn, ds, "f.zip")
-        Assert.Equal(4L, CLng(db.Scalar("SELECT COUNT(*) FROM Document")))
+        Assert.Equal("3-3,4-1", db.KeysOf("SELECT * FROM Document ORDER BY ShopID, DocumentID", "ShopID", "DocumentID"))
 
         ds = New DataSet
-        Dim doc As DataTable = db.List("SELECT * FROM Document WHERE NOT (ShopID = 3 AND DocumentID = 3) ORDER BY ShopID, DocumentID")
-        doc.TableName = "Document"
         ds.Tables.Add(doc)
         ImportDataMySQL.DeleteDocumentWhenUnSuccessImport(db.DBUtil, db.Conn, ds, "f.zip")
         Assert.Equal("3-3", db.KeysOf("SELECT * FROM Document", "ShopID", "DocumentID"))

@@ -97,6 +97,7 @@ Public Class Job14Tests
         End Using
 
         Assert.Equal("Delete From Materials Where AddingFromBranch = 0", result)
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.SaveCurrentMaterialID(db.DBUtil, db.Conn, tr, 2)))
         Assert.Equal("1,3,9", db.Sets("Materials.MaterialID"))
         Assert.Equal("9", db.Sets("MaterialComponent.MaterialID"))     ' HQ components come in their own table
         Assert.Equal("2:2:3", db.Sets("MonthlyStockMaterial.ProductLevelID.ShopID.MaterialID"))

@@ -99,4 +99,11 @@ Public Class Job17Tests
         Next
         Assert.Equal("1:8/2024/5/77,2:8/2024/5/78,3:0/0/0/0", db.Scalar("SELECT GROUP_CONCAT(TransactionID, ':', DocType, '/', ReceiptYear, '/', ReceiptMonth, '/', ReceiptID ORDER BY TransactionID) FROM OrderTransaction"))
     End Sub
+
+    <Fact>
+    Public Sub VSmartBatchCheckKeepsTheCallersTransaction()
+        Dim batch As DataTable = db.Shape("VSmart_BatchDetail", {"MID", "M", "TID", "T", "BatchID", 1, "UpdateDate", Now})
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.CheckVSmartBatchDetailDataThatNotToBeUpdateInDataTable(db.DBUtil, db.Conn, tr, batch, 5)))
+        Assert.Equal(1, batch.Rows.Count)
+    End Sub
 End Class

@@ -137,4 +137,20 @@ Public Class Job18Tests
         Assert.Equal("2,3", String.Join(",", From r As DataRow In head.Rows Select r("TransactionID")))
         Assert.Equal("2", String.Join(",", From r As DataRow In ds.Tables("DepositOrderDetail").Rows Select r("TransactionID")))
     End Sub
+
+    <Fact>
+    Public Sub TerminalEndDayAddsTheShopDayUnderACommaCulture_AndChecksKeepTheCallersTransaction()
+        db.Seed("SessionEndDayDetail", "ProductLevelID", "")
+        db.Seed("SessionTerminalEndDayDetail", "ProductLevelID, SessionDate, IsEndDay, EndDayStaffID, EndDayComputerID, FromComputerID", "(1,'2024-05-01',1,5,11,11)")
+        db.Seed("OrderTransaction", "TransactionID, ComputerID, ShopID, SaleDate, ReceiptID, TransactionStatusID, ReceiptPayPrice", "(1,11,1,'2024-05-01',1,2,10.25),(2,11,1,'2024-05-01',2,2,2.25)")
+        Dim terminal As DataTable = db.List("SELECT * FROM SessionTerminalEndDayDetail")
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.InsertSessionEndDayDetailFromTerminalEndDay(db.DBUtil, db.Conn, tr, terminal, False, "")))
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.CheckAndRemoveSessionEndDayDetailThatNotToBeUpdate(db.DBUtil, db.Conn, tr, terminal.Copy(), 1)))
+        Dim ds As New DataSet
+        ds.Tables.Add("DepositTransaction").Merge(db.List("SELECT 1 AS TransactionID, 11 AS ComputerID, NOW() AS UpdateDate"))
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.CheckAndRemoveDepositThatNotToBeUpdate(db.DBUtil, db.Conn, tr, ds.Tables(0), ds, 1)))
+
+        InCommaCulture(Sub() ImportDataMySQL.InsertSessionEndDayDetailFromTerminalEndDay(db.DBUtil, db.Conn, Nothing, terminal, False, ""))
+        Assert.Equal("2 12.5000", db.Scalar("SELECT CONCAT(TotalReceipt, ' ', TotalPayPrice) FROM SessionEndDayDetail"))
+    End Sub
 End Class

@@ -98,6 +98,18 @@ Public Class Job20Tests
     End Sub
 
     <Fact>
+    Public Sub SummaryImportStepsKeepTheCallersTransaction()
+        db.Seed("SummarySaleByDate", "ProductLevelID, SaleDate, SalePrice", "")
+        Dim ds As New DataSet
+        ds.Tables.Add("SummarySaleByDate").Merge(db.Shape("SummarySaleByDate", {"ProductLevelID", 1, "SaleDate", #5/1/2024#, "SalePrice", 9}))
+        ds.Tables.Add("TransactionAlreadyAtHQ_SaleDate").Merge(db.List("SELECT 1 AS ProductLevelID, DATE('2024-05-01') AS SaleDate"))
+        ds.Tables.Add("TransactionAlreadyAtHQ_Transaction").Merge(db.List("SELECT 1 AS TransactionID, 11 AS ComputerID, NOW() AS UpdateDate"))
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.UpdateSummarySaleOrPaymentByDate(db.DBUtil, db.Conn, tr, "SummarySaleByDate", ds.Tables(0).Copy(), 1, True, False, "")))
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.ReCalculateSummarySaleByDateAtImportSide(db.DBUtil, db.Conn, tr, ds, 1, False, "")))
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.SetAlreadyExportToHQAtBranchForAutoExportIncludeSale(db.DBUtil, db.Conn, tr, ds, 1, False, "")))
+    End Sub
+
+    <Fact>
     Public Sub RecalculationRebuildsTheReceivedDaysFromTheCompletedSales()
         db.Seed("OrderTransaction", Cols, "(1,11,11,1,'2024-05-01',2,120,5,10,0.7,0,0,0,8,100),(2,11,11,1,'2024-05-01',3,999,0,0,0,0,0,0,0,0)")
         db.Seed("SummarySaleByDate", "ProductLevelID, SaleDate, SalePrice", "(1,'2024-05-01',999),(1,'2024-05-03',3),(1,'2024-05-05',5)")

@@ -131,4 +131,13 @@ Public Class Job23Tests
         Assert.Equal(0, db.List("SHOW TABLES LIKE 'DeleteVoucherSyncLog3'").Rows.Count)
     End Sub
 
+
+    <Fact>
+    Public Sub EVoucher_Sync_LogWithoutInsertTimeTakesTheSyncTime_AmountsKeepTheirPoint()
+        FillVoucherLog()
+        db.Exec("UPDATE Voucher_SyncLogFront SET InsertDateTime = NULL, ReceiptAmount = 12.5 WHERE LogUDID = 'L1'")
+        Dim received As DataTable = ExportLog()
+        InCommaCulture(Sub() ImportDataMySQL.EVoucher_SyncAndSetStatusForEVoucher(db.DBUtil, db.Conn, Nothing, New Date(2024, 3, 10, 8, 0, 0), received))
+        Assert.Equal("2 12.5000 2024-03-10 08:00:00", db.Scalar("SELECT CONCAT(VoucherStatus, ' ', ReceiptAmount, ' ', UseDate) FROM Voucher_VoucherNo WHERE VoucherSN = 'SN1'"))
+    End Sub
 End Class

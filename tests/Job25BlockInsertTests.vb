@@ -91,4 +91,14 @@ Public Class Job25Tests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AddNew_DecimalsKeepTheirPointUnderACommaCulture_ARowThatFailsFailsTheCall()
+        db.Exec("Delete From PrepaidCardInfo")
+        Dim dt As DataTable = db.Shape("PrepaidCardInfo", {"ProductLevelID", 1, "CardID", 1, "CurrentAmountMoney", 12.5D})
+        InCommaCulture(Sub() Insert(dt, "PrepaidCardInfo"))
+        Assert.Equal(12.5D, CDec(db.Scalar("Select CurrentAmountMoney From PrepaidCardInfo")))
+        ' Received again, the key is taken: the block insert and its one-row retry fail, and so does the call.
+        Assert.ThrowsAny(Of Exception)(Function() ImportDataMySQL.AddNewDataToDatabase(db.DBUtil, db.Conn, Nothing, dt, "PrepaidCardInfo", False, ""))
+    End Sub
+
 End Class

@@ -151,4 +151,14 @@ Public Class Job26Tests
         Assert.Equal("m1,m2-new,m3", CStr(db.Scalar("Select Group_Concat(MemberCode Order by MemberID) From Members")))
     End Sub
 
+    <Fact>
+    Public Sub UpdateInsert_MenuCommentsOfProductsPastTheFlushAreDeletedByMenuCommentID()
+        ' 10002 newer products: the first 10001 are flushed before the end. Comment rows are keyed by the product in MenuCommentID.
+        db.Exec("Delete From Products; Delete From MenuComment; Insert INTO Products(ProductID, UpdateDate) Select seq, '2024-01-01' From seq_1_to_10002;" &
+                "Insert INTO MenuComment(MenuCommentID, ProductID) Select seq, 0 From seq_1_to_10002")
+        Dim received As DataTable = db.List("Select ProductID, IsOutOfStock, Now() AS UpdateDate From Products Order by ProductID")
+        Upsert("Products", received, {"ProductID"}, "UpdateDate", {"MenuComment"}, False, New DataSet)
+        Assert.Equal(0L, CLng(db.Scalar("Select Count(*) From MenuComment")))
+    End Sub
+
 End Class

@@ -183,4 +183,15 @@ Public Class Job29Tests
         Assert.False(ImportDataMySQL.IsSkipCalculateRewardPointFromRewardPointHistory(db.DBUtil, db.Conn, Nothing, 5))
     End Sub
 
+
+    <Fact>
+    Public Sub FractionalPointsUnderACommaCulture_AndWorkTablesKeepTheCallersTransaction()
+        AddHistory()
+        InCommaCulture(Sub() ImportDataMySQL.CalculateCurrentTotalRedeemPoint(db.DBUtil, db.Conn, Nothing, "2", "NULL"))
+        Assert.Equal(7.5D, CDec(Summary(2, "TotalPoint")))
+        Dim history As DataTable = db.Shape("RewardPointHistory", {"HistoryComputerID", 1, "HistoryID", "H9", "HistoryDateTime", Now})
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.CheckAndRemoveRewardPointHistoryDataThatNotToBeUpdate(db.DBUtil, db.Conn, tr, history, 5)))
+        Dim offline As DataTable = db.Shape("RewardPointTransactionOfflineMember", {"TransactionID", 1, "ComputerID", 1, "MemberCode", "M", "RewardPointHistoryID", "P"})
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.OfflineMember_CheckExistMemberForOfflineMemberDataTable(db.DBUtil, db.Conn, tr, offline, 5, Now)))
+    End Sub
 End Class

@@ -144,4 +144,15 @@ Public Class Job30Tests
         Assert.Equal(0, empty.Rows.Count)
     End Sub
 
+
+    <Fact>
+    Public Sub PrepaidChecksKeepTheCallersTransaction_AmountsKeepTheirPoint()
+        Dim history As DataTable = db.Shape("PrepaidCardHistory", {"HistoryComputerID", 1, "HistoryID", "H1", "CardID", 1, "ProductLevelID", 1, "HistoryDateTime", Now})
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.CheckAndUpdateValueDesignCardNoDetail(db.DBUtil, db.Conn, tr, db.Shape("ValueDesign_CardNoDetail", {"CardNo", "C9", "MemberID", 0, "UpdateDate", Now}), 5)))
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.CheckAndRemovePrepaidCardHistoryDataThatNotToBeUpdate(db.DBUtil, db.Conn, tr, history.Copy(), 5)))
+        Assert.True(db.RolledBack(Sub(tr) ImportDataMySQL.CalculateAndUpdateCurrentTotalPrepaidAmount(db.DBUtil, db.Conn, tr, db.Shape("PrepaidCardInfo"), history, 5, "NULL")))
+        db.Exec("Delete From PrepaidCardHistory; Delete From PrepaidCardInfo; Insert INTO PrepaidCardHistory(HistoryComputerID, HistoryID, CardID, ProductLevelID, Amount) VALUES (1, 'H1', 1, 1, 12.5)")
+        InCommaCulture(Sub() ImportDataMySQL.CalculateAndUpdateCurrentTotalPrepaidAmount(db.DBUtil, db.Conn, Nothing, db.Shape("PrepaidCardInfo"), history, 5, "NULL"))
+        Assert.Equal(12.5D, CDec(db.Scalar("Select CurrentAmountMoney From PrepaidCardInfo Where CardID = 1")))
+    End Sub
 End Class

@@ -90,6 +90,17 @@ Public Class TestDatabase
         Return CStr(Scalar("SELECT IFNULL(GROUP_CONCAT(" & t & ", '/', " & c & " ORDER BY " & t & "), '') FROM " & table))
     End Function
 
+    ''' <summary>Whether a row that the transaction wrote before the action is gone after its rollback (DDL that commits keeps it).</summary>
+    Public Function RolledBack(ByVal action As Action(Of MySqlTransaction)) As Boolean
+        Exec("DELETE FROM TransferDataLogForImportDocument")
+        Using tr As MySqlTransaction = Conn.BeginTransaction()
+            DBUtil.sqlExecute("INSERT INTO TransferDataLogForImportDocument (FileName) VALUES ('before')", Conn, tr)
+            action(tr)
+            tr.Rollback()
+        End Using
+        Return CLng(Scalar("SELECT COUNT(*) FROM TransferDataLogForImportDocument")) = 0
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         DBUtil.sqlExecute("DROP DATABASE IF EXISTS " & Name, Conn)
         Conn.Dispose()

@@ -32,4 +32,15 @@ Friend Module TestHelpers
         Return "'" & Now.Date.AddDays(days).ToString("yyyy-MM-dd") & "'"
     End Function
 
+    ''' <summary>Runs the action under de-DE, a culture with a comma as decimal separator, and restores the thread's culture.</summary>
+    Friend Sub InCommaCulture(ByVal action As Action)
+        Dim saved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            action()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = saved
+        End Try
+    End Sub
+
 End Module

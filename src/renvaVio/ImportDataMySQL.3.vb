@@ -10,9 +10,9 @@ Partial Public Class ImportDataMySQL
         Dim rowsMapping() As DataRow
         Dim dtMapping As DataTable
 
-        Sql = "Drop Table If Exists OffLineMember_MemberData" & fromShopID & ";"
+        Sql = "Drop Temporary Table If Exists OffLineMember_MemberData" & fromShopID & ";"
         dbUtil.sqlExecute(Sql, objCnn, objTrans)
-        Sql = "Create Table If NOT Exists OffLineMember_MemberData" & fromShopID & "  (TransactionID int, ComputerID int, MemberCode varchar(50) NULL, RewardPointHistoryID varchar(50) NULL) "
+        Sql = "Create Temporary Table If NOT Exists OffLineMember_MemberData" & fromShopID & "  (TransactionID int, ComputerID int, MemberCode varchar(50) NULL, RewardPointHistoryID varchar(50) NULL) "
         dbUtil.sqlExecute(Sql, objCnn, objTrans)
 
         For i = 0 To dtOfflineMember.Rows.Count - 1
@@ -27,7 +27,7 @@ Partial Public Class ImportDataMySQL
                     "INNER JOIN Members m ON o.MemberCode = m.MemberCode AND m.Deleted = 0 "
         dtMapping = dbUtil.List(Sql, objCnn, objTrans)
 
-        Sql = "Drop Table If Exists OffLineMember_MemberData" & fromShopID & ";"
+        Sql = "Drop Temporary Table If Exists OffLineMember_MemberData" & fromShopID & ";"
         dbUtil.sqlExecute(Sql, objCnn, objTrans)
 
         For i = 0 To dtOfflineMember.Rows.Count - 1

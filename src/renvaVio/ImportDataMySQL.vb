@@ -113,11 +113,11 @@ Imports jalneNoMySQLBackupAndRestore.jalneNoMySQLRestore
             Dim receiptRow() As DataRow
 
             '&& Tạo bảng tạm thời để lưu những ngày cần phải insert dữ liệu Ngày kết ca tự động vào trong data
-            strSQL = "Drop Table If Exists UpdateSessionEndDayFromTerminal" & GlobalVariable.LoginComputerID & ";"
+            strSQL = "Drop Temporary Table If Exists UpdateSessionEndDayFromTerminal" & GlobalVariable.LoginComputerID & ";"
             ' The table name carries the login computer ID, so imports from different computers
             ' use separate tables. Dropping it first replaces a table left by an earlier run.
             dbUtil.sqlExecute(strSQL, objCnn, objTrans)
-            strSQL = "CREATE TABLE UpdateSessionEndDayFromTerminal" & GlobalVariable.LoginComputerID & " " & _
+            strSQL = "CREATE TEMPORARY TABLE UpdateSessionEndDayFromTerminal" & GlobalVariable.LoginComputerID & " " & _
                 "(SessionDate date, ProductLevelID int NOT NULL, FromComputerID int NOT NULL) "
             dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
@@ -234,7 +234,7 @@ Imports jalneNoMySQLBackupAndRestore.jalneNoMySQLRestore
                         If IsDBNull(receiptRow(0).Item("TotalPayPrice")) Then
                             receiptRow(0).Item("TotalPayPrice") = 0
                         End If
-                        strSQL = strSQL & receiptRow(0).Item("TotalReceipt") & ", " & receiptRow(0).Item("TotalPayPrice") & ", "
+                        strSQL = strSQL & FormatImportedValueForSQL(receiptRow(0).Item("TotalReceipt")) & ", " & FormatImportedValueForSQL(receiptRow(0).Item("TotalPayPrice")) & ", "
                     Else
                         ' A shop and date with no qualifying receipts still gets a summary row,
                         ' with zero receipts and zero pay price.
@@ -250,7 +250,7 @@ Imports jalneNoMySQLBackupAndRestore.jalneNoMySQLRestore
                 End If
             Next
             ' An exception before this line leaves the table in place until the next run drops it.
-            strSQL = "Drop Table If Exists UpdateSessionEndDayFromTerminal" & GlobalVariable.LoginComputerID & ";"
+            strSQL = "Drop Temporary Table If Exists UpdateSessionEndDayFromTerminal" & GlobalVariable.LoginComputerID & ";"
             dbUtil.sqlExecute(strSQL, objCnn, objTrans)
         End Function
 
