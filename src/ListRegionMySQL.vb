@@ -9,17 +9,18 @@ Public Class ListRegionMySQL
 
     ''' <summary>
     ''' Keeps only the comma-separated parts that parse as Long, so only numbers reach the SQL text.
-    ''' For example, "3, x,7" becomes "3, 7", and Nothing becomes "".
+    ''' For example, "3, x,7" becomes "3, 7", and Nothing or a list without numbers becomes "NULL",
+    ''' so "IN (NULL)" matches no row.
     ''' </summary>
     Private Function ToIdList(ByVal ids As String) As String
-        If ids Is Nothing Then Return ""
+        If ids Is Nothing Then Return "NULL"
         Dim idList As New List(Of String)
         Dim part As String
         Dim id As Long
         For Each part In ids.Split(","c)
             If Long.TryParse(Trim(part), id) Then idList.Add(id.ToString())
         Next
-        Return String.Join(", ", idList)
+        Return If(idList.Count = 0, "NULL", String.Join(", ", idList))
     End Function
 
     Public Function ListShopNameNotInCurrentRegion(ByVal objCnn As MySqlConnection, ByVal regionID As Integer) As DataTable
@@ -121,7 +122,7 @@ Public Class ListRegionMySQL
         Dim strSQL As String = "Select pl.ProductLevelID, pl.ProductLevelCode, pl.ProductLevelName " & _
                                 "From ProductRegion pr, ProductLevel pl, ProgramPropertyValue pv " & _
                                 "Where pr.ProductLevelID = pv.KeyID AND pv.ProgramTypeID = 1 AND " & _
-                                "pr.RegionID = " & ToIdList(regionID) & " AND " & _
+                                "pr.RegionID IN (" & ToIdList(regionID) & ") AND " & _
                                 " pv.PropertyID = " & 106 & " AND pv.PropertyValue = 1 AND " & _
                                 " pr.ProductLevelID = pl.ProductLevelID "
         Return DBUtil.List(strSQL, objCnn)

@@ -58,6 +58,11 @@ Public Class Job31Tests
 
         db.Exec("Insert INTO ProgramPropertyValue(ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1, 106, 1, 1), (1, 106, 2, 0), (1, 106, 3, 1)")
         Assert.Equal("1:A", Rows(regions.ListShopInRegionHasDatabaseAtTerminal(db.Conn, "x, 1"), "ProductLevelID", "ProductLevelCode"))
+        ' Several regions, or none.
+        Dim terminals As DataTable = regions.ListShopInRegionHasDatabaseAtTerminal(db.Conn, "2, 1")
+        terminals.DefaultView.Sort = "ProductLevelID"
+        Assert.Equal("1:A 3:C", Rows(terminals.DefaultView.ToTable(), "ProductLevelID", "ProductLevelCode"))
+        Assert.Equal(0, regions.ListShopInRegionHasDatabaseAtTerminal(db.Conn, "").Rows.Count)
     End Sub
 
     <Fact>
