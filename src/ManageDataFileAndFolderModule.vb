@@ -305,12 +305,16 @@ Module ManageDataFileAndFolderModule
                     ' The backup loop below works on those changed names.
                     zipFileName(i) &= ".zip"
                     If File.Exists(zipFileName(i)) Then
+                        ' AddFiles resolves a bare file name against BaseDir, so BaseDir is the
+                        ' archive's own folder (e.g. Send) while it is added.
+                        FileZip.BaseDir = GetDirectoryOfFile(zipFileName(i))
                         FileZip.AddFiles(ExtractFileName(zipFileName(i), True))
                     End If
                 End If
             Next
             
             'Add a batchXml
+            FileZip.BaseDir = strFolderName
             FileZip.AddFiles(strExportBatchXMLFileName)
             FileZip.AddFiles(strExportBatchXMLSchemaFileName)
 
@@ -319,6 +323,8 @@ Module ManageDataFileAndFolderModule
 
         Catch ex As Exception
             WriteImportErrorToLogFile("Error durring compress file.", ex.ToString, threadNo)
+            ' Without the batch archive the export archives stay in Send.
+            Exit Sub
         End Try
 
         Try
@@ -335,8 +341,9 @@ Module ManageDataFileAndFolderModule
 
                 tmpFileName = strManageDataDirectory & "Backup" & Path.DirectorySeparatorChar & tmpFileName
                 ' Skips a file that already sits in the Backup folder. Copying it onto itself and
-                ' then deleting the source would destroy the only copy.
-                If Not (tmpFileName = zipFileName(i)) Then
+                ' then deleting the source would destroy the only copy. An empty or missing entry
+                ' is skipped too, so the remaining archives are still moved.
+                If Not (tmpFileName = zipFileName(i)) AndAlso File.Exists(zipFileName(i)) Then
                     ' Copy with overwrite followed by Delete, rather than File.Move, so an older
                     ' backup of the same name is replaced instead of making Move throw.
                     File.Copy(zipFileName(i), tmpFileName, True)
@@ -407,8 +414,8 @@ Module ManageDataFileAndFolderModule
         Try
             If Not (File.Exists(readDataFolder & strExportXMLFileName) And File.Exists(readDataFolder & strExportXMLSchemaFileName)) Then
                 WriteImportErrorToLogFile("Invalid data file. Program can not import this file because files in zip are not proper file.", "", threadNo)
-                File.Delete(readDataFolder & strXMLFileName)
-                File.Delete(readDataFolder & strXMLSchemaFileName)
+                File.Delete(readDataFolder & strExportXMLFileName)
+                File.Delete(readDataFolder & strExportXMLSchemaFileName)
                 If threadNo > 0 Then
                     Directory.Delete(readDataFolder)
                 End If

@@ -81,7 +81,7 @@ Public Class pRoMiSeImportDataFromCentralizeProcess
 
 
         RegionIDInImportFolder = ListImportRegionIDFromFolder(strImportFilePath)
-        aBatchOfNumberRegion = CInt(RegionIDInImportFolder.Length / NUMBERREGION_PERTHREAD)
+        aBatchOfNumberRegion = RegionIDInImportFolder.Length \ NUMBERREGION_PERTHREAD
 
         If RegionIDInImportFolder.Length Mod NUMBERREGION_PERTHREAD <> 0 Then
             aBatchOfNumberRegion += 1

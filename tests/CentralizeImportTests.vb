@@ -144,6 +144,22 @@ Public Class Job32CentralizeImportTests
     End Sub
 
     <Fact>
+    Public Sub BatchArchiveTakesTheSendArchivesAndMovesThemToBackup()
+        Dim name As String = WriteFile(7, 1, ProgramFor.Branch, Now, "101:M101")
+        Dim batch As New DataSet
+        batch.Tables.Add("TransferDataLogBatchDetail").Columns.Add("BatchID")
+        ' An empty and a missing entry come first; the archive of Send is still packed and moved.
+        WriteAllExportZipDataToOneZipFile(batch, {"", sendDir & "missing", sendDir & name.Replace(".zip", "")}, dir & "batch", 0, 1)
+        Dim zip As New ComponentAce.Compression.ZipForge.ZipForge With {.FileName = dir & "batch.zip", .Password = GlobalVariable.strZipPWD, .BaseDir = dir & "Recv"}
+        zip.OpenArchive(FileMode.Open) : zip.ExtractFiles("*.*") : zip.CloseArchive()
+        Assert.True(File.Exists(dir & "Recv" & Path.DirectorySeparatorChar & name))
+        Assert.True(File.Exists(dir & "Recv" & Path.DirectorySeparatorChar & GlobalVariable.strExportBatchXMLFileName))
+        Assert.True(File.Exists(dir & "Backup" & Path.DirectorySeparatorChar & name))
+        Assert.Empty(Directory.GetFiles(sendDir))
+        Assert.False(Directory.Exists(GlobalVariable.strWriteDataDirectory & "1"))
+    End Sub
+
+    <Fact>
     Public Sub RejectsFileForOtherDatabaseUnknownShopOrBrokenZip()
         ' Log 1 goes to shop 3, whose database is another one; log 2 to shop 4, unknown here once the
         ' exported row is gone. Regions 8 and 9 share one thread.
@@ -167,8 +183,10 @@ Public Class Job32CentralizeImportTests
         Assert.Contains("Unzip File Failed or DataSet Is Empty.", LogText("Log"))
         Assert.Equal(0L, CLng(db.Scalar("SELECT COUNT(*) FROM TransferDataLogForCentralize WHERE ImportDateTime IS NOT NULL")))
 
-        ' A database that cannot be reached: the thread logs it and leaves the file in Send.
+        ' A database that cannot be reached: the thread logs it and leaves the file in Send. Three regions
+        ' take one thread, so only thread 1 logs.
         Dim stays As String = WriteFile(8, 1, ProgramFor.Branch, Now, "203:M203")
+        WriteFile(9, 1, ProgramFor.Branch, Now, "204:M204") : WriteFile(10, 1, ProgramFor.Branch, Now, "205:M205")
         GlobalVariable.DBName = db.Name & "_missing"
         Call New pRoMiSeImportDataFromCentralizeProcess().CentralizeImportDataFromSendFolderByThread()
         Dim limit As Date = Now.AddSeconds(30)
@@ -178,6 +196,8 @@ Public Class Job32CentralizeImportTests
         Loop
         Assert.Contains("Can not Connection to Database (" & TestDatabase.Host & " : " & db.Name & "_missing).", LogText("Log"))
         Assert.True(File.Exists(sendDir & stays))
+        Thread.Sleep(500)
+        Assert.Empty(Directory.GetFiles(dir & "Error", "*_2.txt"))
     End Sub
 
 End Class
