@@ -57,11 +57,15 @@ Public Module ManageDataMode
         ShopGroup = 2
     End Enum
 
+    ''' <summary>
+    ''' Sync types of SyncDataLogFront, as GenerateDataSetForSyncData reads them: 1 and 2 members, 3 reward
+    ''' point history, 5 prepaid card history.
+    ''' </summary>
     Public Enum SyncFrontDataType
         InsertData = 1
         UpdateData = 2
         InsertWhenModifyData = 3
-        InsertPrepaidCardInfo = 4
+        InsertPrepaidCardInfo = 5
     End Enum
 
     Public Enum ExportDataTypeForHq

@@ -37,6 +37,18 @@ Public Class Job23Tests
     End Sub
 
     <Fact>
+    Public Sub QueuedPrepaidHistory_SyncType5_IsExported()
+        db.Exec("DELETE FROM SyncDataLogFront; DELETE FROM SyncDataForExport; DELETE FROM PrepaidCardHistory; DELETE FROM PrepaidCardInfo;" &
+                "INSERT INTO SyncDataLogFront (SyncID, ProductLevelID, SyncSuccess, SyncType, KeyID1, KeyText) VALUES ('1',3,0,5,31,'H7');" &
+                "INSERT INTO PrepaidCardHistory (HistoryComputerID, HistoryID, CardID, ProductLevelID) VALUES (31,'H7',1,3), (31,'H8',1,3);" &
+                "INSERT INTO PrepaidCardInfo (ProductLevelID, CardID) VALUES (3,1), (3,2)")
+        Dim r As String = ""
+        Dim ds As DataSet = GenerateDataSetForSyncData(db.Conn, 3, 1, r)
+        Assert.Equal("31-H7", Keys(ds.Tables("PrepaidCardHistory"), "HistoryComputerID", "HistoryID"))
+        Assert.Equal("3-1", Keys(ds.Tables("PrepaidCardInfo"), "ProductLevelID", "CardID"))
+    End Sub
+
+    <Fact>
     Public Sub SyncData_SetSuccessSyncDataLog_MovesTheRowsToSyncDataLog()
         FillSyncQueue()
         db.Exec("INSERT INTO SyncDataLog (SyncID, ProductLevelID) VALUES ('1', 3)")
