@@ -76,6 +76,10 @@ Module RunningSQLScriptModule
             fs.Close()
         Catch ex As Exception
             WriteSQLErrorToLogFile("Error When Running SQL Script.", ex.ToString, threadNo)
+            tranx.Rollback()
+            ocon.Close()
+            RunPatchSQLScript = False
+            Exit Function
         End Try
 
         tranx.Commit()

@@ -72,9 +72,9 @@ Partial Module TransferImportExportModule
 
         currentTime = FormatDateTimeForMySQL(ImportDataMySQL.GetServerCurrentDateTime(manageDBUtil, transConn))
         ' tranCurrentTime keeps the server time because currentTime is overwritten once a
-        ' TransferSyncDataLog table is seen. Tables after it, such as the offline member update,
-        ' then receive the imported time or the text "NULL" instead of the server time, so table
-        ' order in the dataset changes what is written.
+        ' TransferSyncDataLog table is seen. The offline member update takes tranCurrentTime;
+        ' a TransferLogDetailForExport table after it receives the imported time or the text
+        ' "NULL" instead of the server time.
         tranCurrentTime = currentTime
         ' Every table is written in one serializable transaction. Nothing is committed until the
         ' loop ends, and any exception rolls back all tables.
@@ -169,7 +169,7 @@ Partial Module TransferImportExportModule
                         ' table.
                         ImportDataMySQL.DeleteExistDataAndAddBlockOfDataIntoDatabaseFor2KeyDatabase(manageDBUtil, transConn, tran, dsUpdate.Tables(i), "ComputerID", "TransactionID", "RewardPointTransactionOfflineMember", False, "")
 
-                        OfflineMember_UpdateMemberDataAndUpdateRewardPoint(transConn, tran, 0, dsUpdate.Tables(i), TransferTB, currentTime, True)
+                        OfflineMember_UpdateMemberDataAndUpdateRewardPoint(transConn, tran, 0, dsUpdate.Tables(i), TransferTB, tranCurrentTime, True)
 
                     Case "MEMBERS"
                         ImportDataMySQL.SetAlreadyExportToHQInDatabase(manageDBUtil, transConn, tran, dsUpdate.Tables(i), 1, "MemberID", tableName)
@@ -389,8 +389,9 @@ Partial Module TransferImportExportModule
             End Select
 
             WriteImportErrorToLogFile(errString & " At Function CreateSuccessExportLogDataToSendFolder", ex.ToString, threadNo)
-
+            Return False
         End Try
+        Return True
 
     End Function
 
@@ -429,7 +430,9 @@ Partial Module TransferImportExportModule
         Catch ex As Exception
             tran.Rollback()
             WriteImportErrorToLogFile(ex.ToString & " At Function CreateSuccessImportUserTransferLog", ex.ToString, threadNo)
+            Return False
         End Try
+        Return True
     End Function
 
     ''' <summary>

@@ -82,7 +82,7 @@ Partial Module TransferImportExportModule
         mysqlNowDateTime = FormatDateTimeForMySQL(currentDateTime)
 
         ' Log rows and patch script run inside one Serializable transaction. Any exception below,
-        ' including from the patch script, skips Commit and returns False.
+        ' including from the patch script, rolls it back and returns False.
         dbTrans = transConn.BeginTransaction(IsolationLevel.Serializable)
         Try
             For i = 0 To dsUpdate.Tables.Count - 1
@@ -119,6 +119,10 @@ Partial Module TransferImportExportModule
             resultText = ex.ToString
             ManageDataFileAndFolderModule.WriteImportErrorToLogFile("Update Each Terminal Data into database fail At Function UpdateEachTerminalDataInToDatabase.", _
                         resultText, threadNo)
+            Try
+                dbTrans.Rollback()
+            Catch exRoll As Exception
+            End Try
             dsUpdate.Dispose()
             Return False
         End Try

@@ -522,7 +522,7 @@ Partial Module TransferImportExportModule
                         resultText = "Export Question DefineDetail"
                         result = ExportQuestionDefineDetailDataSet(manageDBUtil, transConn, result)
 
-                        result = ExportPTTLoyaltyAndEDCTransactionDetailDataSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, tableName, manageDataType)
+                        result = ExportPTTLoyaltyAndEDCTransactionDetailDataSet(manageDBUtil, transConn, result, dateFrom, dateTo, toShopID, fromShopID, tableName, manageDataType)
 
                         If GetProgramPropertyValue(programPropertyList, 1009, 0) = 1 Then
                             resultText = "Export TSC Sale Data"
@@ -532,7 +532,7 @@ Partial Module TransferImportExportModule
                         '------------------------------- CAC Feature (Change Course)----------------------------------------------
                         If IsTableExist(tableName, "CAC_GenerateRewardDataInfo") = True Then
                             resultText = "Export Sale CAC Feature"
-                            result = ExportCAC_TransactionAndCounterSeviceDetail(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, tableName, manageDataType)
+                            result = ExportCAC_TransactionAndCounterSeviceDetail(manageDBUtil, transConn, result, dateFrom, dateTo, toShopID, fromShopID, tableName, manageDataType)
                         End If
                         '------------------------------- CAC Feature (Change Course)----------------------------------------------
 

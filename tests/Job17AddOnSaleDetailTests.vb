@@ -58,6 +58,15 @@ Public Class Job17Tests
     End Sub
 
     <Fact>
+    Public Sub ImportTransactionModeTakesTheAddOnsOfTheSaleShop()
+        ' Data type 28 for HQ 99 takes shop 1's sales, so its VSmart and CAC rows too.
+        SeedExport()
+        Dim r As String = ""
+        Dim ds As DataSet = GenerateDataSetForTransferData(db.Conn, 0, "", 99, 1, 0, {28}, F, T, ProgramFor.HeadQuarter, ManageDataTypeMode.NormalMode, False, "", r)
+        Assert.Equal("2,1", Counts(ds, "VSmart_OrderMaster", "CAC_CounterService_InvoiceDetail"))
+    End Sub
+
+    <Fact>
     Public Sub FeatureOffAndAbsentTablesLeaveTheirAddOnsOut()
         SeedExport()
         db.Exec("DELETE FROM TSC_PurseReloadFill")

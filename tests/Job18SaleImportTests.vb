@@ -92,6 +92,22 @@ Public Class Job18Tests
     End Sub
 
     <Fact>
+    Public Sub AReSentDepositPackageReplacesItsCommentLinks()
+        db.Exec("DELETE FROM Property; DELETE FROM ProductLevel; INSERT INTO ProductLevel(ProductLevelID) VALUES (1); DELETE FROM DepositOrderCommentDetailLink; " &
+                "DELETE FROM TransferDataLog; INSERT INTO TransferDataLog(LogID, GroupType, DataType, FromShopID, DestinationShopID, StaffID, LogDateTime, " &
+                "IsFromLastUpdate, ResultCode, FileName) VALUES (2, 1, 12, 7, 1, 0, NOW(), 1, 1, '')")
+        For Each sent As Integer In {1, 2}
+            Dim ds As DataSet = ExportTransferLogDetail(db.DBUtil, db.Conn, New DataSet, 2, 12, 7, 0, ProgramFor.Branch, ManageDataTypeMode.NormalMode)
+            ds.Tables.Add("DepositTransaction_New").Merge(db.Shape("DepositTransaction", New Object() {"TransactionID", 5, "ComputerID", 71, "ShopID", 7}))
+            ds.Tables.Add("DepositOrderCommentDetailLink").Merge(db.Shape("DepositOrderCommentDetailLink", New Object() {"TransactionID", 5, "ComputerID", 71}))
+            ManageTransferLogMySQL.CreateTransferLogTempForCurrentImport(db.DBUtil, db.Conn)
+            Dim r As String = ""
+            Assert.True(UpdateDataSetInToDatabase(db.Conn, "", ds, ProgramFor.HeadQuarter, 0, 0, False, False, r), r)
+        Next
+        Assert.Equal("5/71", db.SaleKeys("DepositOrderCommentDetailLink"))
+    End Sub
+
+    <Fact>
     Public Sub EndDayRowsOfTheReceivedDatesAreReplaced()
         db.Seed("SessionEndDayDetail", "ProductLevelID, SessionDate, IsEndDay, TotalReceipt", "(1,'2024-05-01',0,1),(1,'2024-05-02',0,1),(1,'2024-05-03',1,1),(2,'2024-05-01',0,1)")
         Dim received As DataTable = db.List("SELECT * FROM SessionEndDayDetail WHERE SessionDate < '2024-05-03' ORDER BY ProductLevelID, SessionDate")

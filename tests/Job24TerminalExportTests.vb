@@ -59,4 +59,23 @@ Public Class Job24Tests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub TerminalImport_AFailureIsRolledBackAndAMissingPatchScriptIsNoSuccess()
+        db.Exec("DELETE FROM TransferDataToComputer_Log; INSERT INTO TransferDataToComputer_Log (ExportToComputerID, FromShopID, LogID, ExportDateTime) VALUES (0, 3, 5, NOW())")
+        ' A dump name outside the Backup folder stops the import after its log rows are written.
+        Dim ds As DataSet = ExportDataMySQL.ExportTransferDataToComputerLogDetail(db.DBUtil, db.Conn, New DataSet, 5, 3, "../x.sql")
+        Dim r As String = ""
+        Assert.False(UpdateEachTerminalDataInToDatabase(db.Conn, "f.zip", ds, 11, 0, r))
+        Assert.Equal(0L, db.Scalar("SELECT COUNT(*) FROM TransferDataToComputer_Log WHERE ExportToComputerID = 11"))
+        db.Conn.BeginTransaction().Rollback()
+
+        Dim saved() As String = {GlobalVariable.IPAddress, GlobalVariable.DBName}
+        GlobalVariable.IPAddress = TestDatabase.Host : GlobalVariable.DBName = db.Name
+        Try
+            Assert.False(RunningSQLScriptModule.RunPatchSQLScript(Path.Combine(Path.GetTempPath(), "missing_" & db.Name & ".sql"), 0))
+        Finally
+            GlobalVariable.IPAddress = saved(0) : GlobalVariable.DBName = saved(1)
+        End Try
+    End Sub
+
 End Class
