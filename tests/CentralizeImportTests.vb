@@ -1,10 +1,10 @@
 Imports System.Threading
 
 ''' <summary>
-''' Job 32: CentralizeImportDataFromSendFolderByThread imports the region zip files of the Send folder
+''' CentralizeImportDataFromSendFolderByThread imports the region zip files of the Send folder
 ''' on its own threads. Files are written by the library's own writer into a temp manage-data folder.
 ''' </summary>
-Public Class Job32CentralizeImportTests
+Public Class CentralizeImportTests
     Implements IClassFixture(Of TestDatabase), IDisposable
 
     Private ReadOnly db As TestDatabase

@@ -1,7 +1,7 @@
 ''' <summary>
-''' Job 27: replace table contents from a data set (delete-then-add, keyed replace, shop-link replace).
+''' Replace table contents from a data set (delete-then-add, keyed replace, shop-link replace).
 ''' </summary>
-Public Class Job27Tests
+Public Class ReplaceTableTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

@@ -1,9 +1,9 @@
 Imports System.Linq
 
 ''' <summary>
-''' Job 5: the computer set and program properties of a shop, and applying them at the branch.
+''' The computer set and program properties of a shop, and applying them at the branch.
 ''' </summary>
-Public Class Job05Tests
+Public Class ComputerSetTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

@@ -1,7 +1,7 @@
 Imports pRoMiSe_ManageData_Class.ExportDataMySQL
 
-' Job 19: sales received into the _ForImport copy tables are queued, then moved into the real tables up to a cut-off.
-Public Class Job19Tests
+' Sales received into the _ForImport copy tables are queued, then moved into the real tables up to a cut-off.
+Public Class CopyTableImportTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

@@ -1,7 +1,7 @@
 ''' <summary>
-''' Job 1: the date of the last successful transfer of a type and the transfer-log header of an export package.
+''' The date of the last successful transfer of a type and the transfer-log header of an export package.
 ''' </summary>
-Public Class Job01Tests
+Public Class ExportTransferLogTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

@@ -1,5 +1,5 @@
-' Job 23: the sync-data round trip (queue, export, success log) and the e-voucher sync log (export, apply at HQ, acknowledge).
-Public Class Job23Tests
+' The sync-data round trip (queue, export, success log) and the e-voucher sync log (export, apply at HQ, acknowledge).
+Public Class SyncDataTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

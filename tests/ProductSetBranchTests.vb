@@ -1,7 +1,7 @@
 ''' <summary>
-''' Job 4: import product-set specifics at a branch (over-write tables, out-of-stock, per-computer groups, package components).
+''' Import product-set specifics at a branch (over-write tables, out-of-stock, per-computer groups, package components).
 ''' </summary>
-Public Class Job04Tests
+Public Class ProductSetBranchTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

@@ -1,10 +1,10 @@
 Imports System.Linq
 
 ''' <summary>
-''' Job 6: configuration, permissions, pay types, discount buttons, user-define structures and transfer type settings,
+''' Configuration, permissions, pay types, discount buttons, user-define structures and transfer type settings,
 ''' one DataTable per table under the table's own name.
 ''' </summary>
-Public Class Job06Tests
+Public Class ConfigurationTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

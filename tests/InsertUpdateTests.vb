@@ -1,7 +1,7 @@
 ''' <summary>
-''' Job 26: import a data set into a table with insert-or-update.
+''' Import a data set into a table with insert-or-update.
 ''' </summary>
-Public Class Job26Tests
+Public Class InsertUpdateTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

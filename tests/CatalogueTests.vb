@@ -1,7 +1,7 @@
 ''' <summary>
-''' Job 2: the table list of the database and the table / feature checks.
+''' The table list of the database and the table / feature checks.
 ''' </summary>
-Public Class Job02Tests
+Public Class CatalogueTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase
@@ -25,14 +25,14 @@ Public Class Job02Tests
         Assert.False(ExportDataMySQL.IsTableExist(db.DBUtil, db.Conn, "NoSuchTable"))
 
         ' A table made after today's list is not in it ...
-        db.Exec("Create Table Job02Extra (ID int) ENGINE=InnoDB")
-        Assert.False(ExportDataMySQL.IsTableExist(ExportDataMySQL.ListAllTableName(db.DBUtil, db.Conn), "Job02Extra"))
+        db.Exec("Create Table CatalogueExtra (ID int) ENGINE=InnoDB")
+        Assert.False(ExportDataMySQL.IsTableExist(ExportDataMySQL.ListAllTableName(db.DBUtil, db.Conn), "CatalogueExtra"))
         ' ... and a list from an earlier day is made again.
         db.Exec("Update TableNameForManageData Set UpdateDate = DATE_SUB(CURDATE(), INTERVAL 1 DAY)")
         dt = ExportDataMySQL.ListAllTableName(db.DBUtil, db.Conn)
-        Assert.True(ExportDataMySQL.IsTableExist(dt, "Job02Extra"))
+        Assert.True(ExportDataMySQL.IsTableExist(dt, "CatalogueExtra"))
         Assert.Equal(tableCount + 1, dt.Rows.Count)
-        db.Exec("Drop Table Job02Extra")
+        db.Exec("Drop Table CatalogueExtra")
     End Sub
 
     <Fact>

@@ -1,7 +1,7 @@
 Imports pRoMiSe_ManageData_Class.ExportDataMySQL
 
-''' <summary>Job 17: add-on sale details out (VSmart, TSC, CAC, e-print, pick) and in at HQ.</summary>
-Public Class Job17Tests
+''' <summary>Add-on sale details out (VSmart, TSC, CAC, e-print, pick) and in at HQ.</summary>
+Public Class AddOnSaleDetailTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

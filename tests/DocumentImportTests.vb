@@ -1,5 +1,5 @@
-' Job 13: import of inventory documents (newer rows kept, receive-by, rollback of a failed import, document log).
-Public Class Job13Tests
+' Import of inventory documents (newer rows kept, receive-by, rollback of a failed import, document log).
+Public Class DocumentImportTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

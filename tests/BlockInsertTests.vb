@@ -1,7 +1,7 @@
 ''' <summary>
-''' Job 25: insert a data table into a database table (block insert and the SQL builders).
+''' Insert a data table into a database table (block insert and the SQL builders).
 ''' </summary>
-Public Class Job25Tests
+Public Class BlockInsertTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

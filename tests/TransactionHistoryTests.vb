@@ -1,5 +1,5 @@
-' Job 22: transaction history logs, exported per shop and date range and replaced by key at the receiver.
-Public Class Job22Tests
+' Transaction history logs, exported per shop and date range and replaced by key at the receiver.
+Public Class TransactionHistoryTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

@@ -1,7 +1,7 @@
 ''' <summary>
-''' Job 15: vendors, commissions and exchange rates export.
+''' Vendors, commissions and exchange rates export.
 ''' </summary>
-Public Class Job15Tests
+Public Class VendorCommissionExchangeTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

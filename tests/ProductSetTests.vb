@@ -1,9 +1,9 @@
 Imports System.Linq
 
 ''' <summary>
-''' Job 3: the product set of a shop for a branch (HQ to branch) and of a branch to HQ.
+''' The product set of a shop for a branch (HQ to branch) and of a branch to HQ.
 ''' </summary>
-Public Class Job03Tests
+Public Class ProductSetTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

@@ -1,5 +1,5 @@
-' Job 24: configuration export to the database of each terminal (feature check, the shop's computers, mysqldump file).
-Public Class Job24Tests
+' Configuration export to the database of each terminal (feature check, the shop's computers, mysqldump file).
+Public Class TerminalExportTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase
@@ -38,7 +38,7 @@ Public Class Job24Tests
     <Fact>
     Public Sub ExportAllConfigTableToEachTerminalUsingMySQLDump_WritesADumpOfTheListedTables()
         FillShops()
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "job24_" & db.Name) & Path.DirectorySeparatorChar
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "terminalExport_" & db.Name) & Path.DirectorySeparatorChar
         Dim saved As String = GlobalVariable.strWriteDataDirectory
         GlobalVariable.strWriteDataDirectory = folder
         Try

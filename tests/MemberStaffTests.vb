@@ -1,5 +1,5 @@
-''' <summary>Job 9: members and staff with groups and roles, both ways; replace and orphan clean-up at the branch.</summary>
-Public Class Job09Tests
+''' <summary>Members and staff with groups and roles, both ways; replace and orphan clean-up at the branch.</summary>
+Public Class MemberStaffTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

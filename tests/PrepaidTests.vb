@@ -1,9 +1,9 @@
 Imports System.Linq
 
 ''' <summary>
-''' Job 30: prepaid card balances (current amount from history, queued cards, history and card-number checks).
+''' Prepaid card balances (current amount from history, queued cards, history and card-number checks).
 ''' </summary>
-Public Class Job30Tests
+Public Class PrepaidTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

@@ -1,5 +1,5 @@
-' Job 21: on HQ's acknowledgement the source marks exactly the exported rows and stamps the times.
-Public Class Job21Tests
+' On HQ's acknowledgement the source marks exactly the exported rows and stamps the times.
+Public Class ExportAcknowledgeTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

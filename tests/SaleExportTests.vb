@@ -1,7 +1,7 @@
 Imports pRoMiSe_ManageData_Class.ExportDataMySQL
 
-' Job 16: sales of a date range (or not yet sent) exported to HQ through CreateSaleTransactionTemp.
-Public Class Job16Tests
+' Sales of a date range (or not yet sent) exported to HQ through CreateSaleTransactionTemp.
+Public Class SaleExportTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

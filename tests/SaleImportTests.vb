@@ -1,7 +1,7 @@
 Imports pRoMiSe_ManageData_Class.ExportDataMySQL
 
-''' <summary>Job 18: importing sales: old rows of received sales deleted, end days replaced, older deposits dropped.</summary>
-Public Class Job18Tests
+''' <summary>Importing sales: old rows of received sales deleted, end days replaced, older deposits dropped.</summary>
+Public Class SaleImportTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

@@ -1,9 +1,9 @@
 Imports System.Linq
 
 ''' <summary>
-''' Job 29: reward points of members (summary from history, queued recalculation, offline members).
+''' Reward points of members (summary from history, queued recalculation, offline members).
 ''' </summary>
-Public Class Job29Tests
+Public Class RewardPointCalculationTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

@@ -1,7 +1,7 @@
 ''' <summary>
-''' Job 28: record an import in the transfer logs (import-side bookkeeping).
+''' Record an import in the transfer logs (import-side bookkeeping).
 ''' </summary>
-Public Class Job28Tests
+Public Class ImportTransferLogTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

@@ -1,7 +1,7 @@
 ''' <summary>
-''' Job 11: reward point history (CRM names for -89) and reward/redeem point settings; unlinked settings marked deleted.
+''' Reward point history (CRM names for -89) and reward/redeem point settings; unlinked settings marked deleted.
 ''' </summary>
-Public Class Job11Tests
+Public Class RewardPointExportTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

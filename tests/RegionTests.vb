@@ -1,9 +1,9 @@
 Imports System.Linq
 
 ''' <summary>
-''' Job 31: region and shop lists for the transfer screens, and the shop / computer lookups.
+''' Region and shop lists for the transfer screens, and the shop / computer lookups.
 ''' </summary>
-Public Class Job31Tests
+Public Class RegionTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

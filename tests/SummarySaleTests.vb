@@ -1,8 +1,8 @@
 Imports pRoMiSe_ManageData_Class.ExportDataMySQL
 
-' Job 20: daily sale/payment summaries of the exported days; at HQ the received days replaced or
+' Daily sale/payment summaries of the exported days; at HQ the received days replaced or
 ' recalculated, and the lists of what HQ already holds.
-Public Class Job20Tests
+Public Class SummarySaleTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase
@@ -100,6 +100,7 @@ Public Class Job20Tests
     <Fact>
     Public Sub SummaryImportStepsKeepTheCallersTransaction()
         db.Seed("SummarySaleByDate", "ProductLevelID, SaleDate, SalePrice", "")
+        db.Seed("OrderTransaction", Cols, "")
         Dim ds As New DataSet
         ds.Tables.Add("SummarySaleByDate").Merge(db.Shape("SummarySaleByDate", {"ProductLevelID", 1, "SaleDate", #5/1/2024#, "SalePrice", 9}))
         ds.Tables.Add("TransactionAlreadyAtHQ_SaleDate").Merge(db.List("SELECT 1 AS ProductLevelID, DATE('2024-05-01') AS SaleDate"))

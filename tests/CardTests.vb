@@ -1,7 +1,7 @@
 ''' <summary>
-''' Job 10: card data export: smart cards, prepaid cards (CRM names for type -88) and ValueDesign card numbers.
+''' Card data export: smart cards, prepaid cards (CRM names for type -88) and ValueDesign card numbers.
 ''' </summary>
-Public Class Job10Tests
+Public Class CardTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

@@ -1,5 +1,5 @@
-''' <summary>Job 8: promotions, coupons, vouchers and packages; promotion and voucher replace at the branch.</summary>
-Public Class Job08Tests
+''' <summary>Promotions, coupons, vouchers and packages; promotion and voucher replace at the branch.</summary>
+Public Class PromotionTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

@@ -1,7 +1,7 @@
 ''' <summary>
-''' Job 14: materials (master, cost and transfer price, minimum stock) to the branch and to HQ; replace at the branch.
+''' Materials (master, cost and transfer price, minimum stock) to the branch and to HQ; replace at the branch.
 ''' </summary>
-Public Class Job14Tests
+Public Class MaterialTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

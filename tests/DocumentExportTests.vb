@@ -1,5 +1,5 @@
-' Job 12: export of inventory documents (to HQ, to a branch) and of the document setup tables.
-Public Class Job12Tests
+' Export of inventory documents (to HQ, to a branch) and of the document setup tables.
+Public Class DocumentExportTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase

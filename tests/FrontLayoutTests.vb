@@ -1,9 +1,9 @@
 Imports System.Linq
 
 ''' <summary>
-''' Job 7: tables and rooms, favourite products, spa staff and rooms of a shop, and the table layout replaced at the branch.
+''' Tables and rooms, favourite products, spa staff and rooms of a shop, and the table layout replaced at the branch.
 ''' </summary>
-Public Class Job07Tests
+Public Class FrontLayoutTests
     Implements IClassFixture(Of TestDatabase)
 
     Private ReadOnly db As TestDatabase
