@@ -187,7 +187,7 @@ Partial Public Class ExportDataMySQL
     Public Shared Function ExportRewardRedeemPointSetting(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal dsPoint As DataSet, ByVal exportFromDate As String, ByVal exportToDate As String, ByVal shopID As Integer, ByVal dtAllTable As DataTable, ByVal manageDataType As ManageDataTypeMode) As DataSet
         Dim dtc As New DataTable
         Dim c As Integer
-        Dim strRewardSettingID As String
+        Dim strSettingIDList As String
         Dim dbSQL As String
         Dim strFilter As String = ""
         Dim lastestTransferDate As Date
@@ -230,28 +230,28 @@ Partial Public Class ExportDataMySQL
 
         ' Builds an IN list, e.g. IDs 3 and 7 give "3, 7, ", trimmed to "3, 7". An empty result
         ' becomes "-1" so the IN clause stays valid and matches no setting unless one has ID -1.
-        strRewardSettingID = ""
+        strSettingIDList = ""
         For c = 0 To dtc.Rows.Count - 1
-            strRewardSettingID &= dtc.Rows(c)("RewardSettingID") & ", "
+            strSettingIDList &= dtc.Rows(c)("RewardSettingID") & ", "
         Next
-        If strRewardSettingID <> "" Then
-            strRewardSettingID = Mid(strRewardSettingID, 1, Len(strRewardSettingID) - 2)
+        If strSettingIDList <> "" Then
+            strSettingIDList = Mid(strSettingIDList, 1, Len(strSettingIDList) - 2)
         Else
-            strRewardSettingID = "-1"
+            strSettingIDList = "-1"
         End If
         ' Child tables are limited to the settings exported above, so a child row changed without
         ' its parent's UpdateDate changing is not sent.
-        dbSQL = "Select * From RewardPointShopLink Where RewardSettingID IN (" & strRewardSettingID & ") AND ShopID = " & shopID & " Order By ShopID, RewardSettingID "
+        dbSQL = "Select * From RewardPointShopLink Where RewardSettingID IN (" & strSettingIDList & ") AND ShopID = " & shopID & " Order By ShopID, RewardSettingID "
         dtc = dbUtil.List(dbSQL, objCnn)
         dtc.TableName = "RewardPointShopLink"
         dsPoint.Tables.Add(dtc)
 
-        dbSQL = "Select * From RewardPointSettingPriceLevel Where RewardSettingID IN (" & strRewardSettingID & ")  Order By RewardSettingID "
+        dbSQL = "Select * From RewardPointSettingPriceLevel Where RewardSettingID IN (" & strSettingIDList & ")  Order By RewardSettingID "
         dtc = dbUtil.List(dbSQL, objCnn)
         dtc.TableName = "RewardPointSettingPriceLevel"
         dsPoint.Tables.Add(dtc)
 
-        dbSQL = "Select rp.* From RewardPointProductSetting rp, ProductInShop p Where rp.ProductID = p.ProductID AND rp.RewardSettingID IN (" & strRewardSettingID & ") Order By rp.RewardSettingID, rp.ProductID "
+        dbSQL = "Select rp.* From RewardPointProductSetting rp, ProductInShop p Where rp.ProductID = p.ProductID AND rp.RewardSettingID IN (" & strSettingIDList & ") Order By rp.RewardSettingID, rp.ProductID "
         dtc = dbUtil.List(dbSQL, objCnn)
         dtc.TableName = "RewardPointProductSetting"
         dsPoint.Tables.Add(dtc)
@@ -259,21 +259,21 @@ Partial Public Class ExportDataMySQL
         ' Optional tables are exported only when listed in dtAllTable, so databases without them
         ' still export.
         If IsTableExist(dtAllTable, "RewardPointMemberGroupSetting") Then
-            dbSQL = "Select * From RewardPointMemberGroupSetting Where RewardSettingID IN (" & strRewardSettingID & ")  Order By RewardSettingID, MemberGroupID "
+            dbSQL = "Select * From RewardPointMemberGroupSetting Where RewardSettingID IN (" & strSettingIDList & ")  Order By RewardSettingID, MemberGroupID "
             dtc = dbUtil.List(dbSQL, objCnn)
             dtc.TableName = "RewardPointMemberGroupSetting"
             dsPoint.Tables.Add(dtc)
         End If
 
         If IsTableExist(dtAllTable, "RewardPointSpecialDaySetting") Then
-            dbSQL = "Select * From RewardPointSpecialDaySetting Where RewardSettingID IN (" & strRewardSettingID & ")  Order By RewardSettingID "
+            dbSQL = "Select * From RewardPointSpecialDaySetting Where RewardSettingID IN (" & strSettingIDList & ")  Order By RewardSettingID "
             dtc = dbUtil.List(dbSQL, objCnn)
             dtc.TableName = "RewardPointSpecialDaySetting"
             dsPoint.Tables.Add(dtc)
         End If
 
         If IsTableExist(dtAllTable, "RewardPointPaymentSetting") Then
-            dbSQL = "Select * From RewardPointPaymentSetting Where RewardSettingID IN (" & strRewardSettingID & ")  Order By RewardSettingID "
+            dbSQL = "Select * From RewardPointPaymentSetting Where RewardSettingID IN (" & strSettingIDList & ")  Order By RewardSettingID "
             dtc = dbUtil.List(dbSQL, objCnn)
             dtc.TableName = "RewardPointPaymentSetting"
             dsPoint.Tables.Add(dtc)
@@ -291,27 +291,27 @@ Partial Public Class ExportDataMySQL
         dsPoint.Tables.Add(dtc)
 
         ' The variable is reused here to hold redeem IDs.
-        strRewardSettingID = ""
+        strSettingIDList = ""
         For c = 0 To dtc.Rows.Count - 1
-            strRewardSettingID &= dtc.Rows(c)("RedeemID") & ", "
+            strSettingIDList &= dtc.Rows(c)("RedeemID") & ", "
         Next
-        If strRewardSettingID <> "" Then
-            strRewardSettingID = Mid(strRewardSettingID, 1, Len(strRewardSettingID) - 2)
+        If strSettingIDList <> "" Then
+            strSettingIDList = Mid(strSettingIDList, 1, Len(strSettingIDList) - 2)
         Else
-            strRewardSettingID = "-1"
+            strSettingIDList = "-1"
         End If
-        dbSQL = "Select * From RedeemPointShopLink Where RedeemID IN (" & strRewardSettingID & ") AND ShopID = " & shopID & " Order By ShopID, RedeemID "
+        dbSQL = "Select * From RedeemPointShopLink Where RedeemID IN (" & strSettingIDList & ") AND ShopID = " & shopID & " Order By ShopID, RedeemID "
         dtc = dbUtil.List(dbSQL, objCnn)
         dtc.TableName = "RedeemPointShopLink"
         dsPoint.Tables.Add(dtc)
 
-        dbSQL = "Select rp.* From RedeemPointProduct rp, ProductInShop p Where rp.ProductID = p.ProductID AND rp.RedeemID IN (" & strRewardSettingID & ") Order By rp.RedeemID, rp.ProductID "
+        dbSQL = "Select rp.* From RedeemPointProduct rp, ProductInShop p Where rp.ProductID = p.ProductID AND rp.RedeemID IN (" & strSettingIDList & ") Order By rp.RedeemID, rp.ProductID "
         dtc = dbUtil.List(dbSQL, objCnn)
         dtc.TableName = "RedeemPointProduct"
         dsPoint.Tables.Add(dtc)
 
         If IsTableExist(dtAllTable, "RedeemPointPaymentAmountButton") Then
-            dbSQL = "Select * From RedeemPointPaymentAmountButton Where RedeemID IN (" & strRewardSettingID & ")  Order By RedeemAmountID, RedeemID "
+            dbSQL = "Select * From RedeemPointPaymentAmountButton Where RedeemID IN (" & strSettingIDList & ")  Order By RedeemAmountID, RedeemID "
             dtc = dbUtil.List(dbSQL, objCnn)
             dtc.TableName = "RedeemPointPaymentAmountButton"
             dsPoint.Tables.Add(dtc)

@@ -14,7 +14,7 @@ Partial Public Class ExportDataMySQL
     Private Shared Function ExportDepositOrderTransactionAndDetailSet(ByVal dbUtil As CDBUtil, _
                                                     ByVal objCnn As MySqlConnection, _
                                                     ByVal dsSale As DataSet, _
-                                                    ByVal updateDate As String, _
+                                                    ByVal transactionWhereCondition As String, _
                                                     ByVal fromShopID As Integer, _
                                                     ByVal toShopID As Integer, _
                                                     ByVal dtAllTable As DataTable, _
@@ -22,14 +22,14 @@ Partial Public Class ExportDataMySQL
         Dim dtSale As New DataTable()
         Dim strSQL As String
 
-        strSQL = "Select ot.* From DepositTransaction ot Where ShopID = " & fromShopID & " AND " & updateDate & _
+        strSQL = "Select ot.* From DepositTransaction ot Where ShopID = " & fromShopID & " AND " & transactionWhereCondition & _
                 "Order by ot.ComputerID, ot.TransactionID "
         dtSale = dbUtil.List(strSQL, objCnn)
         dtSale.TableName = "DepositTransaction_New"
         dsSale.Tables.Add(dtSale)
 
         strSQL = "Select od.* From DepositTransaction ot, DepositOrderDetail od " & _
-                "Where ot.ShopID = " & fromShopID & " AND " & updateDate & _
+                "Where ot.ShopID = " & fromShopID & " AND " & transactionWhereCondition & _
                 " AND  ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID " & _
                 "Order by od.ComputerID, od.TransactionID "
         dtSale = dbUtil.List(strSQL, objCnn)
@@ -37,7 +37,7 @@ Partial Public Class ExportDataMySQL
         dsSale.Tables.Add(dtSale)
 
         strSQL = "Select od.* From DepositTransaction ot, DepositOrderPromotionDiscountDetail od " & _
-                "Where ot.ShopID = " & fromShopID & " AND " & updateDate & _
+                "Where ot.ShopID = " & fromShopID & " AND " & transactionWhereCondition & _
                 " AND  ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID " & _
                 "Order by od.ComputerID, od.TransactionID "
         dtSale = dbUtil.List(strSQL, objCnn)
@@ -45,7 +45,7 @@ Partial Public Class ExportDataMySQL
         dsSale.Tables.Add(dtSale)
 
         strSQL = "Select od.* From DepositTransaction ot, DepositOrderProductLinkDetail od " & _
-                "Where ot.ShopID = " & fromShopID & " AND " & updateDate & _
+                "Where ot.ShopID = " & fromShopID & " AND " & transactionWhereCondition & _
                 " AND  ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID " & _
                 "Order by od.ComputerID, od.TransactionID "
         dtSale = dbUtil.List(strSQL, objCnn)
@@ -53,7 +53,7 @@ Partial Public Class ExportDataMySQL
         dsSale.Tables.Add(dtSale)
 
         strSQL = "Select od.* From DepositTransaction ot, DepositOtherIncomeDetail od " & _
-                "Where ot.ShopID = " & fromShopID & " AND " & updateDate & _
+                "Where ot.ShopID = " & fromShopID & " AND " & transactionWhereCondition & _
                 " AND  ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID " & _
                 "Order by od.ComputerID, od.TransactionID "
         dtSale = dbUtil.List(strSQL, objCnn)
@@ -61,7 +61,7 @@ Partial Public Class ExportDataMySQL
         dsSale.Tables.Add(dtSale)
 
         strSQL = "Select od.* From DepositTransaction ot, DepositPayByVoucher od " & _
-                "Where ot.ShopID = " & fromShopID & " AND " & updateDate & _
+                "Where ot.ShopID = " & fromShopID & " AND " & transactionWhereCondition & _
                 " AND  ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID " & _
                 "Order by od.ComputerID, od.TransactionID "
         dtSale = dbUtil.List(strSQL, objCnn)
@@ -70,7 +70,7 @@ Partial Public Class ExportDataMySQL
 
 
         strSQL = "Select od.* From DepositTransaction ot, DepositOrderCommentDetailLink od " & _
-                "Where ot.ShopID = " & fromShopID & " AND " & updateDate & _
+                "Where ot.ShopID = " & fromShopID & " AND " & transactionWhereCondition & _
                 " AND  ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID " & _
                 "Order by od.ComputerID, od.TransactionID "
         dtSale = dbUtil.List(strSQL, objCnn)

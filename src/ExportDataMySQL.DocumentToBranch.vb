@@ -151,10 +151,10 @@ Partial Public Class ExportDataMySQL
         Dim i As Integer
         Dim lastestDate As Date
         Dim sql, filterBy, docTypeEx As String
-        Dim exportType As String
+        Dim tempTableSuffix As String
         Dim blnExportFromAlreadyExportBit As Boolean
 
-        exportType = CStr(fromShopID) & "_" & CStr(toShopID)
+        tempTableSuffix = CStr(fromShopID) & "_" & CStr(toShopID)
 
         'tim document khong xuat ra chi nhanh tu HO
         sql = "Select * From PaymentTypeMaterialDocument "
@@ -200,14 +200,14 @@ Partial Public Class ExportDataMySQL
             End If
         End If
 
-        sql = "Drop Table If Exists ExportDocumentTemp" & exportType & ";"
+        sql = "Drop Table If Exists ExportDocumentTemp" & tempTableSuffix & ";"
         dbUtil.sqlExecute(sql, objCnn)
-        sql = "Create Table If Not Exists ExportDocumentTemp" & exportType & _
+        sql = "Create Table If Not Exists ExportDocumentTemp" & tempTableSuffix & _
               " (DocumentID int Not Null, ShopID int Not Null, DocumentDate date NULL, UpdateDate datetime NULL); "
         dbUtil.sqlExecute(sql, objCnn)
 
         If blnExportFromAlreadyExportBit = True Then
-            sql = "Insert INTO ExportDocumentTemp" & exportType & _
+            sql = "Insert INTO ExportDocumentTemp" & tempTableSuffix & _
                   "(DocumentID,ShopID,DocumentDate,UpdateDate) " & _
                   " Select DocumentID, ShopID, DocumentDate, UpdateDate From Document d Where d.AlreadyExportToBranch = 0 AND DocumentStatus NOT IN (0,1) AND" & _
                   " ToInvID = " & toShopID & " AND " & _
@@ -218,12 +218,12 @@ Partial Public Class ExportDataMySQL
         Else
             Select Case dataType
                 Case 28
-                    sql = "Insert INTO ExportDocumentTemp" & exportType & "(DocumentID, ShopID, DocumentDate, UpdateDate) " & _
+                    sql = "Insert INTO ExportDocumentTemp" & tempTableSuffix & "(DocumentID, ShopID, DocumentDate, UpdateDate) " & _
                           " Select DocumentID, ShopID, DocumentDate, UpdateDate From Document d Where " & filterBy & " AND DocumentStatus NOT IN (0,1) AND " & _
                           " ((ToInvID = " & toShopID & ") OR (ProductLevelID = " & toShopID & " )) "
 
                 Case Else
-                    sql = "Insert INTO ExportDocumentTemp" & exportType & "(DocumentID, ShopID, DocumentDate, UpdateDate) " & _
+                    sql = "Insert INTO ExportDocumentTemp" & tempTableSuffix & "(DocumentID, ShopID, DocumentDate, UpdateDate) " & _
                           "Select DocumentID, ShopID, DocumentDate, UpdateDate From Document d Where ((" & filterBy & ") OR (NewSend = 1)) AND " & _
                           " DocumentStatus NOT IN (0,1) AND ToInvID = " & toShopID & " AND " & _
                           " DocumentTypeID NOT IN (" & docTypeEx & ") AND" & _
@@ -251,7 +251,7 @@ Partial Public Class ExportDataMySQL
 
 
         'Select Master
-        sql = "Select d.* From Document d, ExportDocumentTemp" & exportType & " ed Where d.DocumentID = ed.DocumentID AND d.ShopID = ed.ShopID Order by d.ShopID, d.DocumentID "
+        sql = "Select d.* From Document d, ExportDocumentTemp" & tempTableSuffix & " ed Where d.DocumentID = ed.DocumentID AND d.ShopID = ed.ShopID Order by d.ShopID, d.DocumentID "
         dtDoc = dbUtil.List(sql, objCnn)
 
         If blnExportFromAlreadyExportBit = True Then
@@ -269,15 +269,15 @@ Partial Public Class ExportDataMySQL
         dsDoc.Tables.Add(dtDoc)
 
         'Select Detail
-        sql = "Select dd.* From ExportDocumentTemp" & exportType & " d, DocDetail dd Where d.DocumentID = dd.DocumentID AND d.ShopID = dd.ShopID Order by dd.ShopID, dd.DocumentID, dd.DocDetailID "
+        sql = "Select dd.* From ExportDocumentTemp" & tempTableSuffix & " d, DocDetail dd Where d.DocumentID = dd.DocumentID AND d.ShopID = dd.ShopID Order by dd.ShopID, dd.DocumentID, dd.DocDetailID "
         dtDocDetail = dbUtil.List(sql, objCnn)
         dtDocDetail.TableName = "DocDetail"
         dsDoc.Tables.Add(dtDocDetail)
 
         ''Select StockHistory
-        sql = "Select sh.* From ExportDocumentTemp" & exportType & " d, StockHistory sh Where d.DocumentID = sh.DocumentID AND d.ShopID = sh.ShopID Order by sh.ShopID, sh.DocumentID, sh.HistoryID "
-        sql = "Select sd.* From ExportDocumentTemp" & exportType & " d, StockDetailHistory sd Where d.DocumentID = sd.DocumentID AND d.ShopID = sd.ShopID Order by sd.ShopID, sd.DocumentID, sd.HistoryID, sd.MaterialID "
-        sql = "Drop Table If Exists ExportDocumentTemp" & exportType & ";"
+        sql = "Select sh.* From ExportDocumentTemp" & tempTableSuffix & " d, StockHistory sh Where d.DocumentID = sh.DocumentID AND d.ShopID = sh.ShopID Order by sh.ShopID, sh.DocumentID, sh.HistoryID "
+        sql = "Select sd.* From ExportDocumentTemp" & tempTableSuffix & " d, StockDetailHistory sd Where d.DocumentID = sd.DocumentID AND d.ShopID = sd.ShopID Order by sd.ShopID, sd.DocumentID, sd.HistoryID, sd.MaterialID "
+        sql = "Drop Table If Exists ExportDocumentTemp" & tempTableSuffix & ";"
         dbUtil.sqlExecute(sql, objCnn)
 
 

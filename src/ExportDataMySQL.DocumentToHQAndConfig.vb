@@ -13,35 +13,35 @@ Partial Public Class ExportDataMySQL
                                 ByVal manageDataType As ManageDataTypeMode, _
                                 ByVal exportDataFromAlreadyExportBit As Boolean) As DataSet
 
-        Dim latestExportFromHistoryBit As Boolean
-        Dim dtDoc, dtDocDetail, dtExceptHistory As DataTable
+        Dim exportFromAlreadyExportBit As Boolean
+        Dim dtDoc, dtDocDetail, dtExcept As DataTable
         Dim dtPayment As DataTable = New DataTable
         Dim index As Integer
         Dim exportUpdateDate As DateTime
-        Dim saleDocumentTypeIDs, sql As String
+        Dim excludedDocumentTypeIDs, sql As String
         Dim tableExt As String = fromShopID & "_" & toShopID
 
-        dtExceptHistory = GetExceptExportDataTable(dbUtil, objCnn, 9)
+        dtExcept = GetExceptExportDataTable(dbUtil, objCnn, 9)
 
         Dim exportConstraint As String
         Select Case manageDataType
             Case ManageDataTypeMode.AutoExportToHQ
-                latestExportFromHistoryBit = True
+                exportFromAlreadyExportBit = True
             Case Else
-                latestExportFromHistoryBit = exportDataFromAlreadyExportBit
+                exportFromAlreadyExportBit = exportDataFromAlreadyExportBit
         End Select
 
-        If latestExportFromHistoryBit Then
+        If exportFromAlreadyExportBit Then
             exportConstraint = " AlreadyExportToHQ = 0 "
-            saleDocumentTypeIDs = "-1"
+            excludedDocumentTypeIDs = "-1"
         Else
             sql = "Select * From PaymentTypeMaterialDocument "
             dtPayment = dbUtil.List(sql, objCnn)
-            saleDocumentTypeIDs = ""
+            excludedDocumentTypeIDs = ""
             For index = 0 To dtPayment.Rows.Count - 1
-                saleDocumentTypeIDs &= dtPayment.Rows(index).Item("SaleDocumentTypeID") & ", " & dtPayment.Rows(index).Item("VoidDocumentTypeID") & ", "
+                excludedDocumentTypeIDs &= dtPayment.Rows(index).Item("SaleDocumentTypeID") & ", " & dtPayment.Rows(index).Item("VoidDocumentTypeID") & ", "
             Next
-            saleDocumentTypeIDs = saleDocumentTypeIDs & " 20,21 "
+            excludedDocumentTypeIDs = excludedDocumentTypeIDs & " 20,21 "
 
             If exportFromDate = "" And exportToDate = "" Then
                 exportUpdateDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 9, manageDataType)
@@ -72,17 +72,17 @@ Partial Public Class ExportDataMySQL
         sql = "Create Table If Not Exists ExportDocumentTemp" & tableExt & " (DocumentID int Not Null, ShopID int Not Null, DocumentDate date NULL, UpdateDate datetime NULL); "
         dbUtil.sqlExecute(sql, objCnn)
 
-        If Not latestExportFromHistoryBit Then
+        If Not exportFromAlreadyExportBit Then
             sql = "Insert INTO ExportDocumentTemp" & tableExt & "(DocumentID, ShopID, DocumentDate, UpdateDate) " & _
              "Select DocumentID, ShopID, DocumentDate, UpdateDate " & _
              "From Document " & _
              "Where " & exportConstraint & _
-             " AND  DocumentStatus NOT IN (0,1) AND ProductLevelID = " & fromShopID & " AND  DocumentTypeID NOT IN (" & saleDocumentTypeIDs & ") " & _
+             " AND  DocumentStatus NOT IN (0,1) AND ProductLevelID = " & fromShopID & " AND  DocumentTypeID NOT IN (" & excludedDocumentTypeIDs & ") " & _
              " UNION " & _
              " Select DocumentID, ShopID, DocumentDate, UpdateDate " & _
              "From Document " & _
              "Where " & exportConstraint & _
-             " AND DocumentTypeID NOT IN (" & saleDocumentTypeIDs & ") " & _
+             " AND DocumentTypeID NOT IN (" & excludedDocumentTypeIDs & ") " & _
              "AND  DocumentStatus NOT IN (0,1) AND ToInvID = " & fromShopID
         Else
             sql = "Insert INTO ExportDocumentTemp" & tableExt & "(DocumentID, ShopID, DocumentDate, UpdateDate) " & _
@@ -103,7 +103,7 @@ Partial Public Class ExportDataMySQL
         dbUtil.sqlExecute(sql, objCnn)
 
         '--- Find large document ---
-        If latestExportFromHistoryBit Then
+        If exportFromAlreadyExportBit Then
             sql = "Select dd.DocumentID, dd.ShopID, Count(*) as NumberRow " & _
                     "From DocDetail dd, ExportDocumentTemp" & tableExt & " d " & _
                     "Where dd.DocumentID = d.DocumentID AND dd.ShopID = d.ShopID " & _
@@ -122,7 +122,7 @@ Partial Public Class ExportDataMySQL
         dtDoc = dbUtil.List(sql, objCnn)
         dtDoc.TableName = "Document"
 
-        If latestExportFromHistoryBit Then
+        If exportFromAlreadyExportBit Then
             For index = 0 To dtDoc.Rows.Count - 1
                 If dtDoc.Rows(index).Item("ProductLevelID") = fromShopID Then
                     dtDoc.Rows(index).Item("AlreadyExportToHQ") = 1
@@ -154,7 +154,7 @@ Partial Public Class ExportDataMySQL
           "Order by sd.ShopID, sd.DocumentID, sd.HistoryID, sd.MaterialID "
 
         sql = "Update Document Set UpdateDate = " & FormatDateTimeForMySQL(Now()) & _
-                "  Where UpdateDate Is NULL AND DocumentTypeID NOT IN (" & saleDocumentTypeIDs & ") " & _
+                "  Where UpdateDate Is NULL AND DocumentTypeID NOT IN (" & excludedDocumentTypeIDs & ") " & _
                 "AND  DocumentStatus <> 0 AND ProductLevelID = " & fromShopID
         dbUtil.sqlExecute(sql, objCnn)
 
@@ -170,7 +170,7 @@ Partial Public Class ExportDataMySQL
                                     ByVal exportToBranch As Boolean) As DataSet
 
         Dim dtStock As DataTable
-        Dim index, stateCode, stockMasterProductLevelID As Integer
+        Dim index, stockTableIndex, stockMasterProductLevelID As Integer
 
         If exportToBranch Then
             stockMasterProductLevelID = GetMasterShopID(dbUtil, objCnn, stockShopID)
@@ -178,11 +178,11 @@ Partial Public Class ExportDataMySQL
             stockMasterProductLevelID = 0
         End If
 
-        stateCode = 0
+        stockTableIndex = 0
         Dim sql As String
         Do
             Dim stockTableName As String
-            Select Case stateCode
+            Select Case stockTableIndex
                 Case 0
                     stockTableName = "MonthlyStockMaterial"
                 Case 1
@@ -207,8 +207,8 @@ Partial Public Class ExportDataMySQL
             End If
             dtStock.TableName = stockTableName
             dsStock.Tables.Add(dtStock)
-            stateCode += 1
-        Loop While stateCode <= 3
+            stockTableIndex += 1
+        Loop While stockTableIndex <= 3
         sql = "Select * From StockCountMaterialSetting "
         dtStock = dbUtil.List(sql, objCnn)
         dtStock.TableName = "StockCountMaterialSetting"

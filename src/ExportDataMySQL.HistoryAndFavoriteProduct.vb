@@ -25,7 +25,7 @@ Partial Public Class ExportDataMySQL
         Dim strPrintDateCondition As String
         Dim strRePrintDateCondition As String
         Dim strHistoryDateCondition As String
-        Dim strHistoryDatePromotionCondition As String
+        Dim strCreateDateCondition As String
         Dim strChangeDateCondition As String
         Dim strManualSearchCondition As String
 
@@ -36,7 +36,7 @@ Partial Public Class ExportDataMySQL
             strPrintDateCondition = " PrintDateTime >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(lastestTransferDate) & " "
             strRePrintDateCondition = " RePrintDateTime >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(lastestTransferDate) & " "
             strHistoryDateCondition = " HistoryDateTime >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(lastestTransferDate) & " "
-            strHistoryDatePromotionCondition = " CreateDateTime >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(lastestTransferDate) & " "
+            strCreateDateCondition = " CreateDateTime >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(lastestTransferDate) & " "
             strManualSearchCondition = " SearchDateTime >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(lastestTransferDate) & " "
         Else
             strMoveDateCondition = ""
@@ -44,7 +44,7 @@ Partial Public Class ExportDataMySQL
             strPrintDateCondition = ""
             strRePrintDateCondition = ""
             strHistoryDateCondition = ""
-            strHistoryDatePromotionCondition = ""
+            strCreateDateCondition = ""
             strManualSearchCondition = ""
             If exportFromDate <> "" Then
                 strMoveDateCondition = " (MoveDateTime >= " & exportFromDate & ") "
@@ -52,7 +52,7 @@ Partial Public Class ExportDataMySQL
                 strPrintDateCondition = " (PrintDateTime >= " & exportFromDate & ") "
                 strRePrintDateCondition = " (RePrintDateTime >= " & exportFromDate & ") "
                 strHistoryDateCondition = " (HistoryDateTime >= " & exportFromDate & ") "
-                strHistoryDatePromotionCondition = " (CreateDateTime >= " & exportFromDate & ") "
+                strCreateDateCondition = " (CreateDateTime >= " & exportFromDate & ") "
                 strManualSearchCondition = " (SearchDateTime >= " & exportFromDate & ") "
             End If
             If exportToDate <> "" Then
@@ -62,7 +62,7 @@ Partial Public Class ExportDataMySQL
                     strPrintDateCondition = strPrintDateCondition & " AND "
                     strRePrintDateCondition = strRePrintDateCondition & " AND "
                     strHistoryDateCondition = strHistoryDateCondition & " AND "
-                    strHistoryDatePromotionCondition = strHistoryDatePromotionCondition & " AND "
+                    strCreateDateCondition = strCreateDateCondition & " AND "
                     strManualSearchCondition = strManualSearchCondition & " AND "
                 End If
                 strMoveDateCondition = strMoveDateCondition & " (MoveDateTime <= " & exportToDate & ") "
@@ -70,7 +70,7 @@ Partial Public Class ExportDataMySQL
                 strPrintDateCondition = strPrintDateCondition & " (PrintDateTime <= " & exportToDate & ") "
                 strRePrintDateCondition = strRePrintDateCondition & " (RePrintDateTime <= " & exportToDate & ") "
                 strHistoryDateCondition = strHistoryDateCondition & " (HistoryDateTime <= " & exportToDate & ") "
-                strHistoryDatePromotionCondition = strHistoryDatePromotionCondition & " (CreateDateTime <= " & exportToDate & ") "
+                strCreateDateCondition = strCreateDateCondition & " (CreateDateTime <= " & exportToDate & ") "
                 strManualSearchCondition = strManualSearchCondition & " (SearchDateTime <= " & exportToDate & ") "
             End If
             If strMoveDateCondition = "" Then
@@ -79,7 +79,7 @@ Partial Public Class ExportDataMySQL
                 strPrintDateCondition = " (PrintDateTime Is NOT NULL)) "
                 strRePrintDateCondition = " (RePrintDateTime Is NOT NULL)) "
                 strHistoryDateCondition = " (HistoryDateTime Is NOT NULL)) "
-                strHistoryDatePromotionCondition = " (CreateDateTime Is NOT NULL)) "
+                strCreateDateCondition = " (CreateDateTime Is NOT NULL)) "
                 strManualSearchCondition = " (SearchDateTime Is NOT NULL)) "
             End If
         End If
@@ -139,7 +139,7 @@ Partial Public Class ExportDataMySQL
         dtHist.TableName = "HistoryOfPrintCashOutBillDetail"
         dsHist.Tables.Add(dtHist)
 
-        strSQL = "Select * From HistoryOfCreateTransactionFromVoidTransaction Where ComputerID IN " & strComputerList & " AND " & strHistoryDatePromotionCondition & "Order by ComputerID, HistoryID "
+        strSQL = "Select * From HistoryOfCreateTransactionFromVoidTransaction Where ComputerID IN " & strComputerList & " AND " & strCreateDateCondition & "Order by ComputerID, HistoryID "
         dtHist = dbUtil.List(strSQL, objCnn)
         dtHist.TableName = "HistoryOfCreateTransactionFromVoidTransaction"
         dsHist.Tables.Add(dtHist)
@@ -149,7 +149,7 @@ Partial Public Class ExportDataMySQL
         dtHist.TableName = "ReasonOrderDetail"
         dsHist.Tables.Add(dtHist)
 
-        strSQL = "Select * From HistoryOfCreateCouponVoucher Where ProductLevelID = " & fromShopID & " AND " & strHistoryDatePromotionCondition & "Order by ProductLevelID "
+        strSQL = "Select * From HistoryOfCreateCouponVoucher Where ProductLevelID = " & fromShopID & " AND " & strCreateDateCondition & "Order by ProductLevelID "
         dtHist = dbUtil.List(strSQL, objCnn)
         dtHist.TableName = "HistoryOfCreateCouponVoucher"
         dsHist.Tables.Add(dtHist)

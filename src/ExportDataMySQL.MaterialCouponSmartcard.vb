@@ -171,7 +171,7 @@ Partial Public Class ExportDataMySQL
         Dim dt As New DataTable
         Dim i As Integer
         Dim lastestTransferDate As Date
-        Dim sql, materialCostGroupString, whereDateString As String
+        Dim sql, minimumStockGroupIDList, whereDateString As String
         If exportFromDate = "" And exportToDate = "" Then
             lastestTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ExportTableType.MaterialCostData, manageDataType)
             whereDateString = " ((UpdateDate >= " & FormatDateTimeForMySQL(lastestTransferDate) & ") Or (UpdateDate Is NULL)) "
@@ -198,22 +198,22 @@ Partial Public Class ExportDataMySQL
         dt.TableName = "MaterialMinimumStockGroup"
         dsMaterial.Tables.Add(dt)
 
-        materialCostGroupString = ""
+        minimumStockGroupIDList = ""
         For i = 0 To dt.Rows.Count - 1
-            materialCostGroupString = materialCostGroupString & dt.Rows(i)("MinimumStockGroupID") & ", "
+            minimumStockGroupIDList = minimumStockGroupIDList & dt.Rows(i)("MinimumStockGroupID") & ", "
         Next
-        If materialCostGroupString <> "" Then
-            materialCostGroupString = Mid(materialCostGroupString, 1, Len(materialCostGroupString) - 2)
+        If minimumStockGroupIDList <> "" Then
+            minimumStockGroupIDList = Mid(minimumStockGroupIDList, 1, Len(minimumStockGroupIDList) - 2)
         Else
-            materialCostGroupString = "-1"
+            minimumStockGroupIDList = "-1"
         End If
 
-        sql = "Select * From MaterialMinimumStockTable Where MinimumStockGroupID IN (" & materialCostGroupString & ") Order by MinimumStockGroupID, MaterialID "
+        sql = "Select * From MaterialMinimumStockTable Where MinimumStockGroupID IN (" & minimumStockGroupIDList & ") Order by MinimumStockGroupID, MaterialID "
         dt = dbUtil.List(sql, objCnn)
         dt.TableName = "MaterialMinimumStockTable"
         dsMaterial.Tables.Add(dt)
 
-        sql = "Select * From MaterialMinimumStockGroupLinkInventory Where MinimumStockGroupID IN (" & materialCostGroupString & ") Order by MinimumStockGroupID, InventoryID "
+        sql = "Select * From MaterialMinimumStockGroupLinkInventory Where MinimumStockGroupID IN (" & minimumStockGroupIDList & ") Order by MinimumStockGroupID, InventoryID "
         dt = dbUtil.List(sql, objCnn)
         dt.TableName = "MaterialMinimumStockGroupLinkInventory"
         dsMaterial.Tables.Add(dt)

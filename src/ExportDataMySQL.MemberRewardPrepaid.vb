@@ -321,9 +321,9 @@ Partial Public Class ExportDataMySQL
         Dim dt As DataTable
         Dim lastTransferDataDate As DateTime
         Dim strSQL As String
-        Dim strSQL2 As String
-        Dim strWHRange As String
-        Dim strWHRange2 As String
+        Dim strWHRangeTopupRefund As String
+        Dim strWHRangeUpdate As String
+        Dim strWHRangeHistory As String
         Dim brandID As Integer
         Dim brandName As String
         Dim newExportDataType As Integer
@@ -333,9 +333,9 @@ Partial Public Class ExportDataMySQL
             Case ExportDataTypeForHq.BranchPrepaid
                 RetrieveBrandIDAndNameInProperty(dbUtil, objCnn, brandID, brandName)
 
-                strWHRange2 = " AlreadyExportToHQ = 0 "
+                strWHRangeHistory = " AlreadyExportToHQ = 0 "
                 strSQL = "Select Distinct p.* From PrepaidCardInfo p, (Select CardID, ProductLevelID From PrepaidCardHistory " & _
-                         "       Where " & strWHRange2
+                         "       Where " & strWHRangeHistory
                 If fromShopID <> 1 Then
                     strSQL = strSQL & " AND InsertProductLevelID = " & fromShopID & " "
                 Else
@@ -350,7 +350,7 @@ Partial Public Class ExportDataMySQL
 
                 strSQL = "Select ph.*, pl.ProductLevelCode as ShopCode, pl.ProductLevelName as ShopName, " & _
                          brandID & " as BrandID, " & brandName & " as BrandName From PrepaidCardHistory ph, ProductLevel pl " & _
-                         "Where ph.ProductLevelID = pl.ProductLevelID AND " & strWHRange2
+                         "Where ph.ProductLevelID = pl.ProductLevelID AND " & strWHRangeHistory
                 If fromShopID <> 1 Then
                     strSQL = strSQL & " AND ph.InsertProductLevelID = " & fromShopID & " "
                 Else
@@ -365,49 +365,49 @@ Partial Public Class ExportDataMySQL
                 If isForSyncData = False Then
                     Select Case manageDataType
                         Case ManageDataTypeMode.AutoExportToHQ
-                            strWHRange2 = " AlreadyExportToHQ = 0 "
-                            strWHRange = ""
-                            strSQL2 = " AlreadyExportToHQ = 0 "
+                            strWHRangeHistory = " AlreadyExportToHQ = 0 "
+                            strWHRangeUpdate = ""
+                            strWHRangeTopupRefund = " AlreadyExportToHQ = 0 "
 
                         Case Else
                             If exportFromDate = "" And exportToDate = "" Then
                                 'get latest transfer the Members        at a client shop         from pRoMiSe Configuration
                                 lastTransferDataDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, _
                                                                                   ManageDataEnum.PrepaidCardInfo, manageDataType)
-                                strWHRange2 = " HistoryDateTime >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDataDate) & " "
-                                strWHRange = " UpdateDate >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDataDate) & " "
+                                strWHRangeHistory = " HistoryDateTime >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDataDate) & " "
+                                strWHRangeUpdate = " UpdateDate >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDataDate) & " "
                             Else
-                                strWHRange2 = ""
-                                strWHRange = ""
+                                strWHRangeHistory = ""
+                                strWHRangeUpdate = ""
                                 If exportFromDate <> "" Then
-                                    strWHRange2 = " (HistoryDateTime >= " & exportFromDate & ") "
-                                    strWHRange = " (UpdateDate >= " & exportFromDate & ") "
+                                    strWHRangeHistory = " (HistoryDateTime >= " & exportFromDate & ") "
+                                    strWHRangeUpdate = " (UpdateDate >= " & exportFromDate & ") "
                                 End If
                                 If exportToDate <> "" Then
-                                    If strWHRange2 <> "" Then
-                                        strWHRange2 = strWHRange2 & " AND "
-                                        strWHRange = strWHRange & " AND "
+                                    If strWHRangeHistory <> "" Then
+                                        strWHRangeHistory = strWHRangeHistory & " AND "
+                                        strWHRangeUpdate = strWHRangeUpdate & " AND "
                                     End If
-                                    strWHRange2 = strWHRange2 & " (HistoryDateTime <= " & exportToDate & ") "
-                                    strWHRange = strWHRange & " (UpdateDate <= " & exportToDate & ") "
+                                    strWHRangeHistory = strWHRangeHistory & " (HistoryDateTime <= " & exportToDate & ") "
+                                    strWHRangeUpdate = strWHRangeUpdate & " (UpdateDate <= " & exportToDate & ") "
                                 End If
-                                If strWHRange2 = "" Then
-                                    strWHRange2 = " (HistoryDateTime Is NOT NULL)) "
-                                    strWHRange = " (UpdateDate Is NOT NULL)) "
+                                If strWHRangeHistory = "" Then
+                                    strWHRangeHistory = " (HistoryDateTime Is NOT NULL)) "
+                                    strWHRangeUpdate = " (UpdateDate Is NOT NULL)) "
                                 End If
                             End If
 
-                            strSQL2 = strWHRange
+                            strWHRangeTopupRefund = strWHRangeUpdate
                     End Select
                 Else
-                    strWHRange2 = ""
-                    strWHRange = ""
-                    strSQL2 = ""
+                    strWHRangeHistory = ""
+                    strWHRangeUpdate = ""
+                    strWHRangeTopupRefund = ""
                 End If
 
                 If isForSyncData = False Then
                     strSQL = "Select Distinct p.* From PrepaidCardInfo p, (Select CardID, ProductLevelID From PrepaidCardHistory ph " & _
-                             "      Where " & strWHRange2
+                             "      Where " & strWHRangeHistory
                     If fromShopID <> 1 Then
                         strSQL = strSQL & " AND InsertProductLevelID = " & fromShopID & " "
                     Else
@@ -417,8 +417,8 @@ Partial Public Class ExportDataMySQL
                         strSQL = strSQL & " Limit 0,500 "
                     End If
                     strSQL = strSQL & ") ph Where (p.CardID = ph.CardID AND p.ProductLevelID = ph.ProductLevelID) "
-                    If strWHRange <> "" Then
-                        strSQL = strSQL & " OR (" & strWHRange & ") "
+                    If strWHRangeUpdate <> "" Then
+                        strSQL = strSQL & " OR (" & strWHRangeUpdate & ") "
                     End If
                     strSQL = strSQL & "Order By ProductLevelID, CardID "
                 Else
@@ -432,7 +432,7 @@ Partial Public Class ExportDataMySQL
                 dsPrepaid.Tables.Add(dt)
 
                 If isForSyncData = False Then
-                    strSQL = "Select * From PrepaidCardHistory Where " & strWHRange2
+                    strSQL = "Select * From PrepaidCardHistory Where " & strWHRangeHistory
                     If fromShopID <> 1 Then
                         strSQL = strSQL & " AND InsertProductLevelID = " & fromShopID & " "
                     Else
@@ -454,7 +454,7 @@ Partial Public Class ExportDataMySQL
 
                 If IsTableExist(dtAllTable, "PrepaidCardTopupDetail") = True AndAlso _
                     isForSyncData = False Then
-                    strSQL = "Select * From PrepaidCardTopupDetail Where " & strSQL2
+                    strSQL = "Select * From PrepaidCardTopupDetail Where " & strWHRangeTopupRefund
                     If fromShopID <> 1 Then
                         strSQL = strSQL & " AND ShopID = " & fromShopID & " "
                     Else
@@ -468,7 +468,7 @@ Partial Public Class ExportDataMySQL
                     dt.TableName = "PrepaidCardTopupDetail"
                     dsPrepaid.Tables.Add(dt)
 
-                    strSQL = "Select * From PrepaidCardRefundDetail Where " & strSQL2
+                    strSQL = "Select * From PrepaidCardRefundDetail Where " & strWHRangeTopupRefund
                     If fromShopID <> 1 Then
                         strSQL = strSQL & " AND ShopID = " & fromShopID & " "
                     Else

@@ -260,14 +260,14 @@ Partial Public Class ExportDataMySQL
         ' ReceiptSalePrice 107, ReceiptDiscount 10, ServiceCharge 5 and ServiceChargeVAT 0.35,
         ' TotalPrice is 111.65 and SalePrice 101.65. exportDateTime is spliced in as raw SQL, so
         ' it must already be a valid date expression with its own quotes.
-        Dim queryComplete As String = CStr(2)
+        Dim completedStatusIDList As String = CStr(2)
 
         'Fill Data In Temp Table 
         sql = "Insert INTO ExportSummarySaleTransactionByDate" + CStr(LoginComputerID) + "(SaleDate, ShopID, TransactionID, ComputerID, TotalPrice, SalePrice, " & _
               " ExcludeVAT, ServiceCharge, ServiceChargeVAT, OtherIncome, OtherIncomeVAT, TransactionVAT, TransactionVATAble, UpdateDate) " & _
               " Select Distinct ot.SaleDate, ot.ShopID, ot.TransactionID, ot.ComputerID, (ot.ReceiptSalePrice + ot.ReceiptDiscount - ot.TransactionExcludeVAT - ot.ServiceCharge - ot.ServiceChargeVAT " + sqlOtherIncome + ") as TotalPrice, (ot.ReceiptSalePrice - ot.TransactionExcludeVAT - ot.ServiceCharge - ot.ServiceChargeVAT " + sqlOtherIncome + ") as SalePrice, " & _
               " ot.TransactionExcludeVAT, ot.ServiceCharge, ot.ServiceChargeVAT, " + sqlOtherIncomeColumn + " ot.TransactionVAT, " & _
-              " ot.TransactionVATAble, " + exportDateTime + " From ExportSaleTransaction" + CStr(LoginComputerID) + " es, OrderTransaction ot Where ot.ShopID = es.ShopID AND ot.SaleDate = es.SaleDate AND ot.TransactionStatusID IN (" & queryComplete & ") "
+              " ot.TransactionVATAble, " + exportDateTime + " From ExportSaleTransaction" + CStr(LoginComputerID) + " es, OrderTransaction ot Where ot.ShopID = es.ShopID AND ot.SaleDate = es.SaleDate AND ot.TransactionStatusID IN (" & completedStatusIDList & ") "
 
         ' Deposits join the summary only when DepositOrderDetail is absent. They are matched on
         ' DepositDate, and TotalPrice fills both price columns because no discount is split out.
@@ -276,7 +276,7 @@ Partial Public Class ExportDataMySQL
             sql = sql + " UNION " & _
                   " Select Distinct ot.DepositDate as SaleDate, ot.ShopID, ot.TransactionID, ot.ComputerID, ot.TotalPrice, ot.TotalPrice, ot.TransactionExcludeVAT," & _
                   " ot.ServiceCharge, ot.ServiceChargeVAT, " + sqlDeposit + " ot.TransactionVAT," & _
-                  " ot.TransactionVATAble, " + exportDateTime + " From ExportSaleTransaction" + CStr(LoginComputerID) + " es, DepositTransaction ot Where ot.ShopID = es.ShopID AND ot.DepositDate = es.SaleDate AND ot.DepositStatusID IN (" & queryComplete & ") "
+                  " ot.TransactionVATAble, " + exportDateTime + " From ExportSaleTransaction" + CStr(LoginComputerID) + " es, DepositTransaction ot Where ot.ShopID = es.ShopID AND ot.DepositDate = es.SaleDate AND ot.DepositStatusID IN (" & completedStatusIDList & ") "
         End If
 
         dbUtil.sqlExecute(sql, objCnn)
@@ -325,15 +325,15 @@ Partial Public Class ExportDataMySQL
     ''' </summary>
     Public Shared Function ExportTransactionAlreadyInHQDBForAutoExportDataIncludeSale(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal dsSale As DataSet, ByVal fromShopID As Integer, ByVal toShopID As Integer, ByVal exportDateTime As String, ByVal dtAllTable As DataTable) As DataSet
         Dim dtSale As DataTable
-        Dim dateTime As Date
+        Dim lastTransferDate As Date
 
-        dateTime = GetLastestTransferDataDate(dbUtil, objCnn, toShopID, fromShopID, -99, ManageDataTypeMode.AutoExportToHQ)
+        lastTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, toShopID, fromShopID, -99, ManageDataTypeMode.AutoExportToHQ)
 
         'Find Last Session Day
         Dim sql As String = "Select ProductLevelID, SessionDate as SaleDate From SessionEndDayDetail " & _
-                            "Where ProductLevelID = " & toShopID & " AND SessionDate >= " & FormatDateForMySQL(dateTime.Date)
+                            "Where ProductLevelID = " & toShopID & " AND SessionDate >= " & FormatDateForMySQL(lastTransferDate.Date)
 
-        ' The session query cuts at the start of that day, because it uses dateTime.Date. The
+        ' The session query cuts at the start of that day, because it uses lastTransferDate.Date. The
         ' transaction query below uses the full time, so it returns transactions only from that
         ' moment on.
         dtSale = dbUtil.List(sql, objCnn)
@@ -343,7 +343,7 @@ Partial Public Class ExportDataMySQL
 
         'Get Order Transaction Data for Has Already in HQDB 
         sql = "Select ot.TransactionID, ot.ComputerID, ot.SaleDate, ot.UpdateDate, ot.TransactionStatusID From OrderTransaction ot " & _
-              "Where ot.SaleDate >= " & FormatDateForMySQL(dateTime) & _
+              "Where ot.SaleDate >= " & FormatDateForMySQL(lastTransferDate) & _
               " AND ot.ShopID = " & toShopID & _
               " Order By ot.ComputerID, ot.TransactionID "
         dtSale = dbUtil.List(sql, objCnn)

@@ -22,7 +22,7 @@ Partial Public Class ExportDataMySQL
 
         Dim transferDataDate As DateTime
 
-        Dim strProductGroup As String
+        Dim strIDList As String
         Dim strSQL As String
         Dim strOtherCondition As String
         If exportFromDate = "" And exportToDate = "" Then
@@ -71,15 +71,15 @@ Partial Public Class ExportDataMySQL
         dtProduct.TableName = "ProductGroup"
         dsProduct.Tables.Add(dtProduct)
 
-        strProductGroup = ""
+        strIDList = ""
         For i = 0 To dtProduct.Rows.Count - 1
-            strProductGroup = strProductGroup & dtProduct.Rows(i)("ProductGroupID") & ", "
+            strIDList = strIDList & dtProduct.Rows(i)("ProductGroupID") & ", "
         Next
-        If strProductGroup = "" Then
+        If strIDList = "" Then
             strSQL = "Select * From ProductDept Where ProductDeptID = -1 "
         Else
-            strProductGroup = "(" & Mid(strProductGroup, 1, Len(strProductGroup) - 2) & ")"
-            strSQL = "Select * From ProductDept Where ProductGroupID IN " & strProductGroup & " AND AddingFromBranch = 0 Order by ProductDeptID "
+            strIDList = "(" & Mid(strIDList, 1, Len(strIDList) - 2) & ")"
+            strSQL = "Select * From ProductDept Where ProductGroupID IN " & strIDList & " AND AddingFromBranch = 0 Order by ProductDeptID "
         End If
         REM Export ProductDept
         dtProduct = dbUtil.List(strSQL, objCnn)
@@ -87,55 +87,55 @@ Partial Public Class ExportDataMySQL
         dsProduct.Tables.Add(dtProduct)
 
 
-        strProductGroup = ""
+        strIDList = ""
         For i = 0 To dtProduct.Rows.Count - 1
-            strProductGroup = strProductGroup & dtProduct.Rows(i)("ProductDeptID") & ", "
+            strIDList = strIDList & dtProduct.Rows(i)("ProductDeptID") & ", "
         Next
         If strGroupOfSelectedProductID = "" Then
-            If strProductGroup = "" Or strProductGroup = ", " Then
+            If strIDList = "" Or strIDList = ", " Then
                 strSQL = "Select * From Products Where ProductID = -1 "
             Else
-                strProductGroup = "(" & Mid(strProductGroup, 1, Len(strProductGroup) - 2) & ")"
-                strSQL = "Select * From Products Where ProductDeptID IN " & strProductGroup & strOtherCondition & " AND AddingFromBranch = 0 Order by ProductID "
+                strIDList = "(" & Mid(strIDList, 1, Len(strIDList) - 2) & ")"
+                strSQL = "Select * From Products Where ProductDeptID IN " & strIDList & strOtherCondition & " AND AddingFromBranch = 0 Order by ProductID "
 
             End If
             dtProduct = dbUtil.List(strSQL, objCnn)
             dtProduct.TableName = "Products"
             dsProduct.Tables.Add(dtProduct)
 
-            strProductGroup = ""
+            strIDList = ""
             For i = 0 To dtProduct.Rows.Count - 1
-                strProductGroup = strProductGroup & dtProduct.Rows(i)("ProductID") & ", "
+                strIDList = strIDList & dtProduct.Rows(i)("ProductID") & ", "
             Next
-            If strProductGroup = "" Or strProductGroup = ", " Then
-                strProductGroup = "(-1)"
+            If strIDList = "" Or strIDList = ", " Then
+                strIDList = "(-1)"
             Else
-                strProductGroup = "(" & Mid(strProductGroup, 1, Len(strProductGroup) - 2) & ")"
+                strIDList = "(" & Mid(strIDList, 1, Len(strIDList) - 2) & ")"
             End If
         Else
-            strProductGroup = "(" & strGroupOfSelectedProductID & ") "
+            strIDList = "(" & strGroupOfSelectedProductID & ") "
 
             strSQL = " Update Products " & _
                       "Set UpdateDate = " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(Now) & _
-                      " Where ProductID IN " & strProductGroup & " "
+                      " Where ProductID IN " & strIDList & " "
             dbUtil.sqlExecute(strSQL, objCnn)
 
 
-            strSQL = "Select * From Products Where ProductID IN " & strProductGroup & "Order by ProductID "
+            strSQL = "Select * From Products Where ProductID IN " & strIDList & "Order by ProductID "
             dtProduct = dbUtil.List(strSQL, objCnn)
             dtProduct.TableName = "Products"
             dsProduct.Tables.Add(dtProduct)
         End If
 
         REM Export ProductPrice
-        strSQL = "Select * From ProductPrice Where ProductID IN " & strProductGroup 'In List of ProductID
+        strSQL = "Select * From ProductPrice Where ProductID IN " & strIDList 'In List of ProductID
         dtProduct = dbUtil.List(strSQL, objCnn)
         dtProduct.TableName = "ProductPrice"
         dsProduct.Tables.Add(dtProduct)
 
         REM Exporting (PackageSessionComponent, PackageSessionProductDetail) if Exist
-        If strProductGroup <> "" Then
-            strSQL = "Select Distinct ps.* From PackageSessionComponent ps, Products p Where p.ProductID IN " & strProductGroup & " AND ps.PackageProductCode = p.ProductCode AND  p.Deleted = 0 "
+        If strIDList <> "" Then
+            strSQL = "Select Distinct ps.* From PackageSessionComponent ps, Products p Where p.ProductID IN " & strIDList & " AND ps.PackageProductCode = p.ProductCode AND  p.Deleted = 0 "
         Else
             strSQL = "Select * From PackageSessionComponent Where PackageProductCode = '' "
         End If
@@ -145,8 +145,8 @@ Partial Public Class ExportDataMySQL
             dsProduct.Tables.Add(dtProduct)
         End If
 
-        If strProductGroup <> "" Then
-            strSQL = "Select * From PackageSessionProductDetail Where PackageProductID IN " & strProductGroup
+        If strIDList <> "" Then
+            strSQL = "Select * From PackageSessionProductDetail Where PackageProductID IN " & strIDList
         Else
             strSQL = "Select * From PackageSessionProductDetail Where PackageProductID = -1 "
         End If
@@ -157,8 +157,8 @@ Partial Public Class ExportDataMySQL
         End If
 
         REM Export PComponentGroup
-        If strProductGroup <> "" Then
-            strSQL = "Select * From PComponentGroup Where ProductID IN " & strProductGroup
+        If strIDList <> "" Then
+            strSQL = "Select * From PComponentGroup Where ProductID IN " & strIDList
         Else
             strSQL = "Select * From PComponentGroup Where ProductID = -1 "
         End If
@@ -167,15 +167,15 @@ Partial Public Class ExportDataMySQL
         dsProduct.Tables.Add(dtProduct)
 
         REM Export ProductComponent
-        strProductGroup = ""
+        strIDList = ""
         For i = 0 To dtProduct.Rows.Count - 1
-            strProductGroup = strProductGroup & dtProduct.Rows(i)("PGroupID") & ", "
+            strIDList = strIDList & dtProduct.Rows(i)("PGroupID") & ", "
         Next
-        If strProductGroup = "" Or strProductGroup = ", " Then
+        If strIDList = "" Or strIDList = ", " Then
             strSQL = "Select * From ProductComponent Where PGroupID = -1 "
         Else
-            strProductGroup = "(" & Mid(strProductGroup, 1, Len(strProductGroup) - 2) & ")"
-            strSQL = "Select * From ProductComponent Where PGroupID IN " & strProductGroup
+            strIDList = "(" & Mid(strIDList, 1, Len(strIDList) - 2) & ")"
+            strSQL = "Select * From ProductComponent Where PGroupID IN " & strIDList
         End If
         dtProduct = dbUtil.List(strSQL, objCnn)
         dtProduct.TableName = "ProductComponent"
@@ -189,16 +189,16 @@ Partial Public Class ExportDataMySQL
             dsProduct.Tables.Add(dtProduct)
 
             REM Export Cash out products to branch
-            strProductGroup = ""
+            strIDList = ""
             For i = 0 To dtProduct.Rows.Count - 1
-                strProductGroup = strProductGroup & dtProduct.Rows(i)("ProductDeptID") & ", "
+                strIDList = strIDList & dtProduct.Rows(i)("ProductDeptID") & ", "
             Next
-            If strProductGroup = "" Or strProductGroup = ", " Then
-                strProductGroup = "(-1)"
+            If strIDList = "" Or strIDList = ", " Then
+                strIDList = "(-1)"
             Else
-                strProductGroup = "(" & Mid(strProductGroup, 1, Len(strProductGroup) - 2) & ")"
+                strIDList = "(" & Mid(strIDList, 1, Len(strIDList) - 2) & ")"
             End If
-            strSQL = "Select * From CashOutProducts Where ProductDeptID IN " & strProductGroup & strOtherCondition & "Order by ProductID "
+            strSQL = "Select * From CashOutProducts Where ProductDeptID IN " & strIDList & strOtherCondition & "Order by ProductID "
             dtProduct = dbUtil.List(strSQL, objCnn)
             dtProduct.TableName = "CashOutProducts"
             dsProduct.Tables.Add(dtProduct)
@@ -239,7 +239,7 @@ Partial Public Class ExportDataMySQL
 
         Dim transferDataDate As DateTime
 
-        Dim strProductGroup As String
+        Dim strIDList As String
         Dim strSQL As String
         Dim strOtherCondition As String
         If exportFromDate = "" And exportToDate = "" Then
@@ -264,57 +264,57 @@ Partial Public Class ExportDataMySQL
         dtProduct.TableName = "ProductGroup"
         dsProduct.Tables.Add(dtProduct)
 
-        strProductGroup = ""
+        strIDList = ""
         For i = 0 To dtProduct.Rows.Count - 1
-            strProductGroup = strProductGroup & dtProduct.Rows(i)("ProductGroupID") & ", "
+            strIDList = strIDList & dtProduct.Rows(i)("ProductGroupID") & ", "
         Next
 
         'Export ProductDept
-        If strProductGroup = "" Then
+        If strIDList = "" Then
             strSQL = "Select * From ProductDept Where ProductDeptID = -1 "
         Else
-            strProductGroup = "(" & Mid(strProductGroup, 1, Len(strProductGroup) - 2) & ")"
-            strSQL = "Select * From ProductDept Where ProductGroupID IN " & strProductGroup & " AND AddingFromBranch = " & shopID & " Order by ProductDeptID "
+            strIDList = "(" & Mid(strIDList, 1, Len(strIDList) - 2) & ")"
+            strSQL = "Select * From ProductDept Where ProductGroupID IN " & strIDList & " AND AddingFromBranch = " & shopID & " Order by ProductDeptID "
         End If
         dtProduct = dbUtil.List(strSQL, objCnn)
         dtProduct.TableName = "ProductDept"
         dsProduct.Tables.Add(dtProduct)
 
-        strProductGroup = ""
+        strIDList = ""
         For i = 0 To dtProduct.Rows.Count - 1
-            strProductGroup = strProductGroup & dtProduct.Rows(i)("ProductDeptID") & ", "
+            strIDList = strIDList & dtProduct.Rows(i)("ProductDeptID") & ", "
         Next
         'Export Products
-        If strProductGroup = "" Or strProductGroup = ", " Then
+        If strIDList = "" Or strIDList = ", " Then
             strSQL = "Select * From Products Where ProductID = -1 "
         Else
-            strProductGroup = "(" & Mid(strProductGroup, 1, Len(strProductGroup) - 2) & ")"
-            strSQL = "Select * From Products Where ProductDeptID IN " & strProductGroup & strOtherCondition & " AND AddingFromBranch = " & shopID & " Order by ProductID "
+            strIDList = "(" & Mid(strIDList, 1, Len(strIDList) - 2) & ")"
+            strSQL = "Select * From Products Where ProductDeptID IN " & strIDList & strOtherCondition & " AND AddingFromBranch = " & shopID & " Order by ProductID "
         End If
         dtProduct = dbUtil.List(strSQL, objCnn)
         dtProduct.TableName = "Products"
         dsProduct.Tables.Add(dtProduct)
 
-        strProductGroup = ""
+        strIDList = ""
         For i = 0 To dtProduct.Rows.Count - 1
-            strProductGroup = strProductGroup & dtProduct.Rows(i)("ProductID") & ", "
+            strIDList = strIDList & dtProduct.Rows(i)("ProductID") & ", "
         Next
 
         'Export ProductPrice
-        If strProductGroup = "" Or strProductGroup = ", " Then
-            strProductGroup = ""
+        If strIDList = "" Or strIDList = ", " Then
+            strIDList = ""
             strSQL = "Select * From ProductPrice Where ProductID = -1 "
         Else
-            strProductGroup = "(" & Mid(strProductGroup, 1, Len(strProductGroup) - 2) & ")"
-            strSQL = "Select * From ProductPrice Where ProductID IN " & strProductGroup 'In List of ProductID
+            strIDList = "(" & Mid(strIDList, 1, Len(strIDList) - 2) & ")"
+            strSQL = "Select * From ProductPrice Where ProductID IN " & strIDList 'In List of ProductID
         End If
         dtProduct = dbUtil.List(strSQL, objCnn)
         dtProduct.TableName = "ProductPrice"
         dsProduct.Tables.Add(dtProduct)
 
         REM Export PComponentGroup
-        If strProductGroup <> "" Then
-            strSQL = "Select * From PComponentGroup Where ProductID IN " & strProductGroup
+        If strIDList <> "" Then
+            strSQL = "Select * From PComponentGroup Where ProductID IN " & strIDList
         Else
             strSQL = "Select * From PComponentGroup Where ProductID = -1 "
         End If
@@ -323,15 +323,15 @@ Partial Public Class ExportDataMySQL
         dsProduct.Tables.Add(dtProduct)
 
         REM Export ProductComponent
-        strProductGroup = ""
+        strIDList = ""
         For i = 0 To dtProduct.Rows.Count - 1
-            strProductGroup = strProductGroup & dtProduct.Rows(i)("PGroupID") & ", "
+            strIDList = strIDList & dtProduct.Rows(i)("PGroupID") & ", "
         Next
-        If strProductGroup = "" Or strProductGroup = ", " Then
+        If strIDList = "" Or strIDList = ", " Then
             strSQL = "Select * From ProductComponent Where PGroupID = -1 "
         Else
-            strProductGroup = "(" & Mid(strProductGroup, 1, Len(strProductGroup) - 2) & ")"
-            strSQL = "Select * From ProductComponent Where PGroupID IN " & strProductGroup
+            strIDList = "(" & Mid(strIDList, 1, Len(strIDList) - 2) & ")"
+            strSQL = "Select * From ProductComponent Where PGroupID IN " & strIDList
         End If
         dtProduct = dbUtil.List(strSQL, objCnn)
         dtProduct.TableName = "ProductComponent"
@@ -426,31 +426,31 @@ Partial Public Class ExportDataMySQL
 
     REM *****************************************************************************
     Public Shared Function ExportQuestionDefineStructureData(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal dsUDD As DataSet, ByVal toShopID As Integer) As DataSet
-        Dim dtUDD As New DataTable
+        Dim dtQuestion As New DataTable
         Dim strSQL As String
         REM Export QuestionDefineData
         strSQL = "Select * From QuestionDefineData "
-        dtUDD = dbUtil.List(strSQL, objCnn)
-        dtUDD.TableName = "QuestionDefineData"
-        dsUDD.Tables.Add(dtUDD)
+        dtQuestion = dbUtil.List(strSQL, objCnn)
+        dtQuestion.TableName = "QuestionDefineData"
+        dsUDD.Tables.Add(dtQuestion)
 
         REM Export QuestionDefineDataGroup
         strSQL = "Select * From QuestionDefineDataGroup "
-        dtUDD = dbUtil.List(strSQL, objCnn)
-        dtUDD.TableName = "QuestionDefineDataGroup"
-        dsUDD.Tables.Add(dtUDD)
+        dtQuestion = dbUtil.List(strSQL, objCnn)
+        dtQuestion.TableName = "QuestionDefineDataGroup"
+        dsUDD.Tables.Add(dtQuestion)
 
         REM Export QuestionDefineOption
         strSQL = "Select * From QuestionDefineOption "
-        dtUDD = dbUtil.List(strSQL, objCnn)
-        dtUDD.TableName = "QuestionDefineOption"
-        dsUDD.Tables.Add(dtUDD)
+        dtQuestion = dbUtil.List(strSQL, objCnn)
+        dtQuestion.TableName = "QuestionDefineOption"
+        dsUDD.Tables.Add(dtQuestion)
 
         REM Export QuestionShopLink
         strSQL = "Select * From QuestionShopLink Where ShopID = " & toShopID
-        dtUDD = dbUtil.List(strSQL, objCnn)
-        dtUDD.TableName = "QuestionShopLink"
-        dsUDD.Tables.Add(dtUDD)
+        dtQuestion = dbUtil.List(strSQL, objCnn)
+        dtQuestion.TableName = "QuestionShopLink"
+        dsUDD.Tables.Add(dtQuestion)
 
         Return dsUDD
     End Function

@@ -40,7 +40,7 @@ Partial Public Class ExportDataMySQL
         '****Modified on 10 Mar 2009
 
         Dim dtTemp As New DataTable
-        Dim sSQL, sVoucherID, sMemberGroupIDList, sStaffRoleIDList As String
+        Dim sSQL, sIDList, sMemberGroupIDList, sStaffRoleIDList As String
         Dim iStart As Integer
         Dim dr As DataRow
         Dim dtPriceGroup As New DataTable
@@ -50,11 +50,11 @@ Partial Public Class ExportDataMySQL
         '****Modified on 09 Apr 2010
         'Modified to export data after specified date 
         '----------------------------------------------------
-        Dim dtLastestDate As Date
+        Dim lastTransferDate As Date
         Dim sDateWhere As String
         If (exportFromDate = "") And (exportToDate = "") Then
-            dtLastestDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 3, manageDataType)
-            sDateWhere = " UpdateDate >= " & FormatDateTimeForMySQL(dtLastestDate) & " "
+            lastTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 3, manageDataType)
+            sDateWhere = " UpdateDate >= " & FormatDateTimeForMySQL(lastTransferDate) & " "
         Else
             sDateWhere = ""
             If exportFromDate <> "" Then
@@ -174,14 +174,14 @@ Partial Public Class ExportDataMySQL
             dtTemp.TableName = "ExportPromotionDeleteData"
             sSQL = "Select * From ProductInShop "
             dtPriceGroup = dbUtil.List(sSQL, objCnn)
-            sVoucherID = ""
+            sIDList = ""
             For iStart = 0 To dtPriceGroup.Rows.Count - 1
-                sVoucherID = sVoucherID & dtPriceGroup.Rows(iStart)("ProductID") & ", "
+                sIDList = sIDList & dtPriceGroup.Rows(iStart)("ProductID") & ", "
             Next
-            If sVoucherID = "" Then sVoucherID = "(-1)" Else sVoucherID = "(" & Mid(sVoucherID, 1, Len(sVoucherID) - 2) & ")"
+            If sIDList = "" Then sIDList = "(-1)" Else sIDList = "(" & Mid(sIDList, 1, Len(sIDList) - 2) & ")"
             dr = dtTemp.NewRow
             dr.Item("PromotionPriceGroupData") = sPromoWherePriceGroupID
-            dr.Item("ProductData") = sVoucherID
+            dr.Item("ProductData") = sIDList
             dr.Item("PromotionPriceNotInShop") = sNotInPriceGroupID
             dtTemp.Rows.Add(dr)
             dtTemp.TableName = "ExportPromotionDeleteData"
@@ -286,7 +286,7 @@ Partial Public Class ExportDataMySQL
             '******
             'Merchandise coupon is updated on shop only.
             '------------------------------------------------
-            sVoucherID = ""
+            sIDList = ""
             sMemberGroupIDList = ""
             sStaffRoleIDList = ""
             Dim sCouponVoucherTypeID As String = ""
@@ -302,7 +302,7 @@ Partial Public Class ExportDataMySQL
                         sStaffRoleIDList &= dtPriceGroup.Rows(iStart)("PriceGroupID") & ", "
                     Case 4, 5
                         'Select promo that is Package Promotion or Discount Receipt Promotion and bonu a coupon
-                        sVoucherID &= dtPriceGroup.Rows(iStart)("PriceGroupID") & ", "
+                        sIDList &= dtPriceGroup.Rows(iStart)("PriceGroupID") & ", "
                 End Select
                 '----------------------
                 If dtPriceGroup.Rows(iStart)("NextReceiptCouponVoucherTypeID") <> 0 Then
@@ -310,10 +310,10 @@ Partial Public Class ExportDataMySQL
                 End If
             Next
 
-            If sVoucherID <> "" Then
-                sVoucherID = "(" & Mid(sVoucherID, 1, Len(sVoucherID) - 2) & ")"
+            If sIDList <> "" Then
+                sIDList = "(" & Mid(sIDList, 1, Len(sIDList) - 2) & ")"
             Else
-                sVoucherID = "(-1)"
+                sIDList = "(-1)"
             End If
             'Create a temp table to store the VoucherTypeID
             sSQL = "Drop Table If Exists ExportVoucherDetail;"
@@ -327,7 +327,7 @@ Partial Public Class ExportDataMySQL
 
             sSQL &= " UNION  Select Distinct VoucherTypeID From VoucherDetail vd, PromotionLink pl Where " _
              & "((vd.ExpireDate >= " & FormatDateForMySQL(Now) & ") OR (vd.ExpireDate IS NULL)) AND " _
-             & " vd.Deleted = 0 AND  vd.Activated = 1 AND vd.VoucherTypeID = pl.LinkID AND pl.PriceGroupID IN " & sVoucherID
+             & " vd.Deleted = 0 AND  vd.Activated = 1 AND vd.VoucherTypeID = pl.LinkID AND pl.PriceGroupID IN " & sIDList
 
             'The next-receipt coupons are voucher types themselves
             sSQL &= " UNION  Select Distinct VoucherTypeID From VoucherDetail vd Where " _

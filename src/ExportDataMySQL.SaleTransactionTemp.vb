@@ -28,16 +28,16 @@ Partial Public Class ExportDataMySQL
         Dim whereCMTrDate As String = ""
         Dim whereDepositTrDate As String = ""
         Dim myLastTransDate As Date
-        Dim exportDataFromAlreadyExportBit2 As Boolean = exportDataFromAlreadyExportBit
+        Dim useAlreadyExportBit As Boolean = exportDataFromAlreadyExportBit
 
         ' Auto export to HQ always works from the AlreadyExportToHQ flag, whatever the caller
         ' passed.
         Select Case manageDataType
             Case ManageDataTypeMode.AutoExportToHQ
-                exportDataFromAlreadyExportBit2 = True
+                useAlreadyExportBit = True
         End Select
 
-        If exportDataFromAlreadyExportBit2 = True Then
+        If useAlreadyExportBit = True Then
             whereSaleTrDate = " AND AlreadyExportToHQ = 0 "
             ' Left empty because credit-money payments are only collected when flag mode is off.
             whereCMTrDate = ""
@@ -110,7 +110,7 @@ Partial Public Class ExportDataMySQL
         strSQL = "Create Table If Not Exists ExportSaleEndDayDetail" & LoginComputerID & " (SaleDate datetime NULL, SessionDate datetime NULL, IsEndDay tinyint); "
         dbUtil.sqlExecute(strSQL, objCnn)
 
-        If exportDataFromAlreadyExportBit2 = True Then
+        If useAlreadyExportBit = True Then
             ' Pick-transaction sync reads PickTransactionDetail and its AlreadySyncData flag
             ' instead of OrderTransaction.
             If manageDataType <> ManageDataTypeMode.SyncPickTransactionData Then
@@ -122,20 +122,20 @@ Partial Public Class ExportDataMySQL
                              " UNION Select SessionDate as SaleDate From SessionEndDayDetail Where IsEndDay = 1 AND ProductLevelID = " & fromShopID & " AND SessionDate >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(myLastTransDate) & "  Order By SaleDate "
 
                     Dim dtSaleEndDay As DataTable = dbUtil.List(strSQL, objCnn)
-                    Dim sCmmd As String = strSQL
-                    WriteDataToLogFile(sCmmd, "", objCnn.ServerThread, 0)
+                    Dim logText As String = strSQL
+                    WriteDataToLogFile(logText, "", objCnn.ServerThread, 0)
 
                     ' Re-flags every transaction on each closed (end-of-day) date. Whether the
                     ' flag becomes 0 or 1 depends on the web-service setting. This runs before the
                     ' pending count below, so the count sees the new flags.
                     For i = 0 To dtSaleEndDay.Rows.Count - 1
                         If exportSaleDataAlreadyExportToHQ0ToWebService = False Then
-                            sCmmd = "Set AlreadyExportToHQ = 0 For All Transaction In ShopID = " & fromShopID & " AND SaleDate = " & Format(dtSaleEndDay.Rows(i).Item("SaleDate"), "dd-MM-yyyy")
-                            WriteDataToLogFile(sCmmd, "", objCnn.ServerThread, 0)
+                            logText = "Set AlreadyExportToHQ = 0 For All Transaction In ShopID = " & fromShopID & " AND SaleDate = " & Format(dtSaleEndDay.Rows(i).Item("SaleDate"), "dd-MM-yyyy")
+                            WriteDataToLogFile(logText, "", objCnn.ServerThread, 0)
                             strSQL = "Update OrderTransaction Set AlreadyExportToHQ = 0 Where ShopID = " & fromShopID & " AND SaleDate = " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(CDate(dtSaleEndDay.Rows(i).Item("SaleDate")))
                         Else
-                            sCmmd = "Set AlreadyExportToHQ = 1 For All Transaction In ShopID = " & fromShopID & " AND SaleDate = " & Format(dtSaleEndDay.Rows(i).Item("SaleDate"), "dd-MM-yyyy") & " For EndDay = 1"
-                            WriteDataToLogFile(sCmmd, "", objCnn.ServerThread, 0)
+                            logText = "Set AlreadyExportToHQ = 1 For All Transaction In ShopID = " & fromShopID & " AND SaleDate = " & Format(dtSaleEndDay.Rows(i).Item("SaleDate"), "dd-MM-yyyy") & " For EndDay = 1"
+                            WriteDataToLogFile(logText, "", objCnn.ServerThread, 0)
                             strSQL = "Update OrderTransaction Set AlreadyExportToHQ = 1 Where ShopID = " & fromShopID & " AND SaleDate = " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(CDate(dtSaleEndDay.Rows(i).Item("SaleDate")))
                         End If
                         dbUtil.sqlExecute(strSQL, objCnn)
@@ -244,7 +244,7 @@ Partial Public Class ExportDataMySQL
 
         ' Credit-money payments are only collected in date-range mode. In flag mode this table
         ' stays empty.
-        If exportDataFromAlreadyExportBit2 = False Then
+        If useAlreadyExportBit = False Then
             strSQL = "Insert INTO ExportCMTransaction" & LoginComputerID & " Select CMTransactionID, CMComputerID From PayByCreditMoney Where ShopID = " & fromShopID & whereCMTrDate
             dbUtil.sqlExecute(strSQL, objCnn)
         ElseIf manageDataType = ManageDataTypeMode.TransferSyncDataBetweenDBMode Then

@@ -536,7 +536,7 @@ Partial Public Class ExportDataMySQL
                                                                             ByVal shopID As Integer, _
                                                                             ByRef configTableDumpFileName As String) As String
 
-        Dim zipExportFileName As String
+        Dim dumpFilePath As String
 
         ' Shop IDs below 10 get a leading zero. For example, shop 7 gives AllConfigTable_07.sql
         ' and shop 123 gives AllConfigTable_123.sql.
@@ -549,21 +549,21 @@ Partial Public Class ExportDataMySQL
         configTableDumpFileName = "AllConfigTable_" & configTableDumpFileName & ".sql"
         ' The file name is appended directly to strWriteDataDirectory, so that value must already
         ' end with a path separator.
-        zipExportFileName = strWriteDataDirectory & configTableDumpFileName
+        dumpFilePath = strWriteDataDirectory & configTableDumpFileName
 
         MySQLDumpData(mySQLDumpFile, _
                                    ipAddr, _
                                    dbName, _
                                    "", _
                                    exportTableName, _
-                                   zipExportFileName, _
+                                   dumpFilePath, _
                                    strWriteDataDirectory, _
                                    True, _
                                    True, _
                                    True)
 
         ' The returned path is the same target path that was passed to MySQLDumpData.
-        Return zipExportFileName
+        Return dumpFilePath
 
     End Function
 

@@ -73,37 +73,37 @@ Partial Public Class ExportDataMySQL
         Dim dt As New DataTable
         Dim i As Integer
         Dim lastTransferDate As Date
-        Dim staffRole As String
-        Dim addition As String = ""
+        Dim syncStaffRoleIDList As String
+        Dim fingerPrintDateCondition As String = ""
         Dim sqlStr, staffCon As String
-        Dim addition2 As String = ""
+        Dim sessionDateCondition As String = ""
         If exportFromDate = "" And exportToDate = "" Then
             lastTransferDate = ExportDataMySQL.GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 6, manageDataType)
             staffCon = "Where s.UpdateDate >= " & pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDate) & " "
-            addition = " AND fps.UpdateDate >= " & pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDate) & " "
-            addition2 = " AND SessionDate >= " & pRoMiSeUtil.FormatDateForMySQL(lastTransferDate) & " "
+            fingerPrintDateCondition = " AND fps.UpdateDate >= " & pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDate) & " "
+            sessionDateCondition = " AND SessionDate >= " & pRoMiSeUtil.FormatDateForMySQL(lastTransferDate) & " "
         Else
             staffCon = ""
             If exportFromDate <> "" Then
                 staffCon = " (s.UpdateDate >= " & exportFromDate & ") "
-                addition = " (fps.UpdateDate >= " & exportFromDate & ") "
-                addition2 = " SessionDate >= " & exportFromDate & " "
+                fingerPrintDateCondition = " (fps.UpdateDate >= " & exportFromDate & ") "
+                sessionDateCondition = " SessionDate >= " & exportFromDate & " "
             End If
 
             If exportToDate <> "" Then
                 If staffCon <> "" Then
                     staffCon = staffCon & " AND "
-                    addition = addition & " AND "
-                    addition2 = addition2 & " AND "
+                    fingerPrintDateCondition = fingerPrintDateCondition & " AND "
+                    sessionDateCondition = sessionDateCondition & " AND "
                 End If
                 staffCon = staffCon & " (s.UpdateDate <= " & exportToDate & ") "
-                addition = addition & " (fps.UpdateDate <= " & exportToDate & ") "
-                addition2 = addition2 & " SessionDate <= " & exportToDate & " "
+                fingerPrintDateCondition = fingerPrintDateCondition & " (fps.UpdateDate <= " & exportToDate & ") "
+                sessionDateCondition = sessionDateCondition & " SessionDate <= " & exportToDate & " "
             End If
             If staffCon <> "" Then
                 staffCon = "Where " & staffCon & " "
-                addition = " AND " & addition & " "
-                addition2 = " AND " & addition2 & " "
+                fingerPrintDateCondition = " AND " & fingerPrintDateCondition & " "
+                sessionDateCondition = " AND " & sessionDateCondition & " "
             Else
                 staffCon = "Where Deleted = 0 "
             End If
@@ -114,21 +114,21 @@ Partial Public Class ExportDataMySQL
                 sqlStr = "Select SynchronizeStaffRole From ProductLevel Where ProductLevelID = " & toShopID
                 dt = dbUtil.List(sqlStr, objCnn)
                 If IsDBNull(dt.Rows(0)("SynchronizeStaffRole")) = False Then
-                    staffRole = dt.Rows(0)("SynchronizeStaffRole")
+                    syncStaffRoleIDList = dt.Rows(0)("SynchronizeStaffRole")
                 Else
-                    staffRole = ""
+                    syncStaffRoleIDList = ""
                 End If
             Catch ex As Exception
-                staffRole = ""
+                syncStaffRoleIDList = ""
             End Try
         Else
-            staffRole = ""
+            syncStaffRoleIDList = ""
         End If
 
         If exportToBranch Then
             sqlStr = "Select * From StaffAccess Where ProductLevelID = " & toShopID
-            If staffRole <> "" Then
-                sqlStr = sqlStr & " AND StaffRoleID IN (" & staffRole & ") "
+            If syncStaffRoleIDList <> "" Then
+                sqlStr = sqlStr & " AND StaffRoleID IN (" & syncStaffRoleIDList & ") "
             End If
             dt = dbUtil.List(sqlStr, objCnn)
             dt.TableName = "StaffAccess"
@@ -145,8 +145,8 @@ Partial Public Class ExportDataMySQL
             dsStaff.Tables.Add(dt)
 
             sqlStr = "Select * From StaffRoleAccessUser sra, StaffRole sr Where sr.StaffRoleID = sra.StaffRoleID AND sr.Deleted = 0 "
-            If staffRole <> "" Then
-                sqlStr = sqlStr & " AND sr.StaffRoleID IN (" & staffRole & ") "
+            If syncStaffRoleIDList <> "" Then
+                sqlStr = sqlStr & " AND sr.StaffRoleID IN (" & syncStaffRoleIDList & ") "
             End If
             dt = dbUtil.List(sqlStr, objCnn)
             dt.TableName = "StaffRoleAccessUser"
@@ -156,11 +156,11 @@ Partial Public Class ExportDataMySQL
 
 
         sqlStr = "Select * From StaffRole "
-        If staffRole <> "" Then
-            sqlStr = sqlStr & "Where StaffRoleID IN (" & staffRole & ") "
+        If syncStaffRoleIDList <> "" Then
+            sqlStr = sqlStr & "Where StaffRoleID IN (" & syncStaffRoleIDList & ") "
         End If
         If exportToBranch = False Then
-            If staffRole <> "" Then
+            If syncStaffRoleIDList <> "" Then
                 sqlStr = sqlStr & " AND AddingFromBranch = " & fromShopID
             Else
                 sqlStr = sqlStr & " Where AddingFromBranch = " & fromShopID
@@ -171,8 +171,8 @@ Partial Public Class ExportDataMySQL
         dsStaff.Tables.Add(dt)
 
         sqlStr = "Select *, CAST(Decode(StaffPasswordPocket, '" & GlobalVariable.strMySQLEncodePassword & "') AS char(100)) as DecodePasswordPocket From Staffs s " & staffCon
-        If staffRole <> "" Then
-            sqlStr = sqlStr & " AND s.StaffRoleID IN (" & staffRole & ")"
+        If syncStaffRoleIDList <> "" Then
+            sqlStr = sqlStr & " AND s.StaffRoleID IN (" & syncStaffRoleIDList & ")"
         End If
         If exportToBranch Then
             sqlStr = sqlStr & " AND s.AddingFromBranch IN (0,1," & toShopID & ") "
@@ -204,24 +204,24 @@ Partial Public Class ExportDataMySQL
 
         If exportToBranch Then
             sqlStr = "Select * From StaffRoleAccessInventory Where ProductLevelID = " & toShopID
-            If staffRole <> "" Then
-                sqlStr = sqlStr & " AND StaffRoleID IN (" & staffRole & ") "
+            If syncStaffRoleIDList <> "" Then
+                sqlStr = sqlStr & " AND StaffRoleID IN (" & syncStaffRoleIDList & ") "
             End If
             dt = dbUtil.List(sqlStr, objCnn)
             dt.TableName = "StaffRoleAccessInventory"
             dsStaff.Tables.Add(dt)
 
             sqlStr = "Select * From StaffRoleViewInventory Where ProductLevelID = " & toShopID
-            If staffRole <> "" Then
-                sqlStr = sqlStr & " AND StaffRoleID IN (" & staffRole & ") "
+            If syncStaffRoleIDList <> "" Then
+                sqlStr = sqlStr & " AND StaffRoleID IN (" & syncStaffRoleIDList & ") "
             End If
             dt = dbUtil.List(sqlStr, objCnn)
             dt.TableName = "StaffRoleViewInventory"
             dsStaff.Tables.Add(dt)
 
             sqlStr = "Select ms.* From MemberSearchColumn ms, Staffs s Where ms.StaffID = s.StaffID "
-            If staffRole <> "" Then
-                sqlStr = sqlStr & " AND s.StaffRoleID IN (" & staffRole & ") "
+            If syncStaffRoleIDList <> "" Then
+                sqlStr = sqlStr & " AND s.StaffRoleID IN (" & syncStaffRoleIDList & ") "
             End If
             dt = dbUtil.List(sqlStr, objCnn)
             dt.TableName = "MemberSearchColumn"
@@ -229,9 +229,9 @@ Partial Public Class ExportDataMySQL
         End If
 
 
-        sqlStr = "Select fps.* From FingerPrintDetailStaff fps, Staffs s Where fps.StaffID = s.StaffID " & addition
-        If staffRole <> "" Then
-            sqlStr = sqlStr & " AND s.StaffRoleID IN (" & staffRole & ") "
+        sqlStr = "Select fps.* From FingerPrintDetailStaff fps, Staffs s Where fps.StaffID = s.StaffID " & fingerPrintDateCondition
+        If syncStaffRoleIDList <> "" Then
+            sqlStr = sqlStr & " AND s.StaffRoleID IN (" & syncStaffRoleIDList & ") "
         End If
         sqlStr = sqlStr & "Order by fps.StaffID, fps.FingerID "
         dt = dbUtil.List(sqlStr, objCnn)
@@ -239,9 +239,9 @@ Partial Public Class ExportDataMySQL
         dsStaff.Tables.Add(dt)
 
         If exportToBranch = False Then
-            sqlStr = "Select sw.* From StaffWorkingSession sw, Staffs s Where sw.StaffID = s.StaffID " & addition2
-            If staffRole <> "" Then
-                sqlStr = sqlStr & " AND s.StaffRoleID IN (" & staffRole & ") "
+            sqlStr = "Select sw.* From StaffWorkingSession sw, Staffs s Where sw.StaffID = s.StaffID " & sessionDateCondition
+            If syncStaffRoleIDList <> "" Then
+                sqlStr = sqlStr & " AND s.StaffRoleID IN (" & syncStaffRoleIDList & ") "
             End If
             sqlStr = sqlStr & "Order by sw.ProductLevelID, sw.WorkingID "
             dt = dbUtil.List(sqlStr, objCnn)
@@ -257,33 +257,33 @@ Partial Public Class ExportDataMySQL
         ByVal exportFromDate As String, ByVal exportToDate As String, ByVal manageDataType As ManageDataTypeMode) As DataSet
         Dim dt As New DataTable
         Dim lastTransferDate As Date
-        Dim sqlStr, exportDataCon As String
+        Dim sqlStr, exportDateCon As String
         If exportFromDate = "" And exportToDate = "" Then
             lastTransferDate = ExportDataMySQL.GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 8, manageDataType)
-            exportDataCon = " UpdateDate >= " & pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDate) & " "
+            exportDateCon = " UpdateDate >= " & pRoMiSeUtil.FormatDateTimeForMySQL(lastTransferDate) & " "
         Else
-            exportDataCon = ""
+            exportDateCon = ""
             If exportFromDate <> "" Then
-                exportDataCon = " UpdateDate >= " & exportFromDate & " "
+                exportDateCon = " UpdateDate >= " & exportFromDate & " "
             End If
             If exportToDate <> "" Then
-                If exportDataCon <> "" Then
-                    exportDataCon = exportDataCon & " AND "
+                If exportDateCon <> "" Then
+                    exportDateCon = exportDateCon & " AND "
                 End If
-                exportDataCon = exportDataCon & " UpdateDate <= " & exportToDate & " "
+                exportDateCon = exportDateCon & " UpdateDate <= " & exportToDate & " "
             End If
         End If
-        sqlStr = "Select * From PackageDetail Where " & exportDataCon
+        sqlStr = "Select * From PackageDetail Where " & exportDateCon
         dt = dbUtil.List(sqlStr, objCnn)
         dt.TableName = "PackageDetail"
         dsPackage.Tables.Add(dt)
 
-        sqlStr = "Select ph.* From PackageHistory ph, PackageDetail pd Where ph.PackageID = pd.PackageID AND ph.ProductLevelID = pd.ProductLevelID AND " & exportDataCon & "Order by ProductLevelID, PackageID "
+        sqlStr = "Select ph.* From PackageHistory ph, PackageDetail pd Where ph.PackageID = pd.PackageID AND ph.ProductLevelID = pd.ProductLevelID AND " & exportDateCon & "Order by ProductLevelID, PackageID "
         dt = dbUtil.List(sqlStr, objCnn)
         dt.TableName = "PackageHistory"
         dsPackage.Tables.Add(dt)
 
-        sqlStr = "Select ph.* From PackageFreeProductHistory ph, PackageDetail pd Where ph.PackageID = pd.PackageID AND ph.ProductLevelID = pd.ProductLevelID AND " & exportDataCon & "Order by ProductLevelID, PackageID "
+        sqlStr = "Select ph.* From PackageFreeProductHistory ph, PackageDetail pd Where ph.PackageID = pd.PackageID AND ph.ProductLevelID = pd.ProductLevelID AND " & exportDateCon & "Order by ProductLevelID, PackageID "
         dt = dbUtil.List(sqlStr, objCnn)
         dt.TableName = "PackageFreeProductHistory"
         dsPackage.Tables.Add(dt)

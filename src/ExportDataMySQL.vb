@@ -54,22 +54,22 @@ Partial Public Class ExportDataMySQL
 
     Public Shared Function ExportTransferLogDetail(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal dsLog As DataSet, ByVal logID As Integer, ByVal dataTypeID As Integer, ByVal fromShopID As Integer, ByVal fromComputerID As Integer, ByVal programFor As ProgramFor, ByVal manageDataType As ManageDataTypeMode) As DataSet
         Dim dt As DataTable
-        Dim exportTypeMethod As String
-        Dim shopMethod As String
+        Dim exportTypeColumn As String
+        Dim shopJoinCondition As String
 
         Select Case programFor
             Case ProgramFor.Branch
                 ' A computer ID above 0 tags the rows T2B, otherwise B2HQ. HeadQuarter tags HQ2B,
                 ' and any other program gets an empty tag.
                 If fromComputerID > 0 Then
-                    exportTypeMethod = ", 'T2B' as ExportType "
+                    exportTypeColumn = ", 'T2B' as ExportType "
                 Else
-                    exportTypeMethod = ", 'B2HQ' as ExportType "
+                    exportTypeColumn = ", 'B2HQ' as ExportType "
                 End If
             Case ProgramFor.HeadQuarter
-                exportTypeMethod = ", 'HQ2B' as ExportType "
+                exportTypeColumn = ", 'HQ2B' as ExportType "
             Case Else
-                exportTypeMethod = ", '' as ExportType "
+                exportTypeColumn = ", '' as ExportType "
         End Select
 
         Dim sql As String
@@ -77,21 +77,21 @@ Partial Public Class ExportDataMySQL
         ' With a computer ID, ProductLevel is joined on the source shop. Without one, it is joined
         ' on the destination shop.
         If fromComputerID > 0 Then
-            shopMethod = " td.FromShopID = pl.ProductLevelID "
+            shopJoinCondition = " td.FromShopID = pl.ProductLevelID "
         Else
-            shopMethod = " td.DestinationShopID = pl.ProductLevelID "
+            shopJoinCondition = " td.DestinationShopID = pl.ProductLevelID "
         End If
 
         Select Case manageDataType
             Case ManageDataTypeMode.NormalMode
                 ' NormalMode reads only GroupType 1 rows.
-                sql = "Select td.*, pl.DatabaseName, pl.IPAddress " & exportTypeMethod & "From TransferDataLog td, ProductLevel pl Where LogID = " & logID & " AND GroupType = " & 1 & " AND  DataType = " & dataTypeID & " AND FromShopID = " & fromShopID & " AND " & shopMethod
+                sql = "Select td.*, pl.DatabaseName, pl.IPAddress " & exportTypeColumn & "From TransferDataLog td, ProductLevel pl Where LogID = " & logID & " AND GroupType = " & 1 & " AND  DataType = " & dataTypeID & " AND FromShopID = " & fromShopID & " AND " & shopJoinCondition
             Case ManageDataTypeMode.CentralizeMode
-                sql = "Select td.*, pl.DatabaseName, pl.IPAddress " & exportTypeMethod & "From TransferDataLogForCentralize td, ProductLevel pl Where LogID = " & logID & " AND DataType = " & dataTypeID & " AND  FromShopID = " & fromShopID & " AND " & shopMethod
+                sql = "Select td.*, pl.DatabaseName, pl.IPAddress " & exportTypeColumn & "From TransferDataLogForCentralize td, ProductLevel pl Where LogID = " & logID & " AND DataType = " & dataTypeID & " AND  FromShopID = " & fromShopID & " AND " & shopJoinCondition
             Case ManageDataTypeMode.AutoExportToHQ
                 ' This table gets StaffID -1, GroupType 0 and the requested DataType as constant
                 ' columns, and it is not filtered by DataType.
-                sql = "Select td.*, -1 as StaffID, 0 as GroupType, " & dataTypeID & " as DataType,  pl.DatabaseName, pl.IPAddress " & exportTypeMethod & "From TransferDataLogForAutoExportToHQ td, ProductLevel pl Where LogID = " & logID & " AND FromShopID = " & fromShopID & " AND " & shopMethod
+                sql = "Select td.*, -1 as StaffID, 0 as GroupType, " & dataTypeID & " as DataType,  pl.DatabaseName, pl.IPAddress " & exportTypeColumn & "From TransferDataLogForAutoExportToHQ td, ProductLevel pl Where LogID = " & logID & " AND FromShopID = " & fromShopID & " AND " & shopJoinCondition
         End Select
 
 
@@ -154,27 +154,27 @@ Partial Public Class ExportDataMySQL
     Public Shared Function GetLastestTransferDataDate(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal fromShopID As Integer, ByVal toShopID As Integer, ByVal dataTypeID As String, ByVal manageDataType As ManageDataTypeMode, ByVal noDayBeforeLastedDate As Integer) As Date
         Dim sql As String = ""
         Dim dt As DataTable
-        Dim addField As String
+        Dim dataTypeCondition As String
         ' A comma means several types. For example, "3,5" gives "DataType IN (3,5)", while "3"
         ' gives "DataType = 3".
         If InStr(dataTypeID, ",") > 0 Then
-            addField = "DataType IN (" & dataTypeID & ")"
+            dataTypeCondition = "DataType IN (" & dataTypeID & ")"
         Else
-            addField = "DataType = " & dataTypeID & " "
+            dataTypeCondition = "DataType = " & dataTypeID & " "
         End If
 
         Select Case manageDataType
             Case ManageDataTypeMode.NormalMode
                 ' This counts only rows with ResultCode 2 and IsFromLastUpdate 1, the flag set by
                 ' UpdateStartTimeFromLastUpdateDateInTransferLog.
-                sql = "Select Max(LogDateTime) as LogDateTime From TransferDataLog Where " & addField & " AND FromShopID = " & fromShopID & " AND  DestinationShopID = " & toShopID & " AND GroupType = " & 1 & " AND  ResultCode = " & 2 & " AND IsFromLastUpdate = 1 "
+                sql = "Select Max(LogDateTime) as LogDateTime From TransferDataLog Where " & dataTypeCondition & " AND FromShopID = " & fromShopID & " AND  DestinationShopID = " & toShopID & " AND GroupType = " & 1 & " AND  ResultCode = " & 2 & " AND IsFromLastUpdate = 1 "
             Case ManageDataTypeMode.CentralizeMode
                 ' Only exports that already have an ImportDateTime count toward the latest date.
-                sql = "Select Max(ExportDateTime) as LogDateTime From TransferDataLogForCentralize Where " & addField & " AND FromShopID = " & fromShopID & " AND  DestinationShopID = " & toShopID & " AND NOT (ImportDateTime IS NULL) "
+                sql = "Select Max(ExportDateTime) as LogDateTime From TransferDataLogForCentralize Where " & dataTypeCondition & " AND FromShopID = " & fromShopID & " AND  DestinationShopID = " & toShopID & " AND NOT (ImportDateTime IS NULL) "
             Case ManageDataTypeMode.AutoExportToHQ
-                sql = "Select Max(ExportDateTime) as LogDateTime From TransferDataLogForAutoExportToHQ Where FromShopID = " & fromShopID & " AND " & addField & " AND  DestinationShopID = " & toShopID & " AND NOT (ImportDateTime IS NULL) "
+                sql = "Select Max(ExportDateTime) as LogDateTime From TransferDataLogForAutoExportToHQ Where FromShopID = " & fromShopID & " AND " & dataTypeCondition & " AND  DestinationShopID = " & toShopID & " AND NOT (ImportDateTime IS NULL) "
             Case ManageDataTypeMode.TransferSyncDataBetweenDBMode, ManageDataTypeMode.SyncPickTransactionData
-                sql = "Select Max(ts.ExportDateTime) as LogDateTime From TransferSyncDataLog ts, TransferSyncDataLogDetail td Where ts.SyncID = td.SyncID AND " & addField & " AND ts.FromShopID = " & fromShopID & " AND  ts.DestinationShopID = " & toShopID & " AND NOT (ts.ImportDateTime IS NULL) "
+                sql = "Select Max(ts.ExportDateTime) as LogDateTime From TransferSyncDataLog ts, TransferSyncDataLogDetail td Where ts.SyncID = td.SyncID AND " & dataTypeCondition & " AND ts.FromShopID = " & fromShopID & " AND  ts.DestinationShopID = " & toShopID & " AND NOT (ts.ImportDateTime IS NULL) "
         End Select
 
         dt = dbUtil.List(sql, objCnn)

@@ -105,7 +105,7 @@ Partial Public Class ImportDataMySQL
         Dim DBTable As New DataTable
         Dim dataColumnInfoTable As New DataTable
         Dim AddNewOrUpdateError As String = ""
-        Dim revisedPredicate As Boolean  'revisedPredicate = True:  Revise Data in Database.
+        Dim isExistInDatabase As Boolean  'isExistInDatabase = True:  Revise Data in Database.
 
         'Delete the Data, which is in updateData Table from database, 
         Try
@@ -118,9 +118,9 @@ Partial Public Class ImportDataMySQL
             For i = 0 To updateData.Rows.Count - 1
                 If i >= updateData.Rows.Count Then Exit For
                 If j >= DBTable.Rows.Count Then
-                    revisedPredicate = False
+                    isExistInDatabase = False
                 ElseIf (DBTable.Rows(j).Item(primaryKey) = updateData.Rows(i).Item(primaryKey)) Then
-                    revisedPredicate = True
+                    isExistInDatabase = True
                 Else
                     If DBTable.Rows(j).Item(primaryKey) < updateData.Rows(i).Item(primaryKey) Then
                         For j = j To DBTable.Rows.Count - 1
@@ -128,15 +128,15 @@ Partial Public Class ImportDataMySQL
                         Next
                     End If
                     If j >= DBTable.Rows.Count Then
-                        revisedPredicate = False
+                        isExistInDatabase = False
                     ElseIf DBTable.Rows(j).Item(primaryKey) = updateData.Rows(i).Item(primaryKey) Then
-                        revisedPredicate = True
+                        isExistInDatabase = True
                     Else
-                        revisedPredicate = False
+                        isExistInDatabase = False
                     End If
                 End If
 
-                If revisedPredicate Then
+                If isExistInDatabase Then
                     'Delete the Data from Database if this Data is added into updateData Table
                     strSQL = "Delete From " & TableName & " Where " & primaryKey & " = @PrimaryKeyValue"
                     Using deleteCommand As New MySqlCommand(strSQL, objCnn, objTrans)

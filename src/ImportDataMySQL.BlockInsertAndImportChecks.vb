@@ -165,7 +165,7 @@ NextStep:
         Dim foundEnd As Boolean
         Dim i, maxAllowPacketSize As Integer
         Dim txtError As String
-        Dim convertTxtError As String
+        Dim insertStatement As String
         Dim sql As String
         Dim returnTable As DataTable
 
@@ -212,11 +212,11 @@ NextStep:
                 End If
                 If foundEnd = True Then
                     strInsert.Append(";")
-                    convertTxtError = strInsert.ToString
+                    insertStatement = strInsert.ToString
                     If isWriteSQLLog = True Then
-                        WriteSQLStatementLogFile(xmlFileName, "Add Block Data For Table " & TableName, convertTxtError)
+                        WriteSQLStatementLogFile(xmlFileName, "Add Block Data For Table " & TableName, insertStatement)
                     End If
-                    dbUtil.sqlExecute(convertTxtError, objCnn, objTrans)
+                    dbUtil.sqlExecute(insertStatement, objCnn, objTrans)
                     strInsert = New StringBuilder(tmpSQL)
                     totalLenOfCurString = Len(tmpSQL)
                     isFirstRowInsert = True
@@ -235,11 +235,11 @@ NextStep:
             ' statement.
             If AddDataTable.Rows.Count > 0 Then
                 strInsert.Append(";")
-                convertTxtError = strInsert.ToString
+                insertStatement = strInsert.ToString
                 If isWriteSQLLog = True Then
-                    WriteSQLStatementLogFile(xmlFileName, "Add Block Data For Table " & TableName, convertTxtError)
+                    WriteSQLStatementLogFile(xmlFileName, "Add Block Data For Table " & TableName, insertStatement)
                 End If
-                dbUtil.sqlExecute(convertTxtError, objCnn, objTrans)
+                dbUtil.sqlExecute(insertStatement, objCnn, objTrans)
             End If
 
         Catch ex As Exception
@@ -310,7 +310,7 @@ NextStep:
     Public Shared Function UpdateReceiptNoForPickTransactionAtHQ(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal dtTransaction As DataTable) As Integer
         Dim currentSaleDate As Date = Nothing
         Dim i, j As Integer
-        Dim concertSaleDate As String
+        Dim saleDateForSQL As String
         Dim dt As DataTable
 
         For i = 0 To dtTransaction.Rows.Count - 1
@@ -321,9 +321,9 @@ NextStep:
             ' read.
             If currentSaleDate <> dtTransaction.Rows(i)("SaleDate") Then
                 currentSaleDate = dtTransaction.Rows(i)("SaleDate")
-                concertSaleDate = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(currentSaleDate)
+                saleDateForSQL = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(currentSaleDate)
 
-                dt = GetTransactionForUpdateReceiptNo(dbUtil, objCnn, objTrans, concertSaleDate, dtTransaction.Rows(i)("ShopID"))
+                dt = GetTransactionForUpdateReceiptNo(dbUtil, objCnn, objTrans, saleDateForSQL, dtTransaction.Rows(i)("ShopID"))
 
                 For j = 0 To dt.Rows.Count - 1
                     UpdateReceiptNoInOrderTransaction(dbUtil, objCnn, objTrans, dt.Rows(j)("TransactionID"), dt.Rows(j)("ComputerID"), dt.Rows(j)("DocType"), dt.Rows(j)("ReceiptYear"), dt.Rows(j)("ReceiptMonth"), dt.Rows(j)("ReceiptID"))
@@ -510,8 +510,8 @@ NextStep:
         Dim documentID As String
         Dim foundEnd As Boolean
         Dim sql As String
-        Dim standForTable As String
-        standForTable = ""
+        Dim currentStep As String
+        currentStep = ""
         ' The first pass handles the Document table and the second handles SaleDocument; a missing
         ' table is treated as empty.
         For i = 0 To 1
@@ -557,16 +557,16 @@ NextStep:
                         Else
                             documentID = "-1"
                         End If
-                        ' standForTable names the step in progress, so the log shows which delete
+                        ' currentStep names the step in progress, so the log shows which delete
                         ' failed.
-                        standForTable = "Document"
+                        currentStep = "Document"
                         documentID = " DocumentID IN (" & documentID & ") AND ShopID = " & shopID_delete & " "
 
                         sql = "Delete From Document Where " & documentID
 
                         dbUtil.sqlExecute(sql, objCnn)
 
-                        standForTable = "DocDetail"
+                        currentStep = "DocDetail"
                         ' DocDetail uses the same DocumentID and ShopID filter as Document.
                         sql = "Delete From DocDetail Where " & documentID
                         dbUtil.sqlExecute(sql, objCnn)
@@ -588,8 +588,8 @@ NextStep:
                 Next j
             Catch ex As Exception
                 ' The error is logged and not rethrown, so the next table is still processed.
-                standForTable = "Error When Delete Document When Unsuccess Import : " & standForTable & "(" & fileName & ")"
-                WriteImportErrorToLogFile(standForTable, ex.ToString, 0)
+                currentStep = "Error When Delete Document When Unsuccess Import : " & currentStep & "(" & fileName & ")"
+                WriteImportErrorToLogFile(currentStep, ex.ToString, 0)
             End Try
         Next i
     End Function

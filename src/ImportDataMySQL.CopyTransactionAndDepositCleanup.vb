@@ -354,7 +354,7 @@ Partial Public Class ImportDataMySQL
         Next
 
         'check insert data in the same shop
-        Dim dtAll As DataTable
+        Dim dtUpToDateDeposit As DataTable
         ' An UpdateDate of NULL on either side makes the <= comparison unknown, so such deposits
         ' are never matched here and always stay in dsSaleData to be updated. An incoming 10:00
         ' against a stored 10:00 does match, so equal times count as already up to date.
@@ -362,17 +362,17 @@ Partial Public Class ImportDataMySQL
         "CheckUpdateDeposit" & fromShopID & " d, DepositTransaction ot " & _
         "Where d.TransactionID = ot.TransactionID AND d.ComputerID = ot.ComputerID AND " & _
         " d.UpdateDate <= ot.UpdateDate "
-        dtAll = dbUtil.List(strSql, objCnn, objTrans)
-        For i = 0 To dtAll.Rows.Count - 1
+        dtUpToDateDeposit = dbUtil.List(strSql, objCnn, objTrans)
+        For i = 0 To dtUpToDateDeposit.Rows.Count - 1
             ' Each matched deposit is removed from all seven deposit tables, so no child rows are
             ' left without their header.
-            RemoveDepositDataInUpdateDepositDataTable(CInt(dtAll.Rows(i).Item("TransactionID")), CInt(dtAll.Rows(i).Item("ComputerID")), dtDepositTransaction.TableName, dsSaleData)
-            RemoveDepositDataInUpdateDepositDataTable(CInt(dtAll.Rows(i).Item("TransactionID")), CInt(dtAll.Rows(i).Item("ComputerID")), "DepositOrderDetail", dsSaleData)
-            RemoveDepositDataInUpdateDepositDataTable(CInt(dtAll.Rows(i).Item("TransactionID")), CInt(dtAll.Rows(i).Item("ComputerID")), "DepositOrderProductLinkDetail", dsSaleData)
-            RemoveDepositDataInUpdateDepositDataTable(CInt(dtAll.Rows(i).Item("TransactionID")), CInt(dtAll.Rows(i).Item("ComputerID")), "DepositOrderPromotionDiscountDetail", dsSaleData)
-            RemoveDepositDataInUpdateDepositDataTable(CInt(dtAll.Rows(i).Item("TransactionID")), CInt(dtAll.Rows(i).Item("ComputerID")), "DepositOtherIncomeDetail", dsSaleData)
-            RemoveDepositDataInUpdateDepositDataTable(CInt(dtAll.Rows(i).Item("TransactionID")), CInt(dtAll.Rows(i).Item("ComputerID")), "DepositPayByVoucher", dsSaleData)
-            RemoveDepositDataInUpdateDepositDataTable(CInt(dtAll.Rows(i).Item("TransactionID")), CInt(dtAll.Rows(i).Item("ComputerID")), "DepositOrderCommentDetailLink", dsSaleData)
+            RemoveDepositDataInUpdateDepositDataTable(CInt(dtUpToDateDeposit.Rows(i).Item("TransactionID")), CInt(dtUpToDateDeposit.Rows(i).Item("ComputerID")), dtDepositTransaction.TableName, dsSaleData)
+            RemoveDepositDataInUpdateDepositDataTable(CInt(dtUpToDateDeposit.Rows(i).Item("TransactionID")), CInt(dtUpToDateDeposit.Rows(i).Item("ComputerID")), "DepositOrderDetail", dsSaleData)
+            RemoveDepositDataInUpdateDepositDataTable(CInt(dtUpToDateDeposit.Rows(i).Item("TransactionID")), CInt(dtUpToDateDeposit.Rows(i).Item("ComputerID")), "DepositOrderProductLinkDetail", dsSaleData)
+            RemoveDepositDataInUpdateDepositDataTable(CInt(dtUpToDateDeposit.Rows(i).Item("TransactionID")), CInt(dtUpToDateDeposit.Rows(i).Item("ComputerID")), "DepositOrderPromotionDiscountDetail", dsSaleData)
+            RemoveDepositDataInUpdateDepositDataTable(CInt(dtUpToDateDeposit.Rows(i).Item("TransactionID")), CInt(dtUpToDateDeposit.Rows(i).Item("ComputerID")), "DepositOtherIncomeDetail", dsSaleData)
+            RemoveDepositDataInUpdateDepositDataTable(CInt(dtUpToDateDeposit.Rows(i).Item("TransactionID")), CInt(dtUpToDateDeposit.Rows(i).Item("ComputerID")), "DepositPayByVoucher", dsSaleData)
+            RemoveDepositDataInUpdateDepositDataTable(CInt(dtUpToDateDeposit.Rows(i).Item("TransactionID")), CInt(dtUpToDateDeposit.Rows(i).Item("ComputerID")), "DepositOrderCommentDetailLink", dsSaleData)
         Next
 
         ' This drop runs only on success. If a failure happens earlier, the table is left in place
@@ -400,10 +400,10 @@ Partial Public Class ImportDataMySQL
 
     Public Shared Function DeleteSaleDataInFrontTable(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal fromShopID As Integer, ByVal dsSaleData As DataSet) As Integer
 
-        Dim dblNextID As String
+        Dim deleteCondition As String
         Dim strSql As String
         Dim blnDeleteData As Boolean
-        Dim dblComputerID As Integer
+        Dim computerID As Integer
         '---preparing delele data
         strSql = "Select TransactionID, ComputerID From OrderTransactionFront Where ShopID = " & fromShopID & " Order By ComputerID, TransactionID "
         Dim dt As DataTable
@@ -414,14 +414,14 @@ Partial Public Class ImportDataMySQL
 
         Try
             If dt.Rows.Count <> 0 Then
-                dblComputerID = CInt(dt.Rows(0).Item("ComputerID"))
+                computerID = CInt(dt.Rows(0).Item("ComputerID"))
             End If
             For i = 0 To dt.Rows.Count
                 ' A batch is flushed every 9000 rows, on a ComputerID change, or at the end. The
                 ' row that triggers the flush starts the next batch.
                 If i = dt.Rows.Count Or (i Mod 9000 = 0 And i <> 0) Then
                     blnDeleteData = True
-                ElseIf dblComputerID <> dt.Rows(i).Item("ComputerID") Then
+                ElseIf computerID <> dt.Rows(i).Item("ComputerID") Then
                     blnDeleteData = True
                 Else
                     blnDeleteData = False
@@ -437,16 +437,16 @@ Partial Public Class ImportDataMySQL
                         strSql = "-1"
                     End If
 
-                    dblNextID = " TransactionID IN (" & strSql & ") AND ComputerID = " & dblComputerID
+                    deleteCondition = " TransactionID IN (" & strSql & ") AND ComputerID = " & computerID
                     '---------delete Data
 
-                    strSql = "Delete From OrderTransactionFront Where " & dblNextID
+                    strSql = "Delete From OrderTransactionFront Where " & deleteCondition
                     dbUtil.sqlExecute(strSql, objCnn, objTrans)
 
-                    strSql = "Delete From OrderDetailFront Where " & dblNextID
+                    strSql = "Delete From OrderDetailFront Where " & deleteCondition
                     dbUtil.sqlExecute(strSql, objCnn, objTrans)
 
-                    strSql = "Delete From OrderDetailPriceCalculateTemp Where " & dblNextID
+                    strSql = "Delete From OrderDetailPriceCalculateTemp Where " & deleteCondition
                     dbUtil.sqlExecute(strSql, objCnn, objTrans)
 
                     strSB = New StringBuilder
@@ -456,8 +456,8 @@ Partial Public Class ImportDataMySQL
                     ' "10, 11" is deleted with ComputerID 1, then 5 is deleted with ComputerID 2.
                     If i = dt.Rows.Count Then
                         Exit For
-                    ElseIf dblComputerID <> dt.Rows(i).Item("ComputerID") Then
-                        dblComputerID = CInt(dt.Rows(i).Item("ComputerID"))
+                    ElseIf computerID <> dt.Rows(i).Item("ComputerID") Then
+                        computerID = CInt(dt.Rows(i).Item("ComputerID"))
                     End If
 
                 End If
@@ -483,40 +483,40 @@ Partial Public Class ImportDataMySQL
         ' With no e-receipt rows, nothing is deleted.
         If dtEPrintData.Rows.Count = 0 Then Exit Function
 
-        Dim blnInsert As Boolean
+        Dim blnDeleteData As Boolean
 
         Dim strSql As String
-        Dim dblComID As Integer, dblPrintReceiptType As Integer, dblPrintNo As Integer
-        Dim dblRecordCount As Integer
+        Dim computerID As Integer, printReceiptType As Integer, printNo As Integer
+        Dim recordCount As Integer
 
         Dim strSB As StringBuilder
         strSB = New StringBuilder
 
-        Dim strNextID As String
+        Dim deleteCondition As String
 
         Try
             If dtEPrintData.Rows.Count <> 0 Then
-                dblComID = CInt(dtEPrintData.Rows(0).Item("ComputerID"))
+                computerID = CInt(dtEPrintData.Rows(0).Item("ComputerID"))
             End If
             ' The batching relies on rows arriving grouped by ComputerID, PrintReceiptType and
             ' PrintNo. An ungrouped table still deletes the right rows, but splits them into more
             ' statements.
             For i = 0 To dtEPrintData.Rows.Count
                 If i = dtEPrintData.Rows.Count Then
-                    blnInsert = True
-                ElseIf (dblRecordCount Mod 5000 And i <> 0) Then
-                    blnInsert = True
-                ElseIf dblPrintReceiptType <> dtEPrintData.Rows(i).Item("PrintReceiptType") Then
-                    blnInsert = True
-                ElseIf dblPrintNo <> dtEPrintData.Rows(i).Item("PrintNo") Then
-                    blnInsert = True
-                ElseIf dblComID <> dtEPrintData.Rows(i).Item("ComputerID") Then
-                    blnInsert = True
+                    blnDeleteData = True
+                ElseIf (recordCount Mod 5000 And i <> 0) Then
+                    blnDeleteData = True
+                ElseIf printReceiptType <> dtEPrintData.Rows(i).Item("PrintReceiptType") Then
+                    blnDeleteData = True
+                ElseIf printNo <> dtEPrintData.Rows(i).Item("PrintNo") Then
+                    blnDeleteData = True
+                ElseIf computerID <> dtEPrintData.Rows(i).Item("ComputerID") Then
+                    blnDeleteData = True
                 Else
-                    blnInsert = False
+                    blnDeleteData = False
                 End If
 
-                If blnInsert = True Then
+                If blnDeleteData = True Then
                     strSql = strSB.ToString
                     If Trim(strSql) <> "" Then
                         strSql = Mid(strSql, 1, Len(strSql) - 2)
@@ -526,16 +526,16 @@ Partial Public Class ImportDataMySQL
 
                     ' A row is deleted only when TransactionID, ComputerID, PrintReceiptType and
                     ' PrintNo all match the batch keys.
-                    strNextID = " TransactionID IN (" & strSql & ") AND ComputerID = " & dblComID & _
-                           " AND  PrintReceiptType = " & dblPrintReceiptType & " AND PrintNo = " & dblPrintNo
+                    deleteCondition = " TransactionID IN (" & strSql & ") AND ComputerID = " & computerID & _
+                           " AND  PrintReceiptType = " & printReceiptType & " AND PrintNo = " & printNo
                     '---------delete Data
-                    strSql = "Delete From EPrintReceiptDetailPrintTime Where " & strNextID
+                    strSql = "Delete From EPrintReceiptDetailPrintTime Where " & deleteCondition
                     dbUtil.sqlExecute(strSql, objCnn, objTrans)
 
-                    strSql = "Delete From EPrintReceiptDetail Where " & strNextID
+                    strSql = "Delete From EPrintReceiptDetail Where " & deleteCondition
                     dbUtil.sqlExecute(strSql, objCnn, objTrans)
 
-                    strSql = "Delete From EPrintReceiptDetailFontType Where " & strNextID
+                    strSql = "Delete From EPrintReceiptDetailFontType Where " & deleteCondition
                     dbUtil.sqlExecute(strSql, objCnn, objTrans)
 
                     strSB = New StringBuilder
@@ -549,13 +549,13 @@ Partial Public Class ImportDataMySQL
                     ' The keys are taken from row i only after the flush, so each DELETE uses the
                     ' keys of the rows it collected. Since the keys start at 0, a first row with
                     ' non-zero keys first flushes an empty "-1" batch.
-                    dblPrintReceiptType = CInt(dtEPrintData.Rows(i).Item("PrintReceiptType"))
-                    dblPrintNo = CInt(dtEPrintData.Rows(i).Item("PrintNo"))
-                    dblComID = CInt(dtEPrintData.Rows(i).Item("ComputerID"))
+                    printReceiptType = CInt(dtEPrintData.Rows(i).Item("PrintReceiptType"))
+                    printNo = CInt(dtEPrintData.Rows(i).Item("PrintNo"))
+                    computerID = CInt(dtEPrintData.Rows(i).Item("ComputerID"))
                 End If
 
                 strSB.Append(dtEPrintData.Rows(i).Item("TransactionID") & ", ")
-                dblRecordCount = dblRecordCount + 1
+                recordCount = recordCount + 1
 
             Next
 

@@ -18,11 +18,11 @@ Partial Public Class ImportDataMySQL
         ' The work table is named per sending shop and per server connection thread, e.g. shop 12
         ' on thread 345 gives CheckUpdateDocumentForExportToHQ12_345, so parallel imports on other
         ' connections use their own table.
-        Dim tempCntnID As String = fromShopID & "_" & objCnn.ServerThread
+        Dim tempTableSuffix As String = fromShopID & "_" & objCnn.ServerThread
         ' Dropping first discards rows left by an earlier run that stopped before the drop below.
-        sSQL = "Drop Table If Exists CheckUpdateDocumentForExportToHQ" & tempCntnID & ";"
+        sSQL = "Drop Table If Exists CheckUpdateDocumentForExportToHQ" & tempTableSuffix & ";"
         dbUtil.sqlExecute(sSQL, objCnn, objTrans)
-        sSQL = "Create Table If NOT Exists CheckUpdateDocumentForExportToHQ" & tempCntnID & "  (DocumentID int NOT NULL, ShopID int NOT NULL, UpdateDate datetime NULL) "
+        sSQL = "Create Table If NOT Exists CheckUpdateDocumentForExportToHQ" & tempTableSuffix & "  (DocumentID int NOT NULL, ShopID int NOT NULL, UpdateDate datetime NULL) "
         dbUtil.sqlExecute(sSQL, objCnn, objTrans)
 
         Dim j As Integer
@@ -35,7 +35,7 @@ Partial Public Class ImportDataMySQL
             End If
             ' UpdateDate is written as a formatted literal or as NULL, so only the IDs are
             ' parameters.
-            sSQL = "Insert INTO CheckUpdateDocumentForExportToHQ" & tempCntnID & "(DocumentID, ShopID, UpdateDate) " & _
+            sSQL = "Insert INTO CheckUpdateDocumentForExportToHQ" & tempTableSuffix & "(DocumentID, ShopID, UpdateDate) " & _
                     "VALUES(@DocumentID, @ShopID," & updateDateStr & ")"
             Using cmd As New MySqlCommand(sSQL, objCnn, objTrans)
                 cmd.Parameters.AddWithValue("@DocumentID", dtDocData.Rows(j).Item("DocumentID"))
@@ -46,10 +46,10 @@ Partial Public Class ImportDataMySQL
         ' Documents whose local UpdateDate is later than the imported one are found here and
         ' dropped from dtDocData below, so they are not flagged. A NULL imported UpdateDate never
         ' compares greater, so that row stays and is flagged.
-        sSQL = "Select d.DocumentID, d.ShopID From Document d, CheckUpdateDocumentForExportToHQ" & tempCntnID & " nd " & _
+        sSQL = "Select d.DocumentID, d.ShopID From Document d, CheckUpdateDocumentForExportToHQ" & tempTableSuffix & " nd " & _
                         "Where d.DocumentID = nd.DocumentID AND d.ShopID = nd.ShopID AND  d.UpdateDate > nd.UpdateDate "
         Dim dtDoc As DataTable = dbUtil.List(sSQL, objCnn, objTrans)
-        sSQL = "Drop Table If Exists CheckUpdateDocumentForExportToHQ" & tempCntnID & ";"
+        sSQL = "Drop Table If Exists CheckUpdateDocumentForExportToHQ" & tempTableSuffix & ";"
         dbUtil.sqlExecute(sSQL, objCnn, objTrans)
         For i As Integer = 0 To dtDoc.Rows.Count - 1
             For j = 0 To dtDocData.Rows.Count - 1
@@ -67,7 +67,7 @@ Partial Public Class ImportDataMySQL
         If dtDocData.Rows.Count = 0 Then
             Return ""
         End If
-        Dim checkFirstTime As Boolean
+        Dim isFlushBatch As Boolean
         Dim Docids As New System.Collections.Generic.List(Of Object)
         Dim shopID As Integer
         For k As Integer = 0 To 1 ' 0 for AlreadyExportToHQ Update, 1 for AlreadyExportToBranch Update
@@ -76,19 +76,19 @@ Partial Public Class ImportDataMySQL
             ' at j = 2 and one for shop 2 at j = 3.
             For j = 0 To dtDocData.Rows.Count
                 If j = dtDocData.Rows.Count Then
-                    checkFirstTime = True
+                    isFlushBatch = True
                 Else
                     If j = 0 Then
-                        checkFirstTime = False
+                        isFlushBatch = False
                     Else
                         If shopID <> dtDocData.Rows(j).Item("ShopID") Then
-                            checkFirstTime = True
+                            isFlushBatch = True
                         Else
-                            checkFirstTime = False
+                            isFlushBatch = False
                         End If
                     End If
                 End If
-                If checkFirstTime And (Docids.Count > 0) Then
+                If isFlushBatch And (Docids.Count > 0) Then
                     If k = 0 Then
                         sSQL = "Update Document Set AlreadyExportToHQ = 1 "
                     Else
@@ -157,20 +157,20 @@ Partial Public Class ImportDataMySQL
         dbUtil.sqlExecute(sSQL, objCnn, objTrans)
 
         ' Rows are removed and edited on this copy, so the caller's table is left unchanged.
-        Dim dtTranstemp As DataTable = dtVoucherSyncLog.Copy
+        Dim dtSyncLogCopy As DataTable = dtVoucherSyncLog.Copy
         Dim rows() As DataRow
         Dim sqlInsertData As New Text.StringBuilder
         Dim noOfInsert As Integer = 0
-        For i As Integer = 0 To dtTranstemp.Rows.Count - 1
+        For i As Integer = 0 To dtSyncLogCopy.Rows.Count - 1
             ' The For limit is fixed at the start, but each removal lowers both i and the row
             ' count by one, so i meets the new count exactly and this exits before reading past
             ' the last row.
-            If i = dtTranstemp.Rows.Count Then Exit For
+            If i = dtSyncLogCopy.Rows.Count Then Exit For
             If writeSQLLog = True Then
-                sSQL = "Update Status For VoucherSyncLog : LogUDID = " & dtTranstemp.Rows(i).Item("LogUDID") & " : SyncStatus = " & dtTranstemp.Rows(i).Item("SyncStatus")
+                sSQL = "Update Status For VoucherSyncLog : LogUDID = " & dtSyncLogCopy.Rows(i).Item("LogUDID") & " : SyncStatus = " & dtSyncLogCopy.Rows(i).Item("SyncStatus")
                 WriteDataToLogFile(sSQL, "", objCnn.ServerThread, 0)
             End If
-            If dtTranstemp.Rows(i).Item("SyncStatus") = 1 Then
+            If dtSyncLogCopy.Rows(i).Item("SyncStatus") = 1 Then
                 ' The batch is sent once more than 200 values are pending, so one INSERT carries
                 ' at most 201 rows.
                 If noOfInsert > 200 Then
@@ -189,35 +189,35 @@ Partial Public Class ImportDataMySQL
                 End If
                 ' LogUDID is passed through ReplaceSuitableStringForSQL and placed inside quotes
                 ' in the batched VALUES list.
-                sqlInsertData.Append("(" & "'" & ReplaceSuitableStringForSQL(dtTranstemp.Rows(i).Item("LogUDID").ToString()) & "'" & "), ")
+                sqlInsertData.Append("(" & "'" & ReplaceSuitableStringForSQL(dtSyncLogCopy.Rows(i).Item("LogUDID").ToString()) & "'" & "), ")
                 noOfInsert = noOfInsert + 1
             Else
                 Dim updateSyncDate As String
-                If Not IsDBNull(dtTranstemp.Rows(i).Item("SyncDateTime")) Then
-                    updateSyncDate = FormatDateTimeForMySQL(CDate(dtTranstemp.Rows(i).Item("SyncDateTime")))
+                If Not IsDBNull(dtSyncLogCopy.Rows(i).Item("SyncDateTime")) Then
+                    updateSyncDate = FormatDateTimeForMySQL(CDate(dtSyncLogCopy.Rows(i).Item("SyncDateTime")))
                 Else
                     updateSyncDate = "NULL"
                 End If
                 ' DBNull notes become "" on the copy before binding, so the front row gets an
                 ' empty note instead of NULL.
-                If IsDBNull(dtTranstemp.Rows(i).Item("SyncNote")) Then dtTranstemp.Rows(i).Item("SyncNote") = ""
+                If IsDBNull(dtSyncLogCopy.Rows(i).Item("SyncNote")) Then dtSyncLogCopy.Rows(i).Item("SyncNote") = ""
                 sSQL = "Update Voucher_SyncLogFront Set SyncDateTime = " & updateSyncDate & _
                                         ", NoSync = @NoSync" & _
                                         ", SyncNote = @SyncNote " & _
                         "Where LogUDID = @LogUDID"
                 Using cmd As New MySqlCommand(sSQL, objCnn, objTrans)
-                    cmd.Parameters.AddWithValue("@NoSync", dtTranstemp.Rows(i).Item("NoSync"))
-                    cmd.Parameters.AddWithValue("@SyncNote", dtTranstemp.Rows(i).Item("SyncNote"))
-                    cmd.Parameters.AddWithValue("@LogUDID", dtTranstemp.Rows(i).Item("LogUDID").ToString())
+                    cmd.Parameters.AddWithValue("@NoSync", dtSyncLogCopy.Rows(i).Item("NoSync"))
+                    cmd.Parameters.AddWithValue("@SyncNote", dtSyncLogCopy.Rows(i).Item("SyncNote"))
+                    cmd.Parameters.AddWithValue("@LogUDID", dtSyncLogCopy.Rows(i).Item("LogUDID").ToString())
                     cmd.ExecuteNonQuery()
                 End Using
                 If writeSQLLog = True Then
-                    sSQL = "Update Status For VoucherSyncLog : UnSuccss SyncLog : LogUDDID = " & dtTranstemp.Rows(i).Item("LogUDID") & ", SyncDataTime = " & updateSyncDate
+                    sSQL = "Update Status For VoucherSyncLog : UnSuccss SyncLog : LogUDDID = " & dtSyncLogCopy.Rows(i).Item("LogUDID") & ", SyncDataTime = " & updateSyncDate
                     WriteDataToLogFile(sSQL, "", objCnn.ServerThread, 0)
                 End If
                 ' Removing the row and stepping i back makes the row that moves into index i be
                 ' read next. Only SyncStatus = 1 rows remain in the copy afterwards.
-                dtTranstemp.Rows.RemoveAt(i)
+                dtSyncLogCopy.Rows.RemoveAt(i)
                 i = i - 1
             End If
         Next
@@ -234,20 +234,20 @@ Partial Public Class ImportDataMySQL
             noOfInsert = 0
         End If
         ' Only successful logs remain in the copy, so this block is skipped when every row failed.
-        If dtTranstemp.Rows.Count > 0 Then
+        If dtSyncLogCopy.Rows.Count > 0 Then
             Dim dtVoucherSyncLogFront As DataTable
             ' Existing front rows for the successful LogUDIDs are read before the delete below.
             ' Their ShopID, TransactionID and ComputerID replace the incoming values. A LogUDID
             ' with no local row keeps the incoming values.
             sSQL = "Select vf.* From Voucher_SyncLogFront vf, DeleteVoucherSyncLog" & fromShopID & " d Where vf.LogUDID = d.LogUDID "
             dtVoucherSyncLogFront = dbUtil.List(sSQL, objCnn, objTrans)
-            For i As Integer = 0 To dtTranstemp.Rows.Count - 1
+            For i As Integer = 0 To dtSyncLogCopy.Rows.Count - 1
                 rows = dtVoucherSyncLogFront.Select("LogUDID = '" & _
-                                                                ReplaceSuitableStringForSQL(CStr(dtTranstemp.Rows(i).Item("LogUDID"))) & "'")
+                                                                ReplaceSuitableStringForSQL(CStr(dtSyncLogCopy.Rows(i).Item("LogUDID"))) & "'")
                 If rows.Length > 0 Then
-                    dtTranstemp.Rows(i).Item("ShopID") = rows(0).Item("ShopID")
-                    dtTranstemp.Rows(i).Item("TransactionID") = rows(0).Item("TransactionID")
-                    dtTranstemp.Rows(i).Item("ComputerID") = rows(0).Item("ComputerID")
+                    dtSyncLogCopy.Rows(i).Item("ShopID") = rows(0).Item("ShopID")
+                    dtSyncLogCopy.Rows(i).Item("TransactionID") = rows(0).Item("TransactionID")
+                    dtSyncLogCopy.Rows(i).Item("ComputerID") = rows(0).Item("ComputerID")
                 End If
             Next
             If writeSQLLog = True Then
@@ -260,7 +260,7 @@ Partial Public Class ImportDataMySQL
             If writeSQLLog = True Then
                 WriteDataToLogFile("Update Status For VoucherSyncLog : Delete Data In SyncLogFront Before Add Block Success", "", objCnn.ServerThread, 0)
             End If
-            AddBlockOfDataInToDatabase(dbUtil, objCnn, objTrans, dtTranstemp, "Voucher_SyncLogFront", False, "")
+            AddBlockOfDataInToDatabase(dbUtil, objCnn, objTrans, dtSyncLogCopy, "Voucher_SyncLogFront", False, "")
             If writeSQLLog = True Then
                 WriteDataToLogFile("Update Status For VoucherSyncLog : Add Block For SyncSuccess", "", objCnn.ServerThread, 0)
             End If

@@ -28,9 +28,9 @@ Partial Public Class ImportDataMySQL
         Dim dtVoucher As DataTable
         Dim i As Integer
         Dim j As Integer
-        Dim transactionID As Integer
+        Dim brandIDOffset As Integer
         Dim sql As String
-        Dim smDel As StringBuilder
+        Dim sbDeleteLogUDIDs As StringBuilder
         Dim tmp As String
         Dim logstr As String
         Dim saleDate As String
@@ -42,15 +42,15 @@ Partial Public Class ImportDataMySQL
             dtVoucherSyncLog.Rows(i)("NoSync") += 1
             dtVoucherSyncLog.Rows(i)("SyncDateTime") = syncDateTime
             dtVoucherSyncLog.Rows(i)("SyncStatus") = 1
-            transactionID = 10000000 * dtVoucherSyncLog.Rows(i)("BrandID")
+            brandIDOffset = 10000000 * dtVoucherSyncLog.Rows(i)("BrandID")
             If dtVoucherSyncLog.Rows(i)("ShopID") <> 0 Then
-                dtVoucherSyncLog.Rows(i)("ShopID") += transactionID
+                dtVoucherSyncLog.Rows(i)("ShopID") += brandIDOffset
             End If
             If dtVoucherSyncLog.Rows(i)("TransactionID") <> 0 Then
-                dtVoucherSyncLog.Rows(i)("TransactionID") += transactionID
+                dtVoucherSyncLog.Rows(i)("TransactionID") += brandIDOffset
             End If
             If dtVoucherSyncLog.Rows(i)("ComputerID") <> 0 Then
-                dtVoucherSyncLog.Rows(i)("ComputerID") += transactionID
+                dtVoucherSyncLog.Rows(i)("ComputerID") += brandIDOffset
             End If
             tmp = " "
             If dtVoucherSyncLog.Rows(i)("VoucherID") <> 0 Then
@@ -330,30 +330,30 @@ Partial Public Class ImportDataMySQL
             End Try
         Next
         dtUpdateEVoucherSyncLog = dtVoucherSyncLog.Copy()
-        smDel = New StringBuilder
+        sbDeleteLogUDIDs = New StringBuilder
         j = 0
         For i = 0 To dtUpdateEVoucherSyncLog.Rows.Count - 1
             If j > 200 Then
-                tmp = smDel.ToString
+                tmp = sbDeleteLogUDIDs.ToString
                 If tmp <> "" Then
                     sql = "Delete From Voucher_SyncLog " & _
                           "Where LogUDID IN (" & Mid(tmp, 1, Len(tmp) - 2) & ")"
                     dbUtil.sqlExecute(sql, objCnn, objTrans)
                 End If
-                smDel = New StringBuilder
+                sbDeleteLogUDIDs = New StringBuilder
                 j = 0
             End If
-            smDel.Append("'" & ReplaceSuitableStringForSQL(dtUpdateEVoucherSyncLog.Rows(i)("LogUDID").ToString()) & "', ")
+            sbDeleteLogUDIDs.Append("'" & ReplaceSuitableStringForSQL(dtUpdateEVoucherSyncLog.Rows(i)("LogUDID").ToString()) & "', ")
             j += 1
         Next
         If j <> 0 Then
-            tmp = smDel.ToString
+            tmp = sbDeleteLogUDIDs.ToString
             If tmp <> "" Then
                 sql = "Delete From Voucher_SyncLog " & _
                       "Where LogUDID IN (" & Mid(tmp, 1, Len(tmp) - 2) & ")"
                 dbUtil.sqlExecute(sql, objCnn, objTrans)
             End If
-            smDel = New StringBuilder
+            sbDeleteLogUDIDs = New StringBuilder
             j = 0
         End If
 

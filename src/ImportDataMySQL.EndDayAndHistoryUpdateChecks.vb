@@ -24,7 +24,7 @@ Partial Public Class ImportDataMySQL
         Dim strSQL, dateTimeString As String
         Dim insertNewRecord As Boolean
         Dim j As Integer
-        Dim updateHistoryTable As DataTable
+        Dim dtNotToUpdate As DataTable
         Dim i, x As Integer
 
         ' These are TEMPORARY tables with their index made in the CREATE, since MySQL commits open
@@ -108,14 +108,14 @@ Partial Public Class ImportDataMySQL
                  "Where s.SessionDate = sd.SessionDate AND s.ProductLevelID = sd.ProductLevelID " & _
                  "AND " & _
                  " ((sd.IsEndDay = 0) OR (s.IsEndDay = 1 AND sd.IsEndDay = 1 AND s.EndDayDateTime >= sd.EndDayDateTime)) "
-        updateHistoryTable = dbUtil.List(strSQL, objCnn, objTrans)
+        dtNotToUpdate = dbUtil.List(strSQL, objCnn, objTrans)
 
-        For i = 0 To updateHistoryTable.Rows.Count - 1
+        For i = 0 To dtNotToUpdate.Rows.Count - 1
             ' RemoveAt shifts later indexes, so only the first match is removed per stored row
             ' before leaving the inner loop.
             For x = 0 To dtEndDayDetail.Rows.Count - 1
-                If dtEndDayDetail.Rows(x)("SessionDate") = updateHistoryTable.Rows(i)("SessionDate") And _
-                    dtEndDayDetail.Rows(x)("ProductLevelID") = updateHistoryTable.Rows(i)("ProductLevelID") Then
+                If dtEndDayDetail.Rows(x)("SessionDate") = dtNotToUpdate.Rows(i)("SessionDate") And _
+                    dtEndDayDetail.Rows(x)("ProductLevelID") = dtNotToUpdate.Rows(i)("ProductLevelID") Then
                     dtEndDayDetail.Rows.RemoveAt(x)
                     Exit For
                 End If
@@ -238,20 +238,20 @@ Partial Public Class ImportDataMySQL
     ''' CheckDocumentDataThatNotToBeUpdateOld on the same connection and shop.
     ''' </summary>
     Public Shared Sub DeleteDocumentDataThatNotToBeUpdateInDataTable(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByRef dtDocData As DataTable, ByVal fromShopID As Integer)
-        Dim updateDocTable As DataTable
+        Dim notUpdateDocTable As DataTable
         Dim i, x As Integer
         Dim strQuery As String
         Dim dr() As DataRow
 
         strQuery = "Select DocumentID, ShopID From NotUpdateDocument" & fromShopID & " Order by ShopID, DocumentID "
-        updateDocTable = dbUtil.List(strQuery, objCnn, objTrans)
+        notUpdateDocTable = dbUtil.List(strQuery, objCnn, objTrans)
 
-        If updateDocTable.Rows.Count = 0 Then
+        If notUpdateDocTable.Rows.Count = 0 Then
             Exit Sub
         End If
 
-        For i = 0 To updateDocTable.Rows.Count - 1
-            dr = dtDocData.Select("DocumentID = " & updateDocTable.Rows(i)("DocumentID") & " AND ShopID = " & updateDocTable.Rows(i)("ShopID"))
+        For i = 0 To notUpdateDocTable.Rows.Count - 1
+            dr = dtDocData.Select("DocumentID = " & notUpdateDocTable.Rows(i)("DocumentID") & " AND ShopID = " & notUpdateDocTable.Rows(i)("ShopID"))
 
             For x = 0 To dr.Length - 1
                 ' Delete only marks the row; AcceptChanges then removes it physically, so later
@@ -271,24 +271,24 @@ Partial Public Class ImportDataMySQL
         Dim strSQL, dateTimeString As String
         Dim insertNewRecord As Boolean
         Dim j As Integer
-        Dim updateHistoryTable As DataTable
+        Dim dtNotToUpdate As DataTable
         Dim i, x As Integer
         Dim dr() As DataRow
         Dim sql As System.Text.StringBuilder
-        Dim currentServerThreadID As String
+        Dim tempTableSuffix As String
 
         ' The scratch table name carries the server thread id as well as the shop, so two
         ' connections importing the same shop at once each get their own table.
-        currentServerThreadID = fromShopID & "_" & objCnn.ServerThread
+        tempTableSuffix = fromShopID & "_" & objCnn.ServerThread
 
         If dtPrepaidHistory.Rows.Count = 0 Then
             Exit Sub
         End If
 
-        strSQL = "Drop Temporary Table If Exists UpdatePrepaidHistory" & currentServerThreadID & ";"
+        strSQL = "Drop Temporary Table If Exists UpdatePrepaidHistory" & tempTableSuffix & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Temporary Table If NOT Exists UpdatePrepaidHistory" & currentServerThreadID & "  " & _
+        strSQL = "Create Temporary Table If NOT Exists UpdatePrepaidHistory" & tempTableSuffix & "  " & _
         "(HistoryID varchar(50) NOT NULL, HistoryComputerID int NOT NULL, HistoryDateTime datetime NULL) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
@@ -309,7 +309,7 @@ Partial Public Class ImportDataMySQL
 
             If insertNewRecord Then
                 strSQL = sql.ToString
-                strSQL = "Insert INTO UpdatePrepaidHistory" & currentServerThreadID & "(HistoryID, HistoryComputerID, HistoryDateTime) VALUES" & _
+                strSQL = "Insert INTO UpdatePrepaidHistory" & tempTableSuffix & "(HistoryID, HistoryComputerID, HistoryDateTime) VALUES" & _
                 Mid$(strSQL, 1, Len(strSQL) - 2)
                 cmd.CommandText = strSQL
                 cmd.Connection = objCnn
@@ -340,19 +340,19 @@ Partial Public Class ImportDataMySQL
             j += 1
         Next
 
-        strSQL = "Select ph.HistoryID, ph.HistoryComputerID From PrepaidCardHistory ph, UpdatePrepaidHistory" & currentServerThreadID & " ur " & _
+        strSQL = "Select ph.HistoryID, ph.HistoryComputerID From PrepaidCardHistory ph, UpdatePrepaidHistory" & tempTableSuffix & " ur " & _
                  "Where ph.HistoryID = ur.HistoryID AND ph.HistoryComputerID = ur.HistoryComputerID " & _
                  "AND " & _
                  " ((ur.HistoryDateTime <= ph.HistoryDateTime) OR (ur.HistoryDateTime IS NULL)) " & _
                  "Order By HistoryComputerID, HistoryID "
-        updateHistoryTable = dbUtil.List(strSQL, objCnn, objTrans)
+        dtNotToUpdate = dbUtil.List(strSQL, objCnn, objTrans)
 
 
-        For i = 0 To updateHistoryTable.Rows.Count - 1
+        For i = 0 To dtNotToUpdate.Rows.Count - 1
             ' HistoryID is text, so it is quoted inside the Select filter, while HistoryComputerID
             ' is numeric and goes in bare.
-            dr = dtPrepaidHistory.Select("HistoryID = '" & ReplaceSuitableStringForSQL(updateHistoryTable.Rows(i)("HistoryID")) & "' AND " & _
-                                        " HistoryComputerID = " & updateHistoryTable.Rows(i)("HistoryComputerID"))
+            dr = dtPrepaidHistory.Select("HistoryID = '" & ReplaceSuitableStringForSQL(dtNotToUpdate.Rows(i)("HistoryID")) & "' AND " & _
+                                        " HistoryComputerID = " & dtNotToUpdate.Rows(i)("HistoryComputerID"))
 
             For x = 0 To dr.Length - 1
                 dr(x).Delete()
@@ -360,7 +360,7 @@ Partial Public Class ImportDataMySQL
             dtPrepaidHistory.AcceptChanges()
         Next
 
-        strSQL = "Drop Temporary Table If Exists UpdatePrepaidHistory" & currentServerThreadID & ";"
+        strSQL = "Drop Temporary Table If Exists UpdatePrepaidHistory" & tempTableSuffix & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
     End Sub
@@ -373,22 +373,22 @@ Partial Public Class ImportDataMySQL
         Dim strSQL, dateTimeString As String
         Dim insertNewRecord As Boolean
         Dim j As Integer
-        Dim updateHistoryTable As DataTable
+        Dim dtNotToUpdate As DataTable
         Dim i, x As Integer
         Dim dr() As DataRow
         Dim sql As System.Text.StringBuilder
-        Dim currentServerThreadID As String
+        Dim tempTableSuffix As String
 
-        currentServerThreadID = fromShopID & "_" & objCnn.ServerThread
+        tempTableSuffix = fromShopID & "_" & objCnn.ServerThread
 
         If dtRewardHistory.Rows.Count = 0 Then
             Exit Sub
         End If
 
-        strSQL = "Drop Temporary Table If Exists UpdateRewardHistory" & currentServerThreadID & ";"
+        strSQL = "Drop Temporary Table If Exists UpdateRewardHistory" & tempTableSuffix & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Temporary Table If NOT Exists UpdateRewardHistory" & currentServerThreadID & "  " & _
+        strSQL = "Create Temporary Table If NOT Exists UpdateRewardHistory" & tempTableSuffix & "  " & _
         "(HistoryID varchar(50) NOT NULL, HistoryComputerID int NOT NULL, HistoryDateTime datetime NULL) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
@@ -407,7 +407,7 @@ Partial Public Class ImportDataMySQL
 
             If insertNewRecord Then
                 strSQL = sql.ToString
-                strSQL = "Insert INTO UpdateRewardHistory" & currentServerThreadID & "(HistoryID, HistoryComputerID, HistoryDateTime) VALUES" & _
+                strSQL = "Insert INTO UpdateRewardHistory" & tempTableSuffix & "(HistoryID, HistoryComputerID, HistoryDateTime) VALUES" & _
                 Mid$(strSQL, 1, Len(strSQL) - 2)
                 cmd.CommandText = strSQL
                 cmd.Connection = objCnn
@@ -438,17 +438,17 @@ Partial Public Class ImportDataMySQL
             j += 1
         Next
 
-        strSQL = "Select rw.HistoryID, rw.HistoryComputerID From RewardPointHistory rw, UpdateRewardHistory" & currentServerThreadID & " ur " & _
+        strSQL = "Select rw.HistoryID, rw.HistoryComputerID From RewardPointHistory rw, UpdateRewardHistory" & tempTableSuffix & " ur " & _
                  "Where rw.HistoryID = ur.HistoryID AND rw.HistoryComputerID = ur.HistoryComputerID " & _
                  "AND " & _
                  " ((ur.HistoryDateTime <= rw.HistoryDateTime) OR (ur.HistoryDateTime IS NULL)) " & _
                  "Order By HistoryComputerID, HistoryID "
-        updateHistoryTable = dbUtil.List(strSQL, objCnn, objTrans)
+        dtNotToUpdate = dbUtil.List(strSQL, objCnn, objTrans)
 
 
-        For i = 0 To updateHistoryTable.Rows.Count - 1
-            dr = dtRewardHistory.Select("HistoryID = '" & ReplaceSuitableStringForSQL(updateHistoryTable.Rows(i)("HistoryID")) & "' AND " & _
-                                        " HistoryComputerID = " & updateHistoryTable.Rows(i)("HistoryComputerID"))
+        For i = 0 To dtNotToUpdate.Rows.Count - 1
+            dr = dtRewardHistory.Select("HistoryID = '" & ReplaceSuitableStringForSQL(dtNotToUpdate.Rows(i)("HistoryID")) & "' AND " & _
+                                        " HistoryComputerID = " & dtNotToUpdate.Rows(i)("HistoryComputerID"))
 
             For x = 0 To dr.Length - 1
                 dr(x).Delete()
@@ -456,7 +456,7 @@ Partial Public Class ImportDataMySQL
             dtRewardHistory.AcceptChanges()
         Next
 
-        strSQL = "Drop Temporary Table If Exists UpdateRewardHistory" & currentServerThreadID & ";"
+        strSQL = "Drop Temporary Table If Exists UpdateRewardHistory" & tempTableSuffix & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
     End Sub

@@ -15,20 +15,20 @@ Partial Public Class ImportDataMySQL
 
         ' ServerThread is the connection's thread id on the MySQL server. Two imports from the
         ' same shop on different connections therefore get separate temp tables.
-        Dim tempTableName As String = fromShopID & "_" & objCnn.ServerThread
+        Dim tempTableSuffix As String = fromShopID & "_" & objCnn.ServerThread
 
         If dtPromotionPackage.Rows.Count = 0 Then Exit Sub
 
-        Dim strSQL As String = "Drop Temporary Table If Exists UpdateMemberPromotionPackage" & tempTableName & ";"
+        Dim strSQL As String = "Drop Temporary Table If Exists UpdateMemberPromotionPackage" & tempTableSuffix & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Temporary Table If NOT Exists UpdateMemberPromotionPackage" & tempTableName & "  (PackageID varchar(50) NOT NULL" _
+        strSQL = "Create Temporary Table If NOT Exists UpdateMemberPromotionPackage" & tempTableSuffix & "  (PackageID varchar(50) NOT NULL" _
                         & ", DetailID int NOT NULL" _
                         & ", UpdateDate datetime NULL) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         Dim sb As StringBuilder = New StringBuilder
-        Dim maxExecuteRow = 0
+        Dim bufferedRowCount = 0
         ' The loop runs one step past the last row. That extra pass only flushes the buffered
         ' tuples and then exits.
         For i = 0 To dtPromotionPackage.Rows.Count
@@ -36,7 +36,7 @@ Partial Public Class ImportDataMySQL
 
             If i = dtPromotionPackage.Rows.Count Then
                 needExecute = True
-            ElseIf maxExecuteRow = 1000 Then
+            ElseIf bufferedRowCount = 1000 Then
                 needExecute = True
             Else
                 needExecute = False
@@ -44,11 +44,11 @@ Partial Public Class ImportDataMySQL
 
             If needExecute = True Then
                 strSQL = sb.ToString
-                strSQL = "Insert INTO UpdateMemberPromotionPackage" & tempTableName & "(PackageID, DetailID, UpdateDate) VALUES" _
+                strSQL = "Insert INTO UpdateMemberPromotionPackage" & tempTableSuffix & "(PackageID, DetailID, UpdateDate) VALUES" _
                         & Mid(strSQL, 1, Len(strSQL) - 2)
                 dbUtil.sqlExecute(strSQL, objCnn, objTrans)
                 sb = New StringBuilder
-                maxExecuteRow = 0
+                bufferedRowCount = 0
             End If
 
             If i = dtPromotionPackage.Rows.Count Then Exit For
@@ -73,19 +73,19 @@ Partial Public Class ImportDataMySQL
                     & strPackageDetailID _
                     & strUpdateDate _
                     & "), ")
-            maxExecuteRow = maxExecuteRow + 1
+            bufferedRowCount = bufferedRowCount + 1
         Next
 
         ' An incoming row is discarded when the local row has the same or a later UpdateDate, or
         ' when the incoming UpdateDate is NULL. A local NULL date alone never causes removal.
         If isForPromotionPackageDetail = False Then
             ' For connect to promotionpackage table
-            strSQL = "Select pp.PackageID From MemberPromotionPackage pp, UpdateMemberPromotionPackage" & tempTableName & " up" _
+            strSQL = "Select pp.PackageID From MemberPromotionPackage pp, UpdateMemberPromotionPackage" & tempTableSuffix & " up" _
                         & " Where pp.PackageID = up.PackageID AND ((up.UpdateDate <= pp.UpdateDate) OR (up.UpdateDate IS NULL))" _
                         & " Order By PackageID "
         Else
             ' For connect to promotionpackage_detail table
-            strSQL = "Select pp.PackageID, pp.DetailID From MemberPromotionPackageDetail pp, UpdateMemberPromotionPackage" & tempTableName & " up" _
+            strSQL = "Select pp.PackageID, pp.DetailID From MemberPromotionPackageDetail pp, UpdateMemberPromotionPackage" & tempTableSuffix & " up" _
                         & " Where pp.PackageID = up.PackageID AND pp.DetailID = up.DetailID AND " _
                         & " ((up.UpdateDate <= pp.UpdateDate) OR (up.UpdateDate IS NULL))" _
                         & " Order By PackageID, DetailID "
@@ -122,7 +122,7 @@ Partial Public Class ImportDataMySQL
             End If
         Next
 
-        strSQL = "Drop Temporary Table If Exists UpdateMemberPromotionPackage" & tempTableName & ";"
+        strSQL = "Drop Temporary Table If Exists UpdateMemberPromotionPackage" & tempTableSuffix & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
     End Sub
 
@@ -133,24 +133,24 @@ Partial Public Class ImportDataMySQL
     Public Shared Sub CheckAndUpdateMemberDataForSameCodeDifferenceID(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByRef dtData As DataTable, ByVal fromShopID As Integer)
         If dtData.Rows.Count = 0 Then Exit Sub
 
-        Dim tempTableName As String = fromShopID & "_" & objCnn.ServerThread
+        Dim tempTableSuffix As String = fromShopID & "_" & objCnn.ServerThread
 
-        Dim strSQL As String = "Drop Temporary Table If Exists CheckExistCode" & tempTableName & ";"
+        Dim strSQL As String = "Drop Temporary Table If Exists CheckExistCode" & tempTableSuffix & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Temporary Table If NOT Exists CheckExistCode" & tempTableName & "  (UpdateMemberID int NOT NULL" _
+        strSQL = "Create Temporary Table If NOT Exists CheckExistCode" & tempTableSuffix & "  (UpdateMemberID int NOT NULL" _
                         & ", MemberCode varchar(50)" _
                         & ", UpdateDate datetime NULL) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         Dim sb As StringBuilder = New StringBuilder
-        Dim maxExecuteRow As Integer
+        Dim bufferedRowCount As Integer
         For i = 0 To dtData.Rows.Count
             Dim needExecute As Boolean
 
             If i = dtData.Rows.Count Then
                 needExecute = True
-            ElseIf maxExecuteRow > 6000 Then
+            ElseIf bufferedRowCount > 6000 Then
                 needExecute = True
             Else
                 needExecute = False
@@ -161,11 +161,11 @@ Partial Public Class ImportDataMySQL
                 ' Rows without a MemberCode add nothing, so the buffer can be empty here.
                 If strSQL <> "" Then
                     strSQL = Mid(strSQL, 1, Len(strSQL) - 2)
-                    strSQL = "Insert INTO CheckExistCode" & tempTableName & "(UpdateMemberID, MemberCode, UpdateDate) VALUES " & strSQL
+                    strSQL = "Insert INTO CheckExistCode" & tempTableSuffix & "(UpdateMemberID, MemberCode, UpdateDate) VALUES " & strSQL
                     dbUtil.sqlExecute(strSQL, objCnn, objTrans)
                 End If
                 sb = New StringBuilder
-                maxExecuteRow = 0
+                bufferedRowCount = 0
             End If
 
             If i = dtData.Rows.Count Then Exit For
@@ -181,14 +181,14 @@ Partial Public Class ImportDataMySQL
                 End If
 
                 sb.Append("(" & CLng(dtData.Rows(i).Item("MemberID")) & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(dtData.Rows(i).Item("MemberCode")) & "', " & strUpdateDate & "), ")
-                maxExecuteRow = maxExecuteRow + 1
+                bufferedRowCount = bufferedRowCount + 1
             End If
         Next
 
         ' Check table Members and data of table temp
-        strSQL = "Select c.* From Members m, CheckExistCode" & tempTableName & " c Where m.MemberID = c.UpdateMemberID AND m.UpdateDate <> c.UpdateDate "
+        strSQL = "Select c.* From Members m, CheckExistCode" & tempTableSuffix & " c Where m.MemberID = c.UpdateMemberID AND m.UpdateDate <> c.UpdateDate "
         ' Must Comment strSQL1 Because when Member Activate and Deactivate in Shop this case will be fall: So must be compare via MemberCode
-        strSQL = "Select c.* From Members m, CheckExistCode" & tempTableName & " c Where m.MemberCode = c.MemberCode AND m.MemberID <> c.UpdateMemberID AND m.Deleted = 0 AND m.MemberCode NOT LIKE '%_Dup'"
+        strSQL = "Select c.* From Members m, CheckExistCode" & tempTableSuffix & " c Where m.MemberCode = c.MemberCode AND m.MemberID <> c.UpdateMemberID AND m.Deleted = 0 AND m.MemberCode NOT LIKE '%_Dup'"
         ' Only the second query runs. It finds incoming members whose code is already held by a
         ' different, non-deleted local member. In LIKE the underscore matches any single
         ' character, so local codes ending in any character followed by "Dup" are excluded as
@@ -197,7 +197,7 @@ Partial Public Class ImportDataMySQL
 
         ' The temp table can be dropped before renaming because the conflicts are already loaded
         ' into dt.
-        strSQL = "Drop Temporary Table If Exists CheckExistCode" & tempTableName & ";"
+        strSQL = "Drop Temporary Table If Exists CheckExistCode" & tempTableSuffix & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         For i = 0 To dt.Rows.Count - 1
@@ -218,24 +218,24 @@ Partial Public Class ImportDataMySQL
     Public Shared Sub CheckAndUpdateValueDesignCardNoDetail(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByRef dtData As DataTable, ByVal fromShopID As Integer)
         If dtData.Rows.Count = 0 Then Exit Sub
 
-        Dim tempTableName As String = fromShopID & "_" & objCnn.ServerThread
+        Dim tempTableSuffix As String = fromShopID & "_" & objCnn.ServerThread
 
-        Dim strSQL As String = "Drop Temporary Table If Exists CheckVDCardNo" & tempTableName & ";"
+        Dim strSQL As String = "Drop Temporary Table If Exists CheckVDCardNo" & tempTableSuffix & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        strSQL = "Create Temporary Table If NOT Exists CheckVDCardNo" & tempTableName & "  (CardNo varchar(30) NOT NULL" _
+        strSQL = "Create Temporary Table If NOT Exists CheckVDCardNo" & tempTableSuffix & "  (CardNo varchar(30) NOT NULL" _
                                                                                 & ", MemberID int NOT NULL" _
                                                                                 & ", UpdateDate datetime NULL) "
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         Dim sb As StringBuilder = New StringBuilder
-        Dim maxExecuteRow As Integer
+        Dim bufferedRowCount As Integer
         For i = 0 To dtData.Rows.Count
             Dim needExecute As Boolean
 
             If i = dtData.Rows.Count Then
                 needExecute = True
-            ElseIf maxExecuteRow > 6000 Then
+            ElseIf bufferedRowCount > 6000 Then
                 needExecute = True
             Else
                 needExecute = False
@@ -244,12 +244,12 @@ Partial Public Class ImportDataMySQL
             If needExecute = True Then
                 strSQL = sb.ToString
                 strSQL = Mid(strSQL, 1, Len(strSQL) - 2)
-                strSQL = "Insert INTO CheckVDCardNo" & tempTableName & "(CardNo, MemberID, UpdateDate)" _
+                strSQL = "Insert INTO CheckVDCardNo" & tempTableSuffix & "(CardNo, MemberID, UpdateDate)" _
                                     & " VALUES " _
                                     & strSQL
                 dbUtil.sqlExecute(strSQL, objCnn, objTrans)
                 sb = New StringBuilder
-                maxExecuteRow = 0
+                bufferedRowCount = 0
             End If
 
             If i = dtData.Rows.Count Then Exit For
@@ -269,14 +269,14 @@ Partial Public Class ImportDataMySQL
                     & "', " & CLng(dtData.Rows(i).Item("MemberID")) _
                     & ", " & updateDate _
                     & "), ")
-            maxExecuteRow = maxExecuteRow + 1
+            bufferedRowCount = bufferedRowCount + 1
         Next
 
         ' Check table ValueDesign_CardNoDetail and data of table temp
-        strSQL = "Select vcd.* From ValueDesign_CardNoDetail vcd, CheckVDCardNo" & tempTableName & " c Where vcd.CardNo = c.CardNo "
+        strSQL = "Select vcd.* From ValueDesign_CardNoDetail vcd, CheckVDCardNo" & tempTableSuffix & " c Where vcd.CardNo = c.CardNo "
         Dim dt As DataTable = dbUtil.List(strSQL, objCnn, objTrans)
 
-        strSQL = "Drop Temporary Table If Exists CheckVDCardNo" & tempTableName & ";"
+        strSQL = "Drop Temporary Table If Exists CheckVDCardNo" & tempTableSuffix & ";"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         For i = 0 To dtData.Rows.Count - 1
@@ -520,14 +520,14 @@ Partial Public Class ImportDataMySQL
                 If needExecuted = True Then
                     ' strKey2 IN `data`
 
-                    Dim strKeyEND As String = sb.ToString
-                    If Not Trim(strKeyEND) = "" Then
-                        strKeyEND = Mid(strKeyEND, 1, Len(strKeyEND) - 2)
+                    Dim strKeyNData As String = sb.ToString
+                    If Not Trim(strKeyNData) = "" Then
+                        strKeyNData = Mid(strKeyNData, 1, Len(strKeyNData) - 2)
                     Else
-                        strKeyEND = "-1"
+                        strKeyNData = "-1"
                     End If
 
-                    Dim condition As String = " " & strKey(strKey.Length - 1) & " IN (" & strKeyEND & ") "
+                    Dim condition As String = " " & strKey(strKey.Length - 1) & " IN (" & strKeyNData & ") "
                     For j = 0 To strKey.Length - 2
                         condition = condition & " AND " & strKey(j) & " = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(strKeyNCurrent(j)) & "' "
                     Next

@@ -243,19 +243,19 @@ Partial Public Class ImportDataMySQL
 
         Dim sqlInsertData As New System.Text.StringBuilder
         Dim i As Integer
-        Dim Found As Boolean
+        Dim isFlushBatch As Boolean
         Dim countRecords As Integer
         Dim strUpdateDate As String
         For i = 0 To dtDocData.Rows.Count
             If i = dtDocData.Rows.Count Then
-                Found = True
+                isFlushBatch = True
             ElseIf countRecords >= 5000 Then
-                Found = True
+                isFlushBatch = True
             Else
-                Found = False
+                isFlushBatch = False
             End If
 
-            If Found = True Then
+            If isFlushBatch = True Then
                 sql = sqlInsertData.ToString
                 sql = "Insert INTO CheckUpdateDocument" & fromShopID & "(DocumentID, ShopID, DocumentType, UpdateDate) VALUES" & Mid(sql, 1, Len(sql) - 2) & ";"
                 dbUtil.sqlExecute(sql, objCnn, objTrans)

@@ -294,11 +294,11 @@ Partial Public Class ImportDataMySQL
     Public Shared Sub CheckVSmartBatchDetailDataThatNotToBeUpdateInDataTable(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByRef dtBatchDetail As DataTable, ByVal fromShopID As Integer)
         Dim sSQL As String
         Dim dtDB As DataTable
-        Dim rowAIs As DataRow()
+        Dim matchingDBRows As DataRow()
 
-        Dim updateDB As Boolean
+        Dim isDBSameOrNewer As Boolean
 
-        Dim dtUpdateDate As Date
+        Dim importedUpdateDate As Date
 
         sSQL = "Drop Temporary Table If Exists CheckUpdateVSmartBatch" & fromShopID & ";"
         dbUtil.sqlExecute(sSQL, objCnn, objTrans)
@@ -331,32 +331,32 @@ Partial Public Class ImportDataMySQL
             If i = dtBatchDetail.Rows.Count Then Exit For
 
             If dtDB.Rows.Count = 0 Then
-                updateDB = False
+                isDBSameOrNewer = False
             Else
-                rowAIs = dtDB.Select("MID = '" & ReplaceSuitableStringForSQL(dtBatchDetail.Rows(i).Item("MID")) & "' AND TID = '" & ReplaceSuitableStringForSQL(dtBatchDetail.Rows(i).Item("TID")) & "' AND BatchID = " & dtBatchDetail.Rows(i).Item("BatchID"))
+                matchingDBRows = dtDB.Select("MID = '" & ReplaceSuitableStringForSQL(dtBatchDetail.Rows(i).Item("MID")) & "' AND TID = '" & ReplaceSuitableStringForSQL(dtBatchDetail.Rows(i).Item("TID")) & "' AND BatchID = " & dtBatchDetail.Rows(i).Item("BatchID"))
 
-                If rowAIs.Length = 0 Then
-                    updateDB = False
+                If matchingDBRows.Length = 0 Then
+                    isDBSameOrNewer = False
                 Else
-                    If IsDBNull(rowAIs(0).Item("UpdateDate")) Then rowAIs(0).Item("UpdateDate") = Date.MinValue
+                    If IsDBNull(matchingDBRows(0).Item("UpdateDate")) Then matchingDBRows(0).Item("UpdateDate") = Date.MinValue
                     ' Tuc la cai vua import trang hon ban trong DB, neu nho hon thi se ko update vao DB
                     ' nen ko update vao dtUpdate
                     If IsDBNull(dtBatchDetail.Rows(i).Item("UpdateDate")) Then
-                        dtUpdateDate = Nothing
+                        importedUpdateDate = Nothing
                     Else
-                        dtUpdateDate = dtBatchDetail.Rows(i).Item("UpdateDate")
+                        importedUpdateDate = dtBatchDetail.Rows(i).Item("UpdateDate")
                     End If
 
 
-                    If dtUpdateDate > rowAIs(0).Item("UpdateDate") Then
-                        updateDB = False
+                    If importedUpdateDate > matchingDBRows(0).Item("UpdateDate") Then
+                        isDBSameOrNewer = False
                     Else
-                        updateDB = True
+                        isDBSameOrNewer = True
                     End If
                 End If
             End If
 
-            If updateDB Then
+            If isDBSameOrNewer Then
                 dtBatchDetail.Rows.RemoveAt(i)
                 i = i - 1
             End If

@@ -17,7 +17,7 @@ Partial Public Class ImportDataMySQL
         Dim iTable As Integer
 
         Dim strSQL As String
-        Dim charHas2 As String = "Select"
+        Dim currentStep As String = "Select"
 
         Dim dtCurrentTime As Date
         Dim intCurrentComputerID As Integer = 0
@@ -58,13 +58,13 @@ Partial Public Class ImportDataMySQL
                     strFilter = " TransactionID IN (" & strTransactionID & ") AND ComputerID = " & intCurrentComputerID
 
                     If strProductLevelCodeAfterTableName <> "" Then
-                        charHas2 = "Check And Create Copy Table " & fromTableName & strProductLevelCodeAfterTableName
+                        currentStep = "Check And Create Copy Table " & fromTableName & strProductLevelCodeAfterTableName
 
                         'Check And Create Transaction Table Copy By Sale Table
                         CheckAndCreateCopyOfSaleTransactionTable(dbUtil, objCnn, objTrans, fromTableName, strProductLevelCodeAfterTableName, dtAllTable)
                     End If
 
-                    charHas2 = "Delete Sale Data From " & fromTableName
+                    currentStep = "Delete Sale Data From " & fromTableName
                     strSQL = "Delete From " & fromTableName & strProductLevelCodeAfterTableName & " Where " & strFilter
                     dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
@@ -75,7 +75,7 @@ Partial Public Class ImportDataMySQL
 
                     For iTable = 0 To dsSaleData.Tables.Count - 1
                         'Check Unknow Table That No Delete
-                        charHas2 = "Delete Sale Data From " & dsSaleData.Tables(iTable).TableName
+                        currentStep = "Delete Sale Data From " & dsSaleData.Tables(iTable).TableName
                         Select Case UCase(dsSaleData.Tables(iTable).TableName)
                             Case "ORDERDETAIL",
                                  "ORDERDISCOUNTDETAIL",
@@ -100,13 +100,13 @@ Partial Public Class ImportDataMySQL
 
                                 'Check And Create
                                 If strProductLevelCodeAfterTableName <> "" Then
-                                    charHas2 = "Check And Create Copy Table " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName
+                                    currentStep = "Check And Create Copy Table " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName
 
                                     'Check And Create Order Table Copy By Sale Table
                                     CheckAndCreateCopyOfSaleTransactionTable(dbUtil, objCnn, objTrans, dsSaleData.Tables(iTable).TableName, strProductLevelCodeAfterTableName, dtAllTable)
 
                                 End If
-                                charHas2 = "Delete Sale Data From " & dsSaleData.Tables(iTable).TableName
+                                currentStep = "Delete Sale Data From " & dsSaleData.Tables(iTable).TableName
 
                                 strSQL = "Delete From " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName & " Where " & strFilter
                                 dbUtil.sqlExecute(strSQL, objCnn, objTrans)
@@ -130,13 +130,13 @@ Partial Public Class ImportDataMySQL
                             Case "RECORDORDERTRANSACTION", "RECORDORDERDETAIL", "RECORDPROMOTIONDETAIL"
                                 'Check And Create
                                 If strProductLevelCodeAfterTableName <> "" Then
-                                    charHas2 = "Check And Create Copy Table " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName
+                                    currentStep = "Check And Create Copy Table " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName
 
                                     'Check and create Copy Of Void Table
                                     CheckAndCreateCopyOfSaleTransactionTable(dbUtil, objCnn, objTrans, dsSaleData.Tables(iTable).TableName, strProductLevelCodeAfterTableName, dtAllTable)
 
                                 End If
-                                charHas2 = "Delete Sale Data From " & dsSaleData.Tables(iTable).TableName
+                                currentStep = "Delete Sale Data From " & dsSaleData.Tables(iTable).TableName
 
                                 strSQL = "Delete From " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName & " Where " & strFilter
                                 dbUtil.sqlExecute(strSQL, objCnn, objTrans)
@@ -145,13 +145,13 @@ Partial Public Class ImportDataMySQL
 
                                 'Check And Create
                                 If strProductLevelCodeAfterTableName <> "" Then
-                                    charHas2 = "Check And Create Copy Table " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName
+                                    currentStep = "Check And Create Copy Table " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName
 
                                     'Check and create Copy Of Void Table
                                     CheckAndCreateCopyOfSaleTransactionTable(dbUtil, objCnn, objTrans, dsSaleData.Tables(iTable).TableName, strProductLevelCodeAfterTableName, dtAllTable)
 
                                 End If
-                                charHas2 = "Delete Sale Data From " & dsSaleData.Tables(iTable).TableName
+                                currentStep = "Delete Sale Data From " & dsSaleData.Tables(iTable).TableName
 
                                 strSQL = "Delete From " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName & " Where " & strFilter
                                 dbUtil.sqlExecute(strSQL, objCnn, objTrans)
@@ -160,13 +160,13 @@ Partial Public Class ImportDataMySQL
 
                                 'Check And Create
                                 If strProductLevelCodeAfterTableName <> "" Then
-                                    charHas2 = "Check And Create Copy Table " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName
+                                    currentStep = "Check And Create Copy Table " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName
 
                                     'Check and create Copy Of CanCan Payment Table
                                     CheckAndCreateCopyOfSaleTransactionTable(dbUtil, objCnn, objTrans, dsSaleData.Tables(iTable).TableName, strProductLevelCodeAfterTableName, dtAllTable)
 
                                 End If
-                                charHas2 = "Delete Sale Data From " & dsSaleData.Tables(iTable).TableName
+                                currentStep = "Delete Sale Data From " & dsSaleData.Tables(iTable).TableName
 
                                 strSQL = "Delete From " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName & " Where " & strFilter
                                 dbUtil.sqlExecute(strSQL, objCnn, objTrans)
@@ -190,13 +190,13 @@ Partial Public Class ImportDataMySQL
                             Case "KDS_ORDERPROCESSHEADER", "KDS_ORDERPROCESSDETAIL", "DELIVERY_DISPATCHERTASKLINK"
                                 'Check And Create Order Table Copy By Sale Table
                                 If strProductLevelCodeAfterTableName <> "" Then
-                                    charHas2 = "Check And Create Copy Table " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName
+                                    currentStep = "Check And Create Copy Table " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName
 
                                     'Check And Create Order Table Copy By Sale Table
                                     CheckAndCreateCopyOfSaleTransactionTable(dbUtil, objCnn, objTrans, dsSaleData.Tables(iTable).TableName, strProductLevelCodeAfterTableName, dtAllTable)
 
                                 End If
-                                charHas2 = "Delete Sale Data From " & dsSaleData.Tables(iTable).TableName
+                                currentStep = "Delete Sale Data From " & dsSaleData.Tables(iTable).TableName
 
                                 strSQL = "Delete From " & dsSaleData.Tables(iTable).TableName & strProductLevelCodeAfterTableName & " Where " & strFilter
                                 dbUtil.sqlExecute(strSQL, objCnn, objTrans)
@@ -224,7 +224,7 @@ Partial Public Class ImportDataMySQL
 
             Next
         Catch ex As Exception
-            additionalError = charHas2
+            additionalError = currentStep
             Throw ex
         End Try
 
@@ -245,29 +245,29 @@ Partial Public Class ImportDataMySQL
     Public Shared Function ImportCopyTransaction_ImportTransactionAndOrderFromCopyTable(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal copyToTime As String, ByVal exportTableName() As String, ByVal tableImportCopyName As String, ByRef additionalError As String) As Integer
         Dim dt As New DataTable
         Dim resultRecord As DataTable
-        Dim iRow As Integer
+        Dim iTable As Integer
         Dim strSQL As String
 
         Dim strColumnName As String
         Dim strColumnNameAppendAlias As String
         Dim tableSumInfo As New DataTable
         Dim tableTransactionInfo As New DataTable
-        Dim charHas2 As String = ""
+        Dim currentStep As String = ""
 
         Try
-            For iRow = 0 To exportTableName.Length - 1
-                charHas2 = "Import Data From " & exportTableName(iRow) & tableImportCopyName
+            For iTable = 0 To exportTableName.Length - 1
+                currentStep = "Import Data From " & exportTableName(iTable) & tableImportCopyName
 
-                tableTransactionInfo = GetTableInfo(dbUtil, objCnn, objTrans, exportTableName(iRow) & tableImportCopyName, New DataTable, False)
+                tableTransactionInfo = GetTableInfo(dbUtil, objCnn, objTrans, exportTableName(iTable) & tableImportCopyName, New DataTable, False)
                 strColumnName = GenerateAddColumnSQL(tableTransactionInfo)
                 strColumnNameAppendAlias = GenerateAddColumnSQL(tableTransactionInfo, "", "ot.")
 
-                strSQL = "Insert INTO " & exportTableName(iRow) & "(" & strColumnName & ") Select " & strColumnNameAppendAlias & " From " & exportTableName(iRow) & tableImportCopyName & " ot, TransactionData_ForImport est Where ot.TransactionID = est.TransactionID AND ot.ComputerID = est.ComputerID AND est.InsertDateTime <= " & copyToTime & " Order by ot.ComputerID "
+                strSQL = "Insert INTO " & exportTableName(iTable) & "(" & strColumnName & ") Select " & strColumnNameAppendAlias & " From " & exportTableName(iTable) & tableImportCopyName & " ot, TransactionData_ForImport est Where ot.TransactionID = est.TransactionID AND ot.ComputerID = est.ComputerID AND est.InsertDateTime <= " & copyToTime & " Order by ot.ComputerID "
                 dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
             Next
         Catch ex As Exception
-            additionalError = charHas2
+            additionalError = currentStep
             Throw ex
         End Try
 

@@ -209,27 +209,27 @@ Partial Public Class ImportDataMySQL
                                                                ByVal xmlFileName As String) As String
         Dim dtData As DataTable
         Dim computerID As Integer
-        Dim strQuery As String, compData As String
+        Dim strQuery As String, computerIDList As String
         Dim i As Integer
 
         strQuery = "Select ComputerID From ComputerAccess Where ProductLevelID = " & shopID
         dtData = dbUtil.List(strQuery, objCnn, objTrans)
 
-        compData = ""
+        computerIDList = ""
 
         For i = 0 To dtData.Rows.Count - 1
             ' Duplicate IDs between the two lists do no harm inside IN.
-            compData &= dtData.Rows(i).Item("ComputerID") & ", "
+            computerIDList &= dtData.Rows(i).Item("ComputerID") & ", "
         Next i
 
         For i = 0 To updateData.Rows.Count - 1
-            compData &= CInt(updateData.Rows(i).Item("ComputerID")) & ", "
+            computerIDList &= CInt(updateData.Rows(i).Item("ComputerID")) & ", "
         Next i
 
         ' When both lists are empty, the delete is skipped and the insert below still runs.
-        If compData <> "" Then
+        If computerIDList <> "" Then
             'Delete all ProductGroupByComputer for all computerID
-            strQuery = "Delete From ProductGroupByComputer Where ComputerID IN (" & Mid(compData, 1, Len(compData) - 2) & ") "
+            strQuery = "Delete From ProductGroupByComputer Where ComputerID IN (" & Mid(computerIDList, 1, Len(computerIDList) - 2) & ") "
 
             If isWriteSQLLog Then
                 WriteSQLStatementLogFile(xmlFileName, "Delete ProductGroupByComputer", strQuery)
@@ -407,7 +407,7 @@ Partial Public Class ImportDataMySQL
                                             ByVal objTrans As MySqlTransaction, _
                                             ByVal dtDelSummary As DataTable)
         Dim isDeleteSummaryData As Boolean, shopID As Integer = -1
-        Dim strDeleteStr As String = "", i As Integer
+        Dim saleDateList As String = "", i As Integer
 
         For i = 0 To dtDelSummary.Rows.Count
             'Delete Data form SummarySaleByDate and SummaryPaymentByDate
@@ -424,15 +424,15 @@ Partial Public Class ImportDataMySQL
             If isDeleteSummaryData Then
                 ' The flush runs before row i is added, so the dates collected belong to the
                 ' previous shop only.
-                strDeleteStr = Mid(strDeleteStr, 1, Len(strDeleteStr) - 2)
+                saleDateList = Mid(saleDateList, 1, Len(saleDateList) - 2)
                 ' In the summary tables, the shop is stored in ProductLevelID.
-                Dim deleteQuery As String = "Delete From SummarySaleByDate Where ProductLevelID = " & shopID & " AND SaleDate IN (" & strDeleteStr & ")"
+                Dim deleteQuery As String = "Delete From SummarySaleByDate Where ProductLevelID = " & shopID & " AND SaleDate IN (" & saleDateList & ")"
                 dbUtil.sqlExecute(deleteQuery, objCnn, objTrans)
 
-                deleteQuery = "Delete From SummaryPaymentByDate Where ProductLevelID = " & shopID & " AND SaleDate IN (" & strDeleteStr & ")"
+                deleteQuery = "Delete From SummaryPaymentByDate Where ProductLevelID = " & shopID & " AND SaleDate IN (" & saleDateList & ")"
                 dbUtil.sqlExecute(deleteQuery, objCnn, objTrans)
 
-                strDeleteStr = ""
+                saleDateList = ""
             End If
 
             If i = dtDelSummary.Rows.Count Then
@@ -440,7 +440,7 @@ Partial Public Class ImportDataMySQL
             Else
                 shopID = dtDelSummary.Rows(i).Item("ShopID")
 
-                strDeleteStr &= FormatDateForMySQL(dtDelSummary.Rows(i).Item("SaleDate")) & ", "
+                saleDateList &= FormatDateForMySQL(dtDelSummary.Rows(i).Item("SaleDate")) & ", "
             End If
 
         Next i
@@ -473,25 +473,25 @@ Partial Public Class ImportDataMySQL
         If checkForUpdateDate = True Then
             ' The scratch table name includes the shop and the connection's server thread, so that
             ' imports running at the same time on other connections use separate tables.
-            Dim strMark As String = fromShopID & "_" & objCnn.ServerThread
+            Dim tempTableSuffix As String = fromShopID & "_" & objCnn.ServerThread
 
             ' This drops any scratch table that an earlier run on the same thread left behind.
-            strQuery = "Drop Temporary Table If Exists UpdateSummarySale" & strMark & ";"
+            strQuery = "Drop Temporary Table If Exists UpdateSummarySale" & tempTableSuffix & ";"
             dbUtil.sqlExecute(strQuery, objCnn, objTrans)
 
             ' The scratch table is TEMPORARY, so its CREATE and DROP do not commit the work done
             ' earlier on objTrans.
-            strQuery = "Create Temporary Table If NOT Exists UpdateSummarySale" & strMark & "  (ProductLevelID int NOT NULL, SaleDate date, UpdateDate datetime NULL) "
+            strQuery = "Create Temporary Table If NOT Exists UpdateSummarySale" & tempTableSuffix & "  (ProductLevelID int NOT NULL, SaleDate date, UpdateDate datetime NULL) "
             dbUtil.sqlExecute(strQuery, objCnn, objTrans)
 
 
-            Dim strBuild As New StringBuilder, orderCount As Integer
+            Dim strBuild As New StringBuilder, bufferedRowCount As Integer
             For i = 0 To updateData.Rows.Count
                 Dim isExecQuery As Boolean
 
                 If i = updateData.Rows.Count Then
                     isExecQuery = True
-                ElseIf orderCount = 800 Then
+                ElseIf bufferedRowCount = 800 Then
                     isExecQuery = True
                 Else
                     isExecQuery = False
@@ -499,11 +499,11 @@ Partial Public Class ImportDataMySQL
 
                 If isExecQuery = True Then
                     strQuery = strBuild.ToString
-                    strQuery = "Insert INTO UpdateSummarySale" & strMark & "(ProductLevelID, SaleDate, UpdateDate) VALUES" & Mid(strQuery, 1, Len(strQuery) - 2)
+                    strQuery = "Insert INTO UpdateSummarySale" & tempTableSuffix & "(ProductLevelID, SaleDate, UpdateDate) VALUES" & Mid(strQuery, 1, Len(strQuery) - 2)
                     dbUtil.sqlExecute(strQuery, objCnn, objTrans)
 
                     strBuild = New StringBuilder
-                    orderCount = 0
+                    bufferedRowCount = 0
                 End If
 
                 If i = updateData.Rows.Count Then
@@ -520,7 +520,7 @@ Partial Public Class ImportDataMySQL
                                 & FormatDateForMySQL(saleDate) & "," _
                                 & recDate & "), ")
 
-                orderCount += 1
+                bufferedRowCount += 1
             Next i
 
 
@@ -529,7 +529,7 @@ Partial Public Class ImportDataMySQL
             ' one, or is NULL. Those rows keep the stored data. If the stored UpdateDate is NULL,
             ' the comparison yields NULL and the incoming row is kept. For example, stored 10:00
             ' with incoming 09:00 is dropped, and incoming 11:00 replaces it.
-            strQuery = "Select s.ProductLevelID, s.SaleDate From " & tableName & " s, UpdateSummarySale" & strMark & " ur" & _
+            strQuery = "Select s.ProductLevelID, s.SaleDate From " & tableName & " s, UpdateSummarySale" & tempTableSuffix & " ur" & _
                        " Where s.ProductLevelID = ur.ProductLevelID AND s.SaleDate = ur.SaleDate AND " & _
                        " ((ur.UpdateDate <= s.UpdateDate) OR (ur.UpdateDate IS NULL))" & _
                        " Order By ProductLevelID, SaleDate "
@@ -555,7 +555,7 @@ Partial Public Class ImportDataMySQL
                 Next j
             Next i
 
-            strQuery = "Drop Temporary Table If Exists UpdateSummarySale" & strMark & ";"
+            strQuery = "Drop Temporary Table If Exists UpdateSummarySale" & tempTableSuffix & ";"
             dbUtil.sqlExecute(strQuery, objCnn, objTrans)
         End If
 

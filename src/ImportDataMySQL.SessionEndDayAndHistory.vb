@@ -14,7 +14,7 @@ Imports jalneNoMySQLBackupAndRestore.jalneNoMySQLRestore
            ByVal isWriteSQLLog As Boolean, ByVal xmlFileName As String) As Integer
             Dim i, j, k, prdLevelID, computerID As Integer
             Dim isNewGroup, isFromTerminalEndDay As Boolean
-            Dim sSQL As New StringBuilder, strSQL, strWhere, strWhere1 As String
+            Dim sbSessionDates As New StringBuilder, strSQL, strWhere, strWhere1 As String
 
             ' Only SessionTerminalEndDayDetail, matched case-insensitively, groups by computer and
             ' also clears SessionEndDayDetail.
@@ -56,7 +56,7 @@ Imports jalneNoMySQLBackupAndRestore.jalneNoMySQLRestore
                         End If
                     End If
                     If isNewGroup Then
-                        strWhere = sSQL.ToString
+                        strWhere = sbSessionDates.ToString
                         If Trim(strWhere) <> "" Then
                             ' Mid drops the trailing ", " left by the last append.
                             strWhere = Mid(strWhere, 1, Len(strWhere) - 2)
@@ -84,7 +84,7 @@ Imports jalneNoMySQLBackupAndRestore.jalneNoMySQLRestore
                             WriteSQLStatementLogFile(xmlFileName, "Delete " & tableName, strSQL)
                         End If
                         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
-                        sSQL = New StringBuilder
+                        sbSessionDates = New StringBuilder
                         If i = dtEndDay.Rows.Count Then
                             Exit For
                         End If
@@ -93,7 +93,7 @@ Imports jalneNoMySQLBackupAndRestore.jalneNoMySQLRestore
                             computerID = dtEndDay.Rows(i).Item("FromComputerID")
                         End If
                     End If
-                    sSQL.Append(FormatDateForMySQL(dtEndDay.Rows(i).Item("Sessiondate")) & ", ")
+                    sbSessionDates.Append(FormatDateForMySQL(dtEndDay.Rows(i).Item("Sessiondate")) & ", ")
                 Next i
             Catch ex As Exception
                 Throw ex
@@ -106,8 +106,8 @@ Imports jalneNoMySQLBackupAndRestore.jalneNoMySQLRestore
             ByVal objTrans As MySqlTransaction, ByVal dtTerminalEndDay As DataTable, ByVal isWriteSQLLog As Boolean, _
             ByVal xmlFileName As String) As Integer
             Dim isNewGroup As Boolean
-            Dim dateColumnTemp As Date
-            Dim prdLevelIDTemp, i, j, k, l As Integer
+            Dim lastSessionDate As Date
+            Dim lastProductLevelID, i, j, k, l As Integer
             Dim sSQL As New StringBuilder, strSQL, strWhere As String
             Dim dtFromTerminalEndDay, dtSessionEndDayDetailAddTable, dtSessionEndDaySummary As DataTable
             Dim receiptRow() As DataRow
@@ -174,8 +174,8 @@ Imports jalneNoMySQLBackupAndRestore.jalneNoMySQLRestore
             ' harm.
             dtFromTerminalEndDay = dbUtil.List(strSQL, objCnn, objTrans)
 
-            dateColumnTemp = Nothing
-            prdLevelIDTemp = -1
+            lastSessionDate = Nothing
+            lastProductLevelID = -1
 
             sSQL = New StringBuilder
             For k = 0 To dtFromTerminalEndDay.Rows.Count
@@ -211,7 +211,7 @@ Imports jalneNoMySQLBackupAndRestore.jalneNoMySQLRestore
                 ' Only the first row of each SessionDate and ProductLevelID pair is written and
                 ' the rest of that pair are skipped, so SessionEndDayDetail gets one row per shop
                 ' and date.
-                If dateColumnTemp <> dtFromTerminalEndDay.Rows(k).Item("SessionDate") Or prdLevelIDTemp <> dtFromTerminalEndDay.Rows(k).Item("ProductLevelID") Then
+                If lastSessionDate <> dtFromTerminalEndDay.Rows(k).Item("SessionDate") Or lastProductLevelID <> dtFromTerminalEndDay.Rows(k).Item("ProductLevelID") Then
                     ' Both sides use the To_Days day number, so DataTable.Select compares integers
                     ' and not formatted dates.
                     strWhere = "SaleDateDay = " & dtFromTerminalEndDay.Rows(k).Item("SessionDateDay") & " AND ShopID = " & dtFromTerminalEndDay.Rows(k).Item("ProductLevelID")
@@ -244,9 +244,9 @@ Imports jalneNoMySQLBackupAndRestore.jalneNoMySQLRestore
 
                     sSQL.Append(strSQL)
                     j = j + 1
-                    '&& Gán giá trị mới cho dateColumnTemp, prdLevelIDTemp
-                    dateColumnTemp = dtFromTerminalEndDay.Rows(k).Item("SessionDate")
-                    prdLevelIDTemp = dtFromTerminalEndDay.Rows(k).Item("ProductLevelID")
+                    '&& Gán giá trị mới cho lastSessionDate, lastProductLevelID
+                    lastSessionDate = dtFromTerminalEndDay.Rows(k).Item("SessionDate")
+                    lastProductLevelID = dtFromTerminalEndDay.Rows(k).Item("ProductLevelID")
                 End If
             Next
             ' An exception before this line leaves the table in place until the next run drops it.

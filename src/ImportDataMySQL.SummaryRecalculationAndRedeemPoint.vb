@@ -38,11 +38,11 @@ Partial Public Class ImportDataMySQL
         ' The scratch table name carries the source shop and the server thread of this connection,
         ' so concurrent imports do not share it. For example, shop 12 on thread 345 uses
         ' ReCalculateSummarySale12_345.
-        Dim execID As String = fromShopID & "_" & objCnn.ServerThread
-        sqlCommand = "Drop Temporary Table If Exists ReCalculateSummarySale" & execID & ";"
+        Dim tempTableSuffix As String = fromShopID & "_" & objCnn.ServerThread
+        sqlCommand = "Drop Temporary Table If Exists ReCalculateSummarySale" & tempTableSuffix & ";"
         dbUtil.sqlExecute(sqlCommand, objCnn, objTrans)
 
-        sqlCommand = "Create Temporary Table If NOT Exists ReCalculateSummarySale" & execID & "  (ProductLevelID int NOT NULL, " _
+        sqlCommand = "Create Temporary Table If NOT Exists ReCalculateSummarySale" & tempTableSuffix & "  (ProductLevelID int NOT NULL, " _
                         & "SaleDate date, UpdateDate datetime NULL) "
         dbUtil.sqlExecute(sqlCommand, objCnn, objTrans)
 
@@ -67,7 +67,7 @@ Partial Public Class ImportDataMySQL
 
             If isExecCommand = True Then
                 sqlCommand = groupOfSaleDate.ToString
-                sqlCommand = "Insert INTO ReCalculateSummarySale" & execID & "(ProductLevelID, SaleDate, UpdateDate) VALUES" _
+                sqlCommand = "Insert INTO ReCalculateSummarySale" & tempTableSuffix & "(ProductLevelID, SaleDate, UpdateDate) VALUES" _
                             & Mid(sqlCommand, 1, Len(sqlCommand) - 2)
                 dbUtil.sqlExecute(sqlCommand, objCnn, objTrans)
 
@@ -105,7 +105,7 @@ Partial Public Class ImportDataMySQL
         If isWriteSQLLog = True Then
             WriteSQLStatementLogFile(xmlFileName, "ReCalculate SummarySaleByDate : Insert New SummarySaleByDate.", "")
         End If
-        Dim preTransactionStatus As String = CStr(2)
+        Dim transactionStatusIDList As String = CStr(2)
         ' ProductLevelID in the summary is filled from OrderTransaction.ShopID. Only
         ' TransactionStatusID 2 orders count. For example, ReceiptSalePrice 120, ReceiptDiscount
         ' 5, ServiceCharge 10 and ServiceChargeVAT 0.7, with the rest 0, give SalePrice 109.3 and
@@ -123,9 +123,9 @@ Partial Public Class ImportDataMySQL
                     & "Sum(ot.TransactionVAT) as TransactionVAT, " _
                     & "Sum(ot.TransactionVATAble) as TransactionVATAble, " _
                     & "es.UpdateDate " _
-                    & "From ReCalculateSummarySale" & execID & " es, OrderTransaction ot Where " _
+                    & "From ReCalculateSummarySale" & tempTableSuffix & " es, OrderTransaction ot Where " _
                     & "ot.ShopID = es.ProductLevelID AND ot.SaleDate = es.SaleDate " _
-                    & "AND ot.TransactionStatusID IN (" & preTransactionStatus & ") " _
+                    & "AND ot.TransactionStatusID IN (" & transactionStatusIDList & ") " _
                     & "Group By ot.ShopID, ot.SaleDate, es.UpdateDate "
 
         dbUtil.sqlExecute(sqlCommand, objCnn, objTrans)
@@ -144,9 +144,9 @@ Partial Public Class ImportDataMySQL
                      & "Sum(ot.TransactionVATAble) as TransactionVATAble, " _
                      & "es.UpdateDate, " _
                      & "Count(*) as RowCount " _
-                     & "From ReCalculateSummarySale" & execID & " es, OrderTransaction ot Where " _
+                     & "From ReCalculateSummarySale" & tempTableSuffix & " es, OrderTransaction ot Where " _
                      & "ot.ShopID = es.ProductLevelID AND ot.SaleDate = es.SaleDate " _
-                     & "AND ot.TransactionStatusID IN (" & preTransactionStatus & ") " _
+                     & "AND ot.TransactionStatusID IN (" & transactionStatusIDList & ") " _
                      & "Group By ot.ShopID, ot.SaleDate, es.UpdateDate "
 
         dtGroupOfSaleDateForRecalculate = dbUtil.List(sqlCommand, objCnn, objTrans)
@@ -161,7 +161,7 @@ Partial Public Class ImportDataMySQL
 
         ' The scratch table is dropped at the end as well as at the start, so a leftover from an
         ' interrupted run on the same name is cleared next time.
-        sqlCommand = "Drop Temporary Table If Exists ReCalculateSummarySale" & execID & ";"
+        sqlCommand = "Drop Temporary Table If Exists ReCalculateSummarySale" & tempTableSuffix & ";"
         Return dbUtil.sqlExecute(sqlCommand, objCnn, objTrans)
     End Function
 
@@ -207,7 +207,7 @@ Partial Public Class ImportDataMySQL
         Dim rowCount As Integer = 0
         Dim computerIDOfPreviousData As Integer = 0
         Dim transactionCode As StringBuilder = New StringBuilder
-        Dim dtTransactionCode1 As DataTable
+        Dim dtEditedAfterHQ As DataTable
         Dim drOfSpecificComputerID() As DataRow
 
 
@@ -267,10 +267,10 @@ Partial Public Class ImportDataMySQL
             sqlCommand = "Select d.TransactionID, d.ComputerID From CheckTransactionAlreadyExportToHQ" & toShopID & " d, OrderTransaction ot " _
                             & "Where d.TransactionID = ot.TransactionID AND d.ComputerID = ot.ComputerID AND " _
                             & " ot.UpdateDate > d.UpdateDate "
-            dtTransactionCode1 = dbUtil.List(sqlCommand, objCnn, objTrans)
-            For i = 0 To dtTransactionCode1.Rows.Count - 1
-                drOfSpecificComputerID = dtTransactionCode.Select("TransactionID = " & dtTransactionCode1.Rows(i).Item("TransactionID") _
-                                            & " AND ComputerID = " & dtTransactionCode1.Rows(i).Item("ComputerID"))
+            dtEditedAfterHQ = dbUtil.List(sqlCommand, objCnn, objTrans)
+            For i = 0 To dtEditedAfterHQ.Rows.Count - 1
+                drOfSpecificComputerID = dtTransactionCode.Select("TransactionID = " & dtEditedAfterHQ.Rows(i).Item("TransactionID") _
+                                            & " AND ComputerID = " & dtEditedAfterHQ.Rows(i).Item("ComputerID"))
                 For kk As Integer = 0 To drOfSpecificComputerID.Length - 1
                     drOfSpecificComputerID(kk).Delete()
                 Next
@@ -365,10 +365,10 @@ Partial Public Class ImportDataMySQL
                                                             ByVal updateDate As String) As Integer
 
         Dim sqlCommand As String
-        Dim dtRedeemHistory, dtExportAtHQDateTime As DataTable
+        Dim dtRedeemHistory, dtLastTransferPointDate As DataTable
         Dim i As Integer
         Dim isExecCommand As Boolean
-        Dim exportAtHQDateTime As Date
+        Dim lastTransferPointDate As Date
         Dim groupOfInfo As StringBuilder
 
 
@@ -381,21 +381,21 @@ Partial Public Class ImportDataMySQL
         ' Points are totalled only from the latest TransferPointDate onward. With no log rows, or
         ' a NULL maximum, all history is summed.
         sqlCommand = "Select Max(TransferPointDate) as TransferPointDate From RewardPointHistoryBackupLog "
-        dtExportAtHQDateTime = dbUtil.List(sqlCommand, objCnn, objTrans)
-        If dtExportAtHQDateTime.Rows.Count = 0 Then
-            exportAtHQDateTime = Nothing
-        ElseIf IsDBNull(dtExportAtHQDateTime.Rows(0).Item("TransferPointDate")) = True Then
-            exportAtHQDateTime = Nothing
+        dtLastTransferPointDate = dbUtil.List(sqlCommand, objCnn, objTrans)
+        If dtLastTransferPointDate.Rows.Count = 0 Then
+            lastTransferPointDate = Nothing
+        ElseIf IsDBNull(dtLastTransferPointDate.Rows(0).Item("TransferPointDate")) = True Then
+            lastTransferPointDate = Nothing
         Else
-            exportAtHQDateTime = CDate(dtExportAtHQDateTime.Rows(0).Item("TransferPointDate"))
+            lastTransferPointDate = CDate(dtLastTransferPointDate.Rows(0).Item("TransferPointDate"))
         End If
 
         sqlCommand = "Select MemberID, Sum(TotalPoint) as TotalPoint, Max(InsertAtHQDateTime) as UpdateDate From RewardPointHistory Where MemberID IN (" _
                         & groupOfMemberID & ") "
         ' An unset Date equals Nothing, which is DateTime.MinValue, so the PointDate filter is
         ' added only when a transfer date was found.
-        If exportAtHQDateTime <> Nothing Then
-            sqlCommand = sqlCommand & " AND PointDate >= " & FormatDateForMySQL(exportAtHQDateTime) & " "
+        If lastTransferPointDate <> Nothing Then
+            sqlCommand = sqlCommand & " AND PointDate >= " & FormatDateForMySQL(lastTransferPointDate) & " "
         End If
         sqlCommand = sqlCommand & "Group By MemberID "
         dtRedeemHistory = dbUtil.List(sqlCommand, objCnn, objTrans)

@@ -6,17 +6,17 @@ Partial Public Class ImportDataMySQL
     Public Shared Function UpdateInsertDataToDatabase(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal tableName As String, ByRef dtUpdateData As DataTable, ByVal keyName() As String, ByVal updateFieldName As String, ByVal delTableName() As String, ByVal isAddOnly As Boolean, ByVal fromShopID As Integer, ByRef dsUpdateData As DataSet, ByVal isWriteSQLLog As Boolean, ByVal xmlFilename As String) As Integer
         Dim isAddingRow As Boolean
         Dim isDeleteOldData As Boolean
-        Dim isDataMatch As Boolean
-        Dim isContinue As Boolean
+        Dim isIncomingNewer As Boolean
+        Dim isKeyMatch As Boolean
         If dtUpdateData.Rows.Count = 0 Then
             Return 0
         End If
         Try
             Dim keyList, sql As String
             Dim dtData As DataTable
-            Dim memberData(), tempString As String
-            Dim i, k, j, l, m, y, v As Integer
-            Dim newRow, dr() As DataRow
+            Dim pendingKeyValues(), tempString As String
+            Dim i, k, j, l, pendingDeleteCount, y, v As Integer
+            Dim existingRow, dr() As DataRow
             Dim tempStringBuilder As StringBuilder
             Dim tempStr As String
             keyList = ""
@@ -41,15 +41,15 @@ Partial Public Class ImportDataMySQL
             End If
             sql &= " Order by " & keyList
             dtData = dbUtil.List(sql, objCnn, objTrans)
-            ReDim memberData(keyName.Length - 1)
-            For i = 0 To memberData.Length - 2
-                memberData(i) = -1
+            ReDim pendingKeyValues(keyName.Length - 1)
+            For i = 0 To pendingKeyValues.Length - 2
+                pendingKeyValues(i) = -1
             Next
-            memberData(memberData.Length - 1) = ""
+            pendingKeyValues(pendingKeyValues.Length - 1) = ""
             tempStringBuilder = New StringBuilder
-            m = 0
+            pendingDeleteCount = 0
             isDeleteOldData = False
-            newRow = dtUpdateData.NewRow
+            existingRow = dtUpdateData.NewRow
             For i = 0 To dtUpdateData.Rows.Count - 1
                 If i >= dtUpdateData.Rows.Count Then
                     Exit For
@@ -70,38 +70,38 @@ Partial Public Class ImportDataMySQL
                         isAddingRow = True
                     Else
                         isAddingRow = False
-                        newRow = dr(0)
+                        existingRow = dr(0)
                     End If
                 End If
                 If Not isAddingRow And Not isAddOnly Then
-                    If IsDBNull(newRow(updateFieldName)) And IsDBNull(dtUpdateData.Rows(i).Item(updateFieldName)) Then
-                        isDataMatch = False
-                    ElseIf Not IsDBNull(newRow(updateFieldName)) And IsDBNull(dtUpdateData.Rows(i).Item(updateFieldName)) Then
-                        isDataMatch = False
-                    ElseIf IsDBNull(newRow(updateFieldName)) And Not IsDBNull(dtUpdateData.Rows(i).Item(updateFieldName)) Then
-                        isDataMatch = True
-                    ElseIf newRow(updateFieldName) <= dtUpdateData.Rows(i).Item(updateFieldName) Then
-                        isDataMatch = True
+                    If IsDBNull(existingRow(updateFieldName)) And IsDBNull(dtUpdateData.Rows(i).Item(updateFieldName)) Then
+                        isIncomingNewer = False
+                    ElseIf Not IsDBNull(existingRow(updateFieldName)) And IsDBNull(dtUpdateData.Rows(i).Item(updateFieldName)) Then
+                        isIncomingNewer = False
+                    ElseIf IsDBNull(existingRow(updateFieldName)) And Not IsDBNull(dtUpdateData.Rows(i).Item(updateFieldName)) Then
+                        isIncomingNewer = True
+                    ElseIf existingRow(updateFieldName) <= dtUpdateData.Rows(i).Item(updateFieldName) Then
+                        isIncomingNewer = True
                         Select Case UCase(tableName)
                             Case "MEMBERS", "VOUCHERS"
-                                If dtUpdateData.Rows.Count > 5000 And newRow(updateFieldName) = dtUpdateData.Rows(i).Item(updateFieldName) Then
-                                    isDataMatch = False
+                                If dtUpdateData.Rows.Count > 5000 And existingRow(updateFieldName) = dtUpdateData.Rows(i).Item(updateFieldName) Then
+                                    isIncomingNewer = False
                                 End If
                         End Select
                     Else
-                        isDataMatch = False
+                        isIncomingNewer = False
                     End If
-                    If isDataMatch Then
+                    If isIncomingNewer Then
                         If UCase(tableName) = "PRODUCTS" Then
-                            dtUpdateData.Rows(i).Item("IsOutOfStock") = newRow.Item("IsOutOfStock")
+                            dtUpdateData.Rows(i).Item("IsOutOfStock") = existingRow.Item("IsOutOfStock")
                         End If
                         If isDeleteOldData Then
-                            If m > 10000 Then
+                            If pendingDeleteCount > 10000 Then
                                 tempStr = "Delete"
                             Else
                                 tempStr = ""
                                 For j = 0 To keyName.Length - 2
-                                    If memberData(j) <> dtUpdateData.Rows(i).Item(keyName(j)) Then
+                                    If pendingKeyValues(j) <> dtUpdateData.Rows(i).Item(keyName(j)) Then
                                         tempStr = "Delete"
                                         Exit For
                                     End If
@@ -110,10 +110,10 @@ Partial Public Class ImportDataMySQL
                             If tempStr <> "" Then
                                 tempStr = " Where "
                                 For j = 0 To keyName.Length - 2
-                                    tempStr &= keyName(j) & " = " & QuoteValue(memberData(j)) & " AND "
+                                    tempStr &= keyName(j) & " = " & QuoteValue(pendingKeyValues(j)) & " AND "
                                 Next
-                                memberData(keyName.Length - 1) = tempStringBuilder.ToString
-                                tempStr &= keyName(keyName.Length - 1) & " IN (" & Mid(memberData(keyName.Length - 1), 1, Len(memberData(keyName.Length - 1)) - 2) & ") "
+                                pendingKeyValues(keyName.Length - 1) = tempStringBuilder.ToString
+                                tempStr &= keyName(keyName.Length - 1) & " IN (" & Mid(pendingKeyValues(keyName.Length - 1), 1, Len(pendingKeyValues(keyName.Length - 1)) - 2) & ") "
                                 sql = "Delete From " & tableName & tempStr
                                 If isWriteSQLLog Then
                                     WriteSQLStatementLogFile(xmlFilename, "Delete Data From Table " & tableName, sql)
@@ -122,7 +122,7 @@ Partial Public Class ImportDataMySQL
                                 For v = 0 To delTableName.Length - 1
                                     Select Case delTableName(v)
                                         Case "UserDefineValue"
-                                            sql = "Delete From UserDefineValue Where MemberStaffID IN (" & Mid(memberData(0), 1, Len(memberData(0)) - 2) & ") "
+                                            sql = "Delete From UserDefineValue Where MemberStaffID IN (" & Mid(pendingKeyValues(0), 1, Len(pendingKeyValues(0)) - 2) & ") "
                                             Select Case tableName
                                                 Case "Members"
                                                     sql &= " AND MemberOrStaff = 1 "
@@ -130,7 +130,7 @@ Partial Public Class ImportDataMySQL
                                                     sql &= " AND MemberOrStaff = 0 "
                                             End Select
                                         Case "MenuComment"
-                                            sql = "Delete From MenuComment Where MenuCommentID IN (" & Mid(memberData(0), 1, Len(memberData(0)) - 2) & ") "
+                                            sql = "Delete From MenuComment Where MenuCommentID IN (" & Mid(pendingKeyValues(0), 1, Len(pendingKeyValues(0)) - 2) & ") "
                                         Case Else
                                             sql = "Delete From " & delTableName(v) & tempStr
                                     End Select
@@ -139,18 +139,18 @@ Partial Public Class ImportDataMySQL
                                     End If
                                     dbUtil.sqlExecute(sql, objCnn, objTrans)
                                 Next
-                                memberData(memberData.Length - 1) = ""
+                                pendingKeyValues(pendingKeyValues.Length - 1) = ""
                                 tempStringBuilder = New StringBuilder
-                                m = 0
+                                pendingDeleteCount = 0
                             End If
                         End If
-                        For j = 0 To memberData.Length - 2
-                            memberData(j) = dtUpdateData.Rows(i).Item(keyName(j))
+                        For j = 0 To pendingKeyValues.Length - 2
+                            pendingKeyValues(j) = dtUpdateData.Rows(i).Item(keyName(j))
                         Next
                         isDeleteOldData = True
-                        j = memberData.Length - 1
+                        j = pendingKeyValues.Length - 1
                         tempStringBuilder.Append(QuoteValue(dtUpdateData.Rows(i).Item(keyName(j))) & ", ")
-                        m += 1
+                        pendingDeleteCount += 1
                         isAddingRow = True
                     Else
                         isAddingRow = False
@@ -177,7 +177,7 @@ Partial Public Class ImportDataMySQL
                                     If l >= dsUpdateData.Tables(k).Rows.Count Then
                                         Exit For
                                     End If
-                                    isContinue = False
+                                    isKeyMatch = False
                                     For j = 0 To keyName.Length - 1
                                         Select Case UCase(delTableName(v))
                                             Case UCase("UserDefineValue")
@@ -195,13 +195,13 @@ Partial Public Class ImportDataMySQL
                                                 keyList = keyName(j)
                                         End Select
                                         If dsUpdateData.Tables(k).Rows(l).Item(keyList) = dtUpdateData.Rows(i).Item(keyName(j)) Then
-                                            isContinue = True
+                                            isKeyMatch = True
                                         Else
-                                            isContinue = False
+                                            isKeyMatch = False
                                             Exit For
                                         End If
                                     Next
-                                    If isContinue Then
+                                    If isKeyMatch Then
                                         dsUpdateData.Tables(k).Rows.RemoveAt(l)
                                         l = l - 1
                                     End If
@@ -217,10 +217,10 @@ Partial Public Class ImportDataMySQL
             If isDeleteOldData Then
                 tempStr = " Where "
                 For j = 0 To keyName.Length - 2
-                    tempStr &= keyName(j) & " = " & QuoteValue(memberData(j)) & " AND "
+                    tempStr &= keyName(j) & " = " & QuoteValue(pendingKeyValues(j)) & " AND "
                 Next
-                memberData(keyName.Length - 1) = tempStringBuilder.ToString
-                tempStr &= keyName(keyName.Length - 1) & " IN (" & Mid(memberData(keyName.Length - 1), 1, Len(memberData(keyName.Length - 1)) - 2) & ") "
+                pendingKeyValues(keyName.Length - 1) = tempStringBuilder.ToString
+                tempStr &= keyName(keyName.Length - 1) & " IN (" & Mid(pendingKeyValues(keyName.Length - 1), 1, Len(pendingKeyValues(keyName.Length - 1)) - 2) & ") "
                 sql = "Delete From " & tableName & tempStr
                 If isWriteSQLLog Then
                     WriteSQLStatementLogFile(xmlFilename, "Delete Data From Table " & tableName, sql)
@@ -229,7 +229,7 @@ Partial Public Class ImportDataMySQL
                 For v = 0 To delTableName.Length - 1
                     Select Case UCase(delTableName(v))
                         Case UCase("UserDefineValue")
-                            sql = "Delete From UserDefineValue Where MemberStaffID IN (" & Mid(memberData(0), 1, Len(memberData(0)) - 2) & ") "
+                            sql = "Delete From UserDefineValue Where MemberStaffID IN (" & Mid(pendingKeyValues(0), 1, Len(pendingKeyValues(0)) - 2) & ") "
                             Select Case tableName
                                 Case "Members"
                                     sql &= " AND MemberOrStaff = 1 "
@@ -237,7 +237,7 @@ Partial Public Class ImportDataMySQL
                                     sql &= " AND MemberOrStaff = 0 "
                             End Select
                         Case UCase("MenuComment")
-                            sql = "Delete From MenuComment Where MenuCommentID IN (" & Mid(memberData(0), 1, Len(memberData(0)) - 2) & ") "
+                            sql = "Delete From MenuComment Where MenuCommentID IN (" & Mid(pendingKeyValues(0), 1, Len(pendingKeyValues(0)) - 2) & ") "
                         Case Else
                             sql = "Delete From " & delTableName(v) & tempStr
                     End Select

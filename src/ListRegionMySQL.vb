@@ -27,24 +27,24 @@ Public Class ListRegionMySQL
         Dim strSQL As String = "Select ProductLevelID From ProductRegion Where RegionID = " & regionID
         Dim tbList As DataTable = DBUtil.List(strSQL, objCnn)
 
-        Dim condOrderID As String = ""
+        Dim excludeShopCondition As String = ""
         Dim icount As Integer
         ' Collects every ProductLevelID already in the given region so the second query can
         ' exclude them.
         For icount = 0 To tbList.Rows.Count - 1
-            condOrderID = condOrderID & tbList.Rows(icount).Item("ProductLevelID") & ", "
+            excludeShopCondition = excludeShopCondition & tbList.Rows(icount).Item("ProductLevelID") & ", "
         Next
 
         ' Mid drops the trailing ", " left by the loop, so "4, 9, " becomes "4, 9". If the region
         ' has no rows, no NOT IN filter is added and every active shop or inventory with AutoSend
         ' is listed.
-        If Trim(condOrderID) <> "" Then condOrderID = " AND pl.ProductLevelID NOT IN (" & Microsoft.VisualBasic.Mid(condOrderID, 1, Len(condOrderID) - 2) & ") "
+        If Trim(excludeShopCondition) <> "" Then excludeShopCondition = " AND pl.ProductLevelID NOT IN (" & Microsoft.VisualBasic.Mid(excludeShopCondition, 1, Len(excludeShopCondition) - 2) & ") "
 
 
         strSQL = "Select pr.RegionID, pr.RegionName, pl.ProductLevelID, pl.ProductLevelName " & _
                 "From ProductLevel pl, ProductRegion pr " & _
                 "Where pl.Deleted = 0 AND  ((pl.IsShop = 1) OR (pl.IsInv = 1)) " & _
-                condOrderID & _
+                excludeShopCondition & _
                 " AND  pl.ProductLevelID = pr.ProductLevelID " & _
                 "AND pr.AutoSend = 1 " & _
                 "Order by RegionID, ProductLevelName "
@@ -81,22 +81,22 @@ Public Class ListRegionMySQL
         Dim strSQL As String = "Select ProductLevelID From ProductRegion Where RegionID = " & regionID
         Dim tbList As DataTable = DBUtil.List(strSQL, objCnn)
 
-        Dim condOrderID As String = ""
+        Dim excludeShopCondition As String = ""
         Dim icount As Integer
         For icount = 0 To tbList.Rows.Count - 1
-            condOrderID = condOrderID & tbList.Rows(icount).Item("ProductLevelID") & ", "
+            excludeShopCondition = excludeShopCondition & tbList.Rows(icount).Item("ProductLevelID") & ", "
         Next
 
         ' Same trimming as in ListShopNameNotInCurrentRegion. If the region has no rows, no shop
         ' is excluded.
-        If Trim(condOrderID) <> "" Then condOrderID = " AND pl.ProductLevelID NOT IN (" & Microsoft.VisualBasic.Mid(condOrderID, 1, Len(condOrderID) - 2) & ") "
+        If Trim(excludeShopCondition) <> "" Then excludeShopCondition = " AND pl.ProductLevelID NOT IN (" & Microsoft.VisualBasic.Mid(excludeShopCondition, 1, Len(excludeShopCondition) - 2) & ") "
 
 
         strSQL = "Select pr.RegionID, pr.RegionName, pl.ProductLevelID, pl.ProductLevelName,  " & _
                 "pl.DatabaseName, pl.IPAddress " & _
                 "From ProductLevel pl, ProductRegion pr " & _
                 "Where pl.Deleted = 0 AND  ((pl.IsShop = 1) OR (pl.IsInv = 1)) " & _
-                condOrderID & _
+                excludeShopCondition & _
                 " AND  pl.ProductLevelID = pr.ProductLevelID " & _
                 "AND pr.AutoSend = 1 AND pr.ConnectionType = 0 " & _
                 "Order by RegionID, ProductLevelName "

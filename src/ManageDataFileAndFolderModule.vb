@@ -62,46 +62,46 @@ Module ManageDataFileAndFolderModule
         End If
 
         'Create SendFolder
-        Dim secondFolderName As String = strPathName + Path.DirectorySeparatorChar + "Send"
-        If (Not Directory.Exists(secondFolderName)) Then
-            Directory.CreateDirectory(secondFolderName)
+        Dim subFolderPath As String = strPathName + Path.DirectorySeparatorChar + "Send"
+        If (Not Directory.Exists(subFolderPath)) Then
+            Directory.CreateDirectory(subFolderPath)
         End If
 
         'Create RecvFolder
-        secondFolderName = strPathName + Path.DirectorySeparatorChar + "Recv"
-        If (Not Directory.Exists(secondFolderName)) Then
-            Directory.CreateDirectory(secondFolderName)
+        subFolderPath = strPathName + Path.DirectorySeparatorChar + "Recv"
+        If (Not Directory.Exists(subFolderPath)) Then
+            Directory.CreateDirectory(subFolderPath)
         End If
 
 
         'Create BackupFolder
-        secondFolderName = strPathName + Path.DirectorySeparatorChar + "Backup"
-        If (Not Directory.Exists(secondFolderName)) Then
-            Directory.CreateDirectory(secondFolderName)
+        subFolderPath = strPathName + Path.DirectorySeparatorChar + "Backup"
+        If (Not Directory.Exists(subFolderPath)) Then
+            Directory.CreateDirectory(subFolderPath)
         End If
 
         'Create LogFolder
-        secondFolderName = strPathName + Path.DirectorySeparatorChar + "Log"
-        If (Not Directory.Exists(secondFolderName)) Then
-            Directory.CreateDirectory(secondFolderName)
+        subFolderPath = strPathName + Path.DirectorySeparatorChar + "Log"
+        If (Not Directory.Exists(subFolderPath)) Then
+            Directory.CreateDirectory(subFolderPath)
         End If
 
         'Create ErrorFolder
-        secondFolderName = strPathName + Path.DirectorySeparatorChar + "Error"
-        If (Not Directory.Exists(secondFolderName)) Then
-            Directory.CreateDirectory(secondFolderName)
+        subFolderPath = strPathName + Path.DirectorySeparatorChar + "Error"
+        If (Not Directory.Exists(subFolderPath)) Then
+            Directory.CreateDirectory(subFolderPath)
         End If
 
         'Create RejectFolder
-        secondFolderName = strPathName + Path.DirectorySeparatorChar + "Reject"
-        If (Not Directory.Exists(secondFolderName)) Then
-            Directory.CreateDirectory(secondFolderName)
+        subFolderPath = strPathName + Path.DirectorySeparatorChar + "Reject"
+        If (Not Directory.Exists(subFolderPath)) Then
+            Directory.CreateDirectory(subFolderPath)
         End If
 
         'Create ExportFileEachTerminal
-        secondFolderName = strPathName + Path.DirectorySeparatorChar + "ExportFileEachTerminal"
-        If (Not Directory.Exists(secondFolderName)) Then
-            Directory.CreateDirectory(secondFolderName)
+        subFolderPath = strPathName + Path.DirectorySeparatorChar + "ExportFileEachTerminal"
+        If (Not Directory.Exists(subFolderPath)) Then
+            Directory.CreateDirectory(subFolderPath)
         End If
 
     End Sub
@@ -258,7 +258,7 @@ Module ManageDataFileAndFolderModule
     Friend Sub WriteAllExportZipDataToOneZipFile(ByVal dsBatchDetail As DataSet, ByVal zipFileName() As String, ByVal resultZipFileName As String, ByVal threadNo As Integer, ByVal toShopID As Integer)
         Dim i As Integer
         Dim j As Integer
-        Dim tmpFileName As String
+        Dim backupFilePath As String
 
         Dim strFolderName As String = strWriteDataDirectory & toShopID & Path.DirectorySeparatorChar
         If (System.IO.Directory.Exists(strFolderName) = False) Then
@@ -334,19 +334,19 @@ Module ManageDataFileAndFolderModule
                 ' Backup folder.
                 j = InStrRev(zipFileName(i), Path.DirectorySeparatorChar)
                 If j > 0 Then
-                    tmpFileName = Mid(zipFileName(i), j + 1)
+                    backupFilePath = Mid(zipFileName(i), j + 1)
                 Else
-                    tmpFileName = zipFileName(i)
+                    backupFilePath = zipFileName(i)
                 End If
 
-                tmpFileName = strManageDataDirectory & "Backup" & Path.DirectorySeparatorChar & tmpFileName
+                backupFilePath = strManageDataDirectory & "Backup" & Path.DirectorySeparatorChar & backupFilePath
                 ' Skips a file that already sits in the Backup folder. Copying it onto itself and
                 ' then deleting the source would destroy the only copy. An empty or missing entry
                 ' is skipped too, so the remaining archives are still moved.
-                If Not (tmpFileName = zipFileName(i)) AndAlso File.Exists(zipFileName(i)) Then
+                If Not (backupFilePath = zipFileName(i)) AndAlso File.Exists(zipFileName(i)) Then
                     ' Copy with overwrite followed by Delete, rather than File.Move, so an older
                     ' backup of the same name is replaced instead of making Move throw.
-                    File.Copy(zipFileName(i), tmpFileName, True)
+                    File.Copy(zipFileName(i), backupFilePath, True)
                     File.Delete(zipFileName(i))
                 End If
             Next
@@ -851,7 +851,7 @@ Module ManageDataFileAndFolderModule
         Dim drResult() As DataRow
         Dim newFilepath As String
         For i = 0 To dtRegion.Rows.Count - 1
-            strFolder = regionFolderPath & ReturnValidTextForCrateFolderOrFolder(dtRegion.Rows(i).Item("RegionName"))
+            strFolder = regionFolderPath & ReturnValidTextForCreateFolder(dtRegion.Rows(i).Item("RegionName"))
             If Not (Directory.Exists(strFolder)) Then
                 Directory.CreateDirectory(strFolder)
             End If
@@ -882,8 +882,8 @@ Module ManageDataFileAndFolderModule
     ''' Each listed character becomes "_", so "North/East" gives "North_East". Different names can
     ''' therefore share one folder, e.g. "A/B" and "A:B".
     ''' </summary>
-    Private Function ReturnValidTextForCrateFolderOrFolder(ByVal fileName As String) As String
-        Dim returnText As String = fileName
+    Private Function ReturnValidTextForCreateFolder(ByVal folderName As String) As String
+        Dim returnText As String = folderName
         returnText = Replace(returnText, "/", "_")
         returnText = Replace(returnText, "\", "_")
         returnText = Replace(returnText, ":", "_")
@@ -897,7 +897,7 @@ Module ManageDataFileAndFolderModule
     End Function
 
     Friend Sub MoveBAKFileFromDataFolderToBackupFolder(ByVal dataFolderPath As String, ByVal backupFolderPath As String)
-        Dim makeNew As Boolean
+        Dim isBakFile As Boolean
         Dim i As Integer
         Dim strNewFileName As String = ""
         Dim strExtension As String
@@ -910,7 +910,7 @@ Module ManageDataFileAndFolderModule
             If i > 0 Then 'มี นามสกุลไฟล์
                 strExtension = Mid(filePath, i + 1)
                 If UCase(strExtension) = "BAK" Then
-                    makeNew = True
+                    isBakFile = True
                     strOldFileName = filePath
                     strNewFileName = Mid(filePath, 1, i - 1) & ".zip"
                     i = InStrRev(strNewFileName, Path.DirectorySeparatorChar)
@@ -919,12 +919,12 @@ Module ManageDataFileAndFolderModule
                     End If
                     strNewFileName = backupFolderPath & Path.DirectorySeparatorChar & strNewFileName
                 Else
-                    makeNew = False
+                    isBakFile = False
                 End If
             Else
-                makeNew = False
+                isBakFile = False
             End If
-            If makeNew Then
+            If isBakFile Then
                 File.Copy(strOldFileName, strNewFileName, True)
                 File.Delete(strOldFileName)
             End If
@@ -944,7 +944,7 @@ Module ManageDataFileAndFolderModule
         ' deleted.
         Dim deleteDate As Date = Now.AddDays(-maxNoDayInBackupFolder).Date
         Dim deleteAutoPOSExportDate As Date = Now.AddDays(-3).Date
-        Dim tableType As String
+        Dim fileNamePrefix As String
         Dim i As Integer
         ' Only .zip files directly in Backup are checked; subfolders are not searched.
         For Each filePath As String In Directory.GetFiles(folderPath, "*.zip")
@@ -954,8 +954,8 @@ Module ManageDataFileAndFolderModule
                 WriteDataToLogFile("Delete File In Backup Folder. (" & filePath & ")", "", 0, threadNo)
             Else
                 ' Names beginning with "000" get the shorter three-day limit.
-                tableType = Mid(ExtractFileName(filePath, True), 1, 3)
-                If tableType = "000" Then 'ตรวจสอบเฉพาะ file ที่เป็น Export File ที่จะเอาไป Import ที่อื่น
+                fileNamePrefix = Mid(ExtractFileName(filePath, True), 1, 3)
+                If fileNamePrefix = "000" Then 'ตรวจสอบเฉพาะ file ที่เป็น Export File ที่จะเอาไป Import ที่อื่น
                     If createDate < deleteAutoPOSExportDate Then    'ลบเฉพาะที่มันเก่ากว่า 3 วัน
                         File.Delete(filePath)
                         WriteDataToLogFile("Delete AutoExport File In Backup Folder. (" & filePath & ")", "", 0, threadNo)

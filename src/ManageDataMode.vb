@@ -45,7 +45,7 @@ Public Module ManageDataMode
         StaffRolePermission = 6
         Document = 9
         OrderTransaction = 12
-        ClearNOTEXISTardcode = -99
+        AutoExportToHQ = -99
     End Enum
 
     Public Enum TransferDataNewOrModify

@@ -344,7 +344,7 @@ Friend Class ManageTransferLogMySQL
     ''' TransferLogID is numbered separately for each pair of from and to product levels, 1 for a
     ''' new pair. The new id is returned for the TransferLogDetail rows.
     ''' </summary>
-    Public Shared Function InsertUserTranferLog(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, _
+    Public Shared Function InsertUserTransferLog(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, _
                                            ByVal fromProductLevelID As Integer, ByVal toProductLevelID As Integer, ByVal transferDateTime As String) As Integer
         Dim Sql As String
         '* First get New TransferLogID
@@ -373,10 +373,10 @@ Friend Class ManageTransferLogMySQL
     End Function
 
     ''' <summary>
-    ''' Adds one row for each data type under a TransferLogID from InsertUserTranferLog, keyed with
+    ''' Adds one row for each data type under a TransferLogID from InsertUserTransferLog, keyed with
     ''' the same product level pair.
     ''' </summary>
-    Public Shared Function InsertUserTranferLogDataType(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, _
+    Public Shared Function InsertUserTransferLogDataType(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, _
                                            ByVal logID As Integer, ByVal fromProductLevelID As Integer, ByVal toProductLevelID As Integer, ByVal dataType As Integer, ByVal success As Integer) As Integer
         Dim Sql As String
         Sql = "Insert INTO TransferLogDetail(TransferLogID, FromProductLevelID, ToProductLevelID, DataType, Success)" & _

@@ -62,11 +62,11 @@ Partial Module TransferImportExportModule
                 Return False
         End Select
 
-        Dim TransferTB As DataTable
+        Dim allTableNameList As DataTable
 
         ' The table list is read before the transaction and used only by the offline member
         ' update.
-        TransferTB = ExportDataMySQL.ListAllTableName(manageDBUtil, transConn)
+        allTableNameList = ExportDataMySQL.ListAllTableName(manageDBUtil, transConn)
 
         tableName = ""
 
@@ -169,7 +169,7 @@ Partial Module TransferImportExportModule
                         ' table.
                         ImportDataMySQL.DeleteExistDataAndAddBlockOfDataIntoDatabaseFor2KeyDatabase(manageDBUtil, transConn, tran, dsUpdate.Tables(i), "ComputerID", "TransactionID", "RewardPointTransactionOfflineMember", False, "")
 
-                        OfflineMember_UpdateMemberDataAndUpdateRewardPoint(transConn, tran, 0, dsUpdate.Tables(i), TransferTB, tranCurrentTime, True)
+                        OfflineMember_UpdateMemberDataAndUpdateRewardPoint(transConn, tran, 0, dsUpdate.Tables(i), allTableNameList, tranCurrentTime, True)
 
                     Case "MEMBERS"
                         ImportDataMySQL.SetAlreadyExportToHQInDatabase(manageDBUtil, transConn, tran, dsUpdate.Tables(i), 1, "MemberID", tableName)
@@ -338,7 +338,7 @@ Partial Module TransferImportExportModule
         Dim oldFromShopID As Integer, oldToShopID As Integer
         Dim errString As String, fileName As String
         Dim processStep As Integer
-        Dim tableArray As DataTable, x As Integer
+        Dim tableArray As DataTable, toRegionID As Integer
 
         ' One timestamp is taken for the whole run, so every file written here shares it in its
         ' name.
@@ -358,14 +358,14 @@ Partial Module TransferImportExportModule
                 If oldToShopID <> tableArray.Rows(i).Item("ToShopID") Then
                     oldToShopID = tableArray.Rows(i).Item("ToShopID")
 
-                    x = tableArray.Rows(i).Item("ToRegionID")
+                    toRegionID = tableArray.Rows(i).Item("ToRegionID")
 
                     processStep = 2
                     ' processStep holds the last stage reached. A failure on a later row after a
                     ' successful write is reported as stage 4.
                     dsUpdate = ManageTransferLogMySQL.ExportUpdateExportLogDataSet(manageDBUtil, transConn, oldFromShopID, oldToShopID)
                     processStep = 3
-                    fileName = ExportImportFile_Data.GenerateExportFileName(x, 0, oldToShopID, oldFromShopID, currentDateTime, 0, True)
+                    fileName = ExportImportFile_Data.GenerateExportFileName(toRegionID, 0, oldToShopID, oldFromShopID, currentDateTime, 0, True)
                     fileName = strManageDataDirectory & "Send" & Path.DirectorySeparatorChar & fileName
                     WriteDataToXMLZipFile(dsUpdate, fileName, "", threadNo, oldToShopID)
                     processStep = 4
@@ -421,9 +421,9 @@ Partial Module TransferImportExportModule
                     If fromCommand = ProgramCommandData.SynchronizeData Or retryMode = True Then
                         ManageTransferLogMySQL.UpdateSuccessSynchronizeData(manageDBUtil, transConn, tran, oldFromShopID, dateString)
                     End If
-                    logID = ManageTransferLogMySQL.InsertUserTranferLog(manageDBUtil, transConn, tran, oldFromShopID, oldToShopID, dateString)
+                    logID = ManageTransferLogMySQL.InsertUserTransferLog(manageDBUtil, transConn, tran, oldFromShopID, oldToShopID, dateString)
                 End If
-                ManageTransferLogMySQL.InsertUserTranferLogDataType(manageDBUtil, transConn, tran, logID, oldFromShopID, oldToShopID, tableArray.Rows(i).Item("DataType"), TransferDataNewOrModify.NewData)
+                ManageTransferLogMySQL.InsertUserTransferLogDataType(manageDBUtil, transConn, tran, logID, oldFromShopID, oldToShopID, tableArray.Rows(i).Item("DataType"), TransferDataNewOrModify.NewData)
             Next
             tran.Commit()
 

@@ -29,8 +29,8 @@ Partial Module TransferImportExportModule
 
         ' Set by the SummarySaleByDate table. When True, the summary is recalculated after all
         ' tables are written instead of being updated directly.
-        Dim haveExportCopyTableName As Boolean
-        haveExportCopyTableName = False
+        Dim recalculateSummarySaleAfterImport As Boolean
+        recalculateSummarySaleAfterImport = False
 
         Dim tableName As String
         tableName = ""
@@ -43,11 +43,11 @@ Partial Module TransferImportExportModule
         ' This value carries over across tables. It is set only by OrderTransaction and
         ' DepositTransaction and is then reused as the suffix for the sale detail tables that
         ' follow.
-        Dim copySaleTableName As String
-        copySaleTableName = ""
+        Dim copySaleTableSuffix As String
+        copySaleTableSuffix = ""
 
-        Dim copySaleTableNameFix As String
-        copySaleTableNameFix = ""
+        Dim deleteSaleDataErrorStep As String
+        deleteSaleDataErrorStep = ""
 
         Dim resultTextAdditionalManageData As String
         resultTextAdditionalManageData = ""
@@ -190,7 +190,7 @@ Partial Module TransferImportExportModule
 
             ' Second pass: each table is dispatched by name. Several cases depend on an
             ' earlier table in the same set having already run. Examples are staffRoleAdding,
-            ' copySaleTableName and haveExportCopyTableName. Reordering the tables in the data
+            ' copySaleTableSuffix and recalculateSummarySaleAfterImport. Reordering the tables in the data
             ' set can therefore change where rows land.
             For i = 0 To dsUpdate.Tables.Count - 1
 
@@ -627,7 +627,7 @@ Partial Module TransferImportExportModule
                             ' The summary is calculated after the history rows are written,
                             ' inside the same transaction. It can therefore see the rows just
                             ' inserted.
-                            CalculateOrInsertPreapidCardSummaryData(transConn, transTrans, threadNo, sourceID, targetID, prepaidCardInfoTable, dsUpdate.Tables(i), serverTimeString)
+                            CalculateOrInsertPrepaidCardSummaryData(transConn, transTrans, threadNo, sourceID, targetID, prepaidCardInfoTable, dsUpdate.Tables(i), serverTimeString)
                         End If
                         WriteDataToLogFile("Update PrepaidHistory : Update Prepaid Card Finish", " ", transConn.ServerThread, threadNo)
                     Case UCase("PrepaidCardTopupDetail")
@@ -868,30 +868,30 @@ Partial Module TransferImportExportModule
                                 ' sourceID 12 gives "0012", and the rows go to
                                 ' "OrderTransaction0012". A sourceID of 12345 stays "12345",
                                 ' because padding never shortens.
-                                copySaleTableName = sourceID
-                                Do Until Len(copySaleTableName) >= 4
-                                    copySaleTableName = "0" & copySaleTableName
+                                copySaleTableSuffix = sourceID
+                                Do Until Len(copySaleTableSuffix) >= 4
+                                    copySaleTableSuffix = "0" & copySaleTableSuffix
                                 Loop
                             Case 2
-                                copySaleTableName = "_ForImport"
+                                copySaleTableSuffix = "_ForImport"
                             Case Else
-                                copySaleTableName = ""
+                                copySaleTableSuffix = ""
                         End Select
 
                         ' This removes the existing sale rows before the block insert that
                         ' follows. It receives the whole data set, the table list read before
-                        ' the transaction, and copySaleTableNameFix. Whatever that last
+                        ' the transaction, and deleteSaleDataErrorStep. Whatever that last
                         ' variable holds when an error occurs is added to the error text.
-                        ImportDataMySQL.DeleteSaleDataInAllTableAndCheckCopyTable(manageDBUtil, transConn, transTrans, dsUpdate.Tables(i), dsUpdate, copySaleTableName, tableName, allTableNameList, copySaleTableNameFix)
+                        ImportDataMySQL.DeleteSaleDataInAllTableAndCheckCopyTable(manageDBUtil, transConn, transTrans, dsUpdate.Tables(i), dsUpdate, copySaleTableSuffix, tableName, allTableNameList, deleteSaleDataErrorStep)
 
-                        ImportDataMySQL.AddBlockOfDataInToDatabase(manageDBUtil, transConn, transTrans, dsUpdate.Tables(i), tableName & copySaleTableName, isWriteSQLStatementLog, fileName)
+                        ImportDataMySQL.AddBlockOfDataInToDatabase(manageDBUtil, transConn, transTrans, dsUpdate.Tables(i), tableName & copySaleTableSuffix, isWriteSQLStatementLog, fileName)
 
                     Case UCase("OrderDetail"), UCase("OrderDiscountDetail"), UCase("OrderCommissionDetail"), UCase("OrderSPAProductSetLinkDetail"), UCase("OrderProductLinkDetail"), UCase("OrderBookRecord"), UCase("OrderStaffDetail"), UCase("PayDetail"), UCase("OrderPrintNoRecord"), UCase("OrderProcessDetail"), UCase("OrderTransactionOtherIncomeDetail"), UCase("OrderUnselectComponent"), UCase("PayByVoucher"), UCase("WirelessOrderTransaction"), UCase("OrderCommentDetail"), UCase("OrderCommentWithPriceDetail"), UCase("OrderPromotionDiscountDetail"), UCase("RecordOrderTransaction"), UCase("RecordOrderDetail"), UCase("RecordPromotionDetail"), UCase("EDC_PaymentInfo"), UCase("EDC_VoidTransaction"), UCase("OrderCreateCouponVoucher"), UCase("OrderTransactionEndBillDetail"), UCase("OrderTransactionDeliveryDetail"), UCase("OrderTransactionAddressDetail"), UCase("KDS_OrderProcessHeader"), UCase("KDS_OrderProcessDetail"), UCase("OrderTransactionTimeDetail"), UCase("Delivery_DispatcherTaskLink"), UCase("CanCan_PaymentInfo"), UCase("RBSC_PaymentInfo"), UCase("BuzzBee_ManualVoidPayDetail")
                         ' These detail tables reuse the suffix left by the last
                         ' OrderTransaction or DepositTransaction table already processed. If
-                        ' none came earlier in the set, copySaleTableName is still "" and the
+                        ' none came earlier in the set, copySaleTableSuffix is still "" and the
                         ' rows go into the base tables.
-                        ImportDataMySQL.AddBlockOfDataInToDatabase(manageDBUtil, transConn, transTrans, dsUpdate.Tables(i), tableName & copySaleTableName, isWriteSQLStatementLog, fileName)
+                        ImportDataMySQL.AddBlockOfDataInToDatabase(manageDBUtil, transConn, transTrans, dsUpdate.Tables(i), tableName & copySaleTableSuffix, isWriteSQLStatementLog, fileName)
 
                     Case UCase("KDSTransactionDetail"), UCase("CommissionSaleStaff"), UCase("QuestionDefineDetail"), UCase("SplitOrderTransaction"), UCase("ChangeReturnTransactionLink"), UCase("ChangeReturnOrderDetailLink"), UCase("VSmart_OrderMaster"), UCase("VSmart_OrderDetail"), UCase("VSmart_RedeemInfo"), UCase("VSmart_RedeemMaster"), UCase("VSmart_RedeemDetail"), UCase("VSmart_OrderDiscountData"), UCase("VSmart_OrderPaymentData"), UCase("VSmart_PromotionData"), UCase("VSmart_SlipAdInfo"), UCase("VSmart_SlipAdInfoDetail"), UCase("OrderLoyaltyCard")
                         ImportDataMySQL.AddBlockOfDataInToDatabase(manageDBUtil, transConn, transTrans, dsUpdate.Tables(i), tableName, isWriteSQLStatementLog, fileName)
@@ -1084,12 +1084,12 @@ Partial Module TransferImportExportModule
                         ' end, once all sale rows are in. If the package holds more than one
                         ' SummarySaleByDate table, the last one processed sets the flag.
                         If GlobalVariable.AutoExportDataToHQIncludeSaleData AndAlso ExportDataMySQL.IsExportSaleDataOnlyAlreadyExportToHQIs0ToWebService(manageDBUtil, transConn, transTrans) = False Then
-                            haveExportCopyTableName = True
+                            recalculateSummarySaleAfterImport = True
                         Else
-                            haveExportCopyTableName = False
+                            recalculateSummarySaleAfterImport = False
                         End If
 
-                        If haveExportCopyTableName = False Then
+                        If recalculateSummarySaleAfterImport = False Then
                             ImportDataMySQL.UpdateSummarySaleOrPaymentByDate(manageDBUtil, transConn, transTrans, tableName, dsUpdate.Tables(i), sourceID, True, isWriteSQLStatementLog, fileName)
                         End If
                     Case UCase("SummaryPaymentByDate")
@@ -1242,10 +1242,10 @@ Partial Module TransferImportExportModule
                     Case UCase("RewardPointSummary"), UCase("INETLOGA_MemberLink")
                         ' RewardPointSummary and INETLOGA_MemberLink are both upserted by
                         ' MemberID into a table of their own name.
-                        Dim keyNamw(0) As String
-                        keyNamw(0) = "MemberID"
+                        Dim keyName(0) As String
+                        keyName(0) = "MemberID"
                         Dim updateColumnNameList(-1) As String
-                        ImportDataMySQL.UpdateInsertDataToDatabase(manageDBUtil, transConn, transTrans, tableName, dsUpdate.Tables(i), keyNamw, "UpdateDate", updateColumnNameList, False, sourceID, dsUpdate, isWriteSQLStatementLog, fileName)
+                        ImportDataMySQL.UpdateInsertDataToDatabase(manageDBUtil, transConn, transTrans, tableName, dsUpdate.Tables(i), keyName, "UpdateDate", updateColumnNameList, False, sourceID, dsUpdate, isWriteSQLStatementLog, fileName)
 
                     Case UCase("ProgramPropertyPropertyLevel"), UCase("ProgramPropertyShopLevel"), UCase("ProgramPropertyComputerLevel")
                         ' All three property-level tables are written into ProgramProperty,
@@ -1335,13 +1335,13 @@ Partial Module TransferImportExportModule
                         ' after every table is written, only at headquarters, and only when a
                         ' suffix was chosen. With type 0, or at a branch, the sale rows are
                         ' already in the real tables.
-                        If importFor = ProgramFor.HeadQuarter And copySaleTableName <> "" Then
+                        If importFor = ProgramFor.HeadQuarter And copySaleTableSuffix <> "" Then
                             WriteDataToLogFile("Import Sale Data : Check For Transaction From Copy Table To Real Table", " ", transConn.ServerThread, threadNo)
-                            ImportOrderTransactionFromImportCopyTable(transConn, transTrans, threadNo, dsUpdate, copySaleTableName, allTableNameList, isWriteSQLStatementLog, fileName)
+                            ImportOrderTransactionFromImportCopyTable(transConn, transTrans, threadNo, dsUpdate, copySaleTableSuffix, allTableNameList, isWriteSQLStatementLog, fileName)
                         End If
                     ' For this data type, the transfer log update date is set for the source
                     ' and target shops of this package.
-                    Case ManageDataType.ClearNOTEXISTardcode
+                    Case ManageDataType.AutoExportToHQ
                         ImportDataMySQL.SetUpdateDateTransferLogForAutoExportToHQ(manageDBUtil, transConn, transTrans, sourceID, targetID, serverTimeString)
                 End Select
             Next
@@ -1349,7 +1349,7 @@ Partial Module TransferImportExportModule
             ' This runs after every table is written and before commit, so the recalculation
             ' sees all sale rows imported in this package. It is inside the same transaction,
             ' so a failure here also rolls back the whole import.
-            If haveExportCopyTableName = True Then
+            If recalculateSummarySaleAfterImport = True Then
                 WriteDataToLogFile("ReCalculate SummarySaleByDate After import sale data", " ", transConn.ServerThread, threadNo)
 
                 ' The recalculation is given the whole data set and sourceID, so it works from
@@ -1367,8 +1367,8 @@ Partial Module TransferImportExportModule
             ' additional-data message.
             resultText = "At DataTable = " & tableName & "(" & fileName & ") : "
             If haveOotoyaData = False Then
-                If copySaleTableNameFix <> "" Then
-                    resultText = resultText & vbLf & copySaleTableNameFix & " : "
+                If deleteSaleDataErrorStep <> "" Then
+                    resultText = resultText & vbLf & deleteSaleDataErrorStep & " : "
                 End If
                 resultText = resultText & vbLf & ex.ToString
             Else

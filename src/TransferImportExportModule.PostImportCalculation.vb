@@ -18,7 +18,7 @@ Partial Module TransferImportExportModule
     Friend Function CheckValidImportDataExportForType(ByVal dsImport As DataSet, _
                                                       ByVal importType As ProgramFor, _
                                                       ByVal threadNo As Integer) As Boolean
-        Dim situation As String
+        Dim tableName As String
         Dim exportType As Object
         Dim i As Integer
         ' Checking import files is for correct programs.
@@ -27,8 +27,8 @@ Partial Module TransferImportExportModule
         ' Rows(0).Tables("ExportType") = [HQ2B, B2HQ]
 
         For i = 0 To dsImport.Tables.Count - 1
-            situation = Trim(dsImport.Tables(i).TableName)
-            If situation = "TransferLogDetailForExport" Then
+            tableName = Trim(dsImport.Tables(i).TableName)
+            If tableName = "TransferLogDetailForExport" Then
                 ' A missing ExportType column or an empty table ends up here, and is logged as an
                 ' old file format.
                 Try
@@ -469,7 +469,7 @@ Partial Module TransferImportExportModule
     ''' Same scheme as the reward point summary, with three differences: a threshold of 25 queued
     ''' cards, no PointType trigger, and no per-shop skip check.
     ''' </summary>
-    Friend Sub CalculateOrInsertPreapidCardSummaryData(ByVal transConn As MySqlConnection, _
+    Friend Sub CalculateOrInsertPrepaidCardSummaryData(ByVal transConn As MySqlConnection, _
                                                        ByVal dbTrans As MySqlTransaction, _
                                                        ByVal threadNo As Integer, _
                                                        ByVal fromShopID As Integer, _
@@ -485,13 +485,13 @@ Partial Module TransferImportExportModule
         Dim serverDateTime As Date
         Dim timeDifference As TimeSpan
 
-        Dim prepaidCalculateMemberTable As DataTable
+        Dim prepaidCalculateCardTable As DataTable
         Dim prepaidCurrentAccessTable As DataTable
 
         Dim rowCount As Integer
         Dim minimumRowCount As Integer
         Dim serverDateTimeString As String
-        Dim memberIDString As String
+        Dim cardIDString As String
 
         minimumRowCount = 25
 
@@ -522,7 +522,7 @@ Partial Module TransferImportExportModule
             isCalculateForThisImportTime = False
             serverDateTime = ImportDataMySQL.GetServerCurrentDateTime(GlobalVariable.manageDBUtil, transConn, dbTrans)
             serverDateTimeString = pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(serverDateTime)
-            prepaidCalculateMemberTable = ImportDataMySQL.Prepaid_GetPrepaidCardCalculateCard(GlobalVariable.manageDBUtil, transConn, dbTrans)
+            prepaidCalculateCardTable = ImportDataMySQL.Prepaid_GetPrepaidCardCalculateCard(GlobalVariable.manageDBUtil, transConn, dbTrans)
             prepaidCurrentAccessTable = ImportDataMySQL.Prepaid_GetPrepaidCardCurrentAccess(GlobalVariable.manageDBUtil, transConn, dbTrans)
 
             WriteDataToLogFile("Update PrepaidCardHistroy : Check For Calculate PrepaidAmount", _
@@ -550,7 +550,7 @@ Partial Module TransferImportExportModule
             If Not isCalculateForThisImportTime Then
                 ' More than 25 queued cards start a run unless IsCalculate is 1. Below that, no
                 ' content of this import can start one early.
-                If prepaidCalculateMemberTable.Rows.Count > minimumRowCount Then
+                If prepaidCalculateCardTable.Rows.Count > minimumRowCount Then
                     isCalculateForThisImportTime = True
                     If prepaidCurrentAccessTable.Rows.Count > 0 Then
                         If prepaidCurrentAccessTable.Rows(0)("IsCalculate") = 1 Then
@@ -564,7 +564,7 @@ Partial Module TransferImportExportModule
 
             ' An empty queue never runs, which also keeps the ID list below from being trimmed to
             ' a negative length.
-            If prepaidCalculateMemberTable.Rows.Count = 0 Then
+            If prepaidCalculateCardTable.Rows.Count = 0 Then
                 isCalculateForThisImportTime = False
             End If
 
@@ -579,13 +579,13 @@ Partial Module TransferImportExportModule
                     ImportDataMySQL.Prepaid_UpdatePrepaidCardCurrentAccess(GlobalVariable.manageDBUtil, transConn, dbTrans, 1, serverDateTimeString)
                 End If
 
-                memberIDString = ""
-                For rowCount = 0 To prepaidCalculateMemberTable.Rows.Count - 1
-                    memberIDString = memberIDString & (prepaidCalculateMemberTable.Rows(rowCount)("ID") & ", ")
+                cardIDString = ""
+                For rowCount = 0 To prepaidCalculateCardTable.Rows.Count - 1
+                    cardIDString = cardIDString & (prepaidCalculateCardTable.Rows(rowCount)("ID") & ", ")
                 Next rowCount
-                memberIDString = Mid(memberIDString, 1, Len(memberIDString) - 2)
+                cardIDString = Mid(cardIDString, 1, Len(cardIDString) - 2)
 
-                ImportDataMySQL.Prepaid_SetCalculateForPrepaidCardCalculateCard(GlobalVariable.manageDBUtil, transConn, dbTrans, memberIDString)
+                ImportDataMySQL.Prepaid_SetCalculateForPrepaidCardCalculateCard(GlobalVariable.manageDBUtil, transConn, dbTrans, cardIDString)
 
                 WriteDataToLogFile("Update PrepaidCardHistory : Calculate Current Total Amount", _
                                "", _
@@ -595,14 +595,14 @@ Partial Module TransferImportExportModule
                 ' The queued cards are passed as the history table, with an empty info table. The
                 ' time passed is this run's server time, not importTime.
                 ImportDataMySQL.CalculateAndUpdateCurrentTotalPrepaidAmount(GlobalVariable.manageDBUtil, transConn, dbTrans, _
-                                                                            New DataTable, prepaidCalculateMemberTable, fromShopID, serverDateTimeString)
+                                                                            New DataTable, prepaidCalculateCardTable, fromShopID, serverDateTimeString)
 
                 WriteDataToLogFile("Update PrepaidCardHistory : Delete And Update PrepaidCardCalculateCard", _
                                "", _
                                transConn.ServerThread, _
                                threadNo)
 
-                ImportDataMySQL.Prepaid_DeleteAlreadyCalculateCard(GlobalVariable.manageDBUtil, transConn, dbTrans, memberIDString)
+                ImportDataMySQL.Prepaid_DeleteAlreadyCalculateCard(GlobalVariable.manageDBUtil, transConn, dbTrans, cardIDString)
                 ' Resets IsCalculate to 0, leaving CalculateTime at this run's time for the next
                 ' timing check.
                 ImportDataMySQL.Prepaid_UpdatePrepaidCardCurrentAccess(GlobalVariable.manageDBUtil, transConn, dbTrans, 0, serverDateTimeString)
@@ -654,7 +654,7 @@ Partial Module TransferImportExportModule
 
         Dim exportDataSet As DataSet
         Dim exportTableName As String()
-        Dim fieldsNameForTransactionTable As String
+        Dim additionalErrorText As String
 
         minimumTransaction = 3000
 
@@ -738,14 +738,14 @@ Partial Module TransferImportExportModule
 
             ' Starts empty. The same variable is passed to the first delete, the import and the
             ' second delete.
-            fieldsNameForTransactionTable = ""
+            additionalErrorText = ""
 
             WriteDataToLogFile("Import Order Transaction From Copy Table : Delete Sale Data In Real Table", _
                                "", _
                                transConn.ServerThread, _
                                threadNo)
             ImportDataMySQL.DeleteSaleDataInAllTableAndCheckCopyTable(GlobalVariable.manageDBUtil, transConn, dbTrans, _
-                                                                      exportDataSet.Tables(0), dsUpdate, "", "OrderTransaction", dtAllTable, fieldsNameForTransactionTable)
+                                                                      exportDataSet.Tables(0), dsUpdate, "", "OrderTransaction", dtAllTable, additionalErrorText)
 
             WriteDataToLogFile("Import Order Transaction From Copy Table : Import Transaction/ Order To Real Table", _
                                "", _
@@ -753,7 +753,7 @@ Partial Module TransferImportExportModule
                                threadNo)
             ' input import server datetime.
             ImportDataMySQL.ImportCopyTransaction_ImportTransactionAndOrderFromCopyTable(GlobalVariable.manageDBUtil, transConn, dbTrans, _
-                                                                                         serverDateTimeString, exportTableName, tableImportCopyName, fieldsNameForTransactionTable)
+                                                                                         serverDateTimeString, exportTableName, tableImportCopyName, additionalErrorText)
             ' if cannot import table not deleted.
             WriteDataToLogFile("Import Order Transaction From Copy Table : Delete Transaction/ Order From Import Copy Table", _
                                "", _
@@ -761,7 +761,7 @@ Partial Module TransferImportExportModule
                                threadNo)
 
             ImportDataMySQL.DeleteSaleDataInAllTableAndCheckCopyTable(GlobalVariable.manageDBUtil, transConn, dbTrans, _
-                                                                      dsUpdate.Tables("OrderTransaction"), dsUpdate, tableImportCopyName, "OrderTransaction", dtAllTable, fieldsNameForTransactionTable)
+                                                                      dsUpdate.Tables("OrderTransaction"), dsUpdate, tableImportCopyName, "OrderTransaction", dtAllTable, additionalErrorText)
 
             ImportDataMySQL.ImportCopyTransaction_DeleteAlreadyImportTransactionData(GlobalVariable.manageDBUtil, transConn, dbTrans, serverDateTimeString)
 

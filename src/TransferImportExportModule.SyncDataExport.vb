@@ -10,7 +10,7 @@ Partial Module TransferImportExportModule
 
         Dim dsData As DataSet = New DataSet
         Dim syncExportID As String
-        Dim dtSyncTable As DataTable
+        Dim dtAllTable As DataTable
         Dim dtRecordSync As DataTable
         Dim i As Integer
 
@@ -24,11 +24,11 @@ Partial Module TransferImportExportModule
             ' second produce the same ID.
             syncExportID = ReplaceSuitableStringForSQL(Format(Now(), "ddMMyyyyHHmmss"))
 
-            dtSyncTable = New DataTable
+            dtAllTable = New DataTable
             dsData = New DataSet
             dtRecordSync = New DataTable
 
-            'Generate Synx Dataset (dsData) and Synx Table (dtSyncTable)
+            'Generate Synx Dataset (dsData) and the table list (dtAllTable)
             dsData = ExportDataMySQL.SyncData_ExportSyncData(GlobalVariable.manageDBUtil, transConn, syncExportID, dsData, fromShopID, dtRecordSync)
 
             'Check what data of table will be sync
@@ -61,7 +61,7 @@ Partial Module TransferImportExportModule
             If hasMemberRow Then
                 'Sync Member Data 
                 resultText = "Sync Member Data"
-                dsData = ExportDataMySQL.ExportMemberSet(GlobalVariable.manageDBUtil, transConn, dsData, dtSyncTable, fromShopID, 0, "", "", _
+                dsData = ExportDataMySQL.ExportMemberSet(GlobalVariable.manageDBUtil, transConn, dsData, dtAllTable, fromShopID, 0, "", "", _
                                                          False, ManageDataTypeMode.NormalMode, syncExportID, True)
 
 
@@ -71,7 +71,7 @@ Partial Module TransferImportExportModule
                 'Sync RewardPointHistory Data
                 resultText = "Sync Reward Point History"
                 dsData = ExportDataMySQL.ExportRewardPointHistory(GlobalVariable.manageDBUtil, transConn, "", "", _
-                               fromShopID, 0, dsData, AccessMode.Shop, ManageDataTypeMode.NormalMode, dtSyncTable, syncExportID, True)
+                               fromShopID, 0, dsData, AccessMode.Shop, ManageDataTypeMode.NormalMode, dtAllTable, syncExportID, True)
 
             End If
 
@@ -79,7 +79,7 @@ Partial Module TransferImportExportModule
                 'Sync PrepaidcardHitory Data
                 resultText = "Sync Prepaid Card Info and History"
                 dsData = ExportDataMySQL.ExportPrepaidCardInfoAndHistory(GlobalVariable.manageDBUtil, transConn, "", "", _
-                               fromShopID, 0, dsData, dtSyncTable, AccessMode.ShopGroup, ManageDataTypeMode.NormalMode, syncExportID, True)
+                               fromShopID, 0, dsData, dtAllTable, AccessMode.ShopGroup, ManageDataTypeMode.NormalMode, syncExportID, True)
 
             End If
 

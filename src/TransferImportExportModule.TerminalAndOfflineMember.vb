@@ -10,7 +10,7 @@ Partial Module TransferImportExportModule
     Friend Sub OfflineMember_UpdateMemberDataAndUpdateRewardPoint(ByVal transConn As MySqlConnection, ByVal dbTrans As MySqlTransaction, ByVal threadNo As Integer, _
                                                 ByVal dtOfflineMemberData As DataTable, ByVal dtAllTable As DataTable, ByVal importTime As String, ByVal isUpdateDataAtExportSide As Boolean)
         Dim i As Integer
-        Dim oldCalRewardStatus As Object
+        Dim calculateRewardStatus As Object
         Dim strMemberID As String = ""
         Dim recalculatePointOnce As Boolean
         If isUpdateDataAtExportSide = True Then
@@ -20,14 +20,14 @@ Partial Module TransferImportExportModule
         End If
         ' Only status 2 rows are processed. Status 99 and any other value are skipped.
         For i = 0 To dtOfflineMemberData.Rows.Count - 1
-            oldCalRewardStatus = dtOfflineMemberData.Rows(i).Item("CalculateRewardStatus")
-            If oldCalRewardStatus = 2 Then
+            calculateRewardStatus = dtOfflineMemberData.Rows(i).Item("CalculateRewardStatus")
+            If calculateRewardStatus = 2 Then
                 'Calculate completed
                 ImportDataMySQL.OfflineMember_UpdateMemberIDInRewardHistoryAndOrderTransaction(GlobalVariable.manageDBUtil, transConn, dbTrans, dtOfflineMemberData.Rows(i).Item("TransactionID"), _
                     dtOfflineMemberData.Rows(i).Item("ComputerID"), dtOfflineMemberData.Rows(i).Item("ForMemberID"), recalculatePointOnce, dtAllTable)
                 ' Builds a comma list; duplicates are kept as they appear.
                 strMemberID = strMemberID & dtOfflineMemberData.Rows(i).Item("ForMemberID") & ", "
-            ElseIf oldCalRewardStatus = 99 Then
+            ElseIf calculateRewardStatus = 99 Then
                 'Not calculate yet
             End If
         Next
@@ -68,13 +68,13 @@ Partial Module TransferImportExportModule
         Dim dbTrans As MySqlTransaction
         Dim fromShopID, i, transferLogID As Integer
         Dim currentDateTime As Date
-        Dim exportDateTime, dumpConfigFileName, oldTableName, forMemberID As String, sql As String
+        Dim exportDateTime, dumpConfigFileName, tableName, forMemberID As String, sql As String
         Dim mysqlNowDateTime As String
         Dim strMemberID As String = ""
         Dim firstTimeUpdateData As Boolean = False
 
         forMemberID = ""
-        oldTableName = ""
+        tableName = ""
         firstTimeUpdateData = False
         ' The MySQL server's time is used, not the PC's, so both import timestamps in the log come
         ' from one clock.
@@ -86,9 +86,9 @@ Partial Module TransferImportExportModule
         dbTrans = transConn.BeginTransaction(IsolationLevel.Serializable)
         Try
             For i = 0 To dsUpdate.Tables.Count - 1
-                oldTableName = dsUpdate.Tables.Item(i).TableName
+                tableName = dsUpdate.Tables.Item(i).TableName
 
-                Select Case UCase(oldTableName)
+                Select Case UCase(tableName)
                     Case "TRANSFERDATATOCOMPUTER_LOG"
                         ' Expects at least one row in this table. An empty table throws and the
                         ' import fails.

@@ -72,13 +72,13 @@ Partial Module TransferImportExportModule
                                                    ByVal exportDateTime As String,
                                                    ByRef resultText As String) As DataSet
 
-        Dim exportSaleDataFlag As Boolean
+        Dim saveSQLLog As Boolean
         ' Outside AutoExportToHQ mode, AutoExportDataToHQIncludeSaleData is not assigned here,
         ' so it keeps the value from an earlier call. Cases -99 and -98 read it.
         If manageDataType = ManageDataTypeMode.AutoExportToHQ Then
-            AutoExportDataToHQIncludeSaleData = IsExportSaleDataToWebService(manageDBUtil, transConn, False, exportSaleDataFlag)
+            AutoExportDataToHQIncludeSaleData = IsExportSaleDataToWebService(manageDBUtil, transConn, False, saveSQLLog)
         Else
-            exportSaleDataFlag = False
+            saveSQLLog = False
         End If
 
         ' Properties are loaded once, for fromShopID, even where the data goes to toShopID.
@@ -107,12 +107,12 @@ Partial Module TransferImportExportModule
                 Dim lastestTransferDataDate As DateTime
 
                 'FIND FIELD REFERENCE
-                Dim transactionDataType = 0
+                Dim noDayBeforeLastTransferDate = 0
                 Dim haveTransactionDataType As Boolean = False
                 Dim dataTypeText As String = ""
                 ' Only these types trigger the last-update lookup. Types such as 2, 11, 13 or
                 ' 17 never set haveTransactionDataType. For example, {1, 5, 11} gives
-                ' dataTypeText "1, 5, " and transactionDataType 3, whatever the position of 5.
+                ' dataTypeText "1, 5, " and noDayBeforeLastTransferDate 3, whatever the position of 5.
                 For i = 0 To dataTypeID.Length - 1
                     If dataTypeID(i) = 1 Or
                         dataTypeID(i) = 3 Or
@@ -135,7 +135,7 @@ Partial Module TransferImportExportModule
                         haveTransactionDataType = True
 
                         If dataTypeID(i) = 5 Then
-                            transactionDataType = 3
+                            noDayBeforeLastTransferDate = 3
                         End If
                     End If
                 Next
@@ -152,7 +152,7 @@ Partial Module TransferImportExportModule
                         ' "1, 5".
                         dataTypeText = Mid(dataTypeText, 1, Len(dataTypeText) - 2)
                     End If
-                    lastestTransferDataDate = GetLastestTransferDataDate(manageDBUtil, transConn, fromShopID, toShopID, dataTypeText, manageDataType, transactionDataType)
+                    lastestTransferDataDate = GetLastestTransferDataDate(manageDBUtil, transConn, fromShopID, toShopID, dataTypeText, manageDataType, noDayBeforeLastTransferDate)
 
                     ' The sync modes store the start time in the sync log keyed by
                     ' transferSyncID. All other modes store it in the transfer log keyed by
@@ -171,7 +171,7 @@ Partial Module TransferImportExportModule
             resultText = "List All Table Name"
             ' This table list is used by the IsTableExist checks below, so optional tables are
             ' exported only when this database has them.
-            Dim tableName As DataTable = ListAllTableName(manageDBUtil, transConn)
+            Dim allTableNameList As DataTable = ListAllTableName(manageDBUtil, transConn)
 
             'Generate DataSet For Transfer Data Type Setting and Transfer Data Type Detail
             result = New DataSet
@@ -206,7 +206,7 @@ Partial Module TransferImportExportModule
                                 result = ExportProductSetToHQ(manageDBUtil, transConn, result, fromShopID, dateFrom, dateTo, manageDataType)
                             Case ProgramFor.HeadQuarter
                                 resultText = "Export ProductSet To Branch"
-                                result = ExportProductSetToBranch(manageDBUtil, transConn, result, toShopID, dateFrom, dateTo, "", tableName, manageDataType)
+                                result = ExportProductSetToBranch(manageDBUtil, transConn, result, toShopID, dateFrom, dateTo, "", allTableNameList, manageDataType)
 
                                 'AFTER EXPORT PROUDCTSET TO BRANCH
                                 'ALSO EXPORT PROGRAM PROPERTY FOR BRANCH TOO
@@ -217,7 +217,7 @@ Partial Module TransferImportExportModule
 
                                 ' Pick-transaction settings are sent only when this database
                                 ' has the exclude table.
-                                If IsTableExist(tableName, "PickTransactionExcludeProductSetting") = True Then
+                                If IsTableExist(allTableNameList, "PickTransactionExcludeProductSetting") = True Then
                                     resultText = "Export PickTransaction Setting Data"
                                     result = ExportPickTransacitonSettingData(manageDBUtil, transConn, result, toShopID)
                                 End If
@@ -227,7 +227,7 @@ Partial Module TransferImportExportModule
                         resultText = "Export Product Set To Brach (Selected Product)"
                         ' Unlike case 1, which passes "" in this argument position, this call
                         ' passes dateFrom there.
-                        result = ExportProductSetToBranch(manageDBUtil, transConn, result, toShopID, dateFrom, dateTo, dateFrom, tableName, manageDataType)
+                        result = ExportProductSetToBranch(manageDBUtil, transConn, result, toShopID, dateFrom, dateTo, dateFrom, allTableNameList, manageDataType)
 
                     Case 2 'Export Computer Set
                         'Computer Set
@@ -249,7 +249,7 @@ Partial Module TransferImportExportModule
 
                         'Promotion
                         resultText = "Export Promotion"
-                        result = ExportPromotionSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, tableName, manageDataType)
+                        result = ExportPromotionSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, allTableNameList, manageDataType)
 
                     Case 4 'Export Coupon (To Branch/ To HQ)
                         Select Case exportFor
@@ -265,10 +265,10 @@ Partial Module TransferImportExportModule
                         Select Case exportFor
                             Case ProgramFor.Branch
                                 resultText = "Export Member To HQ"
-                                result = ExportMemberSet(manageDBUtil, transConn, result, tableName, fromShopID, toShopID, dateFrom, dateTo, False, manageDataType, "", False)
+                                result = ExportMemberSet(manageDBUtil, transConn, result, allTableNameList, fromShopID, toShopID, dateFrom, dateTo, False, manageDataType, "", False)
                             Case ProgramFor.HeadQuarter
                                 resultText = "Export Member To Branch"
-                                result = ExportMemberSet(manageDBUtil, transConn, result, tableName, fromShopID, toShopID, dateFrom, dateTo, True, manageDataType, "", False)
+                                result = ExportMemberSet(manageDBUtil, transConn, result, allTableNameList, fromShopID, toShopID, dateFrom, dateTo, True, manageDataType, "", False)
                         End Select
                     Case 26
                         Select Case exportFor
@@ -294,10 +294,10 @@ Partial Module TransferImportExportModule
                         resultText = "Export Prepaid Card Info/ History Data"
                         ' dataType (7 here, -88 below) is passed through so that the same
                         ' function serves both callers.
-                        result = ExportPrepaidCardInfoAndHistory(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, result, tableName, dataType, manageDataType, "", False)
+                        result = ExportPrepaidCardInfoAndHistory(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, result, allTableNameList, dataType, manageDataType, "", False)
 
                         result = ExportValueDesignCardNoDetail(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, result, dataType,
-                                                               manageDataType, tableName)
+                                                               manageDataType, allTableNameList)
 
 
                     Case 8 'Export Product Package
@@ -307,7 +307,7 @@ Partial Module TransferImportExportModule
 
                     Case 31 'Export Promotion Package 
                         resultText = "Export Promotion Package "
-                        result = ExportPromotionPackageDetail(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, result, tableName, dataType, manageDataType)
+                        result = ExportPromotionPackageDetail(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, result, allTableNameList, dataType, manageDataType)
 
                     Case 9 'Export Document (To Branch/ To HQ)
                         Select Case exportFor
@@ -331,30 +331,30 @@ Partial Module TransferImportExportModule
                                 result = ExportMaterialSetToHQ(manageDBUtil, transConn, result, fromShopID)
                             Case ProgramFor.HeadQuarter
                                 resultText = "Export Material To Branch"
-                                result = ExportMaterialSetToBranch(manageDBUtil, transConn, tableName, result, toShopID)
+                                result = ExportMaterialSetToBranch(manageDBUtil, transConn, allTableNameList, result, toShopID)
 
                                 ' Each of these optional branch settings is sent only when its
                                 ' table exists.
-                                If IsTableExist(tableName, "MaterialDocumentTypeSelectSetting") = True Then
+                                If IsTableExist(allTableNameList, "MaterialDocumentTypeSelectSetting") = True Then
                                     resultText = "Export Material DocumentType Setting To Branch"
                                     result = ExportMaterialDocumentTypeSettingToBranch(manageDBUtil, transConn, result)
                                 End If
-                                If IsTableExist(tableName, "MaterialMinimumStockTable") = True Then
+                                If IsTableExist(allTableNameList, "MaterialMinimumStockTable") = True Then
                                     resultText = "Export Material Minimum Stock To Branch"
-                                    result = ExportMaterialMinimumStock(manageDBUtil, transConn, result, fromShopID, toShopID, dateFrom, dateTo, tableName, manageDataType)
+                                    result = ExportMaterialMinimumStock(manageDBUtil, transConn, result, fromShopID, toShopID, dateFrom, dateTo, allTableNameList, manageDataType)
                                 End If
 
                                 'Export Material Cost Data
                                 resultText = "Export Material Cost Data"
-                                result = ExportMaterialCostData(manageDBUtil, transConn, result, fromShopID, toShopID, dateFrom, dateTo, tableName, manageDataType)
+                                result = ExportMaterialCostData(manageDBUtil, transConn, result, fromShopID, toShopID, dateFrom, dateTo, allTableNameList, manageDataType)
                                 'Export Material Yield Setting Data
                                 resultText = "Export Material Yield Setting"
-                                result = ExportMaterialYieldSettingData(manageDBUtil, transConn, result, fromShopID, toShopID, dateFrom, dateTo, tableName, manageDataType)
+                                result = ExportMaterialYieldSettingData(manageDBUtil, transConn, result, fromShopID, toShopID, dateFrom, dateTo, allTableNameList, manageDataType)
                         End Select
 
                     Case 11 'Config
                         resultText = "Export Config Data"
-                        result = ExportConfigData(manageDBUtil, transConn, tableName, result, toShopID)
+                        result = ExportConfigData(manageDBUtil, transConn, allTableNameList, result, toShopID)
 
                         resultText = "Export Permission Data"
                         result = ExportPermissionData(manageDBUtil, transConn, result, toShopID)
@@ -362,7 +362,7 @@ Partial Module TransferImportExportModule
                         resultText = "Export Program Property (Main Property)"
                         result = ExportProgramPropertySet(manageDBUtil, transConn, result, ProgramPropertyFunction.PropertyProgramType.MainProperty, toShopID)
 
-                        result = ExportTELROMEXLoyaltyAndEDCSettingDataSet(manageDBUtil, transConn, result, toShopID, tableName)
+                        result = ExportTELROMEXLoyaltyAndEDCSettingDataSet(manageDBUtil, transConn, result, toShopID, allTableNameList)
 
                     Case 12 'Export Transaction And Payment Data 'And Additional Data
                         'Sale Model 12 Transaction
@@ -371,13 +371,13 @@ Partial Module TransferImportExportModule
                         ' The sale temp exists only between this call and
                         ' DropSaleTransactionTemp further down. If a step in between throws,
                         ' control jumps to Catch and the drop is not reached.
-                        CreateSaleTransactionTemp(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, fromComputerID, manageDataType, exportDataFromAlreadyExportBit, tableName)
+                        CreateSaleTransactionTemp(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, fromComputerID, manageDataType, exportDataFromAlreadyExportBit, allTableNameList)
 
                         resultText = "Export Transaction And Payment Set"
-                        result = ExportTransactionAndPaymentSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, fromComputerID, tableName, 12, manageDataType)
+                        result = ExportTransactionAndPaymentSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, fromComputerID, allTableNameList, 12, manageDataType)
 
                         resultText = "Export Order Detail"
-                        result = ExportOrderDetailSet(manageDBUtil, transConn, tableName, result)
+                        result = ExportOrderDetailSet(manageDBUtil, transConn, allTableNameList, result)
 
                         resultText = "Export Sale/ Void Document"
                         result = ExportSaleAndVoidDocumentSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, manageDataType)
@@ -385,12 +385,12 @@ Partial Module TransferImportExportModule
                         resultText = "Export Question DefineDetail"
                         result = ExportQuestionDefineDetailDataSet(manageDBUtil, transConn, result)
 
-                        result = ExportPTTLoyaltyAndEDCTransactionDetailDataSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, tableName, manageDataType)
+                        result = ExportPTTLoyaltyAndEDCTransactionDetailDataSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, allTableNameList, manageDataType)
 
                         'Export Summary SaleBy Date and Payment
                         If exportFor = ProgramFor.Branch Then
                             resultText = "AutoExport Summary SaleBy Date and Payment"
-                            result = ExportSummarySaleByDateAndPayment(manageDBUtil, transConn, result, manageDataType, exportDateTime, tableName)
+                            result = ExportSummarySaleByDateAndPayment(manageDBUtil, transConn, result, manageDataType, exportDateTime, allTableNameList)
                         End If
 
                         If GetProgramPropertyValue(programPropertyList, 1009, 0) = 1 Then
@@ -399,9 +399,9 @@ Partial Module TransferImportExportModule
                         End If
 
                         '------------------------------- CAC Feature (Change Course)----------------------------------------------
-                        If IsTableExist(tableName, "CAC_GenerateRewardDataInfo") = True Then
+                        If IsTableExist(allTableNameList, "CAC_GenerateRewardDataInfo") = True Then
                             resultText = "Export Sale CAC Feature"
-                            result = ExportCAC_TransactionAndCounterSeviceDetail(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, tableName, manageDataType)
+                            result = ExportCAC_TransactionAndCounterSeviceDetail(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, allTableNameList, manageDataType)
                         End If
                         '------------------------------- CAC Feature (Change Course)----------------------------------------------
 
@@ -424,7 +424,7 @@ Partial Module TransferImportExportModule
                         End If
 
                         resultText = "Export EPrint Receipt Transaction Detail"
-                        result = ExportEPrintReceiptSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, tableName, manageDataType)
+                        result = ExportEPrintReceiptSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, allTableNameList, manageDataType)
 
                     Case 13 'Export Commission
                         resultText = "Export Commission Data"
@@ -432,16 +432,16 @@ Partial Module TransferImportExportModule
 
                     Case 27 'Export Reward/ Redeem Point Setting
                         resultText = "Export Reward/ Redeem Point Setting"
-                        result = ExportRewardRedeemPointSetting(manageDBUtil, transConn, result, dateFrom, dateTo, toShopID, tableName, manageDataType)
+                        result = ExportRewardRedeemPointSetting(manageDBUtil, transConn, result, dateFrom, dateTo, toShopID, allTableNameList, manageDataType)
 
                     Case 14 'Export RewardPointHistory
 
                         resultText = "Export Reward Point History"
-                        result = ExportRewardPointHistory(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, result, dataType, manageDataType, tableName, "", False)
+                        result = ExportRewardPointHistory(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, result, dataType, manageDataType, allTableNameList, "", False)
 
                     Case 15 'Export DocumentHeader
                         resultText = "Export DocumentHeader"
-                        result = ExportDocumentHeaderData(manageDBUtil, transConn, tableName, result, toShopID)
+                        result = ExportDocumentHeaderData(manageDBUtil, transConn, allTableNameList, result, toShopID)
 
                     Case 16 'Export UserDefineStructure
                         resultText = "Export User Define Structure"
@@ -452,7 +452,7 @@ Partial Module TransferImportExportModule
 
                     Case 17 'PayType
                         resultText = "Export PayType Data"
-                        result = ExportPayTypeData(manageDBUtil, transConn, result, toShopID, tableName)
+                        result = ExportPayTypeData(manageDBUtil, transConn, result, toShopID, allTableNameList)
                         If GetProgramPropertyValue(programPropertyList, 1009, 0) = 1 Then
                             resultText = "Export TSC PayType Data"
                             result = ExportTSCPayTypeData(manageDBUtil, transConn, result, toShopID)
@@ -460,15 +460,15 @@ Partial Module TransferImportExportModule
 
                     Case 18 'Table/Room
                         resultText = "Export Table/Room Data"
-                        result = ExportTableRoomData(manageDBUtil, transConn, tableName, result, toShopID)
+                        result = ExportTableRoomData(manageDBUtil, transConn, allTableNameList, result, toShopID)
 
                     Case 20 'FavoriteProduct
                         resultText = "Export Favorite Product"
-                        result = ExportFavoriteProductSet(manageDBUtil, transConn, result, toShopID, tableName)
+                        result = ExportFavoriteProductSet(manageDBUtil, transConn, result, toShopID, allTableNameList)
 
                     Case 21 'TransactionHistory
                         resultText = "Export TransactionHistory"
-                        result = ExportTransactionHistorySet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, tableName, manageDataType)
+                        result = ExportTransactionHistorySet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, allTableNameList, manageDataType)
 
                     Case 22 'Export Stock Count Material 
                         Select Case exportFor
@@ -483,13 +483,13 @@ Partial Module TransferImportExportModule
                     Case 29 'Export DocumentTemplate
                         If exportFor = ProgramFor.HeadQuarter Then
                             resultText = "Export DocumentTemplate To Branch"
-                            result = ExportDocumentTemplateData(manageDBUtil, transConn, result, tableName, fromShopID, toShopID, dateFrom, dateTo, manageDataType, dataType)
+                            result = ExportDocumentTemplateData(manageDBUtil, transConn, result, allTableNameList, fromShopID, toShopID, dateFrom, dateTo, manageDataType, dataType)
                         End If
 
                     Case 30 'Export Exchange Rate
                         If exportFor = ProgramFor.HeadQuarter Then
                             resultText = "Export Exchange Rate To Branch"
-                            result = ExportExchangeCurrncyRateData(manageDBUtil, transConn, result, fromShopID, toShopID, dateFrom, dateTo, tableName, manageDataType)
+                            result = ExportExchangeCurrncyRateData(manageDBUtil, transConn, result, fromShopID, toShopID, dateFrom, dateTo, allTableNameList, manageDataType)
                         End If
                     Case 23 'DiscountButton
                         resultText = "Export Discount Button Data"
@@ -508,13 +508,13 @@ Partial Module TransferImportExportModule
                         ' The Import Transaction mode swaps the shop IDs relative to case 12
                         ' and uses computer 0. The calls below that pass toShopID before
                         ' fromShopID follow the same swap.
-                        CreateSaleTransactionTemp(manageDBUtil, transConn, dateFrom, dateTo, toShopID, fromShopID, 0, manageDataType, exportDataFromAlreadyExportBit, tableName)
+                        CreateSaleTransactionTemp(manageDBUtil, transConn, dateFrom, dateTo, toShopID, fromShopID, 0, manageDataType, exportDataFromAlreadyExportBit, allTableNameList)
 
                         resultText = "Export Transaction And Payment Set"
-                        result = ExportTransactionAndPaymentSet(manageDBUtil, transConn, result, dateFrom, dateTo, toShopID, fromShopID, 0, tableName, 28, manageDataType)
+                        result = ExportTransactionAndPaymentSet(manageDBUtil, transConn, result, dateFrom, dateTo, toShopID, fromShopID, 0, allTableNameList, 28, manageDataType)
 
                         resultText = "Export Order Detail"
-                        result = ExportOrderDetailSet(manageDBUtil, transConn, tableName, result)
+                        result = ExportOrderDetailSet(manageDBUtil, transConn, allTableNameList, result)
 
                         resultText = "Export Sale/ Void Document"
                         result = ExportSaleAndVoidDocumentSet(manageDBUtil, transConn, result, dateFrom, dateTo, toShopID, fromShopID, manageDataType)
@@ -522,7 +522,7 @@ Partial Module TransferImportExportModule
                         resultText = "Export Question DefineDetail"
                         result = ExportQuestionDefineDetailDataSet(manageDBUtil, transConn, result)
 
-                        result = ExportPTTLoyaltyAndEDCTransactionDetailDataSet(manageDBUtil, transConn, result, dateFrom, dateTo, toShopID, fromShopID, tableName, manageDataType)
+                        result = ExportPTTLoyaltyAndEDCTransactionDetailDataSet(manageDBUtil, transConn, result, dateFrom, dateTo, toShopID, fromShopID, allTableNameList, manageDataType)
 
                         If GetProgramPropertyValue(programPropertyList, 1009, 0) = 1 Then
                             resultText = "Export TSC Sale Data"
@@ -530,16 +530,16 @@ Partial Module TransferImportExportModule
                         End If
 
                         '------------------------------- CAC Feature (Change Course)----------------------------------------------
-                        If IsTableExist(tableName, "CAC_GenerateRewardDataInfo") = True Then
+                        If IsTableExist(allTableNameList, "CAC_GenerateRewardDataInfo") = True Then
                             resultText = "Export Sale CAC Feature"
-                            result = ExportCAC_TransactionAndCounterSeviceDetail(manageDBUtil, transConn, result, dateFrom, dateTo, toShopID, fromShopID, tableName, manageDataType)
+                            result = ExportCAC_TransactionAndCounterSeviceDetail(manageDBUtil, transConn, result, dateFrom, dateTo, toShopID, fromShopID, allTableNameList, manageDataType)
                         End If
                         '------------------------------- CAC Feature (Change Course)----------------------------------------------
 
                         DropSaleTransactionTemp(manageDBUtil, transConn)
 
                         'IF OPENDBTABLE WANT TO CONTAIN PICK TRANSACTION TABLE
-                        If IsTableExist(tableName, "PickTransactionHistory") Then
+                        If IsTableExist(allTableNameList, "PickTransactionHistory") Then
                             resultText = "Export Pick Transaction Detail"
                             result = ExportPickTransactionDetail(manageDBUtil, transConn, result, dateFrom, dateTo, toShopID, fromShopID, manageDataType)
                         End If
@@ -548,35 +548,35 @@ Partial Module TransferImportExportModule
                         result = ExportDocumentDataToHQ(manageDBUtil, transConn, result, toShopID, fromShopID, dateFrom, dateTo, manageDataType, exportDataFromAlreadyExportBit)
 
                         resultText = "Export Reward Point History"
-                        result = ExportRewardPointHistory(manageDBUtil, transConn, dateFrom, dateTo, toShopID, fromShopID, result, dataType, manageDataType, tableName, "", False)
+                        result = ExportRewardPointHistory(manageDBUtil, transConn, dateFrom, dateTo, toShopID, fromShopID, result, dataType, manageDataType, allTableNameList, "", False)
 
                     Case -99 'Auto ExportToHQ
                         resultText = "AutoExport Create Sale Transaction"
                         ' AutoExport always passes True for the already-export bit, whatever
                         ' exportDataFromAlreadyExportBit holds.
-                        CreateSaleTransactionTemp(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, 0, manageDataType, True, tableName)
+                        CreateSaleTransactionTemp(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, 0, manageDataType, True, allTableNameList)
 
                         'Export Summary SaleBy Date and Payment
                         resultText = "AutoExport Summary SaleBy Date and Payment"
                         ' The summary is taken while the sale temp exists, before the
                         ' transaction set is added.
-                        result = ExportSummarySaleByDateAndPayment(manageDBUtil, transConn, result, manageDataType, exportDateTime, tableName)
+                        result = ExportSummarySaleByDateAndPayment(manageDBUtil, transConn, result, manageDataType, exportDateTime, allTableNameList)
 
 
                         resultText = "AutoExport Transaction And Payment"
-                        result = ExportTransactionAndPaymentSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, 0, tableName, -99, manageDataType)
+                        result = ExportTransactionAndPaymentSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, 0, allTableNameList, -99, manageDataType)
 
                         ' Order detail, sale/void documents and TransactionFront are included
                         ' only when the check at the top of the function set the flag.
                         If AutoExportDataToHQIncludeSaleData = True Then
                             resultText = "AutoExport Order Detail"
-                            result = ExportOrderDetailSet(manageDBUtil, transConn, tableName, result)
+                            result = ExportOrderDetailSet(manageDBUtil, transConn, allTableNameList, result)
 
                             resultText = "AutoExport Sale/ Void Document"
                             result = ExportSaleAndVoidDocumentSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, manageDataType)
 
                             resultText = "AutoExport TransactionFront Table"
-                            result = ExportTransactionFrontDataSet(manageDBUtil, transConn, result, fromShopID, toShopID, tableName, manageDataType)
+                            result = ExportTransactionFrontDataSet(manageDBUtil, transConn, result, fromShopID, toShopID, allTableNameList, manageDataType)
                         End If
 
                         resultText = "AutoExport Drop Sale Transaction"
@@ -591,21 +591,21 @@ Partial Module TransferImportExportModule
                             ' check returns False.
                             If IsExportSaleDataOnlyAlreadyExportToHQIs0ToWebService(manageDBUtil, transConn) = False Then
                                 resultText = "AutoExport Transaction that already in DB"
-                                result = ExportTransactionAlreadyInHQDBForAutoExportDataIncludeSale(manageDBUtil, transConn, result, fromShopID, toShopID, exportDateTime, tableName)
+                                result = ExportTransactionAlreadyInHQDBForAutoExportDataIncludeSale(manageDBUtil, transConn, result, fromShopID, toShopID, exportDateTime, allTableNameList)
                             End If
 
                         End If
                     Case -90
                         'Export EVoucher Sync Log To HQ
                         resultText = "Export EVoucher Sync Log To HQ"
-                        result = ExportEVoucherSyncLogSet(manageDBUtil, transConn, tableName, result, fromShopID)
+                        result = ExportEVoucherSyncLogSet(manageDBUtil, transConn, allTableNameList, result, fromShopID)
                     Case -89 'Export Reward Point History To CRM
                         resultText = "Export Reward Point History To CRM HQ"
-                        result = ExportRewardPointHistory(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, result, dataType, manageDataType, tableName, "", False)
+                        result = ExportRewardPointHistory(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, result, dataType, manageDataType, allTableNameList, "", False)
                     Case -88 'Export Prepaid Card Used History To CRM
 
                         resultText = "Export Prepaid Card History To HQ"
-                        result = ExportPrepaidCardInfoAndHistory(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, result, tableName, dataType, manageDataType, "", False)
+                        result = ExportPrepaidCardInfoAndHistory(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, result, allTableNameList, dataType, manageDataType, "", False)
 
                 End Select
             Next i

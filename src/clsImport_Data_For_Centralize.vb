@@ -28,7 +28,7 @@ Public Class pRoMiSeImportDataFromCentralizeProcess
         ' Starts as an empty array, so a folder with no usable zip files gives zero batches and
         ' starts no threads.
         Dim aRegionID(-1) As Integer
-        Dim aRegionNotDuplicate As Boolean
+        Dim aRegionAlreadyListed As Boolean
         Dim strImpFileName As String
         Dim RegionIDOfImportFile As Integer
 
@@ -46,18 +46,18 @@ Public Class pRoMiSeImportDataFromCentralizeProcess
                 End If
 
                 If RegionIDOfImportFile <> -1 Then
-                    ' aRegionNotDuplicate becomes True when the ID is already listed, so each
+                    ' aRegionAlreadyListed becomes True when the ID is already listed, so each
                     ' region appears once however many files it sent.
-                    aRegionNotDuplicate = False
+                    aRegionAlreadyListed = False
                     For u As Integer = 0 To aRegionID.Length - 1
                         If aRegionID(u) = RegionIDOfImportFile Then
-                            aRegionNotDuplicate = True
+                            aRegionAlreadyListed = True
                             Exit For
                         End If
 
                     Next
                     'เพิ่ม element ให้กับ array
-                    If aRegionNotDuplicate = False Then
+                    If aRegionAlreadyListed = False Then
                         ' Grows by one slot. IDs keep the order in which their first file was
                         ' listed.
                         ReDim Preserve aRegionID(aRegionID.Length)
@@ -73,44 +73,44 @@ Public Class pRoMiSeImportDataFromCentralizeProcess
 
     Public Sub CentralizeImportDataFromSendFolderByThread()
         Dim strImportFilePath As String
-        Dim aNumberOfRegionInOneThread() As Integer
+        Dim aRegionIDOfBatch() As Integer
         Dim aRegionForThread As CentralizeImportDataUsingThread
         Dim aCurrentImportThread As System.Threading.Thread
-        Dim aBatchOfNumberRegion As Integer
+        Dim aBatchCount As Integer
         strImportFilePath = strManageDataDirectory & FOLDER_SEND & DirectorySeparatorChar
 
 
         RegionIDInImportFolder = ListImportRegionIDFromFolder(strImportFilePath)
-        aBatchOfNumberRegion = RegionIDInImportFolder.Length \ NUMBERREGION_PERTHREAD
+        aBatchCount = RegionIDInImportFolder.Length \ NUMBERREGION_PERTHREAD
 
         If RegionIDInImportFolder.Length Mod NUMBERREGION_PERTHREAD <> 0 Then
-            aBatchOfNumberRegion += 1
+            aBatchCount += 1
         End If
 
         ' One buffer is refilled for every batch. Each CentralizeImportDataUsingThread copies it
         ' in its constructor, so a started thread never sees a later batch.
-        ReDim aNumberOfRegionInOneThread(NUMBERREGION_PERTHREAD - 1)
+        ReDim aRegionIDOfBatch(NUMBERREGION_PERTHREAD - 1)
 
-        For i As Integer = 0 To aBatchOfNumberRegion - 1
+        For i As Integer = 0 To aBatchCount - 1
             ' Index of the batch's first region. For example, batch 1 starts at region index 4.
-            Dim f As Integer = i * NUMBERREGION_PERTHREAD
+            Dim regionIndex As Integer = i * NUMBERREGION_PERTHREAD
             ' Slots that are not filled stay -1. With 5 regions, the second batch is {5th ID, -1,
             ' -1, -1}.
             For n As Integer = 0 To NUMBERREGION_PERTHREAD - 1
-                aNumberOfRegionInOneThread(n) = -1
+                aRegionIDOfBatch(n) = -1
             Next
 
             For j As Integer = 0 To NUMBERREGION_PERTHREAD - 1
-                If f >= RegionIDInImportFolder.Length Then
+                If regionIndex >= RegionIDInImportFolder.Length Then
                     Exit For
                 Else
-                    aNumberOfRegionInOneThread(j) = RegionIDInImportFolder(f)
-                    f += 1
+                    aRegionIDOfBatch(j) = RegionIDInImportFolder(regionIndex)
+                    regionIndex += 1
                 End If
 
             Next
             'start thread here 
-            aRegionForThread = New CentralizeImportDataUsingThread(i + 1, aNumberOfRegionInOneThread)
+            aRegionForThread = New CentralizeImportDataUsingThread(i + 1, aRegionIDOfBatch)
             aCurrentImportThread = New System.Threading.Thread(AddressOf aRegionForThread.ThreadForCentralizeImportData)
             ' The name is zero-based, while the thread number passed to the constructor is i + 1.
             aCurrentImportThread.Name = CStr(i) 'thread number
