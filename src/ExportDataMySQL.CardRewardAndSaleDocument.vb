@@ -27,7 +27,7 @@ Partial Public Class ExportDataMySQL
         ' Caller dates are concatenated into SQL as given, so they must already be MySQL date
         ' literals. Only the last-transfer date is formatted here.
         If exportFromDate = "" And exportToDate = "" Then
-            lastestTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 12, manageDataType)
+            lastestTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ManageDataMode.ManageDataType.OrderTransaction, manageDataType)
             strFilterSettlement = " SettlementDateTime >= " & FormatDateForMySQL(lastestTransferDate)
             ' The activation filter is also reused for purse reload fill and cancel.
             strFilterActivate = " TransactionDate >= " & FormatDateForMySQL(lastestTransferDate)
@@ -463,10 +463,10 @@ Partial Public Class ExportDataMySQL
         ' also take every document dated on the last transfer day.
         If exportFromDate = "" And exportToDate = "" Then
             If manageDataType = ManageDataTypeMode.AutoExportToHQ Then
-                lastestTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, -99, manageDataType)
+                lastestTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ManageDataMode.ManageDataType.AutoExportToHQ, manageDataType)
                 strFilter = " AND (UpdateDate >= " & FormatDateTimeForMySQL(lastestTransferDate) & ") "
             Else
-                lastestTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 12, manageDataType)
+                lastestTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ManageDataMode.ManageDataType.OrderTransaction, manageDataType)
                 strFilter = " AND (UpdateDate >= " & FormatDateTimeForMySQL(lastestTransferDate) & " OR " & " DocumentDate = " & FormatDateForMySQL(lastestTransferDate) & ") "
             End If
         Else

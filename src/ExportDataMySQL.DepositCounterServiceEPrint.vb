@@ -95,7 +95,7 @@ Partial Public Class ExportDataMySQL
         Dim lastTransferDataDate As Date
 
         If (exportFromDate = "") And (exportToDate = "") Then
-            lastTransferDataDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 12, manageDataType)
+            lastTransferDataDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ManageDataMode.ManageDataType.OrderTransaction, manageDataType)
             updateDateFrom = "((UpdateDate Is NULL) OR (UpdateDate >= " & FormatDateTimeForMySQL(lastTransferDataDate) & ")) "
         Else
             updateDateFrom = ""
@@ -172,7 +172,7 @@ Partial Public Class ExportDataMySQL
 
         If (IsTableExist(dtAllTable, "EPrintReceiptDetailPrintTime")) Then
             If (exportFromDate = "") And (exportToDate = "") Then
-                lastTransferDataDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 12, manageDataType)
+                lastTransferDataDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ManageDataMode.ManageDataType.OrderTransaction, manageDataType)
                 updateDateFrom = " AND ot.UpdateDate >= " & FormatDateForMySQL(lastTransferDataDate) & " "
                 printDateFrom = " AND ot.PrintDateTime >= " & FormatDateForMySQL(lastTransferDataDate) & " "
             Else
@@ -238,7 +238,7 @@ Partial Public Class ExportDataMySQL
 
         If (IsTableExist(dtAllTable, "EPrintPTTFullTaxInvoiceDetail")) Then
             If (exportFromDate = "") And (exportToDate = "") Then
-                lastTransferDataDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 12, manageDataType)
+                lastTransferDataDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ManageDataMode.ManageDataType.OrderTransaction, manageDataType)
                 updateDateFrom = " AND ft.UpdateDate >= " & FormatDateForMySQL(lastTransferDataDate) & " "
             Else
                 updateDateFrom = " "

@@ -23,13 +23,13 @@ Partial Public Class ExportDataMySQL
         Next
         docTypeEx = docTypeEx & " 20,21 "
 
-        dtExcept = GetExceptExportDataTable(dbUtil, objCnn, 9)
+        dtExcept = GetExceptExportDataTable(dbUtil, objCnn, ManageDataMode.ManageDataType.Document)
 
         If manageDataType = ManageDataTypeMode.AutoExportToHQ Then
             filterBy = " d.AlreadyExportToHQ = 0 "
         Else
             If exportFromDate = "" And exportToDate = "" Then
-                lastestDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 9, manageDataType)
+                lastestDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ManageDataMode.ManageDataType.Document, manageDataType)
                 filterBy = " ((d.UpdateDate >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(lastestDate) & ") Or (d.UpdateDate Is NULL)) "
             Else
                 filterBy = ""
@@ -165,7 +165,7 @@ Partial Public Class ExportDataMySQL
         Next
         docTypeEx = docTypeEx & " 20,21 "
 
-        dtExcept = GetExceptExportDataTable(dbUtil, objCnn, 9)
+        dtExcept = GetExceptExportDataTable(dbUtil, objCnn, ManageDataMode.ManageDataType.Document)
 
         Select Case manageDataType
             Case ManageDataTypeMode.AutoExportToHQ
@@ -178,7 +178,7 @@ Partial Public Class ExportDataMySQL
             filterBy = " d.AlreadyExportToHQ = 0 "
         Else
             If exportFromDate = "" And exportToDate = "" Then
-                lastestDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 9, manageDataType)
+                lastestDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ManageDataMode.ManageDataType.Document, manageDataType)
                 filterBy = " ((d.UpdateDate >= " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(lastestDate) & ") Or (d.UpdateDate Is NULL)) "
             Else
                 filterBy = ""

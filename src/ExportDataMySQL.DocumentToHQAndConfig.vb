@@ -21,7 +21,7 @@ Partial Public Class ExportDataMySQL
         Dim excludedDocumentTypeIDs, sql As String
         Dim tableExt As String = fromShopID & "_" & toShopID
 
-        dtExcept = GetExceptExportDataTable(dbUtil, objCnn, 9)
+        dtExcept = GetExceptExportDataTable(dbUtil, objCnn, ManageDataMode.ManageDataType.Document)
 
         Dim exportConstraint As String
         Select Case manageDataType
@@ -44,7 +44,7 @@ Partial Public Class ExportDataMySQL
             excludedDocumentTypeIDs = excludedDocumentTypeIDs & " 20,21 "
 
             If exportFromDate = "" And exportToDate = "" Then
-                exportUpdateDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 9, manageDataType)
+                exportUpdateDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ManageDataMode.ManageDataType.Document, manageDataType)
                 exportConstraint = " ((UpdateDate >= " & FormatDateForMySQL(exportUpdateDate) & ") Or (UpdateDate Is NULL)) "
             Else
                 exportConstraint = ""

@@ -327,7 +327,7 @@ Partial Public Class ExportDataMySQL
         Dim dtSale As DataTable
         Dim lastTransferDate As Date
 
-        lastTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, toShopID, fromShopID, -99, ManageDataTypeMode.AutoExportToHQ)
+        lastTransferDate = GetLastestTransferDataDate(dbUtil, objCnn, toShopID, fromShopID, ManageDataMode.ManageDataType.AutoExportToHQ, ManageDataTypeMode.AutoExportToHQ)
 
         'Find Last Session Day
         Dim sql As String = "Select ProductLevelID, SessionDate as SaleDate From SessionEndDayDetail " & _

@@ -274,7 +274,7 @@ Partial Public Class ExportDataMySQL
         Dim sqlString As String
         Dim propertyTextValue As String
 
-        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & 1 & " AND KeyID = 1 "
+        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & MANAGEDATA_EXPORTSALEDATA_VIA_WEBSERVICE & " AND KeyID = 1 "
         dt = dbUtil.List(sqlString, objCnn)
 
         ' Only saveRecordDocumentLog is reset up front. If the setting row is missing, saveSQLLog
@@ -328,7 +328,7 @@ Partial Public Class ExportDataMySQL
         Dim dt As New DataTable
         Dim sqlString As String
 
-        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & 7 & " AND KeyID = 1 "
+        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & MANAGEDATA_EXPORTONLYALREADYEXPORTTOHQ0_WEBSERVICE & " AND KeyID = 1 "
         dt = dbUtil.List(sqlString, objCnn)
 
         If dt.Rows.Count = 0 Then
@@ -352,7 +352,7 @@ Partial Public Class ExportDataMySQL
         Dim dt As New DataTable
         Dim sqlString As String
 
-        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & 7 & " AND KeyID = 1 "
+        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & MANAGEDATA_EXPORTONLYALREADYEXPORTTOHQ0_WEBSERVICE & " AND KeyID = 1 "
         dt = dbUtil.List(sqlString, objCnn, objTrans)
 
         If dt.Rows.Count = 0 Then
@@ -372,7 +372,7 @@ Partial Public Class ExportDataMySQL
         Dim dt As New DataTable
         Dim sqlString As String
 
-        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 2 AND PropertyID = " & 14 & " AND KeyID = 1 "
+        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 2 AND PropertyID = " & BACKOFFICE_USEPRODUCTPRICEGROUP & " AND KeyID = 1 "
         dt = dbUtil.List(sqlString, objCnn)
 
         If dt.Rows.Count = 0 Then
@@ -394,7 +394,7 @@ Partial Public Class ExportDataMySQL
         Dim dt As New DataTable
         Dim sqlString As String
 
-        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & 5 & " AND KeyID = 1 "
+        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & MANAGEDATA_WRITEXMLFILEFORAUTOIMPORTDATA & " AND KeyID = 1 "
         dt = dbUtil.List(sqlString, objCnn)
 
         ' Unlike the other settings, a missing row here means enabled.
@@ -416,7 +416,7 @@ Partial Public Class ExportDataMySQL
         Dim dt As DataTable
         Dim sqlString As String
 
-        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & 4 & " AND KeyID = 1 "
+        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & MANAGEDATA_EXPORTIMPORTADDITIONALDATATYPE & " AND KeyID = 1 "
         dt = dbUtil.List(sqlString, objCnn)
 
         If dt.Rows.Count = 0 Then
@@ -433,7 +433,7 @@ Partial Public Class ExportDataMySQL
         Dim dt As DataTable
         Dim sqlString As String
 
-        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & 6 & " AND KeyID = 1 "
+        sqlString = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & MANAGEDATA_SKIPIMPORTINVENTORY_FROM_WEBSERVICE & " AND KeyID = 1 "
         dt = dbUtil.List(sqlString, objCnn)
 
         If dt.Rows.Count = 0 Then
@@ -622,7 +622,7 @@ Partial Public Class ExportDataMySQL
             ' rows are always included. For example, with both dates set the filter becomes
             ' ((UpdateDate >= from) AND (UpdateDate <= to)) Or (UpdateDate Is NULL).
             If exportFromDate = "" And exportToDate = "" Then
-                transferDataDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 12, manageDataType)
+                transferDataDate = GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ManageDataMode.ManageDataType.OrderTransaction, manageDataType)
                 whereDateString = " UpdateDate >= " & FormatDateForMySQL(transferDataDate)
             Else
                 whereDateString = ""

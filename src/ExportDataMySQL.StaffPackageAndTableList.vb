@@ -397,7 +397,7 @@ Partial Public Class ExportDataMySQL
         Dim exportDateCon, sqlStr As String
 
         If exportFromDate = "" And exportToDate = "" Then
-            lastTransferDate = ExportDataMySQL.GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, 12, manageDataType)
+            lastTransferDate = ExportDataMySQL.GetLastestTransferDataDate(dbUtil, objCnn, fromShopID, toShopID, ManageDataMode.ManageDataType.OrderTransaction, manageDataType)
             exportDateCon = " CreateBatchDateTime >= " & pRoMiSeUtil.FormatDateForMySQL(lastTransferDate)
         Else
             exportDateCon = ""

@@ -85,7 +85,7 @@ Partial Public Class ExportDataMySQL
         Select Case manageDataType
             Case ManageDataTypeMode.NormalMode
                 ' NormalMode reads only GroupType 1 rows.
-                sql = "Select td.*, pl.DatabaseName, pl.IPAddress " & exportTypeColumn & "From TransferDataLog td, ProductLevel pl Where LogID = " & logID & " AND GroupType = " & 1 & " AND  DataType = " & dataTypeID & " AND FromShopID = " & fromShopID & " AND " & shopJoinCondition
+                sql = "Select td.*, pl.DatabaseName, pl.IPAddress " & exportTypeColumn & "From TransferDataLog td, ProductLevel pl Where LogID = " & logID & " AND GroupType = " & LOG_GROUPTYPE_EXPORTDATA & " AND  DataType = " & dataTypeID & " AND FromShopID = " & fromShopID & " AND " & shopJoinCondition
             Case ManageDataTypeMode.CentralizeMode
                 sql = "Select td.*, pl.DatabaseName, pl.IPAddress " & exportTypeColumn & "From TransferDataLogForCentralize td, ProductLevel pl Where LogID = " & logID & " AND DataType = " & dataTypeID & " AND  FromShopID = " & fromShopID & " AND " & shopJoinCondition
             Case ManageDataTypeMode.AutoExportToHQ
@@ -167,7 +167,7 @@ Partial Public Class ExportDataMySQL
             Case ManageDataTypeMode.NormalMode
                 ' This counts only rows with ResultCode 2 and IsFromLastUpdate 1, the flag set by
                 ' UpdateStartTimeFromLastUpdateDateInTransferLog.
-                sql = "Select Max(LogDateTime) as LogDateTime From TransferDataLog Where " & dataTypeCondition & " AND FromShopID = " & fromShopID & " AND  DestinationShopID = " & toShopID & " AND GroupType = " & 1 & " AND  ResultCode = " & 2 & " AND IsFromLastUpdate = 1 "
+                sql = "Select Max(LogDateTime) as LogDateTime From TransferDataLog Where " & dataTypeCondition & " AND FromShopID = " & fromShopID & " AND  DestinationShopID = " & toShopID & " AND GroupType = " & LOG_GROUPTYPE_EXPORTDATA & " AND  ResultCode = " & LOG_RESULTCODE_IMPORTSUCCESS & " AND IsFromLastUpdate = 1 "
             Case ManageDataTypeMode.CentralizeMode
                 ' Only exports that already have an ImportDateTime count toward the latest date.
                 sql = "Select Max(ExportDateTime) as LogDateTime From TransferDataLogForCentralize Where " & dataTypeCondition & " AND FromShopID = " & fromShopID & " AND  DestinationShopID = " & toShopID & " AND NOT (ImportDateTime IS NULL) "

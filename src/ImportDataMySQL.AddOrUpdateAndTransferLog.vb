@@ -237,10 +237,10 @@ Partial Public Class ImportDataMySQL
         ManageTransferLogMySQL.InsertNewTransferLog(dbUtil, objCnn, objTrans, dtLog.Rows(0).Item("LogID"), dtLog.Rows(0).Item("GroupType"), dtLog.Rows(0).Item("DataType"), dtLog.Rows(0).Item("FromShopID"), _
                                     dtLog.Rows(0).Item("DestinationShopID"), dtLog.Rows(0).Item("FileName"), dtLog.Rows(0).Item("StaffID"), _
                                     FormatDateTimeForMySQL(dtLog.Rows(0).Item("LogDateTime")), useCriteriaStartTime, useCriteriaEndTime, _
-                                    dtLog.Rows(0).Item("IsFromLastUpdate"), batchID, batchShopID, 2)
-        ManageTransferLogMySQL.InsertNewTransferLog(dbUtil, objCnn, objTrans, -1, 2, dtLog.Rows(0).Item("DataType"), dtLog.Rows(0).Item("FromShopID"), _
+                                    dtLog.Rows(0).Item("IsFromLastUpdate"), batchID, batchShopID, LOG_RESULTCODE_IMPORTSUCCESS)
+        ManageTransferLogMySQL.InsertNewTransferLog(dbUtil, objCnn, objTrans, -1, LOG_GROUPTYPE_IMPORTDATA, dtLog.Rows(0).Item("DataType"), dtLog.Rows(0).Item("FromShopID"), _
                                     dtLog.Rows(0).Item("DestinationShopID"), dtLog.Rows(0).Item("FileName"), staffID, importDateTime, useCriteriaStartTime, _
-                                    useCriteriaEndTime, dtLog.Rows(0).Item("IsFromLastUpdate"), batchID, batchShopID, 2)
+                                    useCriteriaEndTime, dtLog.Rows(0).Item("IsFromLastUpdate"), batchID, batchShopID, LOG_RESULTCODE_IMPORTSUCCESS)
         ManageTransferLogMySQL.InsertTransferExportLogIntoTempTable(dbUtil, objCnn, objTrans, dtLog.Rows(0).Item("LogID"), dtLog.Rows(0).Item("GroupType"), dtLog.Rows(0).Item("DataType"), dtLog.Rows(0).Item("FromShopID"), _
                                                 dtLog.Rows(0).Item("DestinationShopID"), dtLog.Rows(0).Item("ResultCode"))
         Return DeleteError

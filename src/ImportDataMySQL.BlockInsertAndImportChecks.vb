@@ -602,7 +602,7 @@ NextStep:
         Dim dt As New DataTable
         Dim sql As String
 
-        sql = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & 2 & " AND KeyID = 1 "
+        sql = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & MANAGEDATA_STOPIMPORTDATA_FROM_WEBSERVICE & " AND KeyID = 1 "
 
         Try
             dt = dbUtil.List(sql, objCnn)
@@ -630,7 +630,7 @@ NextStep:
         Dim dt As New DataTable
         Dim sql As String
 
-        sql = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & 3 & " AND KeyID = 1 "
+        sql = "Select PropertyValue, PropertyTextValue From ProgramPropertyValue Where ProgramTypeID = 7 AND PropertyID = " & MANAGEDATA_CALCULATEPOINTFROM_REWARDCALCULATEMEMBER_FOR_WEBSERVICE & " AND KeyID = 1 "
 
         dt = dbUtil.List(sql, objCnn, objTrans)
 

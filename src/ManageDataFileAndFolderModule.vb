@@ -22,9 +22,9 @@ Module ManageDataFileAndFolderModule
         Dim newProfile As New Xml
         newProfile.Name = profileXMLFile
 
-        newProfile.SetValue("FrontDataSetting", "IPAddress", "localhost")
-        newProfile.SetValue("FrontDataSetting", "DBName", "promise")
-        newProfile.SetValue("FrontDataSetting", "ComputerID", "1")
+        newProfile.SetValue(XML_DATABASENODENAME, "IPAddress", "localhost")
+        newProfile.SetValue(XML_DATABASENODENAME, "DBName", "promise")
+        newProfile.SetValue(XML_DATABASENODENAME, "ComputerID", "1")
 
     End Sub
 
@@ -36,23 +36,22 @@ Module ManageDataFileAndFolderModule
         Dim newProfile As New Xml
         newProfile.Name = profileXMLFile
 
-        newProfile.SetValue("ManageDataSetting", "RegionID", "1")
-        newProfile.SetValue("ManageDataSetting", "ExchangeDirectory", "C:\pRoMiSeData\")
-        newProfile.SetValue("ManageDataSetting", "ExportDataMode", "2")
-        newProfile.SetValue("ManageDataSetting", "ExportDataType", "")
-        newProfile.SetValue("ManageDataSetting", "TransferToBranchDataType", "")
-        newProfile.SetValue("ManageDataSetting", "MaxFileDayInBackup", 30) 'no day
-        newProfile.SetValue("ManageDataSetting", "MySQLDumpPath", "D:\mysql\bin\mysqldump\")
-        newProfile.SetValue("ManageDataSetting", "CentralizeMode", 0)
+        newProfile.SetValue(XML_MANAGEDATANODENAME, "RegionID", "1")
+        newProfile.SetValue(XML_MANAGEDATANODENAME, "ExchangeDirectory", "C:\pRoMiSeData\")
+        newProfile.SetValue(XML_MANAGEDATANODENAME, "ExportDataMode", "2")
+        newProfile.SetValue(XML_MANAGEDATANODENAME, "ExportDataType", "")
+        newProfile.SetValue(XML_MANAGEDATANODENAME, "TransferToBranchDataType", "")
+        newProfile.SetValue(XML_MANAGEDATANODENAME, "MaxFileDayInBackup", 30) 'no day
+        newProfile.SetValue(XML_MANAGEDATANODENAME, "MySQLDumpPath", "D:\mysql\bin\mysqldump\")
+        newProfile.SetValue(XML_MANAGEDATANODENAME, "CentralizeMode", 0)
 
 
     End Sub
 
 
     ''' <summary>
-    ''' The subfolder names must match the literals "Send", "Recv", "Backup", "Log", "Error" and
-    ''' "Reject" used elsewhere with strManageDataDirectory. Existing folders are left alone, so
-    ''' this can run repeatedly.
+    ''' The subfolder names are the FOLDER_ constants that the rest of the code joins to
+    ''' strManageDataDirectory. Existing folders are left alone, so this can run repeatedly.
     ''' </summary>
     Friend Sub CreateManageDataFolder(ByVal strPathName As String)
         If (Not Directory.Exists(strPathName)) Then
@@ -62,44 +61,44 @@ Module ManageDataFileAndFolderModule
         End If
 
         'Create SendFolder
-        Dim subFolderPath As String = strPathName + Path.DirectorySeparatorChar + "Send"
+        Dim subFolderPath As String = strPathName + Path.DirectorySeparatorChar + FOLDER_SEND
         If (Not Directory.Exists(subFolderPath)) Then
             Directory.CreateDirectory(subFolderPath)
         End If
 
         'Create RecvFolder
-        subFolderPath = strPathName + Path.DirectorySeparatorChar + "Recv"
+        subFolderPath = strPathName + Path.DirectorySeparatorChar + FOLDER_RECEIVE
         If (Not Directory.Exists(subFolderPath)) Then
             Directory.CreateDirectory(subFolderPath)
         End If
 
 
         'Create BackupFolder
-        subFolderPath = strPathName + Path.DirectorySeparatorChar + "Backup"
+        subFolderPath = strPathName + Path.DirectorySeparatorChar + FOLDER_BACKUP
         If (Not Directory.Exists(subFolderPath)) Then
             Directory.CreateDirectory(subFolderPath)
         End If
 
         'Create LogFolder
-        subFolderPath = strPathName + Path.DirectorySeparatorChar + "Log"
+        subFolderPath = strPathName + Path.DirectorySeparatorChar + FOLDER_LOG
         If (Not Directory.Exists(subFolderPath)) Then
             Directory.CreateDirectory(subFolderPath)
         End If
 
         'Create ErrorFolder
-        subFolderPath = strPathName + Path.DirectorySeparatorChar + "Error"
+        subFolderPath = strPathName + Path.DirectorySeparatorChar + FOLDER_ERROR
         If (Not Directory.Exists(subFolderPath)) Then
             Directory.CreateDirectory(subFolderPath)
         End If
 
         'Create RejectFolder
-        subFolderPath = strPathName + Path.DirectorySeparatorChar + "Reject"
+        subFolderPath = strPathName + Path.DirectorySeparatorChar + FOLDER_REJECT
         If (Not Directory.Exists(subFolderPath)) Then
             Directory.CreateDirectory(subFolderPath)
         End If
 
         'Create ExportFileEachTerminal
-        subFolderPath = strPathName + Path.DirectorySeparatorChar + "ExportFileEachTerminal"
+        subFolderPath = strPathName + Path.DirectorySeparatorChar + FOLDER_TOEACHTERMINAL
         If (Not Directory.Exists(subFolderPath)) Then
             Directory.CreateDirectory(subFolderPath)
         End If
@@ -339,7 +338,7 @@ Module ManageDataFileAndFolderModule
                     backupFilePath = zipFileName(i)
                 End If
 
-                backupFilePath = strManageDataDirectory & "Backup" & Path.DirectorySeparatorChar & backupFilePath
+                backupFilePath = strManageDataDirectory & FOLDER_BACKUP & Path.DirectorySeparatorChar & backupFilePath
                 ' Skips a file that already sits in the Backup folder. Copying it onto itself and
                 ' then deleting the source would destroy the only copy. An empty or missing entry
                 ' is skipped too, so the remaining archives are still moved.
@@ -377,12 +376,12 @@ Module ManageDataFileAndFolderModule
 
         'Get folder to extract data (In backup folder)
         If threadNo > 0 Then
-            readDataFolder = strManageDataDirectory & "Backup" & Path.DirectorySeparatorChar & regionID & Path.DirectorySeparatorChar     'In Backup Folder
+            readDataFolder = strManageDataDirectory & FOLDER_BACKUP & Path.DirectorySeparatorChar & regionID & Path.DirectorySeparatorChar     'In Backup Folder
             If Not Directory.Exists(readDataFolder) Then
                 Directory.CreateDirectory(readDataFolder)
             End If
         Else
-            readDataFolder = strManageDataDirectory & "Backup" & Path.DirectorySeparatorChar    'In Backup Folder
+            readDataFolder = strManageDataDirectory & FOLDER_BACKUP & Path.DirectorySeparatorChar    'In Backup Folder
         End If
 
 
@@ -483,7 +482,7 @@ Module ManageDataFileAndFolderModule
 
         ' Example: fromShopID 3, toShopID 1 and threadNo 2 give Backup\3_1_2\, while threadNo 0
         ' gives Backup\3_1\. The thread suffix keeps parallel threads apart.
-        Return strManageDataDirectory & "Backup" & Path.DirectorySeparatorChar & strFolderName & Path.DirectorySeparatorChar      'In Backup Folder
+        Return strManageDataDirectory & FOLDER_BACKUP & Path.DirectorySeparatorChar & strFolderName & Path.DirectorySeparatorChar      'In Backup Folder
 
     End Function
 
@@ -539,9 +538,9 @@ Module ManageDataFileAndFolderModule
         Dim zipFileFullName As String
 
         If isRejectFolder Then
-            zipFileFullName = strManageDataDirectory & "Reject" & Path.DirectorySeparatorChar & xmlFileName
+            zipFileFullName = strManageDataDirectory & FOLDER_REJECT & Path.DirectorySeparatorChar & xmlFileName
         Else
-            zipFileFullName = strManageDataDirectory & "Backup" & Path.DirectorySeparatorChar & xmlFileName
+            zipFileFullName = strManageDataDirectory & FOLDER_BACKUP & Path.DirectorySeparatorChar & xmlFileName
         End If
 
 
@@ -691,7 +690,7 @@ Module ManageDataFileAndFolderModule
         ' One file per log name, day and thread, e.g. ExportImportErrorLog_<yyyyMMdd>_2.txt for
         ' thread 2. The invariant culture keeps the date Gregorian whatever the machine's regional
         ' settings.
-        Dim logFilePath As String = strManageDataDirectory & "Error" & Path.DirectorySeparatorChar & logFileName & "_" & Now.ToString("yyyyMMdd", CultureInfo.InvariantCulture)
+        Dim logFilePath As String = strManageDataDirectory & FOLDER_ERROR & Path.DirectorySeparatorChar & logFileName & "_" & Now.ToString("yyyyMMdd", CultureInfo.InvariantCulture)
         If threadNo > 0 Then
             logFilePath &= "_" & threadNo
         End If
@@ -729,7 +728,7 @@ Module ManageDataFileAndFolderModule
             FileName &= "_" & threadNo
         End If
         FileName &= ".txt"
-        FileName = strManageDataDirectory & "Log" & separator & FileName
+        FileName = strManageDataDirectory & FOLDER_LOG & separator & FileName
 
         Try
             Dim fs As New FileStream(FileName, FileMode.Append, FileAccess.Write, FileShare.Write)
@@ -812,7 +811,7 @@ Module ManageDataFileAndFolderModule
         Dim dtRegion As DataTable
         Dim dtr As DataRow
 
-        Dim strFolder As String = strManageDataDirectory & "Send" & Path.DirectorySeparatorChar
+        Dim strFolder As String = strManageDataDirectory & FOLDER_SEND & Path.DirectorySeparatorChar
         dtFileName.Columns.Add("FileFullName", Type.GetType("System.String"))
         dtFileName.Columns.Add("FileName", Type.GetType("System.String"))
         dtFileName.Columns.Add("RegionID", Type.GetType("System.Int32"))
@@ -843,7 +842,7 @@ Module ManageDataFileAndFolderModule
         If Not Mid(regionFolderPath, Len(regionFolderPath)) = Path.DirectorySeparatorChar Then
             regionFolderPath = regionFolderPath & Path.DirectorySeparatorChar
         End If
-        regionFolderPath = regionFolderPath & "ExportFileByRegion" & Path.DirectorySeparatorChar
+        regionFolderPath = regionFolderPath & FOLDER_COPYTOREGION & Path.DirectorySeparatorChar
         If Not (Directory.Exists(regionFolderPath)) Then
             Directory.CreateDirectory(regionFolderPath)
         End If
@@ -933,7 +932,7 @@ Module ManageDataFileAndFolderModule
     End Sub
 
     Friend Sub DeleteBackupFileInBackupFolder(ByVal maxNoDayInBackupFolder As Integer, ByVal threadNo As Integer)
-        Dim folderPath As String = strManageDataDirectory & "Backup" & Path.DirectorySeparatorChar
+        Dim folderPath As String = strManageDataDirectory & FOLDER_BACKUP & Path.DirectorySeparatorChar
         If Directory.Exists(folderPath) = False Then
             Exit Sub
         End If
@@ -975,9 +974,9 @@ Module ManageDataFileAndFolderModule
         ' Every status other than MoveToBackup sends the file to Reject.
         Select Case moveToFolder
             Case MoveFileStatus.MoveToBackup
-                destinationFileName = strManageDataDirectory & "Backup" & Path.DirectorySeparatorChar & moveFileName
+                destinationFileName = strManageDataDirectory & FOLDER_BACKUP & Path.DirectorySeparatorChar & moveFileName
             Case Else
-                destinationFileName = strManageDataDirectory & "Reject" & Path.DirectorySeparatorChar & moveFileName
+                destinationFileName = strManageDataDirectory & FOLDER_REJECT & Path.DirectorySeparatorChar & moveFileName
         End Select
 
         'Delete file if already exist before move file
@@ -1009,7 +1008,7 @@ Module ManageDataFileAndFolderModule
 
         ' Format uses the current culture, so this file's date follows the machine's calendar,
         ' unlike the invariant-culture logs.
-        Dim logFilePath As String = strManageDataDirectory & "Log" & Path.DirectorySeparatorChar & "SQLStatementLog_" & Format(Now, "yyyyMMdd") & ".txt"
+        Dim logFilePath As String = strManageDataDirectory & FOLDER_LOG & Path.DirectorySeparatorChar & "SQLStatementLog_" & Format(Now, "yyyyMMdd") & ".txt"
         Try
             Dim fs As New FileStream(logFilePath, FileMode.Append, FileAccess.Write, FileShare.Write)
             Dim sw As New StreamWriter(fs)

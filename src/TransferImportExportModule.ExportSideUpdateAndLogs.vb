@@ -18,9 +18,9 @@ Partial Module TransferImportExportModule
         If dsUpdate.Tables.Contains("TransferSyncDataLog") = True Then
             dsUpdate.Tables("TransferSyncDataLog").Rows(0).Item("ImportDateTime") = importDateTime
             If isImportSuccess = True Then
-                dsUpdate.Tables("TransferSyncDataLog").Rows(0).Item("LogResult") = 2
+                dsUpdate.Tables("TransferSyncDataLog").Rows(0).Item("LogResult") = LOG_RESULTCODE_IMPORTSUCCESS
             Else
-                dsUpdate.Tables("TransferSyncDataLog").Rows(0).Item("LogResult") = 99
+                dsUpdate.Tables("TransferSyncDataLog").Rows(0).Item("LogResult") = LOG_RESULTCODE_IMPORTERROR
             End If
             dsUpdate.Tables("TransferSyncDataLog").Rows(0).Item("LogError") = importErrorText
         End If
@@ -113,7 +113,7 @@ Partial Module TransferImportExportModule
                         ' LogResult 99 stops the loop, but the transaction is still committed. The
                         ' sync log row and any tables already handled are saved, and later tables
                         ' are left unmarked.
-                        If dsUpdate.Tables(i).Rows(0).Item("LogResult") = 99 Then
+                        If dsUpdate.Tables(i).Rows(0).Item("LogResult") = LOG_RESULTCODE_IMPORTERROR Then
                             '----- Import Data Error -----
                             Exit For
                         End If
@@ -366,7 +366,7 @@ Partial Module TransferImportExportModule
                     dsUpdate = ManageTransferLogMySQL.ExportUpdateExportLogDataSet(manageDBUtil, transConn, oldFromShopID, oldToShopID)
                     processStep = 3
                     fileName = ExportImportFile_Data.GenerateExportFileName(toRegionID, 0, oldToShopID, oldFromShopID, currentDateTime, 0, True)
-                    fileName = strManageDataDirectory & "Send" & Path.DirectorySeparatorChar & fileName
+                    fileName = strManageDataDirectory & FOLDER_SEND & Path.DirectorySeparatorChar & fileName
                     WriteDataToXMLZipFile(dsUpdate, fileName, "", threadNo, oldToShopID)
                     processStep = 4
                 End If

@@ -170,7 +170,7 @@ Partial Module TransferImportExportModule
                         ' The in-memory row is changed before InsertNewTransferSyncLog, so the
                         ' stored log row carries LogResult 2. The sync detail table is read by
                         ' name and may be Nothing if the set does not contain it.
-                        dsUpdate.Tables(i).Rows(0).Item("LogResult") = 2
+                        dsUpdate.Tables(i).Rows(0).Item("LogResult") = LOG_RESULTCODE_IMPORTSUCCESS
                         ManageTransferLogMySQL.InsertNewTransferSyncLog(manageDBUtil, _
                                                                         transConn, _
                                                                         transTrans, _
@@ -873,7 +873,7 @@ Partial Module TransferImportExportModule
                                     copySaleTableSuffix = "0" & copySaleTableSuffix
                                 Loop
                             Case 2
-                                copySaleTableSuffix = "_ForImport"
+                                copySaleTableSuffix = TABLEORDERTRANSACTION_FORIMPORT
                             Case Else
                                 copySaleTableSuffix = ""
                         End Select
@@ -1401,7 +1401,7 @@ Partial Module TransferImportExportModule
                 Case ManageDataTypeMode.TransferSyncDataBetweenDBMode
                     ' This needs a TransferSyncDataLog table with at least one row. The sync
                     ' log is marked with result 99 and the error text.
-                    ManageTransferLogMySQL.UpdateTransferSyncLogImportTime(manageDBUtil, transConn, CStr(dsUpdate.Tables("TransferSyncDataLog").Rows(0).Item("SyncID")), serverTimeString, serverTimeString, 99, resultText)
+                    ManageTransferLogMySQL.UpdateTransferSyncLogImportTime(manageDBUtil, transConn, CStr(dsUpdate.Tables("TransferSyncDataLog").Rows(0).Item("SyncID")), serverTimeString, serverTimeString, LOG_RESULTCODE_IMPORTERROR, resultText)
             End Select
 
             ' On failure the data set is disposed here. The caller must not reuse it after a

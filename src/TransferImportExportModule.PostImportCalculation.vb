@@ -98,7 +98,7 @@ Partial Module TransferImportExportModule
                     dataType = CInt(dsImport.Tables(i).Rows(0)("DataType"))
                     logID = CInt(dsImport.Tables(i).Rows(0)("LogID"))
                     ManageTransferLogMySQL.UpdateImportTimeTransferLogForCentralize(GlobalVariable.manageDBUtil, centralizeConn, _
-                                                             logID, dataType, fromShopID, importTime, 2)
+                                                             logID, dataType, fromShopID, importTime, LOG_RESULTCODE_IMPORTSUCCESS)
                     Exit For
             End Select
         Next i

@@ -41,14 +41,14 @@ Partial Module TransferImportExportModule
             For i = 0 To dtRecordSync.Rows.Count - 1
                 Dim syncType As Object = dtRecordSync.Rows(i)("SyncType")
 
-                If syncType = 1 _
-                    OrElse syncType = 2 Then
+                If syncType = SyncFrontDataType.InsertData _
+                    OrElse syncType = SyncFrontDataType.UpdateData Then
                     hasMemberRow = True
 
-                ElseIf syncType = 3 Then
+                ElseIf syncType = SyncFrontDataType.InsertWhenModifyData Then
                     hasRewardPointHistoryRow = True
 
-                ElseIf syncType = 5 Then
+                ElseIf syncType = SyncFrontDataType.InsertPrepaidCardInfo Then
                     hasPrepaidCardHistoryRow = True
 
                 ElseIf syncType = 4 Then

@@ -148,7 +148,7 @@ Partial Module TransferImportExportModule
     End Function
  
     Private Function GetBackupDumpFilePath(ByVal dumpFileName As String) As String
-        Dim backupDir As String = GlobalVariable.strManageDataDirectory & "Backup" & Path.DirectorySeparatorChar
+        Dim backupDir As String = GlobalVariable.strManageDataDirectory & FOLDER_BACKUP & Path.DirectorySeparatorChar
         Dim fullBackupDir As String = Path.GetFullPath(backupDir)
         Dim fullFilePath As String = Path.GetFullPath(Path.Combine(fullBackupDir, dumpFileName))
         ' A name such as "..\x.sql" or an absolute path resolves outside the Backup folder and

@@ -135,7 +135,7 @@ Partial Module TransferImportExportModule
                         haveTransactionDataType = True
 
                         If dataTypeID(i) = 5 Then
-                            noDayBeforeLastTransferDate = 3
+                            noDayBeforeLastTransferDate = ConfigLastTransferDataDateType.RangeFrom
                         End If
                     End If
                 Next
@@ -161,7 +161,7 @@ Partial Module TransferImportExportModule
                             manageDataType = ManageDataTypeMode.SyncPickTransactionData Then
                         UpdateStartTimeFromLastUpdateDateInTransferSyncDataLog(manageDBUtil, transConn, transferSyncID, FormatDateTimeForMySQL(lastestTransferDataDate), exportDataFromAlreadyExportBit)
                     Else
-                        UpdateStartTimeFromLastUpdateDateInTransferLog(manageDBUtil, transConn, transferLogID, 1, dataTypeText, fromShopID, FormatDateTimeForMySQL(lastestTransferDataDate))
+                        UpdateStartTimeFromLastUpdateDateInTransferLog(manageDBUtil, transConn, transferLogID, LOG_GROUPTYPE_EXPORTDATA, dataTypeText, fromShopID, FormatDateTimeForMySQL(lastestTransferDataDate))
                     End If
                 End If
 
@@ -374,7 +374,7 @@ Partial Module TransferImportExportModule
                         CreateSaleTransactionTemp(manageDBUtil, transConn, dateFrom, dateTo, fromShopID, toShopID, fromComputerID, manageDataType, exportDataFromAlreadyExportBit, allTableNameList)
 
                         resultText = "Export Transaction And Payment Set"
-                        result = ExportTransactionAndPaymentSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, fromComputerID, allTableNameList, 12, manageDataType)
+                        result = ExportTransactionAndPaymentSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, fromComputerID, allTableNameList, ManageDataMode.ManageDataType.OrderTransaction, manageDataType)
 
                         resultText = "Export Order Detail"
                         result = ExportOrderDetailSet(manageDBUtil, transConn, allTableNameList, result)
@@ -407,7 +407,7 @@ Partial Module TransferImportExportModule
 
                         DropSaleTransactionTemp(manageDBUtil, transConn)
 
-                        If checkExportAdditionalData = 1 Then
+                        If checkExportAdditionalData = EXPORTADDITIONAL_FOR_MELVILOR Then
                             ' A False result is turned into an exception so that Catch appends
                             ' additionalDataTypeText to the error text. This runs after the
                             ' sale temp has been dropped.
@@ -564,7 +564,7 @@ Partial Module TransferImportExportModule
 
 
                         resultText = "AutoExport Transaction And Payment"
-                        result = ExportTransactionAndPaymentSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, 0, allTableNameList, -99, manageDataType)
+                        result = ExportTransactionAndPaymentSet(manageDBUtil, transConn, result, dateFrom, dateTo, fromShopID, toShopID, 0, allTableNameList, ManageDataMode.ManageDataType.AutoExportToHQ, manageDataType)
 
                         ' Order detail, sale/void documents and TransactionFront are included
                         ' only when the check at the top of the function set the flag.
