@@ -203,11 +203,10 @@ Partial Public Class ExportDataMySQL
         Dim strSQL As String
         Dim strWHRange As String
         Dim dt As DataTable
-        Dim newExportDataType As Integer = exportDataType
         Dim brandID As Integer
         Dim brandName As String
 
-        Select Case newExportDataType
+        Select Case exportDataType
             Case ExportDataTypeForHq.BranchRewardPoint
                 RetrieveBrandIDAndNameInProperty(dbUtil, objCnn, brandID, brandName)
 
@@ -326,10 +325,8 @@ Partial Public Class ExportDataMySQL
         Dim strWHRangeHistory As String
         Dim brandID As Integer
         Dim brandName As String
-        Dim newExportDataType As Integer
-        newExportDataType = exportDataType
 
-        Select Case newExportDataType
+        Select Case exportDataType
             Case ExportDataTypeForHq.BranchPrepaid
                 RetrieveBrandIDAndNameInProperty(dbUtil, objCnn, brandID, brandName)
 

@@ -260,7 +260,7 @@ Partial Public Class ExportDataMySQL
         ' ReceiptSalePrice 107, ReceiptDiscount 10, ServiceCharge 5 and ServiceChargeVAT 0.35,
         ' TotalPrice is 111.65 and SalePrice 101.65. exportDateTime is spliced in as raw SQL, so
         ' it must already be a valid date expression with its own quotes.
-        Dim completedStatusIDList As String = CStr(2)
+        Dim completedStatusIDList As String = "2"
 
         'Fill Data In Temp Table 
         sql = "Insert INTO ExportSummarySaleTransactionByDate" + CStr(LoginComputerID) + "(SaleDate, ShopID, TransactionID, ComputerID, TotalPrice, SalePrice, " & _

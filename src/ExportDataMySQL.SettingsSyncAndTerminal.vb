@@ -467,7 +467,6 @@ Partial Public Class ExportDataMySQL
                                                 ByVal objCnn As MySqlConnection, _
                                                 ByVal shopID As Integer) As DataTable
 
-        Dim dt As DataTable
         Dim sqlString As String
 
         ' Lists computers of type 0 that are not deleted and have access to the shop. A computer
@@ -480,9 +479,7 @@ Partial Public Class ExportDataMySQL
                     "c.Deleted = 0 AND  " & _
                     "c.ComputerType = 0 "
 
-        dt = dbUtil.List(sqlString, objCnn)
-
-        Return dt
+        Return dbUtil.List(sqlString, objCnn)
 
     End Function
 

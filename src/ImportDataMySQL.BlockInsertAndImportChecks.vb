@@ -461,18 +461,14 @@ NextStep:
                                                                      ByVal docTypeID As Integer, ByVal docUpdateDate As String, _
                                                                      ByVal totalDocDetail As Integer, ByVal totalAfterDocDetail As Integer, _
                                                                      ByVal isSuccess As Integer, ByVal isUpdateInDB As Integer) As String
-        Dim convertString As String
-
         ' Only fileName is escaped; logDateTime and docUpdateDate are inserted as given and must
         ' be SQL literals. The value order must match the column list in
         ' InsertDataToImportTransferUpdateDocumentLog.
-        convertString = "(" & logDateTime & ", " & fromShopID & ", " & destinationShopID & _
+        Return "(" & logDateTime & ", " & fromShopID & ", " & destinationShopID & _
         ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(fileName) & "', " & _
         docID & ", " & docShopID & ", " & docTypeID & ", " & docUpdateDate & _
         ", " & totalDocDetail & ", " & totalAfterDocDetail & ", " & isSuccess & ", " & _
         isUpdateInDB & ") "
-
-        Return convertString
     End Function
 
     Public Shared Function InsertDataToImportTransferUpdateDocumentLog(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal groupOfUpdateDocument As String) As Integer

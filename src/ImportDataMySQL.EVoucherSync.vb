@@ -23,7 +23,6 @@ Partial Public Class ImportDataMySQL
         If dtVoucherSyncLog.Rows.Count = 0 Then
             Return 0
         End If
-        Dim startPos As Integer = 0
         Dim dtUpdateEVoucherSyncLog As DataTable
         Dim dtVoucher As DataTable
         Dim i As Integer
@@ -38,7 +37,7 @@ Partial Public Class ImportDataMySQL
         Dim staffName As String
         Dim voucherStatus As Integer
         Dim isVAT As Integer
-        For i = startPos To dtVoucherSyncLog.Rows.Count - 1
+        For i = 0 To dtVoucherSyncLog.Rows.Count - 1
             dtVoucherSyncLog.Rows(i)("NoSync") += 1
             dtVoucherSyncLog.Rows(i)("SyncDateTime") = syncDateTime
             dtVoucherSyncLog.Rows(i)("SyncStatus") = 1

@@ -105,7 +105,7 @@ Partial Public Class ImportDataMySQL
         If isWriteSQLLog = True Then
             WriteSQLStatementLogFile(xmlFileName, "ReCalculate SummarySaleByDate : Insert New SummarySaleByDate.", "")
         End If
-        Dim transactionStatusIDList As String = CStr(2)
+        Dim transactionStatusIDList As String = "2"
         ' ProductLevelID in the summary is filled from OrderTransaction.ShopID. Only
         ' TransactionStatusID 2 orders count. For example, ReceiptSalePrice 120, ReceiptDiscount
         ' 5, ServiceCharge 10 and ServiceChargeVAT 0.7, with the rest 0, give SalePrice 109.3 and

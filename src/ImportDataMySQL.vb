@@ -47,9 +47,7 @@ Partial Public Class ImportDataMySQL
                 iAddIndex += 1
             End If
         Next
-        Dim sReturn As String
-        sReturn = String.Join(",", sColumnList)
-        Return sReturn
+        Return String.Join(",", sColumnList)
     End Function
     Public Shared Function GetStringDataFieldForAddSQL(ByVal TableStructure As DataTable, ByVal UpdateData As DataTable, ByVal RowIndex As Integer, ByVal columnIndex As Integer) As String
         Dim DateTmp As Date
@@ -109,9 +107,7 @@ Partial Public Class ImportDataMySQL
             sValue(iAddIndex) = GetStringDataFieldForAddSQL(TableStructure, UpdateData, RowIndex, iIndex)
             iAddIndex += 1
         Next
-        Dim sReturn As String
-        sReturn = String.Join(",", sValue)
-        Return sReturn
+        Return String.Join(",", sValue)
     End Function
     Public Shared Function GenerateAddSQL(ByVal TableStructure As DataTable, ByVal UpdateData As DataTable, ByVal RowIndex As Integer, ByVal notIncludeColumnName As String) As String
         Dim iIndex As Integer
@@ -152,9 +148,7 @@ Partial Public Class ImportDataMySQL
                 iAddIndex += 1
             End If
         Next
-        Dim sReturn As String
-        sReturn = String.Join(",", sValue)
-        Return sReturn
+        Return String.Join(",", sValue)
     End Function
 #End Region
 

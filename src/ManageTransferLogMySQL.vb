@@ -571,8 +571,7 @@ Friend Class ManageTransferLogMySQL
     ''' </summary>
     Public Shared Function StringForBatchFileDetail(ByVal batchID As Integer, ByVal batchShopID As Integer, _
                                            ByVal dataType As Integer, ByVal exportFileName As String) As String
-        Dim strBatchFileDetail As String = "(" & batchID & ", " & batchShopID & ", " & dataType & ", '" & ReplaceSuitableStringForSQL(exportFileName) & "') "
-        Return strBatchFileDetail
+        Return "(" & batchID & ", " & batchShopID & ", " & dataType & ", '" & ReplaceSuitableStringForSQL(exportFileName) & "') "
     End Function
 
     Public Shared Function InsertGroupOfBatchFileDetail(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal groupOfBatchFileDetail As String) As Integer

@@ -162,7 +162,7 @@ Partial Module TransferImportExportModule
 
     ''' <summary>
     ''' Removes every row whose MemberID is below zero. The For bound is read once, so after a
-    ''' removal i can reach the shrunken row count; the guard on 148 stops there. Decrementing i
+    ''' removal i can reach the shrunken row count; the guard at the top of the loop stops there. Decrementing i
     ''' re-checks the row that moved into the removed slot, e.g. rows (-1, 3): remove index 0,
     ''' recheck index 0 (3), then i = 1 = Count and the sub exits.
     ''' </summary>
