@@ -8,7 +8,7 @@ Imports jalneNo.AMS.Profile
 Imports jalneNo.jalneNoProgramProperty
 Imports pRoMiSeUtil.pRoMiSeUtil
 Imports POSMySQL
-Imports ZipForge2003.ZipForge
+Imports ComponentAce.Compression.ZipForge.ZipForge
 Imports jalneNo_AMS_Class.ManageBackupAndRestore
 Imports jalneNoMySQLBackupAndRestore.GenerateKey
 Imports jalneNoMySQLBackupAndRestore.CreateMySQLDumps

@@ -9,9 +9,9 @@ Imports POSMySQL.POSControl
 
 Imports AMS.Profile
 
-Imports ZipForge2003.BaseArchiver
-Imports ZipForge2003.ArchiveErrorEventArgs
-Imports ZipForge2003.ProcessFileEventArgs
+Imports ComponentAce.Compression.Archiver.BaseArchiver
+Imports ComponentAce.Compression.Archiver.ArchiveErrorEventArgs
+Imports ComponentAce.Compression.Archiver.ProcessFileEventArgs
 
 Partial Public Class ExportDataMySQL
 

@@ -2,7 +2,7 @@ Imports POSMySQL.POSControl.CDBUtil
 Imports POSMySQL.POSControl
 Imports MySql.Data.MySqlClient
 Imports System.Data
-Imports ZipForge2003
+Imports ComponentAce.Compression.ZipForge
 Imports pRoMiSeProgramProperty.pRoMiSeProgramProperty
 Imports System.IO.Compression
 
