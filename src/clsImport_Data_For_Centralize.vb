@@ -10,7 +10,7 @@ Public Class pRoMiSeImportDataFromCentralizeProcess
     ''' Region IDs found by the last scan of the send folder. Each call of
     ''' CentralizeImportDataFromSendFolderByThread replaces it.
     ''' </summary>
-    Dim regionIDInImportFolder() As Integer
+    Dim RegionIDInImportFolder() As Integer
     Private Const NUMBERREGION_PERTHREAD As Integer = 4
 
 #Region "Import Data Centralize Process"
